@@ -130,15 +130,6 @@ Partial Public Class ComponentData
     End Function
 
     ''' <summary>
-    ''' Every entry must parse as a Long or FormatException is thrown, so only digits and commas
-    ''' reach the IN list. "12,,7" becomes "12,7". A blank entry such as " " throws because it
-    ''' trims to "".
-    ''' </summary>
-    Private Shared Function FormatIdList(ByVal ids As String) As String
-        Return String.Join(",", ids.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(id) Long.Parse(id.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture)))
-    End Function
-
-    ''' <summary>
     ''' ByRef: rows that repeat a BaseModel|Manufacturer|ComponentTypeId key are removed from
     ''' the caller's table. Walking backwards keeps RemoveAt indexes valid and keeps the last
     ''' row of each key.

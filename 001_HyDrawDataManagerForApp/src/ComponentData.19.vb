@@ -88,7 +88,7 @@ Partial Public Class ComponentData
         End If
         Return True
     End Function
-    Public Function InsertComponentGroup(ByVal Name As String, ByVal InternalName As String, ByVal IsHydraulics As Boolean, ByVal IsPhneumatic As Boolean, ByVal IsElectrical As Boolean, ByVal IsAccessory As Boolean, ByVal IsSubSystem As Boolean) As Boolean
+    Public Function InsertComponentGroup(ByVal Name As String, ByVal InternalName As String, ByVal IsHydraulics As Boolean, ByVal IsPhneumatic As Boolean, Optional ByVal IsElectrical As Boolean = False, Optional ByVal IsAccessory As Boolean = False, Optional ByVal IsSubSystem As Boolean = False) As Boolean
 
         Dim sSql As String = "INSERT INTO ComponentTypeGroup (GroupInternalName,GroupDisplayName,IsHydraulic,IsPneumatic,IsElectrical,IsAccessory,IsSubSystems) Values('" & Replace(InternalName, "'", "''") & "','" & Replace(Name, "'", "''") & "'," & GetBooleanValue(IsHydraulics) & "," & GetBooleanValue(IsPhneumatic) & ", " & GetBooleanValue(IsElectrical) & ", " & GetBooleanValue(IsAccessory) & "," & GetBooleanValue(IsSubSystem) & ")"
 

@@ -438,14 +438,6 @@ Partial Public Class ComponentData
         Return value
     End Function
 
-    Private Function NumericSqlLiteral(ByVal value As String) As String
-        Dim parsed As Decimal
-        If Decimal.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, parsed) Then
-            Return value
-        End If
-        Return "'" & value & "'"
-    End Function
-
 
     Public Function UpdateDesignPropertyAttributes(ByVal internalName As String, ByVal displayName As String,
                                                    ByVal isVisible As Boolean, ByVal dataType As String,

@@ -107,14 +107,6 @@ Partial Public Class ConnectionLineData
         End If
     End Function
 
-    Private Shared Function NumericSqlLiteral(ByVal value As String) As String
-        Dim number As Double
-        If Double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, number) AndAlso
-                Not Double.IsNaN(number) AndAlso Not Double.IsInfinity(number) Then
-            Return value
-        End If
-        Return "'" & value & "'"
-    End Function
 
     Public Function GetConnectionModelProperties() As DataTable
         Dim PipeTypeID As Integer

@@ -31,7 +31,7 @@ Public Class FHyDrawUpdate
             Dim APPFilePath As String = String.Empty
             Dim APPDT As String = System.Reflection.Assembly.GetExecutingAssembly().CodeBase()
 
-            APPDT = APPDT.Remove(0, 8)
+            APPDT = New Uri(APPDT).LocalPath
             Dim dirpath As String = Path.GetDirectoryName(APPDT)
             APPDT = dirpath & "\UpdatedFiles\HyDrawBin\HyDrawCAD Config"
             APPFilePath = APPDT & ".xml"
@@ -187,7 +187,6 @@ Public Class FHyDrawUpdate
                     writeLog("if cond. registry key")
                 Else
 
-                    Dim ruleSec As RegistrySecurity = key.GetAccessControl(AccessControlSections.All)
                     Dim sid As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
                     Dim rule As New RegistryAccessRule(sid,
                                                RegistryRights.FullControl,
@@ -195,6 +194,7 @@ Public Class FHyDrawUpdate
                                                PropagationFlags.None,
                                                AccessControlType.Allow)
                     Try
+                        Dim ruleSec As RegistrySecurity = key.GetAccessControl(AccessControlSections.All)
                         ruleSec.AddAccessRule(rule)
                         key.SetAccessControl(ruleSec)
                     Catch ex As Exception
@@ -205,7 +205,6 @@ Public Class FHyDrawUpdate
                     Dim subKeys() As String = key.GetSubKeyNames()
                     For Each strSubKeyName As String In subKeys
                         Dim ssubkey As RegistryKey = OpenRegKey(Path.Combine(keyAdrs, strSubKeyName))
-                        Dim ruleSecsubkey As RegistrySecurity = ssubkey.GetAccessControl(AccessControlSections.All)
                         Dim ssid As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
                         Dim rulessubkey As New RegistryAccessRule(ssid,
                                                        RegistryRights.FullControl,
@@ -213,6 +212,7 @@ Public Class FHyDrawUpdate
                                                        PropagationFlags.None,
                                                        AccessControlType.Allow)
                         Try
+                            Dim ruleSecsubkey As RegistrySecurity = ssubkey.GetAccessControl(AccessControlSections.All)
                             ruleSecsubkey.AddAccessRule(rulessubkey)
                             ssubkey.SetAccessControl(ruleSecsubkey)
                         Catch ex As Exception

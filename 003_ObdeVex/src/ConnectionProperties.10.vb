@@ -629,7 +629,7 @@ Partial Public Class ConnectionProperties
 
 
     End Sub
-    Private Sub IsExplodedCon(oText As MText, ConLine As Polyline, acTrans As Transaction)
+    Private Function IsExplodedCon(oText As MText, ConLine As Polyline, acTrans As Transaction) As Boolean
         '--------------------------------------------------------------------------
         ' Compare handle from the exploded symbol
         '--------------------------------------------------------------------------
@@ -644,10 +644,11 @@ Partial Public Class ConnectionProperties
                 ' Add Xdata to the Symbol if the Attached Handle if this Text
                 '--------------------------------------------------------------------------
                 PublicFunctions.AddXdataToDisplayText(acDocument, acTrans, oText, ConLine)
+                IsExplodedCon = True
             End If
         End If
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' This builds the label as the ItemID followed by the visible non-empty values, joined with

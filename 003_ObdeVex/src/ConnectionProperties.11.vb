@@ -156,7 +156,7 @@ Partial Public Class ConnectionProperties
             End If
             Dim dblTextSize As Double = ObjSettingsutility.DisplayTextSize
             ' The system lookup is keyed by the handle as a decimal string.
-            Dim hyconn As Connection = HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(conline.Handle.Value.ToString)
+            Dim hyconn As HyDrawSystem.Connection = HyDrawCAD_ObjectsManager.HyDrawObjectsManager.ActiveHydrawSystem.GetItembyID(conline.Handle.Value.ToString)
             If hyconn IsNot Nothing Then
                 OSymbolPropItems = hyconn.Symbol.DisplayProperties
             Else

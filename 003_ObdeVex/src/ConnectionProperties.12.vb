@@ -117,7 +117,6 @@ Partial Public Class ConnectionProperties
     End Sub
 
     Public Sub ShowHideDisplayTextCopy(ByVal Conline As Polyline, ByVal OInternalName As String, ByVal Visible As Boolean)
-        Dim acTrans As Transaction
         Dim sHandle As String = String.Empty
         Using acTrans = acDocument.Database.TransactionManager.StartTransaction
             Try
@@ -175,10 +174,9 @@ Partial Public Class ConnectionProperties
 #Region " AddBlankDisplayText "
 
     Public Sub AddBlankDisplayText(ByVal Conline As Polyline, ByVal OInternalName As String, ByVal Visible As Boolean)
-        Dim acTrans As Transaction
         ' Settings are read once and kept in the field. Later changes to the settings are not seen
         ' until the field is cleared.
-        If ObjSettingsutility Is Nothing Then ObjSettingsutility = ReadData(acDocument)
+        If ObjSettingsutility Is Nothing Then ObjSettingsutility = HyDrawCAD2024_Utility.CUtility.ReadData(acDocument)
         Dim oTextHeight As Double = ObjSettingsutility.DisplayTextSize
         Dim sHandle As String = String.Empty
 
@@ -254,7 +252,6 @@ Partial Public Class ConnectionProperties
             Exit Sub
         End If
 
-        Dim acTrans As Transaction
         Using acTrans = acDocument.Database.TransactionManager.StartTransaction
             Try
                 Dim sHandle As String = GetDisplayTextHandle(Conline)
@@ -319,7 +316,6 @@ Partial Public Class ConnectionProperties
             Exit Sub
         End If
 
-        Dim acTrans As Transaction
         Using acTrans = acDocument.Database.TransactionManager.StartTransaction
             Try
                 Dim oLine As Polyline = acTrans.GetObject(ConlineObjID, OpenMode.ForRead)
@@ -535,7 +531,6 @@ Partial Public Class ConnectionProperties
     ''' </summary>
     Public Sub UpdateDisplayTextHeight(ByVal Conline As Polyline, ByVal InternalName As String, ByVal oHeight As Double)
 
-        Dim acTrans As Transaction
         Using acTrans = acDocument.Database.TransactionManager.StartTransaction
             Try
 

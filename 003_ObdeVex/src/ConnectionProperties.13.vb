@@ -76,7 +76,7 @@ Partial Public Class ConnectionProperties
 
 
     Public Sub RemoveCollinearPoints(ByVal conline As Polyline)
-        HyDrawCAD_CommonFunction.PublicFunctions.RemoveColinearLines(conline)
+        PublicFunctions.RemoveColinearLines(conline)
 
     End Sub
 

@@ -21,8 +21,6 @@ Imports HyDrawCAD_JumpingReferance
 Imports HyDrawCAD_DesignNote
 
 Partial Public Class ConnectionProperties
-    Private ObjHyDrawUnits As HyDrawUnits
-    Private objcutility As CUtility
 
 
     Public Sub ChangePhysicalConnectionPropertiesCopy(ByVal acTrans As Transaction, ByVal acPline As Polyline, ByVal DrgSetting As Settings, ByVal ConnectionType As String, _
@@ -66,8 +64,8 @@ Partial Public Class ConnectionProperties
             ' so the check below sees the values that would be dropped.
             ReadConnectionModelProperties(acTrans, acPline, modalHydrwCon)
 
-            Dim ModelProperty As HyDrawSystem.Properties = objProp.GetModelPropertiesForPhysicalConnectionChanged(DrawingUnit, LineInternalName)
-            Dim DesignProperty As HyDrawSystem.Properties = objProp.GetDesignPropertiesForPhysicalConnectionChanged(DrawingUnit, LineInternalName)
+            Dim ModelProperty As HyDrawSystem.Properties = objProp.GetConnectionModelPropertiesForPhysicalConnectionChanged(DrawingUnit, LineInternalName)
+            Dim DesignProperty As HyDrawSystem.Properties = objProp.GetConnectionDesignPropertiesForPhysicalConnectionChanged(DrawingUnit, LineInternalName)
             '============================================================================================
             'Check all old connection properties are available or not in new changed connection. If available then
             'allow to change the changed Pline.
@@ -111,7 +109,7 @@ Partial Public Class ConnectionProperties
                                                                      ObjHyDrawUnits)
             End If
             Dim Symmanager As HyDrawCAD_InsertSymbol.SymbolProperty = ObjSymProp
-            Dim DisplayProps As DataTable = objProp.GetDisplayPropertiesForPhysicalConnectionChanged(LineInternalName)
+            Dim DisplayProps As DataTable = objProp.GetConnectionDisplayPropertiesPhysicalConnectionChanged(LineInternalName)
             SaveDisplayProperties(acPline, LineInternalName, objProp)
             ReadConnectionModelProperties(acTrans, acPline, modalHydrwCon)
             ' One blank label is added per display property of the new line type. The second

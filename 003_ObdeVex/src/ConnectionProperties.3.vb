@@ -448,7 +448,7 @@ Partial Public Class ConnectionProperties
         Dim multilineStr As String
         ' The record is rebuilt entirely from the library for this line type, replacing whatever
         ' entries the line already had.
-        Dim dtDispPropInfo As System.Data.DataTable = oHyDrwDataIntrfc.GetDisplayPropertiesForPhysicalConnectionChanged(LineType)
+        Dim dtDispPropInfo As System.Data.DataTable = oHyDrwDataIntrfc.GetConnectionDisplayPropertiesPhysicalConnectionChanged(LineType)
         Dim DispPropInfoWithPropDetail As System.Data.DataTable = oHyDrwDataIntrfc.GetDisplayPropertyInfoWithPropDetails(dtDispPropInfo)
         'save to XData
         Dim oTrans As Transaction

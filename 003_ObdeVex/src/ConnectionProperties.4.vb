@@ -80,7 +80,7 @@ Partial Public Class ConnectionProperties
             Dim acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
             Try
                 Dim objConLine As Polyline = DirectCast(acTrans.GetObject(EntityObjID, OpenMode.ForRead), Polyline)
-                Dim MyConnection As New Connection()
+                Dim MyConnection As New HyDrawSystem.Connection()
                 ReadConnectionModelProperties(acTrans, objConLine, MyConnection)
                 Dim ConnectionType As String = MyConnection.InternalProperties.Item("ConnectionType").Value
                 If ConnectionType.Trim = "" Then
@@ -95,7 +95,7 @@ Partial Public Class ConnectionProperties
                 End If
                 ConnectionType = GetConnectionTypeInternalName(ConnectionType)
                 Dim PropDisplayName As String = String.Empty
-                Dim oDisPropTable As DataTable = oHyDrwDataIntrfc.GetDisplayPropertiesForPhysicalConnectionChanged(ConnectionType)
+                Dim oDisPropTable As DataTable = oHyDrwDataIntrfc.GetConnectionDisplayPropertiesPhysicalConnectionChanged(ConnectionType)
                 ' Exit Sub skips the Commit, and the Finally only disposes the transaction, so
                 ' nothing is written.
                 If oDisPropTable.Rows.Count = 0 Then Exit Sub
@@ -283,7 +283,7 @@ Partial Public Class ConnectionProperties
             Dim acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
             Try
                 Dim objConLine As Polyline = DirectCast(acTrans.GetObject(EntityObjID, OpenMode.ForRead), Polyline)
-                Dim MyConnection As New Connection()
+                Dim MyConnection As New HyDrawSystem.Connection()
                 ReadConnectionModelProperties(acTrans, objConLine, MyConnection)
                 Dim ConnectionType As String = MyConnection.InternalProperties.Item("ConnectionType").Value
                 If ConnectionType.Trim = "" Then
@@ -296,7 +296,7 @@ Partial Public Class ConnectionProperties
                 End If
                 ConnectionType = GetConnectionTypeInternalName(ConnectionType)
                 Dim PropDisplayName As String = String.Empty
-                Dim oDisPropTable As DataTable = oHyDrwDataIntrfc.GetDisplayPropertiesForPhysicalConnectionChanged(ConnectionType)
+                Dim oDisPropTable As DataTable = oHyDrwDataIntrfc.GetConnectionDisplayPropertiesPhysicalConnectionChanged(ConnectionType)
                 ' Nothing was changed, so this only ends the read-only transaction before
                 ' returning.
                 If oDisPropTable.Rows.Count = 0 Then

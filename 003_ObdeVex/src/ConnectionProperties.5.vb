@@ -40,7 +40,7 @@ Partial Public Class ConnectionProperties
 
             ' A non-polyline entity fails this cast and ends in the message box below.
             Dim objConnLine As Autodesk.AutoCAD.DatabaseServices.Polyline = CType(oEntity, Autodesk.AutoCAD.DatabaseServices.Polyline)
-            Dim oConnection As New Connection
+            Dim oConnection As New HyDrawSystem.Connection
             ReadConnectionModelProperties(acTrans, objConnLine, oConnection)
             Dim ConnType As String = oConnection.InternalProperties("ConnectionType").Value
             ' When ConnectionType is blank, ConnectorType is used instead. If that lookup throws,
@@ -56,7 +56,7 @@ Partial Public Class ConnectionProperties
 
             ConnType = GetConnectionTypeInternalName(ConnType)
             Dim InternalUnit As String = String.Empty
-            Dim PropertiesDetail As DataTable = obj.GetDisplayPropertiesForPhysicalConnectionChanged(ConnType)
+            Dim PropertiesDetail As DataTable = obj.GetConnectionDisplayPropertiesPhysicalConnectionChanged(ConnType)
             Dim DataTableFromDB As DataTable = obj.GetDisplayPropertyInfo(PropertiesDetail)
             ' The caller's oValue starts the label. Each row's text is appended with no separator,
             ' and oValue is then reused as the per-row buffer.
@@ -204,7 +204,7 @@ Partial Public Class ConnectionProperties
             Dim acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
             Try
                 Dim objConnLine As Autodesk.AutoCAD.DatabaseServices.Polyline = CType(acTrans.GetObject(EntityObjID, OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.Polyline)
-                Dim oConnection As New Connection
+                Dim oConnection As New HyDrawSystem.Connection
                 ReadConnectionModelProperties(acTrans, objConnLine, oConnection)
                 Dim ConnType As String = oConnection.InternalProperties("ConnectionType").Value
                 If ConnType.Trim = "" Then
@@ -215,7 +215,7 @@ Partial Public Class ConnectionProperties
 
                 ConnType = GetConnectionTypeInternalName(ConnType)
                 Dim InternalUnit As String = String.Empty
-                Dim PropertiesDetail As DataTable = oHyDrwDataIntrfc.GetDisplayPropertiesForPhysicalConnectionChanged(ConnType)
+                Dim PropertiesDetail As DataTable = oHyDrwDataIntrfc.GetConnectionDisplayPropertiesPhysicalConnectionChanged(ConnType)
 
                 Dim iPropDispId As Integer
                 ' Equals is case-sensitive here, while the multi-row version compares with

@@ -314,7 +314,7 @@ Partial Public Class ConnectionProperties
     ''' <summary>
     ''' Update All Display PropertyValue
     ''' </summary>
-    Public Sub UpdateAllDisplayPropertyValue(ByVal oConnectionData As Connection, ByVal SymbolId As ObjectId)
+    Public Sub UpdateAllDisplayPropertyValue(ByVal oConnectionData As HyDrawSystem.Connection, ByVal SymbolId As ObjectId)
         Dim oDisplayPropertie As New DisplayProperties
         Dim oResultBuffer As ResultBuffer = Nothing
         Dim AllDisplayPropertyStr As String = String.Empty
@@ -459,7 +459,7 @@ Partial Public Class ConnectionProperties
     ''' Updates the given symbol, then its matching partner. Each call runs in its own transaction,
     ''' so a failure on one does not roll back the other.
     ''' </summary>
-    Public Sub UpdateDisplayPropertyValue(ByVal oConnectionData As Connection, ByVal SymbolId As ObjectId, ByVal Propspec As PropertySpec)
+    Public Sub UpdateDisplayPropertyValue(ByVal oConnectionData As HyDrawSystem.Connection, ByVal SymbolId As ObjectId, ByVal Propspec As PropertySpec)
         UpdateDisplayPropertyValueCopy(oConnectionData, SymbolId, Propspec)
         Dim SymbolPLine As Polyline = FindMatchingHandle(SymbolId)
         If Not SymbolPLine.ObjectId.IsNull Then
@@ -468,7 +468,7 @@ Partial Public Class ConnectionProperties
         End If
 
     End Sub
-    Public Sub UpdateDisplayPropertyValueCopy(ByVal oConnectionData As Connection, ByVal SymbolId As ObjectId, Propspec As PropertySpec)
+    Public Sub UpdateDisplayPropertyValueCopy(ByVal oConnectionData As HyDrawSystem.Connection, ByVal SymbolId As ObjectId, Propspec As PropertySpec)
 
         Dim oDisplayPropertie As New DisplayProperties
         Dim oResultBuffer As ResultBuffer = Nothing

@@ -89,7 +89,7 @@ Partial Public Class ConnectionProperties
     ''' The symbol itself is updated first, then the connection line matched to it, and the active
     ''' system is refreshed only for that line.
     ''' </summary>
-    Public Sub UpdateDisplayPropertyValue(ByVal oConnectionData As Connection, ByVal SymbolId As ObjectId)
+    Public Sub UpdateDisplayPropertyValue(ByVal oConnectionData As HyDrawSystem.Connection, ByVal SymbolId As ObjectId)
 
         UpdateDisplayPropertyValueCopy(oConnectionData, SymbolId)
         Dim assoConnline As Polyline = FindMatchingHandle(SymbolId)
@@ -105,7 +105,7 @@ Partial Public Class ConnectionProperties
     ''' Rebuilds each label group's text from the XML in the line's "DisplayProperty" Xrecord, using
     ''' values from oConnectionData.
     ''' </summary>
-    Public Sub UpdateDisplayPropertyValueCopy(ByVal oConnectionData As Connection, ByVal SymbolId As ObjectId)
+    Public Sub UpdateDisplayPropertyValueCopy(ByVal oConnectionData As HyDrawSystem.Connection, ByVal SymbolId As ObjectId)
         Dim oDispProp As DisplayProperties = New DisplayProperties
         Dim xRecordBuffer As ResultBuffer = Nothing
         Dim primaryString As String = String.Empty

@@ -448,7 +448,7 @@ Partial Public Class ConnectionProperties
         Return bIsChildEntity
     End Function
 
-    Public Sub ReadData(ByVal acPolyLine As Autodesk.AutoCAD.DatabaseServices.Polyline, ByRef HydrwObject As Connection)
+    Public Sub ReadData(ByVal acPolyLine As Autodesk.AutoCAD.DatabaseServices.Polyline, ByRef HydrwObject As HyDrawSystem.Connection)
         ' we are passing the object by reference because we want to modify the user entered value if exists.
 
         Dim acDwg As Database = acDocument.Database

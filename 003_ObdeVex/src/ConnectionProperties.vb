@@ -2,7 +2,6 @@ Imports System.Data
 Imports System.Data.Odbc
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.FileIO
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.EditorInput
@@ -556,7 +555,7 @@ Partial Public Class ConnectionProperties
             Dim objInsert As HyDrawCAD_InsertSymbol.SymbolProperty = ObjSymProp
 
 
-            Dim TextNotinAttList As DataTable = ObjConData.GetDisplayPropertiesForPhysicalConnectionChanged(Connectionname)
+            Dim TextNotinAttList As DataTable = ObjConData.GetConnectionDisplayPropertiesPhysicalConnectionChanged(Connectionname)
 
 
             SaveDisplayProperties(acPline, Connectionname, ObjConData)

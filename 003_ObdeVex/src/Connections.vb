@@ -254,7 +254,7 @@ Partial Public Class Connections
         End Using
     End Sub
 
-    Public Sub PopulateConnectionsAndSymbols(ByVal ConnectionsAndSymbolsID As ObjectIdCollection)
+    Public Overloads Sub PopulateConnectionsAndSymbols(ByVal ConnectionsAndSymbolsID As ObjectIdCollection)
 
         Using acTrans As OpenCloseTransaction = acDocument.Database.TransactionManager.StartOpenCloseTransaction()
             Try

@@ -227,7 +227,7 @@ Partial Public Class ConnectionsManager
             Dim obFunc As New ConnectionProperties(Me.acDocument)
             ' TrimmedConnection is replaced before reading, so if the read fails it holds a new,
             ' possibly incomplete Connection rather than Nothing.
-            TrimmedConnection = New Connection
+            TrimmedConnection = New HyDrawSystem.Connection
             obFunc.ReadConnectionModelProperties(acTrans, acEnt1, TrimmedConnection)
             obFunc = Nothing
             acTrans.Commit()

@@ -1,11 +1,11 @@
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports System.Text
-Imports ZalviNex2024_Utility
+Imports HyDrawCAD2024_Utility
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.EditorInput
-Imports ZalviNex_InsertSymbol
+Imports HyDrawCAD_InsertSymbol
 Imports ZalviNex2024_Utility.CUtility
 Imports LicenseInfo
 Imports JalnoVik.Software.Licensing
@@ -232,7 +232,7 @@ Partial Public Class ConnectionsManager
     Private Sub UpdatePortEnvelopeData(ByVal PortId As ObjectId, ByVal EnvelopeCollection As ObjectIdCollection)
         ' Nothing means every envelope in the drawing is checked against this port.
         If EnvelopeCollection Is Nothing Then
-            EnvelopeCollection = PublicFunctions.SelectAllJalnoVikEnvelopes(acDocument)
+            EnvelopeCollection = PublicFunctions.SelectAllHyDrawEnvelopes(acDocument)
         End If
         Dim PortblkRef As BlockReference
         Dim acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()

@@ -426,7 +426,7 @@ Partial Public Class ConnectionsManager
             Dim FalseConnectionsOIC As New ObjectIdCollection
 
             ' Look through all connections and delete from the drawing the ones that are connected to one of the given symbols
-            For Each ConnSym As Connection In curComp.ConnectionsLineList.Values
+            For Each ConnSym As Connection In curComp.GetConnectionsCollection.Values
                 ' Lines already erased are skipped. Exit For makes sure a line is erased only
                 ' once, even when both of its ends are on given symbols.
                 If ConnSym.ObjectId.IsErased = False Then
@@ -462,7 +462,7 @@ Partial Public Class ConnectionsManager
             ' the rows gathered so far are still returned.
             Using acLockDoc As DocumentLock = acDocument.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, False)
                 Try
-                    For Each cc As Connection In perDocPID_List.ConnectionsLineList.Values
+                    For Each cc As Connection In perDocPID_List.GetConnectionsCollection.Values
                         ' Read the symbolID string from the Connection
                         connectionColl = New Collection
                         ' "To" comes from the end not flagged as start, and "From" from the start

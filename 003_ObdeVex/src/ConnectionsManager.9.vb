@@ -495,7 +495,7 @@ Partial Public Class ConnectionsManager
 
                             scalefactor1 = vtr.Height / view.Height
 
-                            If IsImperialDwg() Then
+                            If IsImperialDwg Then
 
                                 ' 1 / 25.4 rounded to six places is 0.03937.
                                 scalefactor = System.Math.Round((1 / 25.4), 6)
@@ -522,7 +522,7 @@ Partial Public Class ConnectionsManager
                 Dim unScaleFactor As Double
 
 
-                If IsImperialDwg() Then
+                If IsImperialDwg Then
 
                     ' With scalefactor1 = 2, an imperial drawing gets 0.03937 * 2.2 = 0.086614 and
                     ' a metric one gets 1 * 2.5 = 2.5.

@@ -16,16 +16,11 @@ Partial Public Class ConnectionsManager
     Private Const NonOverrulingCommands As String =
         "_SAVEAS|_QSAVE|CLOSE"
     Private acDocument As Document
-    Private Const AlignCommandstoHandle = "LEFTALIGN|BOTTOM|MIDDLE|CENTRE|RIGHTALIGN|TOP|X-AXIS|Y-AXIS|CC2|CANCELCOMMAND"
 
     Private Const OptionCommands =
         "HYDRAWOPTIONS|CONFIGCON|INTERNETSETTINGS|BCLOSE"
     Private Const SaveConnectionCommands As String = "_SAVEAS|_QSAVE|CLOSE|VAULTCHECKIN"
-    Private Const ModificationCommands As String =
-        "U|UNDO|REVERSE|ARRAY|BREAK|BREAKATPOINT|COPY|COPYBASE|EXTEND|JOIN|MIRROR|MOVE|OFFSET|SCALE|STRETCH|TRIM|PEDIT|BSCALE|PASTECLIP|GRIP_STRETCH|ROTATE|DROPGEOM"
 
-    Private Const HyDrawCommands As String =
-        "CREATESTACK|ALIGNSYMPORTS|ALIGNSYMBOLS|MOVESYMBOL|FLIPVERTICAL|FLIPHORIZONTAL|ROTATELEFT|ROTATERIGHT|STRETCHCON|PRESLINE|RESERVOIRLINE|DRAINLINE|SUCTLINE|CONTROLLINE|WORKINGLINE|CUSTOMLINE|CUSTLINE1|CUSTLINE2|CUSTLINE3|CUSTLINE4|CUSTLINE5|RESETCON|DELETESYMBOL"
 
     Private Const HyDrawEraseCommands As String = "ERASE|DELETE|CUTCLIP|"
     Private Const CommandsToExcludeForSlowness As String =
@@ -58,7 +53,7 @@ Partial Public Class ConnectionsManager
     Private Shared mBalloonGripOverrule As HydBalloonGripOverrule
     Private Shared mConDotDrawOverrule As HydConnectionDotDrawOverrule
     Private Shared mEnvelopeItemIDTextOverrule As HydEnvelopeItemIDText
-    Private Shared TrimmedConnection As Connection
+    Private Shared TrimmedConnection As HyDrawSystem.Connection
     Private Shared TrimmedOrBreakedConnLines As Collection
     ''' <summary>
     ''' Drawings are treated as imperial until settings are read.

@@ -1,4 +1,5 @@
 Imports System
+Imports Exception = System.Exception
 Imports System.Collections.Generic
 Imports System.Linq
 Imports Autodesk.AutoCAD.ApplicationServices

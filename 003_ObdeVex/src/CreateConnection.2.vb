@@ -60,11 +60,11 @@ Partial Public Class CreateConnection
 
             ConnectionJig = New PolyLineJig(FirstPoint)
 
-            Dim PResConLJig As PromptResult = ConnectionJig.Run()
+            Dim PResConLJig As PromptStatus = ConnectionJig.Run()
 
             ' Only Cancel leaves here. Other statuses still build the connection from the jig's
             ' polyline.
-            If PResConLJig.Status = PromptStatus.Cancel Then
+            If PResConLJig = PromptStatus.Cancel Then
                 ConnectionJig = Nothing
                 Exit Sub
             End If

@@ -492,7 +492,7 @@ Partial Public Class CreateConnection
                     ' Only the first line or polyline that gives a non-zero port vector has its
                     ' box replaced by the toleranced port box.
                     If Not IsPortLineVectorFound Then
-                        PortLineVector = GetPortLineVector(acEnt.GetTransformedCopy(InsBlkRef.BlockTransform), ConnectorLine)
+                        PortLineVector = GetPortLineVector(CType(acEnt, Entity).GetTransformedCopy(InsBlkRef.BlockTransform), ConnectorLine)
                         If Not PortLineVector.Equals(Vector3d.Zero) Then
                             IsPortLineVectorFound = True
                             BoundingPline = GiveToleranceToPortLine(PortLineVector, transformedMaxPoint, transformedMinPoint)

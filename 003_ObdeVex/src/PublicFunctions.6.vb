@@ -20,7 +20,6 @@ Imports HyDrawCAD_InsertSymbol
 Imports HyDrawCAD_DesignNote
 Imports HyDrawCAD_CommonFunction
 Imports HyDrawCAD_DataInterface
-Imports Microsoft.VisualBasic
 Imports Autodesk.AutoCAD.Internal
 Imports System.Security
 Imports HyDraw.UnitsConverter
@@ -49,7 +48,7 @@ Partial Public Module PublicFunctions
         Dim acTblRcdEnum As BlockTableRecordEnumerator
 
         ' ObjectId.Null means no long transaction is active, so the search is skipped.
-        Dim acLongTransID As ObjectId = LongTransactionManager.CurrentLongTransactionFor(acDoc)
+        Dim acLongTransID As ObjectId = Autodesk.AutoCAD.ApplicationServices.Application.LongTransactionManager.CurrentLongTransactionFor(acDoc)
         Dim oLongTrans As LongTransaction
         Using doclock As DocumentLock = acDoc.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, False)
             acTrasManager = acDoc.Database.TransactionManager.StartTransaction()

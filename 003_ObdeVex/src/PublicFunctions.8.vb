@@ -14,7 +14,7 @@ Imports Autodesk.AutoCAD.Geometry
 Imports System.IO.Directory
 Imports System.IO.Path
 Imports System.IO.File
-Imports ZalviNex2024_Utility
+Imports HyDrawCAD2024_Utility
 Imports ZalviNex_DataInterface
 Imports ZalviNex_DataInterface.ZalviNex_DataInterface
 Imports VestLocalization
@@ -24,7 +24,6 @@ Imports ZalviNex2024_ObjectsManager.PublicFunctions
 
 Partial Public Module PublicFunctions
 
-    Public Const DisplayTextVisibilityAppName As String = "JalnoVikConTextVisible"
 
     'Checks for overlapping connectionlines while insert
     Public Function CheckForOverlappingConnections(ByVal acPline As Polyline, ByVal objidColl As ObjectIdCollection, ByVal oTrans As Transaction, ByVal ObjSettingsutility As Settings, ByVal OrignalConnectionObjID As ObjectId) As Boolean

@@ -1,0 +1,73 @@
+Imports System.IO
+
+''' <summary>
+''' Runs a program under Mono on the X display of the run (DISPLAY, Xvfb in .ci/run) and works its windows
+''' from outside with xdotool, as a person would: window names seen, buttons clicked, message boxes answered.
+''' </summary>
+Public Module Desktop
+
+    Public Function Xdo(args As String) As String
+        Dim psi As New ProcessStartInfo("xdotool", args)
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.RedirectStandardError = True
+        Using p As Process = Process.Start(psi)
+            Dim text As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return text
+        End Using
+    End Function
+
+    Public Function WindowNames() As List(Of String)
+        Return Xdo("search --name """" getwindowname %@").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).ToList()
+    End Function
+
+    ''' <summary>Clicks the first window (a button) whose name is exactly this text.</summary>
+    Public Function Click(name As String) As Boolean
+        Dim ids = Xdo("search --name ""^" & name & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        If ids.Length = 0 Then Return False
+        Xdo("mousemove --window " & ids(0) & " 5 5 click 1")
+        Return True
+    End Function
+
+    ''' <summary>Waits until a window of this name shows.</summary>
+    Public Function WaitFor(name As String, Optional seconds As Integer = 30) As Boolean
+        Dim deadline = Date.Now.AddSeconds(seconds)
+        While Date.Now < deadline
+            If WindowNames().Contains(name) Then Return True
+            Threading.Thread.Sleep(500)
+        End While
+        Return False
+    End Function
+
+    Public Function StartMono(exe As String, Optional args As String = "") As Process
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
+        psi.UseShellExecute = False
+        psi.WorkingDirectory = Path.GetDirectoryName(exe)
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(psi)
+    End Function
+
+    ''' <summary>
+    ''' Waits for the program to end, answering each message box with OK; returns every window name seen.
+    ''' Where whenSeen names a window, clickThen is clicked once that window shows.
+    ''' </summary>
+    Public Function RunToEnd(p As Process, Optional whenSeen As String = Nothing, Optional clickThen As String = Nothing,
+                             Optional seconds As Integer = 60) As List(Of String)
+        Dim seen As New List(Of String)
+        Dim deadline = Date.Now.AddSeconds(seconds)
+        While Not p.HasExited AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(700)
+            Dim names = WindowNames()
+            seen.AddRange(names.Where(Function(n) Not seen.Contains(n)))
+            If names.Contains("OK") Then
+                Click("OK")
+            ElseIf whenSeen IsNot Nothing AndAlso names.Contains(whenSeen) Then
+                Click(clickThen)
+            End If
+        End While
+        If Not p.HasExited Then p.Kill()
+        Return seen
+    End Function
+
+End Module
