@@ -1,5 +1,8 @@
 Imports System.IO
 
+' The tests share one X display and one Mono registry: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Runs a program under Mono on the X display of the run (DISPLAY, Xvfb in .ci/run) and works its windows
 ''' from outside with xdotool, as a person would: window names seen, buttons clicked, message boxes answered.
