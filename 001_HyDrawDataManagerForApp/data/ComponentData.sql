@@ -39,8 +39,6 @@ CREATE TABLE InterfaceEmptyCavity (InterfaceCavityID INTEGER PRIMARY KEY AUTOINC
   CavityNameID LONG, SymbolName TEXT(255) COLLATE NOCASE);
 CREATE TABLE InterfaceEmptyCavityProperties (TypeID LONG, PropID LONG, SortKey LONG);
 CREATE TABLE InterfaceCavityPropertyValue (InterfaceCavityID LONG, PropertyID LONG, PropertyValue TEXT(255) COLLATE NOCASE);
-CREATE TABLE Pumpmount (PumpmountID INTEGER PRIMARY KEY AUTOINCREMENT, Pumpmount TEXT(100) COLLATE NOCASE);
-CREATE TABLE ComponentFrameSize (ModelCodeID LONG, FrameSize TEXT(100) COLLATE NOCASE);
 CREATE TABLE PortType (PortTypeID INTEGER PRIMARY KEY AUTOINCREMENT, PortType TEXT(50) COLLATE NOCASE);
 CREATE TABLE PortSize (PortSizeID INTEGER PRIMARY KEY AUTOINCREMENT, PortSize TEXT(50) COLLATE NOCASE, PortTypeID LONG, Description TEXT(255) COLLATE NOCASE, RatedPressure DOUBLE,
   PressureLineMaxFlow DOUBLE, ReturnLineMaxFlow DOUBLE, CavityFootprintName TEXT(100) COLLATE NOCASE, Mounting TEXT(50) COLLATE NOCASE, NominalID DOUBLE,
@@ -53,6 +51,11 @@ CREATE TABLE PortDisplayProperties (PropertyID INTEGER CONSTRAINT PrimaryKey PRI
 CREATE TABLE PortDisplayPropertyInfo (DisplayPropID LONG, PropertyID LONG, isDesignProperty LOGICAL, Prefix TEXT(20) COLLATE NOCASE, Suffix TEXT(20) COLLATE NOCASE,
   ShowUnit LOGICAL, PropIndex INTEGER);
 
+INSERT INTO Properties (InternalName, DisplayName, PropertyDataType, UnitCategory, AllowEdit, DisplayProperty, UserData, InternalFieldName, ExternalFieldName,
+  TableName, LinkedTableName, UseMasterList, MandatoryItem) VALUES ('ModelCode', 'Model Code', 1, 0, 1, 1, 0, 'ModelCode', 'ModelCode', 'Components', 'Components', 0, 1),
+  ('BaseModel', 'Base Model', 1, 0, 1, 0, 0, 'BaseModel', 'BaseModel', 'Components', 'Components', 0, 1),
+  ('Manufacturer', 'Manufacturer', 1, 0, 1, 1, 0, 'Manufacturer', 'Manufacturer', 'Manufacturer', 'Components', 1, 1),
+  ('Description', 'Description', 1, 0, 1, 0, 0, 'Description', 'Description', 'Components', 'Components', 0, 1);
 INSERT INTO LastUsedPropertyID (LastModelPropId, LastDesignPropId) VALUES (0, 0);
 INSERT INTO ComponentTypeGroup (GroupInternalName, GroupDisplayName, IsHydraulic, IsPneumatic, IsElectrical, IsAccessory, IsSubSystems) VALUES
   ('Accumulator', 'Accumulators', 1, 0, 0, 0, 0), ('Cylinder', 'Cylinders', 1, 1, 0, 0, 0), ('Filter', 'Filters', 1, 1, 0, 0, 0),

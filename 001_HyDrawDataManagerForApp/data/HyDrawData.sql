@@ -12,7 +12,7 @@ CREATE TABLE Units (UnitID LONG, CategoryID LONG);
 CREATE TABLE UnitConversion (FromUnitID LONG, ToUnitID LONG, MultiplicationFactor DOUBLE);
 CREATE TABLE UnitSetting (CurrentUnitType LONG);
 CREATE TABLE ConnectionType (ConnectionTypeID INTEGER PRIMARY KEY AUTOINCREMENT, ConnectionType TEXT(100) COLLATE NOCASE, InternalName TEXT(100) COLLATE NOCASE,
-  Layer TEXT(100) COLLATE NOCASE, Color LONG, LinePattern TEXT(100) COLLATE NOCASE, LineWeight LONG, ApplicationID LONG, AllowEdit YESNO DEFAULT 0);
+  Layer TEXT(100) COLLATE NOCASE, Color LONG, LinePattern TEXT(100) COLLATE NOCASE, LineWeight DOUBLE, ApplicationID LONG, AllowEdit YESNO DEFAULT 0);
 CREATE TABLE ConnectionProperty (PropertyID INTEGER PRIMARY KEY AUTOINCREMENT, InternalName TEXT(100) COLLATE NOCASE, DisplayName TEXT(100) COLLATE NOCASE,
   PropertyDataType LONG, UnitCategory LONG, DisplayProperty YESNO DEFAULT 0, AllowEdit YESNO DEFAULT 0, MandatoryItem YESNO DEFAULT 0);
 CREATE TABLE ConnectionDesignProperty (PropertyID INTEGER PRIMARY KEY AUTOINCREMENT, InternalName TEXT(100) COLLATE NOCASE, DisplayName TEXT(100) COLLATE NOCASE,
@@ -64,3 +64,17 @@ INSERT INTO UnitConversion (FromUnitID, ToUnitID, MultiplicationFactor) VALUES
   (7, 8, 0.0610237441), (8, 7, 16.387064), (9, 10, 1.341022090), (10, 9, 0.745699872), (11, 12, 0.224808943), (12, 11, 4.448221615),
   (13, 14, 0.737562149), (14, 13, 1.355817948), (15, 16, 2.204622622), (16, 15, 0.45359237), (17, 18, 0.264172052), (18, 17, 3.785411784),
   (20, 21, 3.280839895), (21, 20, 0.3048);
+-- Connection line types the plug-in's line commands draw (003 CreateConnection.vb: PresLine ... CustomLine).
+INSERT INTO ConnectionType (ConnectionTypeID, ConnectionType, InternalName, Layer, Color, LinePattern, LineWeight, ApplicationID, AllowEdit) VALUES
+  (1, 'Pressure Line', 'Pressure', 'HYD_PRESSURE', 1, 'CONTINUOUS', 0.5, 1, 0), (2, 'Tank Line', 'Tank', 'HYD_TANK', 5, 'CONTINUOUS', 0.35, 1, 0),
+  (3, 'Drain Line', 'Drain', 'HYD_DRAIN', 3, 'HIDDEN', 0.25, 1, 0), (4, 'Suction Line', 'Suction', 'HYD_SUCTION', 4, 'CONTINUOUS', 0.5, 1, 0),
+  (5, 'Pilot Line', 'Pilot', 'HYD_PILOT', 2, 'DASHED', 0.25, 1, 0), (6, 'Working Line', 'Working', 'HYD_WORKING', 6, 'CONTINUOUS', 0.35, 1, 0),
+  (7, 'Custom Line 1', 'Line1', 'HYD_LINE1', 7, 'CONTINUOUS', 9999, 1, 1), (8, 'Custom Line 2', 'Line2', 'HYD_LINE2', 8, 'CONTINUOUS', 9999, 1, 1),
+  (9, 'Custom Line 3', 'Line3', 'HYD_LINE3', 9, 'CONTINUOUS', 9999, 1, 1), (10, 'Custom Line 4', 'Line4', 'HYD_LINE4', 10, 'CONTINUOUS', 9999, 1, 1),
+  (11, 'Custom Line 5', 'Line5', 'HYD_LINE5', 11, 'CONTINUOUS', 9999, 1, 1), (12, 'Custom Line', 'lINE7', 'HYD_LINE7', 12, 'CONTINUOUS', 9999, 1, 1);
+-- The pipe, tube and hose properties: the mandatory three and the sizes kept in TableName<Property>.
+INSERT INTO ConnectionProperty (PropertyID, InternalName, DisplayName, PropertyDataType, UnitCategory, DisplayProperty, AllowEdit, MandatoryItem) VALUES
+  (1, 'Material', 'Material', 1, 0, 1, 0, 1), (2, 'NominalSize', 'Nominal Size', 1, 0, 1, 0, 1), (3, 'RatedPressure', 'Rated Pressure', 2, 1, 1, 0, 1),
+  (4, 'ID', 'ID', 2, 3, 1, 0, 0), (5, 'OD', 'OD', 2, 3, 1, 0, 0), (6, 'WallThickness', 'Wall Thickness', 2, 3, 1, 0, 0);
+INSERT INTO LinkedPhysicalConnectionModelProperties (PropertyID, LineTypeID, SortKey)
+  SELECT PropertyID, LineTypeID, PropertyID FROM ConnectionProperty, ConnectionLineType WHERE LineTypeID IN (1, 2, 3);

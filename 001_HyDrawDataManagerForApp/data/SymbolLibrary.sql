@@ -9,3 +9,7 @@ CREATE TABLE Last_Import_Info (Item_Name CHAR(25) COLLATE NOCASE, Update_Date DA
 CREATE TABLE LibraryName (Library TEXT(100) COLLATE NOCASE);
 
 INSERT INTO LibraryName (Library) VALUES ('Hydraulic Generic');
+-- The four date rows that LibrariesData's fallback seeds when it creates these tables.
+INSERT INTO Last_Update_Info (Item_Name, Update_Date) VALUES ('Server_Time', '2000-01-01 00:00:00'), ('Update_Client_Time', '2000-01-01 00:00:00'),
+  ('Server_Time_DWG', '2000-01-01 00:00:00'), ('Update_Client_Time_DWG', '2000-01-01 00:00:00');
+INSERT INTO Last_Import_Info SELECT * FROM Last_Update_Info;

@@ -426,7 +426,7 @@ Partial Public Class ComponentData
 
             If CommandExicuteNonQuery(sSQL, tran) = True Then
                 If CreateMasterValueTable = True Then
-                    sSQL = "CREATE TABLE " & QuoteIdentifier(internalDisplayname) & "(ID " & GetDataType("COUNTER") & " CONSTRAINT PrimaryKey PRIMARY KEY,   " & QuoteIdentifier(internalName) & " " & DataType & " )"
+                    sSQL = "CREATE TABLE " & QuoteIdentifier(internalDisplayname) & "(" & QuoteIdentifier(internalName & "ID") & " " & GetDataType("COUNTER") & " CONSTRAINT PrimaryKey PRIMARY KEY,   " & QuoteIdentifier(internalName) & " " & DataType & " )"
                     If CommandExicuteNonQuery(sSQL, tran) = True Then
                         ' The WHERE clause only matches if the counter still equals the value read
                         ' at the start. Its result does not stop the commit.
@@ -499,7 +499,7 @@ Partial Public Class ComponentData
 
             If CommandExicuteNonQuery(sSQL, tran) = True Then
                 If CreateMasterList = True Then
-                    sSQL = "CREATE TABLE " & QuoteIdentifier(internalDisplayname) & " (ID   " & GetDataType("COUNTER") & " CONSTRAINT PrimaryKey PRIMARY KEY, " & "  " & QuoteIdentifier(internalName) & " " & DataType & " )"
+                    sSQL = "CREATE TABLE " & QuoteIdentifier(internalDisplayname) & " (" & QuoteIdentifier(internalName & "ID") & "   " & GetDataType("COUNTER") & " CONSTRAINT PrimaryKey PRIMARY KEY, " & "  " & QuoteIdentifier(internalName) & " " & DataType & " )"
                     If CommandExicuteNonQuery(sSQL, tran) = True Then
                         tran.Commit()
                         tran.Dispose()

@@ -73,7 +73,7 @@ Partial Public Class ComponentData
         Dim sql As String
         Dim mainFolderID As Integer
         mainFolderID = GetDocsMainFolderID(mainFolderPath)
-        sql = "Delete from FolderPath Where ID=" & mainFolderID
+        sql = "Delete from DocumentMainFolders Where FolderID=" & mainFolderID
         Return GetBooleanValueUsingCommandExecuteScalar(sql)
     End Function
 

@@ -35,7 +35,7 @@ Partial Public Class ComponentData
         Dim cmdText As String = "Select FileName,DocumentSubFolders.FolderName,DocumentMainFolders.FolderPath " &
                           " From Document,DocumentSubFolders,DocumentMainFolders"
 
-        cmdText &= " Where Document.SubFolderID = DocumentSubFolders.subFolderID And DocumentSubFolders.subFolderID = DocumentMainFolders.FolderID " &
+        cmdText &= " Where Document.SubFolderID = DocumentSubFolders.subFolderID And DocumentSubFolders.FolderID = DocumentMainFolders.FolderID " &
               " and Document.DocumentID = " & documentID
 
         Dim oDataReader As OleDbDataReader = GetDataReaderReader(cmdText)

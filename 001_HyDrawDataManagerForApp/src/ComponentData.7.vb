@@ -499,6 +499,8 @@ Partial Public Class ComponentData
         ' table that gets dropped.
         Dim MasterListTbName As String = GetTableName(InternalName, sTableName, sFieldName)
         Dim odt As DataTable = GetLinkedComponentTypeIDsForModelProperty(ID)
+        ' This is read before the Properties row is deleted in the transaction.
+        Dim bHasMasterList As Boolean = IsPRopertyHasMasterList(InternalName)
         Try
             Dim oTrans As OleDbTransaction = Nothing
             oTrans = oConn.BeginTransaction()
@@ -514,8 +516,6 @@ Partial Public Class ComponentData
                 End If
             End If
 
-            ' This is read before the Properties row is deleted in the transaction.
-            Dim bHasMasterList As Boolean = IsPRopertyHasMasterList(InternalName)
             Dim sSQLUpdate As String = "Delete From Properties Where PropertyID = " & ID
             If CommandExicuteNonQuery(sSQLUpdate, oTrans) Then
                 Dim sSQLDropTable As String = "Drop Table " & sTableName

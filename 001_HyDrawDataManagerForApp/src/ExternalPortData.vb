@@ -752,8 +752,8 @@ Public Class ExternalPortData
     Public Function GetCavityByID(ByVal cavityID As Integer) As String
 
         Dim sqlCmdText As String
-        sqlCmdText = "Select value from CavityName Where CavityNameID = " & cavityID
-        Return GetBooleanValueUsingCommandExecuteScalar(sqlCmdText)
+        sqlCmdText = "Select CavityName from CavityName Where CavityNameID = " & cavityID
+        Return GetStringValueUsingCommandExecuteScalar(sqlCmdText)
 
     End Function
 

@@ -15,7 +15,7 @@ Public Class LibrariesData
     Public oConn As System.Data.OleDb.OleDbConnection
     Private mvarHyDrawGenData As HyDrawGenData
     Private mvarComponentData As ComponentData
-    Private oResManager As ResManager
+    Private oResManager As New ResManager
     Private disposed As Boolean = False
 
     ''' <summary>

@@ -30,7 +30,7 @@ Public Module MiscFunctions
     ''' <summary>
     ''' The last data folder given to ComponentData or LibrariesData; used when a data class gets no folder.
     ''' </summary>
-    Public DataFodlerPath As String = String.Empty
+    Public DataFodlerPath As String = New CUtility().DataPath
 
     Private mvarEncryptor As TripleDES
 

@@ -180,46 +180,46 @@ Partial Public Class ConnectionsManager
 
         myConDrawOverrule = New ConDrawOverrule()
         ' With this filter set, the overrule only applies to Polylines that carry XData under
-        ' "EvvoLia".
-        myConDrawOverrule.SetXDataFilter("EvvoLia")
+        ' ConXdataAppName.
+        myConDrawOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
 
         ' Add the ConDrawOverrule as a Overrule of Polyline Object
-        ' Overrule is for the Connection which contains XDATA (EvvoLia)
+        ' Overrule is for the Connection which contains XDATA (ConXdataAppName)
         Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline)), myConDrawOverrule, False)
         '----------------------------------------------------------------------------
 
         ' Add the ConGripOverrule as a Overrule of Polyline Object
-        ' Overrule is for the Connection which contains XDATA (EvvoLia)
+        ' Overrule is for the Connection which contains XDATA (ConXdataAppName)
         myConGripOverrule = New ConGripOverrule()
-        myConGripOverrule.SetXDataFilter("EvvoLia")
+        myConGripOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
         Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline)), myConGripOverrule, False)
         '----------------------------------------------------------------------------
 
         ' Add the ConOsnapOverrule as a Overrule of Polyline Object
-        ' Overrule is for the Connection which contains XDATA (EvvoLia)
+        ' Overrule is for the Connection which contains XDATA (ConXdataAppName)
         myConOSnapOverrule = New ConOsnapOverrule()
-        myConOSnapOverrule.SetXDataFilter("EvvoLia")
+        myConOSnapOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
         Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline)), myConOSnapOverrule, False)
         '----------------------------------------------------------------------------
 
         ' Add the ConTransformOverrule as a Overrule of Polyline Object
-        ' Overrule is for the Connection which contains XDATA (EvvoLia)
+        ' Overrule is for the Connection which contains XDATA (ConXdataAppName)
         myConTransformOverrule = New ConTransformOverrule()
-        myConTransformOverrule.SetXDataFilter("EvvoLia")
+        myConTransformOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
         Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline)), myConTransformOverrule, False)
         '----------------------------------------------------------------------------
 
         ' Add the SymbolDrawOverrule as a Overrule for the Symbol draw
         ' in case of rotations and other events
         mySymbolDrawOverrule = New SymbolDrawOverrule()
-        mySymbolDrawOverrule.SetXDataFilter("EvvoLia")
+        mySymbolDrawOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
         Overrule.AddOverrule(RXObject.GetClass(GetType(BlockReference)), mySymbolDrawOverrule, False)
         '----------------------------------------------------------------------------
 
         ' Add the HydSymbolGripOverrule as a Overrule of BlockReference Object
-        ' Overrule is for the objects (Symbol and DynamicBlock) which contains XDATA (EvvoLia)
+        ' Overrule is for the objects (Symbol and DynamicBlock) which contains XDATA (ConXdataAppName)
         mGripOverrule = New ConnectionsManager.HydSymbolGripOverrule()
-        mGripOverrule.SetXDataFilter("EvvoLia")
+        mGripOverrule.SetXDataFilter(PublicFunctions.ConXdataAppName)
 
         Overrule.AddOverrule(RXObject.GetClass(GetType(BlockReference)), mGripOverrule, False)
         '----------------------------------------------------------------------------

@@ -211,6 +211,7 @@ Partial Public Module PublicFunctions
             ' stepping i back makes the next pass test the vertex that moved into slot i.
             For i As Integer = 1 To acPLine.NumberOfVertices - 2 Step 1
                 NumOfVer = acPLine.NumberOfVertices
+                If i > NumOfVer - 2 Then Exit For
 
                 Dim Pt As Point2d
                 Pt = acPLine.GetPoint2dAt(i)

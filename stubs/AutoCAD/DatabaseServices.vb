@@ -186,6 +186,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private Function GetEnumeratorO() As IEnumerator Implements IEnumerable.GetEnumerator
             Return mvarItems.GetEnumerator()
         End Function
+        ''' <summary>The values as the host writes them: "((1001,VESTHyDraw)(1004,...))".</summary>
+        Public Overrides Function ToString() As String
+            Return "(" & String.Concat(mvarItems.ConvertAll(Function(tv) tv.ToString())) & ")"
+        End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
         Public Shared Operator =(ByVal a As ResultBuffer, ByVal b As ResultBuffer) As Boolean

@@ -594,11 +594,16 @@ Namespace Autodesk.AutoCAD.Geometry
         Friend Function ToArray() As T()
             Return mvarItems.ToArray()
         End Function
-        Private Function GetEnumeratorT() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
-            Return mvarItems.GetEnumerator()
+        ''' <summary>By index, as the host's collections enumerate: items removed during a For Each are not an error.</summary>
+        Private Iterator Function GetEnumeratorT() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            Dim i As Integer = 0
+            While i < mvarItems.Count
+                Yield mvarItems(i)
+                i += 1
+            End While
         End Function
         Private Function GetEnumeratorO() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mvarItems.GetEnumerator()
+            Return GetEnumeratorT()
         End Function
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub

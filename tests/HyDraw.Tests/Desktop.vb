@@ -43,12 +43,26 @@ Public Module Desktop
         Return False
     End Function
 
+    ''' <summary>Every program started, so that a test's end can close what a failure left open.</summary>
+    Public ReadOnly Started As New List(Of Process)
+
+    ''' <summary>Clicks the button again until a window of the other name shows (a window may not take the first click).</summary>
+    Public Function ClickUntil(button As String, shows As String, Optional seconds As Integer = 30) As Boolean
+        Dim deadline = Date.Now.AddSeconds(seconds)
+        While Date.Now < deadline
+            Click(button)
+            If WaitFor(shows, 2) Then Return True
+        End While
+        Return False
+    End Function
+
     Public Function StartMono(exe As String, Optional args As String = "") As Process
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
         psi.UseShellExecute = False
         psi.WorkingDirectory = Path.GetDirectoryName(exe)
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Return Process.Start(psi)
+        Started.Add(Process.Start(psi))
+        Return Started.Last()
     End Function
 
     ''' <summary>

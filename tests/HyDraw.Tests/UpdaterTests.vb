@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Microsoft.Win32
 Imports HyDrawCADUpdate
 
 ''' <summary>
@@ -30,11 +29,24 @@ Public Class UpdaterTests
         File.WriteAllText(Path.Combine(Package, "UpdatedFiles/HyDrawBin/en-US/Strings.xml"), "en")
         File.WriteAllText(Path.Combine(Package, "UpdatedFiles/HyDrawBin/it-IT/Strings.xml"), "it")
         Directory.CreateDirectory(Install & "HyDraw Bin")
+        Directory.CreateDirectory(Install & "en-US")
+        Directory.CreateDirectory(Install & "it-IT")
     End Sub
 
+    ''' <summary>
+    ''' The folder of a key in Mono's registry (root's HKEY_LOCAL_MACHINE). The test writes and reads the files
+    ''' themselves: Mono's Registry class keeps what it read in the process, and the updater is another process.
+    ''' </summary>
+    Private Shared Function RegistryFolder(key As String) As String
+        Return "/etc/mono/registry/LocalMachine/" & key.ToLowerInvariant().Replace("\", "/")
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p In Started.Where(Function(x) Not x.HasExited)
+            p.Kill()
+        Next
         For Each k In {EnKey, ItKey, "Software\VEST"}
-            Registry.LocalMachine.DeleteSubKeyTree(k, False)
+            If Directory.Exists(RegistryFolder(k)) Then Directory.Delete(RegistryFolder(k), True)
         Next
         Directory.Delete(Root, True)
     End Sub
@@ -54,11 +66,11 @@ Public Class UpdaterTests
 
     ''' <summary>The sample install: the uninstall key of the product and its HyDraw Bin holding the installed config.</summary>
     Private Sub MakeInstall(uninstallKey As String, installedVersion As String, hotfixKey As String)
-        Using k = Registry.LocalMachine.CreateSubKey(uninstallKey)
-            k.SetValue("DisplayName", "HyDraw CAD 2024")
-            k.SetValue("InstallLocation", Install)
-        End Using
-        Registry.LocalMachine.CreateSubKey(hotfixKey).Close()
+        Directory.CreateDirectory(RegistryFolder(uninstallKey))
+        File.WriteAllText(Path.Combine(RegistryFolder(uninstallKey), "values.xml"),
+            "<values><value name=""DisplayName"" type=""string"">HyDraw CAD 2024</value>" &
+            "<value name=""InstallLocation"" type=""string"">" & Install & "</value></values>")
+        Directory.CreateDirectory(RegistryFolder(hotfixKey))
         WritePackageConfig(installedVersion, False, True, Install & "HyDraw Bin")
     End Sub
 
@@ -69,7 +81,8 @@ Public Class UpdaterTests
     End Property
 
     Private Function HotfixValue(hotfixKey As String, name As String) As Object
-        Return Registry.GetValue("HKEY_LOCAL_MACHINE\" & hotfixKey & "\HyDraw CAD 2024 Hotfix 04 " & If(hotfixKey = HotfixKeyEn, "EN", "IT"), name, Nothing)
+        Dim values = XDocument.Load(Path.Combine(RegistryFolder(hotfixKey & "\HyDraw CAD 2024 Hotfix 04 " & If(hotfixKey = HotfixKeyEn, "EN", "IT")), "values.xml"))
+        Return values.Root.Elements("value").First(Function(v) v.Attribute("name").Value = name).Value
     End Function
 
     <Fact>
@@ -79,17 +92,17 @@ Public Class UpdaterTests
         Dim p = StartMono(Exe)
         Assert.True(WaitFor("Ready to install HyDraw CAD 2024 update."))
         Assert.Contains("HyDraw CAD 2024 Hotfix 04 EN", WindowNames())
-        Click("Next")
         ' Next pressed: the success text shows, and the window stays until Finish.
-        Assert.True(WaitFor("Finish"))
+        Assert.True(ClickUntil("Next", "Finish"))
         Assert.False(p.HasExited)
         Assert.Equal("new build", File.ReadAllText(Install & "HyDraw Bin/ObdeVex.dll"))
         Assert.Equal("en", File.ReadAllText(Install & "HyDraw Bin/en-US/Strings.xml"))
+        RunToEnd(p, "Finish", "Finish", 20)
+        Assert.True(p.HasExited)
+        ' Mono writes the registry out by the program's end.
         Assert.Equal("2024.0.3.68", HotfixValue(HotfixKeyEn, "BuildNumber"))
         Assert.Equal("HyDraw CAD 2024 Hotfix 04 EN", HotfixValue(HotfixKeyEn, "Name"))
         Assert.Equal(Date.Today.ToShortDateString, HotfixValue(HotfixKeyEn, "InstallationDate"))
-        RunToEnd(p, "Finish", "Finish", 20)
-        Assert.True(p.HasExited)
     End Sub
 
     <Fact>
@@ -97,7 +110,9 @@ Public Class UpdaterTests
         WritePackageConfig("HyDraw CAD 2024 SP 03", True, True)
         MakeInstall(EnKey, "HyDraw CAD 2024 SP 03", HotfixKeyEn)
         Dim p = StartMono(Exe)
-        RunToEnd(p, "Ready to install HyDraw CAD 2024 update.", "Cancel", 30)
+        Dim seen = RunToEnd(p, "Ready to install HyDraw CAD 2024 update.", "Cancel", 30)
+        Assert.Contains("Ready to install HyDraw CAD 2024 update.", seen)
+        Assert.DoesNotContain("OK", seen)
         Assert.True(p.HasExited)
         Assert.False(File.Exists(Install & "HyDraw Bin/ObdeVex.dll"))
     End Sub

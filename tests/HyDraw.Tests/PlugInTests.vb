@@ -1,0 +1,326 @@
+Imports System.Collections.Generic
+Imports System.Reflection
+Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.Geometry
+Imports ObdeVex
+
+''' <summary>
+''' The plug-in's jobs on a test drawing (PlugInDrawing), through its own classes as the host joins them.
+''' The licence check always refuses, so a gated command is shown ending there, and its work is run
+''' from behind the check: the steps MakeConnection takes after it.
+''' </summary>
+<Collection("CAD host")>
+Public Class PlugInTests
+
+    ''' <summary>Calls a (private) member of the plug-in; ByRef arguments come back in args.</summary>
+    Private Shared Function Run(target As Object, name As String, ParamArray args As Object()) As Object
+        Dim m As MethodInfo = Array.Find(target.GetType().GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic),
+                                         Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length)
+        Try
+            Return m.Invoke(target, args)
+        Catch ex As TargetInvocationException
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>MakeConnection's auto-mode work after the licence check, answering the two point prompts.</summary>
+    Private Shared Sub DrawBehindCheck(dwg As PlugInDrawing, lineType As String, first As String, second As String)
+        dwg.Answers.Enqueue(first) : dwg.Answers.Enqueue(second)
+        dwg.Doc.RunCommand("PRESLINE", Sub()
+                                           Dim cc As New CreateConnection()
+                                           Run(cc, "initializeVars") : Run(cc, "SetLineProperties", lineType) : Run(cc, "ReadAllConnections")
+                                           Dim a As Object() = {Point3d.Origin, "", ObjectId.Null, ObjectId.Null, False, False, Point3d.Origin, ""}
+                                           Assert.True(CBool(Run(cc, "GetConnectionPoints", a)))
+                                           Dim b As Object() = {a(4), a(5), a(0), a(6), a(1), a(2), Point3d.Origin, Nothing, a(7), a(3), Point3d.Origin, Nothing, Nothing}
+                                           Dim sicv As Boolean = CBool(Run(cc, "AdjustPointsAccToSlipInCartridgeValve", b))
+                                           Run(cc, "CreateConnectionBetweenPoints", b(10), b(11), a(6), a(7), b(12), b(0), b(1), sicv, a(0), a(1), a(2), b(9), b(6), b(7))
+                                       End Sub)
+        dwg.Doc.Editor.Regen()
+    End Sub
+
+    <Fact>
+    Public Sub GatedCommandsEndAtTheLicenceCheck()
+        Using dwg As New PlugInDrawing()
+            Dim a = HandLine(dwg, 0, 60, 20, 60)
+            dwg.Doc.Editor.SetImpliedSelection({a})
+            For Each ans In {a.Handle.ToString(), a.Handle.ToString(), "10,5", "40,25"} : dwg.Answers.Enqueue(ans) : Next
+            Assert.False(PublicFunctions.CheckLicense())
+            Dim gated As New List(Of String) From {"RESETCON", "MATCHCONPROP", "MERGECONNECTIONS", "CONVERTTOHYDRAWCONNECTIONSANDJOIN"}
+            Dim n As Integer = 0
+            For Each t In {GetType(CreateConnection), GetType(ModifyConnection)}
+                Dim o As Object = Activator.CreateInstance(t)
+                For Each m In t.GetMethods()
+                    Dim cmd = m.GetCustomAttribute(Of Autodesk.AutoCAD.Runtime.CommandMethodAttribute)()
+                    If cmd Is Nothing OrElse (t Is GetType(ModifyConnection) AndAlso Not gated.Contains(cmd.GlobalName.ToUpperInvariant())) Then Continue For
+                    dwg.Doc.RunCommand(cmd.GlobalName, Sub() m.Invoke(o, Nothing))
+                    n += 1
+                Next
+            Next
+            Call New ModifyConnection().JoinConnections(Ids(a, a))
+            Assert.Equal(16, n)
+            Assert.Equal(4, dwg.Answers.Count)
+            Assert.Equal("0,60 20,60", PlugInDrawing.Points(dwg.Connections().Single()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ManualLineRunsThroughPickedPoints()
+        Using dwg As New PlugInDrawing()
+            dwg.SetSetting("IsManualConnection", 1)
+            For Each ans In {"0,60", "20,60", "20,80", ""} : dwg.Answers.Enqueue(ans) : Next
+            dwg.Doc.RunCommand("WORKINGLINE", Sub()
+                                                  Dim cc As New CreateConnection()
+                                                  Run(cc, "initializeVars") : Run(cc, "SetLineProperties", "Working") : Run(cc, "ReadAllConnections")
+                                                  Assert.Equal(1, HyDrawCAD2024_Utility.CUtility.ReadData(dwg.Doc).IsManualConnection)
+                                                  Run(cc, "StartMonitoring", True) : Run(cc, "DrawManualLine") : Run(cc, "StopMonitoring")
+                                              End Sub)
+            Dim pl = dwg.Connections().Single()
+            Assert.Equal("0,60 20,60 20,80", PlugInDrawing.Points(pl))
+            Assert.Equal("HYD_WORKING", pl.Layer)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoLineIsRoutedBetweenTwoPortsWithItsTypeStyle()
+        Using dwg As New PlugInDrawing()
+            DrawBehindCheck(dwg, "Drain", "10.2,5", "39.8,25")
+            Dim cons = dwg.Connections()
+            Assert.True(cons.Count = 1, dwg.Output.ToString() & dwg.Dump())
+            Dim pl As Polyline = cons(0)
+            Assert.Equal("HYD_DRAIN", pl.Layer)
+            Assert.Equal("HIDDEN", pl.Linetype.ToUpperInvariant())
+            Assert.Equal(3, CInt(pl.Color.ColorIndex))
+            Assert.Equal(LineWeight.LineWeight025, pl.LineWeight)
+            Assert.Equal(New Point3d(10, 5, 0), pl.StartPoint)
+            Assert.Equal(New Point3d(40, 25, 0), pl.EndPoint)
+            Assert.Contains("<HyDrawConnection>", PlugInDrawing.XText(pl))
+            Assert.Contains("Drain", dwg.Props(pl.ObjectId))
+            ' Orthogonal segments, none inside either symbol box.
+            For i As Integer = 0 To pl.NumberOfVertices - 2
+                Dim p = pl.GetPoint2dAt(i), q = pl.GetPoint2dAt(i + 1)
+                Assert.True(p.X = q.X OrElse p.Y = q.Y, PlugInDrawing.Points(pl))
+                Assert.False((p.X > 0 AndAlso p.X < 10 AndAlso p.Y > 0 AndAlso p.Y < 10) OrElse (p.X > 40 AndAlso p.X < 50 AndAlso p.Y > 20 AndAlso p.Y < 30), PlugInDrawing.Points(pl))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A connection of the plug-in's own kind (its XData), made by hand, known to the plug-in.</summary>
+    Private Shared Function HandLine(dwg As PlugInDrawing, ParamArray xy As Double()) As ObjectId
+        Dim pl As New Polyline()
+        For i As Integer = 0 To xy.Length - 1 Step 2 : pl.AddVertexAt(pl.NumberOfVertices, New Point2d(xy(i), xy(i + 1)), 0, 0, 0) : Next
+        Dim id As ObjectId = dwg.Add(pl, "<HyDrawConnection><AppVersion>R1</AppVersion><DisplayText /></HyDrawConnection>")
+        ConnectionsManager.AddConnection(dwg.Doc, id, pl.StartPoint, pl.EndPoint)
+        Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+            Call New ConnectionProperties(dwg.Doc).AddConnectionProperties(tr, tr.GetObject(id, OpenMode.ForWrite), "Hydraulic", "Pressure Line", "Pressure", HyDrawCAD2024_Utility.CUtility.ReadData(dwg.Doc), "Pressure")
+            tr.Commit()
+        End Using
+        Return id
+    End Function
+
+    Private Shared Function Ids(ParamArray items As ObjectId()) As ObjectIdCollection
+        Dim c As New ObjectIdCollection()
+        For Each id In items : c.Add(id) : Next
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub RegenDrawsConnectionsSegmentBySegmentWithJumpers()
+        Using dwg As New PlugInDrawing()
+            Dim a = HandLine(dwg, 20, -10, 20, 30)
+            Dim b = HandLine(dwg, 0, 15, 60, 15)
+            dwg.Doc.Editor.Regen()
+            Dim recs As String = String.Join(vbLf, dwg.Doc.Editor.LastRegen.Records)
+            ' The later line jumps the earlier one: split round the crossing, with a half circle over it.
+            Assert.Contains("LINE (0,15,0) (18.5,15,0)", recs)
+            Assert.Contains("LINE (21.5,15,0) (60,15,0)", recs)
+            Assert.Contains("ARC (20,15,0) r=1.5", recs)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OverrulesApplyToConnectionsAndSymbolsOnly()
+        Using dwg As New PlugInDrawing()
+            Dim con As Entity = dwg.Open(Of Entity)(HandLine(dwg, 0, 60, 20, 60)), plain As Entity = dwg.Open(Of Entity)(dwg.Add(PlugInDrawing.Box(0, 70, 5, 75)))
+            Dim sym As Entity = dwg.Open(Of Entity)(dwg.SymbolA)
+            Dim name = Function(o As Object) If(o Is Nothing, "", o.GetType().Name)
+            Assert.Equal("ConDrawOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of Autodesk.AutoCAD.GraphicsInterface.DrawableOverrule)(con)))
+            Assert.Equal("ConGripOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(con)))
+            Assert.Equal("ConOsnapOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of OsnapOverrule)(con)))
+            Assert.Equal("ConTransformOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of TransformOverrule)(con)))
+            Assert.Equal("SymbolDrawOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of Autodesk.AutoCAD.GraphicsInterface.DrawableOverrule)(sym)))
+            Assert.Equal("HydSymbolGripOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(sym)))
+            Assert.Equal("", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(plain)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ResetConSquaresAConnection()
+        Using dwg As New PlugInDrawing()
+            Dim id = HandLine(dwg, 0, 20, 10, 20, 20, 27, 30, 27)
+            dwg.Answers.Enqueue(id.Handle.ToString())
+            dwg.Doc.RunCommand("RESETCON", AddressOf New ModifyConnection().ChangeToRightAngleConnection)
+            Assert.Equal(1, dwg.Answers.Count)
+            dwg.Doc.RunCommand("RESETCON", Sub() Call New ModifyConnection().ChangeToRightAngleConnection(id))
+            Assert.Equal("0,20 20,20 20,27 30,27", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SmartConCutsASelfCrossingLoop()
+        Using dwg As New PlugInDrawing()
+            Dim id = HandLine(dwg, 0, 30, 10, 30, 40, 30, 40, 40, 30, 40, 30, 20, 20, 20)
+            dwg.Answers.Enqueue(id.Handle.ToString())
+            dwg.Doc.RunCommand("SMARTCON", AddressOf New ModifyConnection().SmartConBackUP)
+            Assert.Equal("0,30 10,30 30,30 30,20 20,20", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StretchConDragsASegmentSideways()
+        Using dwg As New PlugInDrawing()
+            Dim id = HandLine(dwg, 0, 30, 10, 30, 10, 50, 30, 50)
+            dwg.Answers.Enqueue(id.Handle.ToString() & " 10,40") : dwg.Answers.Enqueue("16,40")
+            dwg.Doc.RunCommand("STRETCHCON", AddressOf New ModifyConnection().StretchConnection)
+            Assert.Equal("0,30 16,30 16,50 30,50", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MatchConPropCopiesTheSourceOntoTheDestination()
+        Using dwg As New PlugInDrawing()
+            DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
+            DrawBehindCheck(dwg, "Drain", "-0.2,5", "50.2,25")
+            Dim src = dwg.Connections().Find(Function(c) c.Layer = "HYD_PRESSURE"), dst = dwg.Connections().Find(Function(c) c.Layer = "HYD_DRAIN")
+            dwg.Answers.Enqueue(src.Handle.ToString()) : dwg.Answers.Enqueue(dst.Handle.ToString())
+            dwg.Doc.RunCommand("MATCHCONPROP", AddressOf New ModifyConnection().MatchConnectionProps)
+            Assert.Equal(2, dwg.Answers.Count)
+            Dim cp As New ConnectionProperties(dwg.Doc)
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                Dim f As Polyline = tr.GetObject(src.ObjectId, OpenMode.ForRead), t As Polyline = tr.GetObject(dst.ObjectId, OpenMode.ForWrite)
+                t.ColorIndex = f.ColorIndex : t.Layer = f.Layer : t.Linetype = f.Linetype : t.LineWeight = f.LineWeight
+                cp.CopyProperties(tr, f, t)
+                tr.Commit()
+            End Using
+            Assert.Equal("HYD_PRESSURE", dwg.Open(Of Polyline)(dst.ObjectId).Layer)
+            Assert.Contains("Pressure", dwg.Props(dst.ObjectId))
+            Assert.DoesNotContain("Drain", dwg.Props(dst.ObjectId))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MergeJoinsTouchingLinesIntoOneConnection()
+        Using dwg As New PlugInDrawing()
+            Dim a = HandLine(dwg, 0, 60, 20, 60), b = HandLine(dwg, 20, 60, 20, 80)
+            Dim mc As New ModifyConnection()
+            dwg.Doc.RunCommand("MERGECONNECTIONS", Sub() Run(mc, "MergeConnections", dwg.Doc, Ids(a, b), False, True))
+            Dim cons = dwg.Connections()
+            Assert.True(cons.Count = 1, dwg.Dump() & dwg.Output.ToString())
+            Assert.Equal("0,60 20,60 20,80", PlugInDrawing.Points(cons(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MovingASymbolReRoutesItsLine()
+        Using dwg As New PlugInDrawing()
+            DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
+            Dim line = dwg.Connections()(0).ObjectId
+            dwg.Doc.RunCommand("MOVE", Sub()
+                                           Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                                               CType(tr.GetObject(dwg.SymbolB, OpenMode.ForWrite), Entity).TransformBy(Matrix3d.Displacement(New Vector3d(0, 10, 0)))
+                                               tr.Commit()
+                                           End Using
+                                       End Sub)
+            Dim pl = dwg.Open(Of Polyline)(line)
+            Assert.True(pl.EndPoint = New Point3d(40, 35, 0), PlugInDrawing.Points(pl) & dwg.Output.ToString())
+            Assert.Equal(New Point3d(10, 5, 0), pl.StartPoint)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ErasingALineTakesItsLabelWithIt()
+        Using dwg As New PlugInDrawing()
+            Dim a = HandLine(dwg, 0, 60, 20, 60)
+            Dim label = dwg.Add(New MText With {.Contents = "P1", .Location = New Point3d(5, 62, 0)}, "<HyDrawConnection><DisplayText LineHandle=""" & a.Handle.Value & """ /></HyDrawConnection>", "HyDrawConText")
+            Dim other = dwg.Add(New MText With {.Contents = "note", .Location = New Point3d(5, 70, 0)})
+            dwg.Doc.RunCommand("ERASE", Sub()
+                                            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                                                tr.GetObject(a, OpenMode.ForWrite).Erase()
+                                                tr.Commit()
+                                            End Using
+                                        End Sub)
+            Assert.True(label.IsErased)
+            Assert.False(other.IsErased)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACopiedLinePointsToItsCopiedLabel()
+        Using dwg As New PlugInDrawing()
+            Dim line = HandLine(dwg, 0, 60, 20, 60)
+            Dim label = dwg.Add(New MText With {.Contents = "P1"}, "<HyDrawConnection><DisplayText LineHandle=""" & line.Handle.Value & """ /></HyDrawConnection>", "HyDrawConText")
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                tr.GetObject(line, OpenMode.ForWrite).XData = New ResultBuffer(New TypedValue(1001, "VESTHyDraw"),
+                    New TypedValue(1004, Text.Encoding.UTF8.GetBytes("<HyDrawConnection><AppVersion>R1</AppVersion><DisplayText T1=""" & label.Handle.Value & """ /></HyDrawConnection>")))
+                tr.Commit()
+            End Using
+            Dim map As New IdMapping()
+            dwg.Doc.RunCommand("COPY", Sub() dwg.Doc.Database.DeepCloneObjects(Ids(line, label), dwg.Doc.Database.CurrentSpaceId, map, False))
+            Dim copy As ObjectId = map(line).Value, copyLabel As ObjectId = map(label).Value
+            Assert.Contains("T1=""" & copyLabel.Handle.Value & """", PlugInDrawing.XText(copy.GetObject(OpenMode.ForRead)))
+            Assert.Contains("T1=""" & label.Handle.Value & """", PlugInDrawing.XText(line.GetObject(OpenMode.ForRead)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionDataSurvivesSavingAndReopening()
+        Dim file As String = IO.Path.GetTempFileName()
+        Using dwg As New PlugInDrawing()
+            DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
+            Dim line = dwg.Connections()(0)
+            Dim props As String = dwg.Props(line.ObjectId)
+            Assert.True(props.Length > 127)
+            dwg.Doc.Database.SaveAs(file)
+            Dim doc2 = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(file)
+            Try
+                Dim again As ObjectId = doc2.Database.GetObjectId(False, line.Handle, 0)
+                Assert.Equal(PlugInDrawing.XText(line), PlugInDrawing.XText(again.GetObject(OpenMode.ForRead)))
+                Assert.True(ConnectionsManager.GetAllConnectionInfoForList(doc2).ContainsKey(again))
+            Finally
+                Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Close(doc2)
+                IO.File.Delete(file)
+            End Try
+            ' Chunks of 127 bytes split a two-byte character; they are joined before decoding.
+            Dim text As String = "<a>" & New String("x"c, 125) & "ÄÖÜ</a>"
+            Dim pf As Type = GetType(PublicFunctions)
+            Dim rb As ResultBuffer = pf.GetMethod("GetBufferFromString", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {text, "VESTHyDraw"})
+            Assert.Equal(text, pf.GetMethod("GetStrFromBuffer", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {rb}))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DualUnitTextConvertsWithTheLibraryFactors()
+        Using dwg As New PlugInDrawing()
+            Assert.Equal("25.4 mm", Run(New ConnectionProperties(dwg.Doc), "DisplayDualUnit", "25.4", "mm", "in", "Millimetre", "Inch", True))
+            dwg.SetSetting("DisplayDualUnit", 1)
+            Dim cp As New ConnectionProperties(dwg.Doc)
+            Assert.Equal("25.4 mm (1 in)", Run(cp, "DisplayDualUnit", "25.4", "mm", "in", "Millimetre", "Inch", True))
+            Assert.Equal("100 (1450)", Run(cp, "DisplayDualUnit", "100", "bar", "psi", "Bar", "Psi", False))
+            Assert.Equal("10 bar", Run(cp, "DisplayDualUnit", "10", "bar", "", "Bar", "", True))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PublicCallsListAndRetypeAConnection()
+        Using dwg As New PlugInDrawing()
+            DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
+            Dim line = dwg.Connections()(0).ObjectId
+            Dim info = ConnectionsManager.GetConnectionInfoForList(dwg.Doc, Ids(line))
+            Assert.True(info.ContainsKey(line), dwg.Output.ToString())
+            Call New ConnectionProperties(dwg.Doc).ChangeConnectionType(line, New HyDrawSystem.PropertySpec("ConnectionType", "ConnectionType", "Tank Line"))
+            Assert.Equal("HYD_TANK", dwg.Open(Of Polyline)(line).Layer)
+            Assert.Contains("Tank", dwg.Props(line))
+        End Using
+    End Sub
+
+End Class
