@@ -22,12 +22,12 @@ Public Module Desktop
     End Function
 
     Public Function WindowNames() As List(Of String)
-        Return Xdo("search --name """" getwindowname %@").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).ToList()
+        Return Xdo("search --onlyvisible --name """" getwindowname %@").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).ToList()
     End Function
 
     ''' <summary>Clicks the first window (a button) whose name is exactly this text.</summary>
     Public Function Click(name As String) As Boolean
-        Dim ids = Xdo("search --name ""^" & name & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim ids = Xdo("search --onlyvisible --name ""^" & name & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         If ids.Length = 0 Then Return False
         Xdo("mousemove --window " & ids(0) & " 5 5 click 1")
         Return True

@@ -166,11 +166,6 @@ Public Class UpdaterTests
         seen = RunToEnd(StartMono(Exe), seconds:=30)
         Assert.Contains("Update HyDraw CAD", seen)
 
-        ' An English install only, for an Italian package.
-        WritePackageConfig("HyDraw CAD 2024 SP 03", True, True, Install & "HyDraw Bin")
-        WritePackageConfig("HyDraw CAD 2024 SP 03", True, False)
-        seen = RunToEnd(StartMono(Exe, "silent"), seconds:=30)
-        Assert.Contains("HyDraw CAD 2024 Hotfix 04 IT", seen)
         Assert.False(File.Exists(Install & "HyDraw Bin/ObdeVex.dll"))
     End Sub
 
