@@ -226,12 +226,12 @@ Partial Public Class ConnectionsManager
 
         ' Add the HydSymbolGripOverrule as a Overrule of BlockReference Object
         ' Overrule is for the objects (Port Symbol and Dynamic block) which contains XDATA (Port)
-        mGripOverrule = New ConnectionsManager.HydSymbolGripOverrule()
+        mPortGripOverrule = New ConnectionsManager.HydSymbolGripOverrule()
         ' Each overrule instance takes one XData filter, so a separate instance is registered for
         ' "PORT".
-        mGripOverrule.SetXDataFilter("PORT")
+        mPortGripOverrule.SetXDataFilter("PORT")
 
-        Overrule.AddOverrule(RXObject.GetClass(GetType(BlockReference)), mGripOverrule, False)
+        Overrule.AddOverrule(RXObject.GetClass(GetType(BlockReference)), mPortGripOverrule, False)
         '----------------------------------------------------------------------------
 
         Dim bAddResult As Boolean
@@ -281,11 +281,12 @@ Partial Public Class ConnectionsManager
         ' Remove the SymbolDrawOverrule object from the list of overrules.
         Overrule.RemoveOverrule(RXObject.GetClass(GetType(BlockReference)), mySymbolDrawOverrule)
 
-        Overrule.RemoveOverrule(RXObject.GetClass(GetType(Polyline)), myConDrawOverrule)
-
+        Overrule.RemoveOverrule(RXObject.GetClass(GetType(Polyline)), mConDotDrawOverrule)
+        Overrule.RemoveOverrule(RXObject.GetClass(GetType(DBText)), mEnvelopeItemIDTextOverrule)
 
         ' Remove the HydSymbolGripOverrule object from the list of overrules.
         Overrule.RemoveOverrule(RXObject.GetClass(GetType(BlockReference)), mGripOverrule)
+        Overrule.RemoveOverrule(RXObject.GetClass(GetType(BlockReference)), mPortGripOverrule)
 
         ' Remove the mBalloonGripOverrule object from the list of overrules.
         Overrule.RemoveOverrule(RXObject.GetClass(GetType(Circle)), mBalloonGripOverrule)
@@ -307,6 +308,7 @@ Partial Public Class ConnectionsManager
 
         ' Dispose GripOverrule instance
         mGripOverrule.Dispose()
+        mPortGripOverrule.Dispose()
 
         'Dispose BalloonGripOverrule instance
         mBalloonGripOverrule.Dispose()

@@ -50,6 +50,7 @@ Partial Public Class ConnectionsManager
     Private Shared ConDotRadius As Double
     Private Shared jumpHalfRadius As Double
     Private Shared mGripOverrule As HydSymbolGripOverrule
+    Private Shared mPortGripOverrule As HydSymbolGripOverrule
     Private Shared mBalloonGripOverrule As HydBalloonGripOverrule
     Private Shared mConDotDrawOverrule As HydConnectionDotDrawOverrule
     Private Shared mEnvelopeItemIDTextOverrule As HydEnvelopeItemIDText

@@ -27,6 +27,10 @@ Namespace Global.HyDrawCAD_JumpingReferance
         ''' </summary>
         Public Sub CheckFreeEndPoint(ByVal ConObjID As ObjectId, ByVal JRName As String, ByVal CheckStart As Boolean, ByVal CheckEnd As Boolean)
             Dim acDocument As Document = Core.Application.DocumentManager.GetDocument(ConObjID.Database)
+            ' A line just drawn is not yet known to the plug-in (it learns of it when drawn): its ends are read first.
+            Using acTrans As Transaction = acDocument.TransactionManager.StartOpenCloseTransaction()
+                ConnectionsManager.UpdateConnectionInfo(acTrans.GetObject(ConObjID, OpenMode.ForRead), acDocument)
+            End Using
             Dim oConnection As ObdeVex.Connection = ConnectionsManager.GetConnection(acDocument, ConObjID)
             If oConnection Is Nothing Then Exit Sub
             Dim bStartFree As Boolean = CheckStart AndAlso Not oConnection.isStartContsToSymbol AndAlso (BreakReqd OrElse Not oConnection.isStartContsToConnection)

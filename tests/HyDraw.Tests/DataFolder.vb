@@ -23,6 +23,14 @@ Public Class DataFolder
                                       ({"GeometryData.sql", "GeometryData.mdb"}), ({"SymbolLibrary.sql", "HydraulicGenericData.mdb"})}
             RunScript(IO.Path.Combine(Source, item(0)), IO.Path.Combine(Path, item(1)))
         Next
+        ' As the CAD host does: the symbol library by its full path, the Symbols folder copied beside the tests.
+        Using c As New SqliteConnection("Data Source=" & IO.Path.Combine(Path, "HyDrawData.mdb"))
+            c.Open()
+            Using cmd As New SqliteCommand("UPDATE LibraryDetails SET SymbolLibraryPath = @path WHERE SymbolLibraryPath = 'Symbols'", c)
+                cmd.Parameters.AddWithValue("@path", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Symbols"))
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
         File.Copy(IO.Path.Combine(Source, "Settings.txt"), IO.Path.Combine(Path, "Settings.txt"))
         Directory.CreateDirectory(IO.Path.Combine(Path, "Migration"))
         For Each f In Directory.GetFiles(IO.Path.Combine(Source, "Migration"))

@@ -228,30 +228,14 @@ Public Class DataLibraryTests
     ''' <summary>A data folder that cannot be opened shows one message per process, however many classes try.</summary>
     <Fact>
     Public Sub MissingDataFolderShowsOneMessage()
-        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then Environment.SetEnvironmentVariable("DISPLAY", ":99")
         Using df As New DataFolder()
             Dim missing As String = Path.Combine(df.Path, "gone")
-            Dim boxes As New HashSet(Of String), done As Boolean = False
-            Dim answer As New Threading.Thread(Sub()
-                                                   While Not done
-                                                       For Each id In Xdo("search --onlyvisible --name ""^HyDraw Data Manager$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                                                           If boxes.Add(id) Then Xdo("key --window " & id & " Return")
-                                                       Next
-                                                       Threading.Thread.Sleep(300)
-                                                   End While
-                                               End Sub)
-            answer.Start()
-            Try
-                Using gen As New HyDrawGenData(missing), cld As New ConnectionLineData(missing), geo As New GeometryData(missing)
-                    Assert.True(MiscFunctions.ConnErrorMsgShown)
-                    Assert.Null(gen.GetApplications())
-                End Using
-            Finally
-                Threading.Thread.Sleep(1000)
-                done = True
-                answer.Join()
-            End Try
-            Assert.Equal(1, boxes.Count)
+            Assert.Equal(1, AnsweringBoxes("HyDraw Data Manager", Sub()
+                                                                      Using gen As New HyDrawGenData(missing), cld As New ConnectionLineData(missing), geo As New GeometryData(missing)
+                                                                          Assert.True(MiscFunctions.ConnErrorMsgShown)
+                                                                          Assert.Null(gen.GetApplications())
+                                                                      End Using
+                                                                  End Sub))
         End Using
     End Sub
 

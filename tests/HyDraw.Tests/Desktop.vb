@@ -43,6 +43,29 @@ Public Module Desktop
         Return False
     End Function
 
+    ''' <summary>Runs work in this process, answering with Return each message box of this title that it shows; returns how many.</summary>
+    Public Function AnsweringBoxes(title As String, work As Action) As Integer
+        If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then Environment.SetEnvironmentVariable("DISPLAY", ":99")
+        Dim boxes As New HashSet(Of String), done As Boolean = False
+        Dim answer As New Threading.Thread(Sub()
+                                               While Not done
+                                                   For Each id In Xdo("search --onlyvisible --name ""^" & title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                                                       If boxes.Add(id) Then Xdo("key --window " & id & " Return")
+                                                   Next
+                                                   Threading.Thread.Sleep(300)
+                                               End While
+                                           End Sub)
+        answer.Start()
+        Try
+            work()
+        Finally
+            Threading.Thread.Sleep(1000)
+            done = True
+            answer.Join()
+        End Try
+        Return boxes.Count
+    End Function
+
     ''' <summary>Every program started, so that a test's end can close what a failure left open.</summary>
     Public ReadOnly Started As New List(Of Process)
 

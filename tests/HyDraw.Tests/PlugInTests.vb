@@ -105,14 +105,83 @@ Public Class PlugInTests
         End Using
     End Sub
 
+    ''' <summary>The lines and nested blocks (name, position, attribute text) of a symbol's definition.</summary>
+    Private Shared Function Definition(dwg As PlugInDrawing, symbol As ObjectId) As String
+        Dim l As New List(Of String)
+        For Each id As ObjectId In dwg.Open(Of BlockTableRecord)(dwg.Open(Of BlockReference)(symbol).BlockTableRecord)
+            Dim e As Entity = dwg.Open(Of Entity)(id), ln = TryCast(e, Line), br = TryCast(e, BlockReference)
+            If ln IsNot Nothing Then l.Add("Line " & ln.StartPoint.ToString() & ln.EndPoint.ToString())
+            If br IsNot Nothing Then l.Add(br.Name & " " & br.Position.ToString() & String.Concat(From a As ObjectId In br.AttributeCollection Select dwg.Open(Of AttributeReference)(a).TextString))
+        Next
+        Return String.Join(vbLf, l)
+    End Function
+
+    ''' <summary>
+    ''' Auto mode at the secondary B port of a slip-in cartridge insert (ComponentTypeGroup SlipinCartridgeInsert):
+    ''' port A on the bottom edge, port B at the end of a stub line on the right; the secondary B port mirrors it.
+    ''' </summary>
+    <Fact>
+    Public Sub SecondaryBPortOfACartridgeInsertGetsAnExtensionLineThatGoesWithItsConnection()
+        Using dwg As New PlugInDrawing()
+            Dim sym As ObjectId
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                Dim bt As BlockTable = tr.GetObject(dwg.Doc.Database.BlockTableId, OpenMode.ForWrite)
+                Dim port As BlockTableRecord = tr.GetObject(bt("PORT"), OpenMode.ForWrite)
+                port.Name = "Port" : port.AppendEntity(New AttributeDefinition With {.Tag = "PORT_NAME"}) ' as Port.dwg brings it
+                Dim sicv As New BlockTableRecord With {.Name = "SICV"}
+                bt.Add(sicv) : tr.AddNewlyCreatedDBObject(sicv, True)
+                sicv.AppendEntity(PlugInDrawing.Box(0, 0, 10, 10))
+                sicv.AppendEntity(New Line(New Point3d(10, 5, 0), New Point3d(13, 5, 0)))
+                For Each p In {New Point3d(5, 0, 0), New Point3d(13, 5, 0)}
+                    Dim r As New BlockReference(p, port.ObjectId) With {.ScaleFactors = New Scale3d(0.5)}
+                    sicv.AppendEntity(r)
+                    r.AttributeCollection.AppendAttribute(New AttributeReference With {.Tag = "PORT_NAME", .TextString = If(p.X = 5, "A", "B"), .Position = p})
+                Next
+                sym = sicv.ObjectId
+                tr.Commit()
+            End Using
+            sym = dwg.Add(New BlockReference(New Point3d(20, 40, 0), sym), "<HyDraw><Property InternalName=""ComponentTypeGroup"" Value=""SlipinCartridgeInsert"" /></HyDraw>")
+            DrawBehindCheck(dwg, "Pressure", "33.2,45", "39.8,25")     ' B port (33,45) to the other valve
+            DrawBehindCheck(dwg, "Pressure", "19.8,45", "10.2,5")      ' secondary B port (20,45) to the first valve
+            Dim con = dwg.Connections().Find(Function(c) c.EndPoint = New Point3d(10, 5, 0))
+            Assert.True(con IsNot Nothing AndAlso con.StartPoint = New Point3d(17, 45, 0), dwg.Output.ToString() & dwg.Dump())
+            Dim def As String = Definition(dwg, sym)
+            Assert.True(def.EndsWith("Port (13,5,0)B" & vbLf & "Line (0,5,0)(-3,5,0)" & vbLf & "Port (-3,5,0)B"), def)
+            dwg.Doc.RunCommand("ERASE", Sub()
+                                            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                                                tr.GetObject(con.ObjectId, OpenMode.ForWrite).Erase()
+                                                tr.Commit()
+                                            End Using
+                                        End Sub)
+            Assert.Equal("Line (10,5,0)(13,5,0)" & vbLf & "Port (5,0,0)A" & vbLf & "Port (13,5,0)B", Definition(dwg, sym))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoInsertPutsAJumpingReferenceOnTheFreeEnd()
+        Using dwg As New PlugInDrawing()
+            dwg.SetSetting("AutoInsert", 1)
+            DrawBehindCheck(dwg, "Pressure", "10.2,5", "30,-20")
+            Dim pl = dwg.Connections().Single()
+            Dim refs = dwg.Doc.Editor.SelectAll(New Autodesk.AutoCAD.EditorInput.SelectionFilter({New TypedValue(1001, "JumpingReference")})).Value.GetObjectIds()
+            Dim jr = dwg.Open(Of BlockReference)(refs.Single())
+            Assert.Equal(pl.EndPoint, jr.Position)
+            Dim xd = jr.GetXDataForApplication("JumpingReference").AsArray()
+            Assert.Equal({"A", "EndPoint", pl.Handle.Value.ToString()}, {xd(1).Value, xd(2).Value, xd(6).Value})
+        End Using
+    End Sub
+
     ''' <summary>A connection of the plug-in's own kind (its XData), made by hand, known to the plug-in.</summary>
     Private Shared Function HandLine(dwg As PlugInDrawing, ParamArray xy As Double()) As ObjectId
+        Return HandLine("Pressure", dwg, xy)
+    End Function
+    Private Shared Function HandLine(type As String, dwg As PlugInDrawing, ParamArray xy As Double()) As ObjectId
         Dim pl As New Polyline()
         For i As Integer = 0 To xy.Length - 1 Step 2 : pl.AddVertexAt(pl.NumberOfVertices, New Point2d(xy(i), xy(i + 1)), 0, 0, 0) : Next
         Dim id As ObjectId = dwg.Add(pl, "<HyDrawConnection><AppVersion>R1</AppVersion><DisplayText /></HyDrawConnection>")
         ConnectionsManager.AddConnection(dwg.Doc, id, pl.StartPoint, pl.EndPoint)
         Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-            Call New ConnectionProperties(dwg.Doc).AddConnectionProperties(tr, tr.GetObject(id, OpenMode.ForWrite), "Hydraulic", "Pressure Line", "Pressure", HyDrawCAD2024_Utility.CUtility.ReadData(dwg.Doc), "Pressure")
+            Call New ConnectionProperties(dwg.Doc).AddConnectionProperties(tr, tr.GetObject(id, OpenMode.ForWrite), "Hydraulic", type & " Line", type, HyDrawCAD2024_Utility.CUtility.ReadData(dwg.Doc), type)
             tr.Commit()
         End Using
         Return id
@@ -139,10 +208,14 @@ Public Class PlugInTests
     End Sub
 
     <Fact>
-    Public Sub OverrulesApplyToConnectionsAndSymbolsOnly()
+    Public Sub OverrulesApplyToConnectionsAndSymbolsOnlyUntilTerminate()
+        Dim con, sym, dot, text As Entity
         Using dwg As New PlugInDrawing()
-            Dim con As Entity = dwg.Open(Of Entity)(HandLine(dwg, 0, 60, 20, 60)), plain As Entity = dwg.Open(Of Entity)(dwg.Add(PlugInDrawing.Box(0, 70, 5, 75)))
-            Dim sym As Entity = dwg.Open(Of Entity)(dwg.SymbolA)
+            con = dwg.Open(Of Entity)(HandLine(dwg, 0, 60, 20, 60))
+            Dim plain As Entity = dwg.Open(Of Entity)(dwg.Add(PlugInDrawing.Box(0, 70, 5, 75)))
+            sym = dwg.Open(Of Entity)(dwg.SymbolA)
+            dot = dwg.Open(Of Entity)(dwg.Add(PlugInDrawing.Box(0, 80, 5, 85), "<Dot />", "HyDrawConDot"))
+            text = dwg.Open(Of Entity)(dwg.Add(New DBText With {.TextString = "E1"}, "<Item />", "HyDrawEnvelopeItem"))
             Dim name = Function(o As Object) If(o Is Nothing, "", o.GetType().Name)
             Assert.Equal("ConDrawOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of Autodesk.AutoCAD.GraphicsInterface.DrawableOverrule)(con)))
             Assert.Equal("ConGripOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(con)))
@@ -151,6 +224,46 @@ Public Class PlugInTests
             Assert.Equal("SymbolDrawOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of Autodesk.AutoCAD.GraphicsInterface.DrawableOverrule)(sym)))
             Assert.Equal("HydSymbolGripOverrule", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(sym)))
             Assert.Equal("", name(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of GripOverrule)(plain)))
+        End Using
+        ' Terminate (ending the drawing) takes every overrule of the plug-in off again.
+        Autodesk.AutoCAD.Runtime.Overrule.Overruling = True
+        Try
+            For Each ent In {con, sym, dot, text}
+                Assert.Null(Autodesk.AutoCAD.Runtime.Overrule.FindOverrule(Of Autodesk.AutoCAD.Runtime.Overrule)(ent))
+            Next
+        Finally
+            Autodesk.AutoCAD.Runtime.Overrule.Overruling = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GripAndSnapOverrulesHideLabelGripsAndSnapSegments()
+        Using dwg As New PlugInDrawing()
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                Dim sym As BlockReference = tr.GetObject(dwg.SymbolB, OpenMode.ForWrite)
+                For Each att In {New AttributeReference With {.Tag = "ITEM#", .TextString = "V1", .Position = New Point3d(41, 31, 0)},
+                                 New AttributeReference With {.Tag = "SIZE", .TextString = "10", .Position = New Point3d(44, 31, 0), .AlignmentPoint = New Point3d(45, 31, 0)}}
+                    sym.AttributeCollection.AppendAttribute(att) : tr.AddNewlyCreatedDBObject(att, True)
+                Next
+                tr.Commit()
+            End Using
+            ' A symbol keeps its own grips and those of ordinary labels, not those of its item number.
+            Dim grips As New GripDataCollection()
+            dwg.Open(Of Entity)(dwg.SymbolB).GetGripPoints(grips, 1, 1, Vector3d.ZAxis, GetGripPointsFlags.GripPointsOnly)
+            Assert.Equal("(40,20,0) (44,31,0)", String.Join(" ", grips.Cast(Of GripData)().Select(Function(g) g.GripPoint.ToString())))
+            ' A balloon shows no grips.
+            grips = New GripDataCollection()
+            dwg.Open(Of Entity)(dwg.Add(New Circle(New Point3d(0, 80, 0), Vector3d.ZAxis, 2), "<Balloon />", "HyDrawBalloon")).GetGripPoints(grips, 1, 1, Vector3d.ZAxis, GetGripPointsFlags.GripPointsOnly)
+            Assert.Equal(0, grips.Count)
+            ' A connection snaps segment by segment as straight lines: the middle of a bulged segment is its chord's.
+            Dim con = HandLine(dwg, 0, 60, 20, 60, 20, 70)
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                CType(tr.GetObject(con, OpenMode.ForWrite), Polyline).SetBulgeAt(0, 1)
+                tr.Commit()
+            End Using
+            Dim snaps As New Point3dCollection()
+            dwg.Open(Of Entity)(con).GetObjectSnapPoints(ObjectSnapModes.ModeMid, IntPtr.Zero, Point3d.Origin, Point3d.Origin, Matrix3d.Identity, snaps, New Autodesk.AutoCAD.Geometry.IntegerCollection())
+            Assert.Equal("(10,60,0) (20,65,0)", String.Join(" ", snaps.Cast(Of Point3d)().Select(Function(p) p.ToString())))
         End Using
     End Sub
 
@@ -217,6 +330,10 @@ Public Class PlugInTests
             Dim cons = dwg.Connections()
             Assert.True(cons.Count = 1, dwg.Dump() & dwg.Output.ToString())
             Assert.Equal("0,60 20,60 20,80", PlugInDrawing.Points(cons(0)))
+            ' A line of another type is not joined on; the user is told so in a box.
+            Dim c = HandLine("Tank", dwg, 20, 80, 40, 80)
+            Assert.Equal(1, AnsweringBoxes("ObdeVex", Sub() dwg.Doc.RunCommand("MERGECONNECTIONS", Sub() Run(mc, "MergeConnections", dwg.Doc, Ids(cons(0).ObjectId, c), False, True))))
+            Assert.Equal(2, dwg.Connections().Count)
         End Using
     End Sub
 

@@ -100,6 +100,15 @@ Module Program
                 End Using
             End Using
         Next
+        ' As an install does, the symbol library is recorded by its full path, the host's Symbols folder
+        ' (MONO_IOMAP maps the code's backslashes in full paths only).
+        Using oConn As New SqliteConnection("Data Source=" & Path.Combine(strFolder, "HyDrawData.mdb"))
+            oConn.Open()
+            Using oCmd As New SqliteCommand("UPDATE LibraryDetails SET SymbolLibraryPath = @path WHERE SymbolLibraryPath = 'Symbols'", oConn)
+                oCmd.Parameters.AddWithValue("@path", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Symbols"))
+                oCmd.ExecuteNonQuery()
+            End Using
+        End Using
     End Sub
 
     ''' <summary>
