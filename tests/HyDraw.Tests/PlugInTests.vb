@@ -334,6 +334,15 @@ Public Class PlugInTests
             Dim c = HandLine("Tank", dwg, 20, 80, 40, 80)
             Assert.Equal(1, AnsweringBoxes("ObdeVex", Sub() dwg.Doc.RunCommand("MERGECONNECTIONS", Sub() Run(mc, "MergeConnections", dwg.Doc, Ids(cons(0).ObjectId, c), False, True))))
             Assert.Equal(2, dwg.Connections().Count)
+            ' ConvertToHydrawConnectionsAndJoin's work: the lines picked are joined where their ends meet, with no box.
+            Dim d = HandLine(dwg, 40, 0, 60, 0), e = HandLine(dwg, 60, 0, 60, -20)
+            dwg.Answers.Enqueue(d.Handle.ToString() & " " & e.Handle.ToString()) : dwg.Answers.Enqueue("")
+            dwg.Doc.RunCommand("CONVERTTOHYDRAWCONNECTIONSANDJOIN", Sub()
+                                                                        Dim sel As ObjectIdCollection = Nothing
+                                                                        Assert.True(PublicFunctions.SelectConnectionsWithArcs(dwg.Doc, sel))
+                                                                        Run(mc, "MergeConnections", dwg.Doc, sel, False, False)
+                                                                    End Sub)
+            Assert.Contains("40,0 60,0 60,-20", dwg.Connections().Select(Function(p) PlugInDrawing.Points(p)))
         End Using
     End Sub
 
