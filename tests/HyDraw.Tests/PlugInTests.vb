@@ -194,16 +194,19 @@ Public Class PlugInTests
     End Function
 
     <Fact>
-    Public Sub RegenDrawsConnectionsSegmentBySegmentWithJumpers()
+    Public Sub RegenDrawsConnectionsSegmentBySegmentWithJumpersAndDots()
         Using dwg As New PlugInDrawing()
             Dim a = HandLine(dwg, 20, -10, 20, 30)
             Dim b = HandLine(dwg, 0, 15, 60, 15)
+            Dim c = HandLine(dwg, 40, 15, 40, 40)
             dwg.Doc.Editor.Regen()
             Dim recs As String = String.Join(vbLf, dwg.Doc.Editor.LastRegen.Records)
             ' The later line jumps the earlier one: split round the crossing, with a half circle over it.
             Assert.Contains("LINE (0,15,0) (18.5,15,0)", recs)
             Assert.Contains("LINE (21.5,15,0) (60,15,0)", recs)
             Assert.Contains("ARC (20,15,0) r=1.5", recs)
+            ' A line that starts on another gets a dot there.
+            Assert.Contains("CIRCLE (40,15,0) r=0.75 color=0 filled", recs)
         End Using
     End Sub
 
