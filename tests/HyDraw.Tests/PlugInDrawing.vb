@@ -86,6 +86,16 @@ Public Class PlugInDrawing
         End Using
     End Sub
 
+    ''' <summary>Erases an entity inside an ERASE command, so that the plug-in's command handlers follow it up.</summary>
+    Public Sub EraseByCommand(id As ObjectId)
+        Doc.RunCommand("ERASE", Sub()
+                                    Using tr As Transaction = Doc.TransactionManager.StartTransaction()
+                                        tr.GetObject(id, OpenMode.ForWrite).Erase()
+                                        tr.Commit()
+                                    End Using
+                                End Sub)
+    End Sub
+
     Public Function Insert(block As String, at As Point3d) As ObjectId
         Dim bt As BlockTable
         Using tr As Transaction = Doc.TransactionManager.StartTransaction()

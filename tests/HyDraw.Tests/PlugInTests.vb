@@ -147,12 +147,7 @@ Public Class PlugInTests
             Assert.True(con IsNot Nothing AndAlso con.StartPoint = New Point3d(17, 45, 0), dwg.Output.ToString() & dwg.Dump())
             Dim def As String = Definition(dwg, sym)
             Assert.True(def.EndsWith("Port (13,5,0)B" & vbLf & "Line (0,5,0)(-3,5,0)" & vbLf & "Port (-3,5,0)B"), def)
-            dwg.Doc.RunCommand("ERASE", Sub()
-                                            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-                                                tr.GetObject(con.ObjectId, OpenMode.ForWrite).Erase()
-                                                tr.Commit()
-                                            End Using
-                                        End Sub)
+            dwg.EraseByCommand(con.ObjectId)
             Assert.Equal("Line (10,5,0)(13,5,0)" & vbLf & "Port (5,0,0)A" & vbLf & "Port (13,5,0)B", Definition(dwg, sym))
         End Using
     End Sub
@@ -372,12 +367,7 @@ Public Class PlugInTests
             Dim a = HandLine(dwg, 0, 60, 20, 60)
             Dim label = dwg.Add(New MText With {.Contents = "P1", .Location = New Point3d(5, 62, 0)}, "<HyDrawConnection><DisplayText LineHandle=""" & a.Handle.Value & """ /></HyDrawConnection>", "HyDrawConText")
             Dim other = dwg.Add(New MText With {.Contents = "note", .Location = New Point3d(5, 70, 0)})
-            dwg.Doc.RunCommand("ERASE", Sub()
-                                            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-                                                tr.GetObject(a, OpenMode.ForWrite).Erase()
-                                                tr.Commit()
-                                            End Using
-                                        End Sub)
+            dwg.EraseByCommand(a)
             Assert.True(label.IsErased)
             Assert.False(other.IsErased)
         End Using
