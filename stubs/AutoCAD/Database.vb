@@ -315,28 +315,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class BlockTableRecordEnumerator
-        Implements IEnumerator
-        Private mvarIds As List(Of ObjectId)
-        Private mvarIndex As Integer = -1
+        Inherits ListEnumerator(Of ObjectId)
         Friend Sub New(ByVal ids As List(Of ObjectId))
-            mvarIds = ids
-        End Sub
-        Public ReadOnly Property Current As ObjectId
-            Get
-                Return mvarIds(mvarIndex)
-            End Get
-        End Property
-        Private ReadOnly Property CurrentO As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            mvarIndex += 1
-            Return mvarIndex < mvarIds.Count
-        End Function
-        Public Sub Reset() Implements IEnumerator.Reset
-            mvarIndex = -1
+            MyBase.New(ids)
         End Sub
     End Class
 

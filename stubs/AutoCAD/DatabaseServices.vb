@@ -201,28 +201,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class ResultBufferEnumerator
-        Implements IEnumerator
-        Private mvarItems As TypedValue()
-        Private mvarIndex As Integer = -1
+        Inherits ListEnumerator(Of TypedValue)
         Friend Sub New(ByVal items As TypedValue())
-            mvarItems = items
-        End Sub
-        Public ReadOnly Property Current As TypedValue
-            Get
-                Return mvarItems(mvarIndex)
-            End Get
-        End Property
-        Private ReadOnly Property CurrentO As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            mvarIndex += 1
-            Return mvarIndex < mvarItems.Length
-        End Function
-        Public Sub Reset() Implements IEnumerator.Reset
-            mvarIndex = -1
+            MyBase.New(items)
         End Sub
     End Class
 

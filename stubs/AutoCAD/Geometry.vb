@@ -626,20 +626,24 @@ Namespace Autodesk.AutoCAD.Geometry
             Return mvarItems.FindIndex(Function(p) p.IsEqualTo(value))
         End Function
         Public Shadows Function GetEnumerator() As Point2dCollectionEnumerator
-            Return New Point2dCollectionEnumerator(Me)
+            Return New Point2dCollectionEnumerator(mvarItems)
         End Function
     End Class
 
-    Public Class Point2dCollectionEnumerator
-        Implements IEnumerator(Of Point2d)
-        Private mvarColl As Point2dCollection
+    ''' <summary>
+    ''' The stand-in's one enumerator, under the host's named ones (Point2dCollectionEnumerator,
+    ''' ResultBufferEnumerator, BlockTableRecordEnumerator): walks a list by index.
+    ''' </summary>
+    Public Class ListEnumerator(Of T)
+        Implements IEnumerator(Of T)
+        Private mvarItems As IList(Of T)
         Private mvarIndex As Integer = -1
-        Friend Sub New(ByVal coll As Point2dCollection)
-            mvarColl = coll
+        Friend Sub New(ByVal items As IList(Of T))
+            mvarItems = items
         End Sub
-        Public ReadOnly Property Current As Point2d Implements IEnumerator(Of Point2d).Current
+        Public ReadOnly Property Current As T Implements IEnumerator(Of T).Current
             Get
-                Return mvarColl(mvarIndex)
+                Return mvarItems(mvarIndex)
             End Get
         End Property
         Private ReadOnly Property CurrentO As Object Implements IEnumerator.Current
@@ -649,12 +653,19 @@ Namespace Autodesk.AutoCAD.Geometry
         End Property
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
             mvarIndex += 1
-            Return mvarIndex < mvarColl.Count
+            Return mvarIndex < mvarItems.Count
         End Function
         Public Sub Reset() Implements IEnumerator.Reset
             mvarIndex = -1
         End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    Public Class Point2dCollectionEnumerator
+        Inherits ListEnumerator(Of Point2d)
+        Friend Sub New(ByVal items As List(Of Point2d))
+            MyBase.New(items)
         End Sub
     End Class
 
