@@ -38,7 +38,7 @@ Public Class FHyDrawUpdate
             Dim doc As New XmlDocument
             If Not File.Exists(APPFilePath) Then
                 MsgBox("Unable to detect HyDraw CAD Config.", vbOKOnly, "HyDraw CAD Package Update")
-                Application.Exit()
+                End
             End If
             doc.Load(APPFilePath)
             ProductName = doc.SelectSingleNode("//add[@key='ProductVersion']/@value").Value
@@ -64,7 +64,7 @@ Public Class FHyDrawUpdate
 
         Catch ex As Exception
             MsgBox("Incorrect HyDraw CAD Config.", vbOKOnly, "HyDraw CAD Package Update")
-            Application.Exit()
+            End
         End Try
     End Function
 
@@ -334,6 +334,7 @@ Public Class FHyDrawUpdate
             If Not CheckSPInstalled() Then
                 MsgBox("You must have HyDraw CAD 2024 Service pack installed " & vbCrLf & "on your system to run this update.", MsgBoxStyle.Information, "Update HyDraw CAD")
                 Me.Close()
+                Exit Sub
             End If
             If Not CheckHydrawLanguage() Then
                 Me.Close()

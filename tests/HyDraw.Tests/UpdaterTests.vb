@@ -152,21 +152,30 @@ Public Class UpdaterTests
 
     <Fact>
     Public Sub EachMissingPiece_EndsInTheCodesOwnMessage_AndInstallsNothing()
-        ' No package config beside the program.
+        ' Installed, but no package config beside the program; then a package config without isEnglishPackage.
+        MakeInstall(EnKey, "HyDraw CAD 2024 SP 03", HotfixKeyEn)
         Dim seen = RunToEnd(StartMono(Exe, "silent"), seconds:=30)
+        Assert.Contains("HyDraw CAD Package Update", seen)
+        File.WriteAllText(Path.Combine(Package, "UpdatedFiles/HyDrawBin/HyDrawCAD Config.xml"),
+            "<configuration><appSettings><add key=""ProductVersion"" value=""HyDraw CAD 2024 SP 03""/></appSettings></configuration>")
+        seen = RunToEnd(StartMono(Exe, "silent"), seconds:=30)
         Assert.Contains("HyDraw CAD Package Update", seen)
 
         ' No product installed.
+        Directory.Delete(RegistryFolder(EnKey), True)
         WritePackageConfig("HyDraw CAD 2024 SP 03", True, True)
         seen = RunToEnd(StartMono(Exe, "silent"), seconds:=30)
         Assert.Contains("Update HyDraw CAD 2024", seen)
 
-        ' Installed, but not at SP 03.
+        ' Installed, but not at SP 03: in the window and in silent.
         MakeInstall(EnKey, "HyDraw CAD 2024 SP 02", HotfixKeyEn)
-        seen = RunToEnd(StartMono(Exe), seconds:=30)
-        Assert.Contains("Update HyDraw CAD", seen)
+        For Each mode In {"", "silent"}
+            seen = RunToEnd(StartMono(Exe, mode), seconds:=30)
+            Assert.Contains("Update HyDraw CAD", seen)
+        Next
 
         Assert.False(File.Exists(Install & "HyDraw Bin/ObdeVex.dll"))
+        Assert.Empty(Directory.GetDirectories(RegistryFolder(HotfixKeyEn)))
     End Sub
 
 End Class
