@@ -23,6 +23,11 @@ CREATE TABLE DisplayPropertyInfo (DisplayPropID LONG, PropertyID LONG, isDesignP
 CREATE TABLE ComponentDisplayProperties (ComponentTypeID LONG, PropertyID LONG, isVisible LOGICAL);
 CREATE TABLE LastUsedPropertyID (LastModelPropId LONG, LastDesignPropId LONG);
 CREATE TABLE ComponentPartNumber (ModelCodeID LONG, PartNumber TEXT(255) COLLATE NOCASE);
+CREATE TABLE ComponentCost (ModelCodeID LONG, Cost CURRENCY);
+CREATE TABLE ComponentAssemblyCost (ModelCodeID LONG, AssemblyCost CURRENCY);
+CREATE TABLE ComponentListPrice (ModelCodeID LONG, ListPrice CURRENCY);
+CREATE TABLE ComponentItemType (ModelCodeID LONG, ItemType TEXT(100) COLLATE NOCASE);
+CREATE TABLE ComponentCatalogNumber (ModelCodeID LONG, CatalogNumber TEXT(100) COLLATE NOCASE);
 CREATE TABLE ComponentAccessories (ID INTEGER PRIMARY KEY AUTOINCREMENT, ModelCodeID LONG, AccessoryModelCodeID LONG, Qty LONG);
 CREATE TABLE ComponentCategories (CategoryName TEXT(100) COLLATE NOCASE);
 CREATE TABLE SymbolComponentLink (SymbolName TEXT(255) COLLATE NOCASE, ModelCodeID LONG, LibraryID LONG);
@@ -55,7 +60,13 @@ INSERT INTO Properties (InternalName, DisplayName, PropertyDataType, UnitCategor
   TableName, LinkedTableName, UseMasterList, MandatoryItem) VALUES ('ModelCode', 'Model Code', 1, 0, 1, 1, 0, 'ModelCode', 'ModelCode', 'Components', 'Components', 0, 1),
   ('BaseModel', 'Base Model', 1, 0, 1, 0, 0, 'BaseModel', 'BaseModel', 'Components', 'Components', 0, 1),
   ('Manufacturer', 'Manufacturer', 1, 0, 1, 1, 0, 'Manufacturer', 'Manufacturer', 'Manufacturer', 'Components', 1, 1),
-  ('Description', 'Description', 1, 0, 1, 0, 0, 'Description', 'Description', 'Components', 'Components', 0, 1);
+  ('Description', 'Description', 1, 0, 1, 0, 0, 'Description', 'Description', 'Components', 'Components', 0, 1),
+  ('PartNumber', 'Part Number', 1, 0, 1, 0, 0, 'PartNumber', 'PartNumber', 'PartNumber', 'ComponentPartNumber', 0, 0),
+  ('Cost', 'Cost', 3, 0, 1, 0, 0, 'Cost', 'Cost', 'Cost', 'ComponentCost', 0, 0),
+  ('AssemblyCost', 'Assembly Cost', 3, 0, 1, 0, 0, 'AssemblyCost', 'AssemblyCost', 'AssemblyCost', 'ComponentAssemblyCost', 0, 0),
+  ('ListPrice', 'List Price', 3, 0, 1, 0, 0, 'ListPrice', 'ListPrice', 'ListPrice', 'ComponentListPrice', 0, 0),
+  ('ItemType', 'Item Type', 1, 0, 1, 0, 0, 'ItemType', 'ItemType', 'ItemType', 'ComponentItemType', 0, 0),
+  ('CatalogNumber', 'Catalog Number', 1, 0, 1, 0, 0, 'CatalogNumber', 'CatalogNumber', 'CatalogNumber', 'ComponentCatalogNumber', 0, 0);
 INSERT INTO LastUsedPropertyID (LastModelPropId, LastDesignPropId) VALUES (0, 0);
 INSERT INTO ComponentTypeGroup (GroupInternalName, GroupDisplayName, IsHydraulic, IsPneumatic, IsElectrical, IsAccessory, IsSubSystems) VALUES
   ('Accumulator', 'Accumulators', 1, 0, 0, 0, 0), ('Cylinder', 'Cylinders', 1, 1, 0, 0, 0), ('Filter', 'Filters', 1, 1, 0, 0, 0),

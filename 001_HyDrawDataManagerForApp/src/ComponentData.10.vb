@@ -390,7 +390,7 @@ Partial Public Class ComponentData
         ' This lookup uses the display type name, so it must run before DataType is replaced by a
         ' storage type below.
         Dim propDataTypeID As Integer = mvarHyDrawGenData.GetPropDataTypeID(DataType)
-        Dim unitID As Integer = mvarHyDrawGenData.GetUnitID(String.Empty)
+        Dim unitID As Integer = UnitCategoryID
 
         If DataType = "Text" Then
             DataType = GetDataType("TEXT(100)")

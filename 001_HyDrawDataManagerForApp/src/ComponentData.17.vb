@@ -304,7 +304,7 @@ Partial Public Class ComponentData
                 Next
                 TmpTab.Rows.Add(Rw)
             Next
-            ChangeTableValuesToCurntUnit(TmpTab, 1)
+            ChangeTableValuesToCurntUnit(TmpTab, UnitType)
             Return TmpTab
         Catch ex As Exception
             Return Nothing

@@ -102,7 +102,7 @@ Partial Public Class ComponentData
     Private Function IsPropertyLinkedWithEmptyCavity(CavityName As String, PropInternalName As String) As Boolean
 
         Try
-            Dim str As String = "SELECT Count(*) FROM InterfaceCavityPropertyValue_ WHERE InterfaceCavityID = " & GetInterfaceCavityID(CavityName) & " AND PropertyID =" & GetPropertyIDFromInternalName(PropInternalName)
+            Dim str As String = "SELECT Count(*) FROM InterfaceCavityPropertyValue WHERE InterfaceCavityID = " & GetInterfaceCavityID(CavityName) & " AND PropertyID =" & GetPropertyIDFromInternalName(PropInternalName)
             Dim ReturnValue As Integer = GetIntegerValueUsingCommandExecuteScalar(str)
 
             If ReturnValue = Nothing Then

@@ -70,6 +70,9 @@ Public Class ComponentDataTests
             Dim msg As String = ""
             Assert.True(cd.DeleteCompType(CInt(types.Rows(0)("ComponentTypeID")), msg))
             Assert.Equal(0, cd.GetComponentType(1, False).Rows.Count)
+            Assert.True(cd.InsertComponentTypeManifold("Manifold Block", cd.GetCompGroupId("ManifoldAssembly"), "MB", True, 1))
+            Assert.Equal({"ModelCode", "BaseModel", "PartNumber", "Description", "Manufacturer", "Cost", "AssemblyCost", "ListPrice", "ItemType", "CatalogNumber"},
+                         Col(cd.GetComponentModelProperties(cd.GetCompTypeIDFromCompType("Manifold Block", 1)), "InternalName"))
         End Using
     End Sub
 
@@ -83,6 +86,8 @@ Public Class ComponentDataTests
             Assert.NotEqual("", name)
             Assert.True(cd.LinkDesignPropertytoComponentType(typeID, cd.GetDesignPropertyID(name), 1))
             Assert.Equal(1, cd.GetComponentDesignProperties(CStr(typeID)).Rows.Count)
+            Assert.Equal("Stroke", cd.InsertModelProperty("Number", 3, False, "Stroke"))
+            Assert.Equal(3, cd.GetPropertyUnitCategoryID("Stroke"))
             Dim msg As String = ""
             Assert.True(cd.DeleteModelProperty("Seal", msg), msg)
             Assert.Equal(0L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM sqlite_master WHERE name IN ('Seal','ComponentSeal')"))
@@ -101,6 +106,14 @@ Public Class ComponentDataTests
             Dim catID = cd.GetEmptyCavityCategoryID("Cartridge", 1)
             Assert.True(cd.AddEmptyCavityName("C-10-2", catID, "EC10", "Undefined"))
             Assert.NotEqual(0, cd.GetInterfaceCavityID("C-10-2"))
+            cd.InsertModelProperty("Number", 3, False, "Depth")
+            Dim msg As String = ""
+            For Each depth In {"41.5", "42"}
+                Dim p As New Properties
+                p.AddProperty(New PropertySpec With {.InternalName = "Depth", .Value = depth})
+                Assert.True(cd.UpdateEmptyCavitiesProperties(p, "C-10-2", msg, EnumUnitType.Metric), msg)
+            Next
+            Assert.Equal("42", df.Scalar("ComponentData.mdb", "SELECT group_concat(PropertyValue) FROM InterfaceCavityPropertyValue"))
             Assert.True(cd.DeleteManufacturer("Acme Hydraulics"))
             Assert.Equal(0, cd.GetManufacturers().Rows.Count)
         End Using
@@ -151,7 +164,7 @@ Public Class ComponentDataTests
             cd.InsertComponentType("Bell Housing", groupID, "BH", True, 1, False)
             Dim typeID As Integer = cd.GetCompTypeIDFromCompType("Bell Housing", 1)
             Dim names = {"Length", "FrameSize", "Pumpmount"}
-            cd.InsertModelProperty("Number", 0, False, "Length")
+            cd.InsertModelProperty("Number", 3, False, "Length")
             cd.InsertModelProperty("Text", 0, False, "FrameSize")
             cd.InsertModelProperty("Text", 0, True, "Pumpmount")
             For i As Integer = 0 To 2
@@ -170,7 +183,7 @@ Public Class ComponentDataTests
             Assert.Equal({"SAE A"}, Col(cd.GetPumpMount(), "Pumpmount"))
             Dim dt = cd.SelectPumpMotorAdaptor(100, "IEC90", "SAE A", 1)
             Assert.Equal({"BH-1"}, Col(dt, "ModelCode"))
-            Assert.Equal(3, cd.SelectOrificeData(1, typeID, EnumUnitType.Metric).Rows.Count)
+            Assert.Equal({"150", "80", "120"}, Col(cd.SelectOrificeData(1, typeID, EnumUnitType.Metric), "Length"))
         End Using
     End Sub
 
