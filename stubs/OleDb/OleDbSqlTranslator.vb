@@ -39,6 +39,19 @@ Namespace Global.System.Data.OleDb
             End Function
         End Class
 
+        ''' <summary>
+        ''' Text compared as the Access engine (and SQL Server) compares it: without case and
+        ''' without trailing blanks ('bar' = 'BAR '). It takes the place of SQLite's NOCASE, which
+        ''' the text columns name.
+        ''' </summary>
+        <SqliteFunction(Name:="NOCASE", FuncType:=FunctionType.Collation)>
+        Private Class NoCaseCollation
+            Inherits SqliteFunction
+            Public Overrides Function Compare(ByVal param1 As String, ByVal param2 As String) As Integer
+                Return String.CompareOrdinal(param1.TrimEnd(" "c).ToLowerInvariant(), param2.TrimEnd(" "c).ToLowerInvariant())
+            End Function
+        End Class
+
         Private Shared mvarFunctionsRegistered As Boolean
         Private Shared ReadOnly oDateText As New Regex("^\s*(\d{4}-\d{1,2}-\d{1,2}|\d{1,2}[./-]\d{1,2}[./-]\d{4})([ T]\d{1,2}:\d{2}(:\d{2}(\.\d+)?)?( ?[AaPp][Mm])?)?\s*$")
         Private Shared ReadOnly oTextTypes As String() = {"TEXT", "VARCHAR", "CHAR", "NVARCHAR", "NCHAR", "NTEXT", "MEMO", "STRING", "LONGTEXT"}
@@ -47,6 +60,7 @@ Namespace Global.System.Data.OleDb
         Friend Shared Sub RegisterFunctions()
             If mvarFunctionsRegistered Then Return
             SqliteFunction.RegisterFunction(GetType(CStrFunction))
+            SqliteFunction.RegisterFunction(GetType(NoCaseCollation))
             mvarFunctionsRegistered = True
         End Sub
 
@@ -121,6 +135,7 @@ Namespace Global.System.Data.OleDb
                 Return Join(toks, 0, open) & " (" & String.Join(", ", defs) & ")" & Join(toks, close + 1, toks.Count)
             End If
             If w0 = "ALTER" AndAlso w1 = "TABLE" Then Return AlterTable(oSqlite, toks)
+            If w0 = "UPDATE" OrElse w0 = "INSERT" Then NumberLiterals(oSqlite, toks)
             If w0 = "DELETE" AndAlso w1 <> "FROM" Then
                 ' Jet: DELETE * FROM t, DELETE t.* FROM t, DELETE a, b FROM t
                 Dim from As Integer = IndexOfWord(toks, "FROM", 1)
@@ -159,6 +174,8 @@ Namespace Global.System.Data.OleDb
                     End If
                     For Each d As List(Of Tok) In SplitCommas(toks, i, toks.Count)
                         Dim def As String = ColumnDef(d)
+                        ' A Yes/No field is never Null: the rows already there read No.
+                        If {"YESNO", "LOGICAL", "BIT"}.Contains(WordAt(d, 1)) AndAlso IndexOfWord(d, "DEFAULT", 2) < 0 Then def &= " DEFAULT 0"
                         If def.Contains(" AUTOINCREMENT") Then
                             ' SQLite adds no key column to a table; the table is built anew.
                             Rebuild(oSqlite, table, d(0), def, Nothing)
@@ -179,6 +196,48 @@ Namespace Global.System.Data.OleDb
             If parts.Count = 0 Then Return Nothing
             Return String.Join("; ", parts)
         End Function
+
+        ''' <summary>
+        ''' A text literal that goes into a number column (UPDATE t SET c = '0,7', INSERT INTO t (c)
+        ''' VALUES ('0,7')) is read as a number in the current culture, as the Access engine reads it.
+        ''' </summary>
+        Private Shared Sub NumberLiterals(ByVal oSqlite As SqliteConnection, ByVal toks As List(Of Tok))
+            Dim insert As Boolean = WordAt(toks, 0) = "INSERT"
+            Dim at As Integer = If(insert, 2, 1)
+            If toks.Count <= at + 1 Then Return
+            Dim numeric As New List(Of String)
+            Using oCmd As New SqliteCommand("SELECT name, type FROM pragma_table_info(?)", oSqlite)
+                oCmd.Parameters.Add(New SqliteParameter() With {.Value = Unquote(toks(at))})
+                Using oReader As SqliteDataReader = oCmd.ExecuteReader()
+                    While oReader.Read()
+                        Dim code As TypeCode = Type.GetTypeCode(OleDbDataReader.AccessType(oReader.GetString(1)))
+                        If code >= TypeCode.Byte AndAlso code <= TypeCode.Decimal Then numeric.Add(oReader.GetString(0).ToUpperInvariant())
+                    End While
+                End Using
+            End Using
+            ' Each pair is a column and the value it gets.
+            Dim pairs As New List(Of Tok())
+            If Not insert Then
+                For k As Integer = 2 To toks.Count - 1
+                    If toks(k - 1).Text = "=" Then pairs.Add({toks(k - 2), toks(k)})
+                Next
+            ElseIf toks(at + 1).Text = "(" Then
+                Dim values As Integer = IndexOfWord(toks, "VALUES", at)
+                If values < 0 Then Return
+                Dim names As List(Of List(Of Tok)) = SplitCommas(toks, at + 2, MatchParen(toks, at + 1))
+                Dim items As List(Of List(Of Tok)) = SplitCommas(toks, values + 2, MatchParen(toks, values + 1))
+                For k As Integer = 0 To Math.Min(names.Count, items.Count) - 1
+                    If items(k).Count = 1 Then pairs.Add({names(k)(0), items(k)(0)})
+                Next
+            End If
+            For Each pair As Tok() In pairs
+                Dim d As Double
+                If pair(1).Kind = "S"c AndAlso numeric.Contains(Unquote(pair(0)).ToUpperInvariant()) AndAlso
+                   Double.TryParse(TextValue(pair(1).Text), NumberStyles.Float, CultureInfo.CurrentCulture, d) Then
+                    pair(1).Kind = "N"c : pair(1).Text = d.ToString("R", CultureInfo.InvariantCulture)
+                End If
+            Next
+        End Sub
 
         ''' <summary>
         ''' Builds table anew with one column definition replaced (newDef), added (the column is
@@ -264,7 +323,7 @@ Namespace Global.System.Data.OleDb
             Return "CREATE TABLE " & target & " AS " & Join(toks, 0, into) & rest
         End Function
 
-        ''' <summary>A column definition in SQLite's terms: autonumber as an INTEGER key, text compared without case.</summary>
+        ''' <summary>A column definition in SQLite's terms: autonumber as an INTEGER key, text compared without case or trailing blanks.</summary>
         Private Shared Function ColumnDef(ByVal d As List(Of Tok)) As String
             d = New List(Of Tok)(d)
             Dim counter As Boolean = False

@@ -191,7 +191,9 @@ Public Class ComponentDataTests
     Public Sub J8_OldLibraryIsMigrated()
         Using df As New DataFolder()
             df.Scalar("ComponentData.mdb", "DROP TABLE DisplayProperties; DROP TABLE DisplayPropertyInfo; DROP TABLE ComponentDisplayProperties; " &
-                      "DROP TABLE ComponentAccessories; CREATE TABLE ComponentAccessories (ModelCodeID LONG, AccessoryModelCodeID LONG, Qty LONG)")
+                      "DROP TABLE ComponentAccessories; CREATE TABLE ComponentAccessories (ModelCodeID LONG, AccessoryModelCodeID LONG, Qty LONG); " &
+                      "ALTER TABLE ComponentTypes DROP COLUMN IsSubSystems; ALTER TABLE ComponentTypeGroup DROP COLUMN IsSubSystems; " &
+                      "ALTER TABLE ComponentTypeGroup DROP COLUMN MediumCode; INSERT INTO ComponentTypes (ComponentType, ApplicationID) VALUES ('Gear Pump', 1)")
             Using cd As New ComponentData(df.Path)
                 Assert.False(cd.isDataAlreadyMigrated)
                 cd.InsertModelProperty("Text", 0, False, "Colour")
@@ -203,6 +205,11 @@ Public Class ComponentDataTests
                 Assert.True(cd.AddColumnInTableCompAccessories())
                 Assert.True(cd.CheckIfColumnExists("ComponentAccessories", "ID"))
                 Assert.True(cd.CheckIfTableExists("ConnectionType"))
+                cd.UpdateTablesToComponentDataForHyDrawCAD2018()
+                cd.UpdateTablesToComponentDataForHyDrawCAD2018ComponentTypeGroup()
+                cd.UpdateComponentTypeGroupTableForHyDrawCAD2019()
+                Assert.Equal({"Gear Pump"}, Col(cd.GetComponentType(1, False), "ComponentType"))
+                Assert.True(cd.GetCompGroupId("CylinderP") > 0)
             End Using
         End Using
     End Sub

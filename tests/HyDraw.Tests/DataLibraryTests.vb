@@ -19,6 +19,14 @@ Public Class DataLibraryTests
             Dim id As Integer = cld.InsertConnectionType()
             Assert.True(id > 0)
             Assert.Equal(1, cld.GetConnectionTypes().Select("ConnectionTypeID = " & id).Length)
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+            Try
+                Assert.True(cld.UpdateLineWeightForAll(0.7))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+            Assert.Equal(0.7, CDbl(cld.GetConnectionTypes().Select("ConnectionTypeID = " & id)(0)("LineWeight")))
             Assert.True(cld.AddPTMaterial("Steel"))
             Assert.True(cld.AddPipeOrTubeMandatory("Pipe", "Steel", "210", "1/2"))
             Dim lineID As Integer = cld.GetPipeOrTubeLineIDMandatory("Pipe", "Steel", "1/2", "210")
@@ -98,6 +106,16 @@ Public Class DataLibraryTests
             Assert.Equal(25.4, gen.GetUnitConversionFactor(6, 5), 6)
             Assert.True(gen.SetCurrentUnit(EnumUnitType.Imperial))
             Assert.Equal(EnumUnitType.Imperial, gen.GetCurrentDataUnitType())
+            ' A unit table of an old release: the migration reads Unit.xml from ProgramData (README).
+            Dim migration As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "VEST", "HyDraw Library Manager 2022", "Migration")
+            Directory.CreateDirectory(migration)
+            If Not File.Exists(Path.Combine(migration, "Unit.xml")) Then File.Copy(Path.Combine(DataFolder.Source, "Migration", "Unit.xml"), Path.Combine(migration, "Unit.xml"))
+            df.Scalar("HyDrawData.mdb", "alter table Unit drop column Description; alter table Unit drop column InternalName")
+            Using oldGen As New HyDrawGenData(df.Path)
+                Assert.True(oldGen.AddColumnToTableUnit())
+                Assert.True(oldGen.InsertValuesInTableUnit())
+            End Using
+            Assert.Equal("Bar", df.Scalar("HyDrawData.mdb", "select InternalName from Unit where Unit = 'bar'"))
         End Using
     End Sub
 
