@@ -64,9 +64,10 @@ INSERT INTO UnitConversion (FromUnitID, ToUnitID, MultiplicationFactor) VALUES
   (7, 8, 0.0610237441), (8, 7, 16.387064), (9, 10, 1.341022090), (10, 9, 0.745699872), (11, 12, 0.224808943), (12, 11, 4.448221615),
   (13, 14, 0.737562149), (14, 13, 1.355817948), (15, 16, 2.204622622), (16, 15, 0.45359237), (17, 18, 0.264172052), (18, 17, 3.785411784),
   (20, 21, 3.280839895), (21, 20, 0.3048);
--- Connection line types the plug-in's line commands draw (003 CreateConnection.vb: PresLine ... CustomLine).
+-- Connection line types the plug-in's line commands draw (003 CreateConnection.vb: PresLine ... CustomLine); plain lines
+-- are converted to the type named 'Pressure' (ModifyConnection.vb FilterForJumper).
 INSERT INTO ConnectionType (ConnectionTypeID, ConnectionType, InternalName, Layer, Color, LinePattern, LineWeight, ApplicationID, AllowEdit) VALUES
-  (1, 'Pressure Line', 'Pressure', 'HYD_PRESSURE', 1, 'CONTINUOUS', 0.5, 1, 0), (2, 'Tank Line', 'Tank', 'HYD_TANK', 5, 'CONTINUOUS', 0.35, 1, 0),
+  (1, 'Pressure', 'Pressure', 'HYD_PRESSURE', 1, 'CONTINUOUS', 0.5, 1, 0), (2, 'Tank Line', 'Tank', 'HYD_TANK', 5, 'CONTINUOUS', 0.35, 1, 0),
   (3, 'Drain Line', 'Drain', 'HYD_DRAIN', 3, 'HIDDEN', 0.25, 1, 0), (4, 'Suction Line', 'Suction', 'HYD_SUCTION', 4, 'CONTINUOUS', 0.5, 1, 0),
   (5, 'Pilot Line', 'Pilot', 'HYD_PILOT', 2, 'DASHED', 0.25, 1, 0), (6, 'Working Line', 'Working', 'HYD_WORKING', 6, 'CONTINUOUS', 0.35, 1, 0),
   (7, 'Custom Line 1', 'Line1', 'HYD_LINE1', 7, 'CONTINUOUS', 9999, 1, 1), (8, 'Custom Line 2', 'Line2', 'HYD_LINE2', 8, 'CONTINUOUS', 9999, 1, 1),

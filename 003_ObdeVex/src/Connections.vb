@@ -29,6 +29,7 @@ Partial Public Class Connections
     Dim objutility As CUtility = Nothing
     Dim objhydrawunits As HyDrawUnits = Nothing
     Dim objsymbolprop As SymbolProperty = Nothing
+    Dim objconnprop As ConnectionProperties = Nothing
     Private DistanceBetweenLines As Double = 0.1
 
     Sub New(ByVal Doc As Document)
@@ -69,10 +70,27 @@ Partial Public Class Connections
     Public Sub AddConnection(ByVal ID As ObjectId, ByVal SartPoint As Point3d, ByVal EndPoint As Point3d)
         Dim ConnectionItem As New Connection(acDocument, SartPoint, EndPoint)
         ConnectionItem.ObjectId = ID
+        Using acTrans As OpenCloseTransaction = acDocument.Database.TransactionManager.StartOpenCloseTransaction()
+            ConnectionItem.ConnectionType = ReadConnectionType(acTrans, acTrans.GetObject(ID, OpenMode.ForRead))
+        End Using
         If (ConnectionsCollection.ContainsKey(ID) = False) Then
             ConnectionsCollection.Add(ID, ConnectionItem)
         End If
     End Sub
+    ''' <summary>
+    ''' The line's own connection type, read from its stored internal properties, or an empty string
+    ''' when it has none.
+    ''' </summary>
+    Private Function ReadConnectionType(ByVal acTrans As Transaction, ByVal acPline As Entity) As String
+        Dim oConnection As New HyDrawSystem.Connection
+        If objconnprop Is Nothing Then objconnprop = New ConnectionProperties(acDocument)
+        objconnprop.ReadConnectionModelProperties(acTrans, acPline, oConnection)
+        Dim oProps As HyDrawSystem.InternalProps = oConnection.InternalProperties
+        If Not oProps.PropertyExists("ConnectionType") Then Return String.Empty
+        ' As the labels read it: the ConnectorType when the ConnectionType is blank.
+        If oProps("ConnectionType").Value.Trim = "" AndAlso oProps.PropertyExists("ConnectorType") Then Return oProps("ConnectorType").Value
+        Return oProps("ConnectionType").Value
+    End Function
     Public ReadOnly Property Connections() As Dictionary(Of ObjectId, Connection).ValueCollection
         Get
             Return ConnectionsCollection.Values
@@ -272,6 +290,7 @@ Partial Public Class Connections
                                 Dim CurrentPline As Polyline = acEntity
                                 Dim ConnectionItem As New Connection(acDocument, CurrentPline.StartPoint, CurrentPline.EndPoint)
                                 ConnectionItem.ObjectId = acEntity.ObjectId
+                                ConnectionItem.ConnectionType = ReadConnectionType(acTrans, CurrentPline)
                                 ' A duplicate id in the input throws here. The outer Catch then
                                 ' aborts, and the rest of the ids are not read.
                                 ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
@@ -313,6 +332,7 @@ Partial Public Class Connections
                                     ept = spt.TransformBy(Secondlevlsubsystem.BlockTransform)
                                 End If
                                 ConnectionItem.ObjectId = acEntity.ObjectId
+                                ConnectionItem.ConnectionType = ReadConnectionType(acTrans, CurrentPline)
                                 ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
                                 acEntity.UpgradeOpen()
                                 RemoveArcsFromPolyLine(CurrentPline)
@@ -375,6 +395,7 @@ Partial Public Class Connections
                                         Dim CurrentPline As Polyline = acEntity
                                         Dim ConnectionItem As New Connection(acDocument, CurrentPline.StartPoint, CurrentPline.EndPoint)
                                         ConnectionItem.ObjectId = acEntity.ObjectId
+                                        ConnectionItem.ConnectionType = ReadConnectionType(acTrans, CurrentPline)
                                         ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
                                         acEntity.UpgradeOpen()
                                         RemoveArcsFromPolyLine(CurrentPline)
@@ -459,6 +480,7 @@ Partial Public Class Connections
                                             'Adding connection dots
                                             Dim ConnectionItem As New Connection(acDocument, acPline.StartPoint, acPline.EndPoint)
                                             ConnectionItem.ObjectId = acPline.ObjectId
+                                            ConnectionItem.ConnectionType = ReadConnectionType(acTrans, acPline)
                                             ConnectionsCollection.Add(acPline.ObjectId, ConnectionItem)
                                             RemoveArcsFromPolyLine(acPline)
                                             acPline.RecordGraphicsModified(True)

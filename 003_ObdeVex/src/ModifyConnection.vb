@@ -850,7 +850,8 @@ Public Class ModifyConnection
         acDocument = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim SelectedConnColl As New ObjectIdCollection
         If SelectConnectionsWithArcs(acDocument, SelectedConnColl) Then
-            If SelectedConnColl.Count > 0 Then
+            SelectedConnColl = FilterForJumper(SelectedConnColl, acDocument)
+            If SelectedConnColl IsNot Nothing AndAlso SelectedConnColl.Count > 0 Then
                 MergeConnections(acDocument, SelectedConnColl, False, False)
             End If
 

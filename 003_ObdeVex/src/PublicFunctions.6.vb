@@ -380,6 +380,7 @@ Partial Public Module PublicFunctions
                         dictOldNewTextHandles.Add(dispTextHandle, acText.Handle.Value.ToString())
                         Dim linehandle As String = GetLineHandleOfDisplayText(acText)
                         If linehandle = conMap.Key.Handle.Value.ToString() Then
+                            AddXdataToDisplayText(acDocument, acTrans, acText, acImpLine)
                         End If
 
                         acText.DowngradeOpen()

@@ -691,7 +691,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>
     ''' A transaction: objects opened for write are snapshotted so Abort (or Dispose without Commit)
-    ''' restores them and drops newly added ones; the top transaction's Commit raises ObjectModified.
+    ''' restores them and drops newly added ones; the top transaction's Commit raises ObjectModified and
+    ''' draws what changed.
     ''' </summary>
     Public Class Transaction
         Inherits RXObject
@@ -742,6 +743,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class TransactionManager
         Private mvarDatabase As Database
         Private mvarStack As New List(Of Transaction)
+        Private Shared mvarDrawing As Boolean
         Friend Sub New(ByVal db As Database)
             mvarDatabase = db
         End Sub
@@ -801,6 +803,18 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 obj.mvarWriteEnabled = False
                 If Not obj.mvarErased AndAlso obj.mvarDatabase IsNot Nothing Then obj.mvarDatabase.OnObjectModified(obj)
             Next
+            ' As the display does, the model space entities that the transaction added or changed are
+            ' drawn again (once: what their drawing changes is not drawn in turn).
+            If mvarDrawing Then Return
+            mvarDrawing = True
+            Try
+                For Each obj As DBObject In t.mvarNew.Concat(t.mvarSnapshots.Keys).ToList()
+                    If TypeOf obj Is Entity AndAlso Not obj.mvarErased AndAlso obj.mvarDatabase IsNot Nothing AndAlso
+                       obj.mvarOwnerId = SymbolUtilityServices.GetBlockModelSpaceId(obj.mvarDatabase) Then Call New WorldDraw().Geometry.Draw(obj)
+                Next
+            Finally
+                mvarDrawing = False
+            End Try
         End Sub
     End Class
 

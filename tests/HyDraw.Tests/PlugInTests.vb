@@ -25,7 +25,7 @@ Public Class PlugInTests
     End Function
 
     ''' <summary>MakeConnection's auto-mode work after the licence check, answering the two point prompts.</summary>
-    Private Shared Sub DrawBehindCheck(dwg As PlugInDrawing, lineType As String, first As String, second As String)
+    Friend Shared Sub DrawBehindCheck(dwg As PlugInDrawing, lineType As String, first As String, second As String)
         dwg.Answers.Enqueue(first) : dwg.Answers.Enqueue(second)
         dwg.Doc.RunCommand("PRESLINE", Sub()
                                            Dim cc As New CreateConnection()
@@ -36,7 +36,6 @@ Public Class PlugInTests
                                            Dim sicv As Boolean = CBool(Run(cc, "AdjustPointsAccToSlipInCartridgeValve", b))
                                            Run(cc, "CreateConnectionBetweenPoints", b(10), b(11), a(6), a(7), b(12), b(0), b(1), sicv, a(0), a(1), a(2), b(9), b(6), b(7))
                                        End Sub)
-        dwg.Doc.Editor.Regen()
     End Sub
 
     <Fact>
@@ -332,15 +331,18 @@ Public Class PlugInTests
             Dim c = HandLine("Tank", dwg, 20, 80, 40, 80)
             Assert.Equal(1, AnsweringBoxes("ObdeVex", Sub() dwg.Doc.RunCommand("MERGECONNECTIONS", Sub() Run(mc, "MergeConnections", dwg.Doc, Ids(cons(0).ObjectId, c), False, True))))
             Assert.Equal(2, dwg.Connections().Count)
-            ' ConvertToHydrawConnectionsAndJoin's work: the lines picked are joined where their ends meet, with no box.
-            Dim d = HandLine(dwg, 40, 0, 60, 0), e = HandLine(dwg, 60, 0, 60, -20)
-            dwg.Answers.Enqueue(d.Handle.ToString() & " " & e.Handle.ToString()) : dwg.Answers.Enqueue("")
+            ' ConvertToHydrawConnectionsAndJoin's work: a plain polyline and a Line picked are converted, and
+            ' joined where their ends meet, with no box.
+            Dim plain As New Polyline()
+            plain.AddVertexAt(0, New Point2d(60, 0), 0, 0, 0) : plain.AddVertexAt(1, New Point2d(60, -20), 0, 0, 0)
+            Dim e = dwg.Add(plain), f = dwg.Add(New Line(New Point3d(60, -20, 0), New Point3d(80, -20, 0)))
+            dwg.Answers.Enqueue(e.Handle.ToString() & " " & f.Handle.ToString()) : dwg.Answers.Enqueue("")
             dwg.Doc.RunCommand("CONVERTTOHYDRAWCONNECTIONSANDJOIN", Sub()
                                                                         Dim sel As ObjectIdCollection = Nothing
                                                                         Assert.True(PublicFunctions.SelectConnectionsWithArcs(dwg.Doc, sel))
-                                                                        Run(mc, "MergeConnections", dwg.Doc, sel, False, False)
+                                                                        Run(mc, "MergeConnections", dwg.Doc, Run(mc, "FilterForJumper", sel, dwg.Doc), False, False)
                                                                     End Sub)
-            Assert.Contains("40,0 60,0 60,-20", dwg.Connections().Select(Function(p) PlugInDrawing.Points(p)))
+            Assert.Contains("60,0 60,-20 80,-20", dwg.Connections().Select(Function(p) PlugInDrawing.Points(p)))
         End Using
     End Sub
 
@@ -388,6 +390,11 @@ Public Class PlugInTests
             Dim copy As ObjectId = map(line).Value, copyLabel As ObjectId = map(label).Value
             Assert.Contains("T1=""" & copyLabel.Handle.Value & """", PlugInDrawing.XText(copy.GetObject(OpenMode.ForRead)))
             Assert.Contains("T1=""" & label.Handle.Value & """", PlugInDrawing.XText(line.GetObject(OpenMode.ForRead)))
+            ' The copied label names the copied line, so erasing the source line leaves it.
+            Assert.Equal(copy.Handle.Value.ToString(), PublicFunctions.GetLineHandleOfDisplayText(dwg.Open(Of MText)(copyLabel)))
+            dwg.EraseByCommand(line)
+            Assert.True(label.IsErased)
+            Assert.False(copyLabel.IsErased)
         End Using
     End Sub
 
@@ -436,6 +443,7 @@ Public Class PlugInTests
             Dim line = dwg.Connections()(0).ObjectId
             Dim info = ConnectionsManager.GetConnectionInfoForList(dwg.Doc, Ids(line))
             Assert.True(info.ContainsKey(line), dwg.Output.ToString())
+            Assert.Equal("Pressure", ConnectionsManager.GetAllConnectionInfoForList(dwg.Doc)(line)("Type"))
             Call New ConnectionProperties(dwg.Doc).ChangeConnectionType(line, New HyDrawSystem.PropertySpec("ConnectionType", "ConnectionType", "Tank Line"))
             Assert.Equal("HYD_TANK", dwg.Open(Of Polyline)(line).Layer)
             Assert.Contains("Tank", dwg.Props(line))

@@ -29,6 +29,8 @@ Module Program
         Dim oDoc As Document = Application.DocumentManager.Open(mvarFileName)
         Dim oApp As IExtensionApplication = NetLoad(strPlugin)
         Dim bOK As Boolean = oApp Is Nothing OrElse CallApp(oApp, "Initialize", AddressOf oApp.Initialize)
+        ' The drawing is shown: each entity is drawn once.
+        Regen(oDoc, False)
 
         Do
             Editor.Output.Write(vbLf & "Command: ")
@@ -126,6 +128,7 @@ Module Program
                 ' Objects picked at the Command: prompt, before a command starts.
                 Dim oSel As PromptSelectionResult = oEd.GetSelection(New PromptSelectionOptions With {.MessageForAdding = "Select objects: "})
                 If oSel.Status = PromptStatus.OK Then oEd.SetImpliedSelection(oSel.Value.GetObjectIds())
+                Exit Sub
             Case Else
                 If Not mvarCommands.ContainsKey(strName) Then
                     oEd.WriteMessage("Unknown command """ & strName & """." & vbLf)
@@ -211,9 +214,9 @@ Module Program
 
     ''' <summary>
     ''' REGEN: draws each model space entity (through the draw overrule that applies to it) and lists
-    ''' the primitives drawn.
+    ''' the primitives drawn (when bList).
     ''' </summary>
-    Private Sub Regen(ByVal oDoc As Document)
+    Private Sub Regen(ByVal oDoc As Document, Optional ByVal bList As Boolean = True)
         Using oTrans As Transaction = oDoc.TransactionManager.StartTransaction()
             For Each oId As ObjectId In ModelSpace(oDoc, oTrans)
                 If oId.IsErased Then Continue For
@@ -221,6 +224,7 @@ Module Program
                 Dim oOverrule As DrawableOverrule = Overrule.FindOverrule(Of DrawableOverrule)(oEnt)
                 Dim oDraw As New WorldDraw()
                 oDraw.Geometry.Draw(oEnt)
+                If Not bList Then Continue For
                 oDoc.Editor.WriteMessage(oEnt.Handle.ToString() & " " & oEnt.GetType().Name & " drawn by " & If(oOverrule Is Nothing, "itself", oOverrule.GetType().Name) & ":" & vbLf)
                 For Each strRecord As String In oDraw.Records : oDoc.Editor.WriteMessage("  " & strRecord & vbLf) : Next
             Next
