@@ -70,10 +70,10 @@ Partial Public Class Connections
     Public Sub AddConnection(ByVal ID As ObjectId, ByVal SartPoint As Point3d, ByVal EndPoint As Point3d)
         Dim ConnectionItem As New Connection(acDocument, SartPoint, EndPoint)
         ConnectionItem.ObjectId = ID
-        Using acTrans As OpenCloseTransaction = acDocument.Database.TransactionManager.StartOpenCloseTransaction()
-            ConnectionItem.ConnectionType = ReadConnectionType(acTrans, acTrans.GetObject(ID, OpenMode.ForRead))
-        End Using
         If (ConnectionsCollection.ContainsKey(ID) = False) Then
+            Using acTrans As OpenCloseTransaction = acDocument.Database.TransactionManager.StartOpenCloseTransaction()
+                ConnectionItem.ConnectionType = ReadConnectionType(acTrans, acTrans.GetObject(ID, OpenMode.ForRead))
+            End Using
             ConnectionsCollection.Add(ID, ConnectionItem)
         End If
     End Sub

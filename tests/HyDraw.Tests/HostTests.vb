@@ -48,7 +48,7 @@ Public Class HostTests
             dwg.Doc.Database.SaveAs(file)
             Dim strOut As String = RunHost(file, "MOVE", dwg.SymbolB.Handle.ToString(), "", "0,0", "0,10", "DUMP",
                                            "PICKFIRST", line.Handle.ToString(), "", "STRETCHCON", "25,5", "QUIT")
-            IO.File.Delete(file) : IO.File.WriteAllText("/tmp/hostout.txt", strOut)
+            IO.File.Delete(file)
             Assert.Matches(line.Handle.ToString() & " Polyline .* 10,5 [^\n]* 40,35\n", strOut)
             Assert.DoesNotContain("Select a connection", strOut)
         End Using
