@@ -53,11 +53,11 @@ Namespace Global.HyDrawSystem
         Inherits Properties
 
         ''' <summary>
-        ''' The first property whose display name is Name (case ignored), or Nothing.
+        ''' The first property whose display name or internal name is Name (case ignored), or Nothing.
         ''' </summary>
         Public Function GetPropertyByName(ByVal Name As String) As PropertySpec
             For Each oProperty As PropertySpec In Me
-                If String.Equals(oProperty.Name, Name, StringComparison.OrdinalIgnoreCase) Then Return oProperty
+                If String.Equals(oProperty.Name, Name, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(oProperty.InternalName, Name, StringComparison.OrdinalIgnoreCase) Then Return oProperty
             Next
             Return Nothing
         End Function

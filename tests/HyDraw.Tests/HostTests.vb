@@ -54,4 +54,28 @@ Public Class HostTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ALineBrokenByTheHostGivesTheNewPieceItsPropertiesAndLabel()
+        Dim file As String = Path.GetTempFileName()
+        Using dwg As New PlugInDrawing()
+            PlugInTests.DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
+            Dim line As Polyline = dwg.Connections()(0)
+            Call New ObdeVex.ConnectionProperties(dwg.Doc).UpadateInternalPropertyValue(line, New HyDrawSystem.PropertySpec("ItemID", "Label", "L81"))
+            dwg.Doc.Database.SaveAs(file)
+            Dim strOut As String = RunHost(file, "BREAKATPOINT", line.Handle.ToString(), "25,5", "DUMP", "SAVE", "", "QUIT")
+            Assert.Contains("text=""{\H1x;L81}""", strOut)
+            Dim doc2 = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(file)
+            Try
+                Dim piece As ObjectId = doc2.Database.GetObjectId(False, New Handle(line.Handle.Value + 3), 0)
+                Assert.Equal("25,5 37.76,5 37.76,25 40,25 40,25", PlugInDrawing.Points(piece.GetObject(OpenMode.ForRead)))
+                Dim props As String = PlugInDrawing.Props(piece)
+                Assert.Contains("InternalName=""Connection"" DisplayName=""Connection"" Value=""Pressure""", props)
+                Assert.Contains("InternalName=""ItemID"" DisplayName=""Label"" Value=""L81""", props)
+            Finally
+                Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Close(doc2)
+                IO.File.Delete(file)
+            End Try
+        End Using
+    End Sub
+
 End Class

@@ -143,8 +143,8 @@ Public Class PlugInDrawing
     End Function
 
     ''' <summary>The text of the "VESTHyDraw" xrecord of an entity's extension dictionary (its properties XML).</summary>
-    Public Function Props(id As ObjectId) As String
-        Using tr As Transaction = Doc.TransactionManager.StartTransaction()
+    Public Shared Function Props(id As ObjectId) As String
+        Using tr As Transaction = id.Database.TransactionManager.StartTransaction()
             Dim ent As DBObject = tr.GetObject(id, OpenMode.ForRead)
             If ent.ExtensionDictionary.IsNull Then Return ""
             Dim dict As DBDictionary = tr.GetObject(ent.ExtensionDictionary, OpenMode.ForRead)

@@ -94,7 +94,7 @@ Public Class PlugInTests
             Assert.Equal(New Point3d(10, 5, 0), pl.StartPoint)
             Assert.Equal(New Point3d(40, 25, 0), pl.EndPoint)
             Assert.Contains("<HyDrawConnection>", PlugInDrawing.XText(pl))
-            Assert.Contains("Drain", dwg.Props(pl.ObjectId))
+            Assert.Contains("Drain", PlugInDrawing.Props(pl.ObjectId))
             ' Orthogonal segments, none inside either symbol box.
             For i As Integer = 0 To pl.NumberOfVertices - 2
                 Dim p = pl.GetPoint2dAt(i), q = pl.GetPoint2dAt(i + 1)
@@ -313,8 +313,8 @@ Public Class PlugInTests
                 tr.Commit()
             End Using
             Assert.Equal("HYD_PRESSURE", dwg.Open(Of Polyline)(dst.ObjectId).Layer)
-            Assert.Contains("Pressure", dwg.Props(dst.ObjectId))
-            Assert.DoesNotContain("Drain", dwg.Props(dst.ObjectId))
+            Assert.Contains("Pressure", PlugInDrawing.Props(dst.ObjectId))
+            Assert.DoesNotContain("Drain", PlugInDrawing.Props(dst.ObjectId))
         End Using
     End Sub
 
@@ -404,7 +404,7 @@ Public Class PlugInTests
         Using dwg As New PlugInDrawing()
             DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
             Dim line = dwg.Connections()(0)
-            Dim props As String = dwg.Props(line.ObjectId)
+            Dim props As String = PlugInDrawing.Props(line.ObjectId)
             Assert.True(props.Length > 127)
             dwg.Doc.Database.SaveAs(file)
             Dim doc2 = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(file)
@@ -446,7 +446,7 @@ Public Class PlugInTests
             Assert.Equal("Pressure", ConnectionsManager.GetAllConnectionInfoForList(dwg.Doc)(line)("Type"))
             Call New ConnectionProperties(dwg.Doc).ChangeConnectionType(line, New HyDrawSystem.PropertySpec("ConnectionType", "ConnectionType", "Tank Line"))
             Assert.Equal("HYD_TANK", dwg.Open(Of Polyline)(line).Layer)
-            Assert.Contains("Tank", dwg.Props(line))
+            Assert.Contains("Tank", PlugInDrawing.Props(line))
         End Using
     End Sub
 

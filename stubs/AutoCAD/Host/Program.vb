@@ -1,7 +1,7 @@
 ' Stand-in for the CAD host program (the part of the CAD application that runs a plug-in): it loads
 ' the plug-in assembly as NETLOAD does, opens a drawing, then reads command lines from standard input.
-' A plug-in <CommandMethod> runs by its name; DUMP, REGEN, MOVE, COPY, ERASE, SAVE and PICKFIRST are
-' the host's own; QUIT or the end of input ends the session. Prompt answers are read by the Editor.
+' A plug-in <CommandMethod> runs by its name; DUMP, REGEN, MOVE, COPY, ERASE, BREAKATPOINT, SAVE and
+' PICKFIRST are the host's own; QUIT or the end of input ends the session. Prompt answers are read by the Editor.
 '   AcadHost <plug-in.dll> [drawing]
 Imports System.Globalization
 Imports System.Runtime.ExceptionServices
@@ -123,6 +123,7 @@ Module Program
             Case "REGEN" : oDoc.RunCommand(strName, Sub() Regen(oDoc))
             Case "MOVE", "COPY" : oDoc.RunCommand(strName, Sub() MoveOrCopy(oDoc, strName = "COPY"))
             Case "ERASE" : oDoc.RunCommand(strName, Sub() ForEachSelected(oDoc, Sub(oEnt) oEnt.Erase()))
+            Case "BREAKATPOINT" : oDoc.RunCommand(strName, Sub() BreakAtPoint(oDoc))
             Case "SAVE" : oDoc.RunCommand(strName, Sub() Save(oDoc))
             Case "PICKFIRST"
                 ' Objects picked at the Command: prompt, before a command starts.
@@ -273,6 +274,39 @@ Module Program
             For Each oId As ObjectId In oIds
                 CType(oTrans.GetObject(oId, OpenMode.ForWrite), Entity).TransformBy(oMove)
             Next
+            oTrans.Commit()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' BREAKATPOINT: a polyline and a point on it. The polyline ends at the point; a copy of it (with
+    ''' no extension dictionary) starts there and takes the vertices after it.
+    ''' </summary>
+    Private Sub BreakAtPoint(ByVal oDoc As Document)
+        Dim oEd As Editor = oDoc.Editor
+        Dim oPick As PromptEntityResult = oEd.GetEntity(New PromptEntityOptions("Select object: "))
+        If oPick.Status <> PromptStatus.OK Then Exit Sub
+        Dim oAt As PromptPointResult = oEd.GetPoint(New PromptPointOptions("Specify break point: "))
+        If oAt.Status <> PromptStatus.OK Then Exit Sub
+        Using oTrans As Transaction = oDoc.TransactionManager.StartTransaction()
+            Dim oPline As Polyline = TryCast(oTrans.GetObject(oPick.ObjectId, OpenMode.ForWrite), Polyline)
+            If oPline Is Nothing Then Exit Sub
+            Dim oPoint As Point3d = oPline.GetClosestPointTo(oAt.Value, False)
+            Dim oPoint2d As New Point2d(oPoint.X, oPoint.Y)
+            ' The first segment (from vertex i) that holds the point.
+            Dim i As Integer = 0
+            While i < oPline.NumberOfVertices - 2 AndAlso Math.Abs(oPline.GetPoint3dAt(i).DistanceTo(oPoint) + oPoint.DistanceTo(oPline.GetPoint3dAt(i + 1)) -
+                                                                   oPline.GetPoint3dAt(i).DistanceTo(oPline.GetPoint3dAt(i + 1))) > 0.000001
+                i += 1
+            End While
+            Dim oPiece As Polyline = oPline.Clone()
+            For j As Integer = i To 0 Step -1 : oPiece.RemoveVertexAt(j) : Next
+            If oPiece.GetPoint2dAt(0) <> oPoint2d Then oPiece.AddVertexAt(0, oPoint2d, 0, 0, 0)
+            For j As Integer = oPline.NumberOfVertices - 1 To i + 1 Step -1 : oPline.RemoveVertexAt(j) : Next
+            oPline.AddVertexAt(i + 1, oPoint2d, 0, 0, 0)
+            Dim oSpace As BlockTableRecord = oTrans.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(oDoc.Database), OpenMode.ForWrite)
+            oSpace.AppendEntity(oPiece)
+            oTrans.AddNewlyCreatedDBObject(oPiece, True)
             oTrans.Commit()
         End Using
     End Sub
