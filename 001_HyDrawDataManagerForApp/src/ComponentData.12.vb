@@ -31,21 +31,21 @@ Partial Public Class ComponentData
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.BaseModel, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by finaltable.BaseModel"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by finaltable.BaseModel"
             ElseIf Not SearchBy.Contains("Part") Then
                 If UseSQLLibrary Then
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.ModelCode, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE N" & "'" & modelCode & "' And "
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.ModelCode, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by finaltable.ModelCode"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by finaltable.ModelCode"
             ElseIf SearchBy.Contains("Part") Then
                 If UseSQLLibrary Then
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(ComponentPartNumber.PartNumber, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE N" & "'" & modelCode & "' And "
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(ComponentPartNumber.PartNumber, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by ComponentPartNumber.PartNumber"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by ComponentPartNumber.PartNumber"
             End If
 
         End If
@@ -62,21 +62,21 @@ Partial Public Class ComponentData
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.BaseModel, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by finaltable.BaseModel"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by finaltable.BaseModel"
             ElseIf Not SearchBy.Contains("Part") Then
                 If UseSQLLibrary Then
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.ModelCode, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE N" & "'" & modelCode & "' And "
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(finaltable.ModelCode, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by finaltable.ModelCode"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by finaltable.ModelCode"
             ElseIf SearchBy.Contains("Part") Then
                 If UseSQLLibrary Then
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(ComponentPartNumber.PartNumber, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE N" & "'" & modelCode & "' And "
                 Else
                     osql = osql & " REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(ComponentPartNumber.PartNumber, '-', ''), '/', ''),'*',''),' ',''),'|',''),'\','') LIKE " & "'" & modelCode & "' And "
                 End If
-                If OrderBy Then osql = osql & " order by ComponentPartNumber.PartNumber"
+                If OrderBy Then osql = osql.Substring(0, osql.Length - " And ".Length) & " order by ComponentPartNumber.PartNumber"
             End If
         End If
         Return osql
@@ -314,7 +314,7 @@ Partial Public Class ComponentData
                             Dim ovalue As Double
                             ' An unparsable minimum compares against 0.
                             Double.TryParse(oMinValue.Trim, ovalue)
-                            oExpression = "Convert(" & oProp & ",System.Double)" & PropCond(index / 3) & " " & ovalue.ToString
+                            oExpression = "Convert(" & oProp & ",System.Double)" & PropCond(index / 3) & " " & ovalue.ToString("R", CultureInfo.InvariantCulture)
                         Else
                             oExpression = ExpressionBuild(PropCond(index / 3), oMinValue, oProp)
                         End If
@@ -397,7 +397,7 @@ Partial Public Class ComponentData
             oMinvalue = CStr(SearchCriteria(index + 1))
             oMaxValue = CStr(SearchCriteria(index + 2))
             'if Min Value and Max value both are populated
-            If Not oMinvalue Is Nothing And Not oMaxValue Is Nothing Then
+            If Not oMinvalue Is Nothing AndAlso Not oMaxValue Is Nothing AndAlso oMaxValue.Trim <> String.Empty Then
                 If oMinvalue.Trim <> String.Empty And oMaxValue.Trim <> String.Empty Then
 
                     For K As Integer = oDataTable.Rows.Count - 1 To 0 Step -1
@@ -541,6 +541,7 @@ Partial Public Class ComponentData
 
             For K As Integer = oDataTable.Rows.Count - 1 To 0 Step -1
 
+                oPropVal = 0
                 If Not IsDBNull(oDataTable.Rows(K).Item(oProp)) Then
                     Double.TryParse(oDataTable.Rows(K).Item(oProp).ToString, oPropVal)
                 End If
@@ -700,6 +701,7 @@ Partial Public Class ComponentData
                 oPartsdata.Close()
                 Return ocoll
             Catch ex As Exception
+                oPartsdata.Close()
                 Return Nothing
             End Try
         End If
