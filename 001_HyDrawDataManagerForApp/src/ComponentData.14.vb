@@ -371,7 +371,7 @@ Partial Public Class ComponentData
 
         If Not oComponentList Is Nothing Then
             If oComponentList.Rows.Count > 0 Then
-                Dim ComList(oComponentList.Rows.Count) As String
+                Dim ComList(oComponentList.Rows.Count - 1) As String
                 For i As Integer = 0 To oComponentList.Rows.Count - 1
                     ' The type name is read from column 1 of each row, not by column name.
                     ComList(i) = CStr(oComponentList.Rows(i)(1))
@@ -433,7 +433,8 @@ Partial Public Class ComponentData
                 DeleteDocsSubFolder(oldSubfolderId)
             Else
                 Dim sqlStr As String
-                sqlStr = "Update DocumentSubFolders set FolderID=" & newFolderID & " Where FolderID=" & oldFolderId
+                sqlStr = "Update DocumentSubFolders set FolderID=" & newFolderID & " Where FolderID=" & oldFolderId & _
+                         " And FolderName = " & MiscFunctions.AddQuotes(subfolderPath)
                 TransactedCommandExicuteNonQuery(sqlStr)
             End If
         Next
@@ -564,16 +565,15 @@ Partial Public Class ComponentData
                     ", PropertyID  " & MiscFunctions.GetDataType("long") & _
                     ", isVisible " & MiscFunctions.GetDataType("LOGICAL") & ")"
                 If CommandExicuteNonQuery(sqlText, trans) Then
-                    ' Seeding runs after the commit, outside the transaction, and its results are
-                    ' ignored. The method can return True with the tables only partly filled.
+                    ' Seeding runs after the commit, outside the transaction. The method returns
+                    ' False if seeding fails, though rows already added are not removed.
                     trans.Commit()
                     trans.Dispose()
 
                     ' Model properties are seeded before design properties, so they receive the
                     ' lower display property IDs.
-                    AddDisplayPropertiesForModelProperty()
-                    AddDisplayPropertiesForDesignProperty()
-                    Return True
+                    If Not AddDisplayPropertiesForModelProperty() Then Return False
+                    Return AddDisplayPropertiesForDesignProperty()
                 Else
                     trans.Rollback()
                     trans.Dispose()
@@ -611,9 +611,8 @@ Partial Public Class ComponentData
             ' InternalName is UNIQUE in DisplayProperties, so a repeated internal name fails the
             ' insert and stops seeding. Rows inserted before that point are not removed here.
             If AddDisplayProperty(PropDisplayName, PropInternalName) = True Then
-                ' The new ID is read back by display name. DisplayName has no UNIQUE constraint,
-                ' so with duplicate names ExecuteScalar returns the first matching row's ID.
-                Dim displayPropID As Integer = GetDisplayPropertyID(PropDisplayName)
+                ' The new ID is read back by internal name, which is UNIQUE in DisplayProperties.
+                Dim displayPropID As Integer = GetDisplayPropertyIDByInternalName(PropInternalName)
 
                 ' The True argument marks this row as a design property. The model property loop
                 ' passes False in the same position.
@@ -651,7 +650,7 @@ Partial Public Class ComponentData
             End If
 
             If AddDisplayProperty(PropDisplayName, PropInternalName) = True Then
-                Dim displayPropID As Integer = GetDisplayPropertyID(PropDisplayName)
+                Dim displayPropID As Integer = GetDisplayPropertyIDByInternalName(PropInternalName)
 
                 ' isDesignProperty is False here, which separates these rows from those added by
                 ' AddDisplayPropertiesForDesignProperty.
