@@ -113,7 +113,7 @@ Partial Public Class ComponentData
     Public Function UpdateDisplayPropertyInfo(ByVal displayPropID As Integer, ByVal PropertyID As Integer, ByVal isDesignProp As Boolean, ByVal Prefix As String, ByVal Suffix As String, ByVal ShowUnit As Boolean, ByVal PropIndex As Integer)
         Dim sSQL As String
         If UseSQLLibrary Then
-            sSQL = "Update DisplayPropertyInfo Set PropertyID = " & PropertyID & ",isDesignProperty =" & GetBooleanValue(isDesignProp) & ",Prefix ='" & Replace(Prefix, "'", "''") & "',Suffix ='" & Replace(Suffix, "'", "''") & "',ShowUnit =" & GetBooleanValue(ShowUnit) & " where DisplayPropID = " & displayPropID & " and PropIndex =" & PropIndex
+            sSQL = "Update DisplayPropertyInfo Set PropertyID = " & PropertyID & ",isDesignProperty =" & GetBooleanValue(isDesignProp) & ",Prefix =N'" & Replace(Prefix, "'", "''") & "',Suffix =N'" & Replace(Suffix, "'", "''") & "',ShowUnit =" & GetBooleanValue(ShowUnit) & " where DisplayPropID = " & displayPropID & " and PropIndex =" & PropIndex
         Else
             sSQL = "Update DisplayPropertyInfo Set PropertyID = " & PropertyID & ",isDesignProperty =" & GetBooleanValue(isDesignProp) & ",Prefix ='" & Replace(Prefix, "'", "''") & "',Suffix ='" & Replace(Suffix, "'", "''") & "',ShowUnit =" & GetBooleanValue(ShowUnit) & " where DisplayPropID = " & displayPropID & " and PropIndex =" & PropIndex
         End If
@@ -132,8 +132,9 @@ Partial Public Class ComponentData
             DeleteDisplayPropertyInfo(iPropertyID)
             Dim sSQL As String = "Delete From DisplayProperties where PropertyID = " & iPropertyID
 
-            TransactedCommandExicuteNonQuery(sSQL)
+            Return TransactedCommandExicuteNonQuery(sSQL)
         End If
+        Return False
     End Function
 
     ''' <summary>
@@ -141,14 +142,14 @@ Partial Public Class ComponentData
     ''' </summary>
     Public Function DeleteDisplayPropertyInfo(ByVal DisplayPropID As Integer, ByVal PropertyIndex As Integer) As Boolean
         Dim sSQL As String = "Delete From DisplayPropertyInfo where DisplayPropID = " & DisplayPropID & " and PropIndex =" & PropertyIndex
-        TransactedCommandExicuteNonQuery(sSQL)
+        Return TransactedCommandExicuteNonQuery(sSQL)
     End Function
     ''' <summary>
     ''' Removes every info entry of the display property, whatever its index.
     ''' </summary>
     Public Function DeleteDisplayPropertyInfo(ByVal DisplayPropID As Integer) As Boolean
         Dim sSQL As String = "Delete From DisplayPropertyInfo where DisplayPropID = " & DisplayPropID
-        TransactedCommandExicuteNonQuery(sSQL)
+        Return TransactedCommandExicuteNonQuery(sSQL)
     End Function
 
     Public Function DisplayPropertyInfoExist(ByVal DisplayPropID As Integer, ByVal PropertyIndex As Integer) As Boolean
@@ -414,6 +415,9 @@ Partial Public Class ComponentData
                 sWhere = sWhere & "," & dtCompnostInsymbolComponentLink.Rows(K)(0)
             End If
         Next
+        If dtCompnostInsymbolComponentLink.Rows.Count = 0 Then
+            sWhere = sWhere & "NULL"
+        End If
         sWhere = sWhere & ")"
 
         ' An empty array, or a single blank or whitespace name, adds no manufacturer condition.
