@@ -73,6 +73,7 @@ Partial Public Class ComponentData
                     Next
                 End If
             End If
+            If LinkedModelCodeID Is Nothing OrElse LinkedModelCodeID.Count = 0 Then SqlStr = SqlStr & "NULL"
             SqlStr = SqlStr & ")"
         End If
         Dim dataTable As DataTable = FillUsingAdapterAndReturnDataTable(SqlStr, "ComponentData")
@@ -241,7 +242,7 @@ Partial Public Class ComponentData
     Public Function GetLinkedAccessory(ModelCodeID As Integer) As DataTable
         ''to join Components accessory table to fill accessory table 
         Dim SqlStr As String = "Select ModelCode, ComponentTypeID , ComponentAccessories.Qty From Components, ComponentAccessories Where Components.ModelCodeID = ComponentAccessories.AccessoryModelCodeID And  ComponentAccessories.ModelCodeID =" & ModelCodeID & " "
-        SqlStr = SqlStr & "GROUP BY Components.ComponentTypeID Having Count(Components.ComponentTypeID) >1)"
+        SqlStr = SqlStr & "GROUP BY ModelCode, ComponentTypeID, ComponentAccessories.Qty"
         Return FillUsingAdapterAndReturnDataTable(SqlStr, "LinkedAccessory")
     End Function
     Public Function GetAccesCommonProperties(ByVal CompIDTable As DataTable) As DataTable
@@ -252,7 +253,7 @@ Partial Public Class ComponentData
             Dim dtTable As DataTable = FillUsingAdapterAndReturnDataTable(sqlstring, "ModelProperties")
             ' The first component type's property rows seed the result. Each later type can only
             ' remove rows from it, never add them.
-            If dataTable.Rows.Count = 0 Then
+            If i = 0 Then
                 dataTable = dtTable
             Else
                 Try
@@ -380,6 +381,7 @@ Partial Public Class ComponentData
             IsAccessoryField = MyDB.TableDefs("ComponentTypeGroup").Fields("IsAccessory")
             oProp = IsAccessoryField.CreateProperty("DisplayControl", Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbInteger, 106)
             IsAccessoryField.Properties.Append(oProp)
+            MyDB.Close()
         End If
         ' This runs whether or not the table was just created, so an existing table also receives
         ' groups that were added to the XML later.
@@ -471,6 +473,7 @@ Partial Public Class ComponentData
                     End If
                 Next
             Next
+            Return True
         Catch ex As Exception
 
         Finally

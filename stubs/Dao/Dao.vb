@@ -45,6 +45,10 @@ Namespace Global.Microsoft.Office.Interop.Access.Dao
             Return oConn
         End Function
 
+        ''' <summary>Each call above opens and closes its own connection, so nothing stays open to close.</summary>
+        Public Sub Close()
+        End Sub
+
         Friend Function Lookup(ByVal sql As String, ByVal ParamArray values() As String) As String
             Using oConn As SqliteConnection = Open(), oCmd As New SqliteCommand(sql, oConn)
                 For i As Integer = 0 To values.Length - 1
