@@ -339,6 +339,7 @@ Partial Public Class ComponentData
                 prpTemp = fldTemp2.CreateProperty("DisplayControl", Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbInteger, 106) ' 106 checkbox
                 fldTemp2.Properties.Append(prpTemp)
 
+                dbMain.Close()
                 dbMain = Nothing
                 fldTemp2 = Nothing
                 dbeTemp = Nothing
@@ -366,6 +367,7 @@ Partial Public Class ComponentData
                 prpTemp = fldTemp2.CreateProperty("DisplayControl", Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbInteger, 106) ' 106 checkbox
                 fldTemp2.Properties.Append(prpTemp)
 
+                dbMain.Close()
                 dbMain = Nothing
                 fldTemp2 = Nothing
                 dbeTemp = Nothing
@@ -383,7 +385,12 @@ Partial Public Class ComponentData
         Dim checkFilter(3) As System.String
         checkFilter(2) = TableName
         Dim conData As New ConnectionLineData("", Nothing, 0)
-        Dim DT As DataTable = conData.oConn.GetSchema("Tables", checkFilter)
+        Dim DT As DataTable
+        Try
+            DT = conData.oConn.GetSchema("Tables", checkFilter)
+        Finally
+            conData.Dispose()
+        End Try
         If DT.Rows.Count() = 0 Then
             Return False
         Else
@@ -450,7 +457,7 @@ Partial Public Class ComponentData
             strsql = "Insert into Components (ModelCode,ManufacturerID,Description,ComponentTypeID,BaseModel,ApplicationID) Values('" & MID.Replace("'", "''") & "' ," & MfgId & ",'" & Desc.Replace("'", "''") & "'," & comtypId & ",'" & BseMdl.Replace("'", "''") & "'," & appid & ")"
         End If
 
-        TransactedCommandExicuteNonQuery(strsql, "", 0, 0)
+        Return TransactedCommandExicuteNonQuery(strsql, "", 0, 0)
     End Function
     ''' <summary>
     ''' Example: "AB-12_C D" becomes "AB12CD".
@@ -509,9 +516,10 @@ Partial Public Class ComponentData
                 Dim strSQL As String
                 Dim dbeTemp As New Microsoft.Office.Interop.Access.Dao.DBEngine
                 Dim dbMain As Microsoft.Office.Interop.Access.Dao.Database
-                dbMain = dbeTemp.Workspaces(0).OpenDatabase(datapath)
                 strSQL = "ALTER TABLE ComponentTypeGroup ADD MediumCode VARCHAR"
                 TransactedCommandExicuteNonQuery(strSQL, "", 0, 0)
+                dbMain = dbeTemp.Workspaces(0).OpenDatabase(datapath)
+                dbMain.Close()
                 dbMain = Nothing
                 dbeTemp = Nothing
             End If
