@@ -222,13 +222,14 @@ Partial Public Class ComponentData : Implements IDisposable
             Return FillUsingAdapterAndReturnDataTableImport(osql, "ModelProperties", Path)
 
         Catch ex As Exception
-            Return Nothing
+            Return New DataTable("ModelProperties")
         End Try
     End Function
 
     Private Function FillUsingAdapterAndReturnDataTableImport(ByVal sqlselectCommand As String, ByVal TableName As String, ByVal Path As String) As System.Data.DataTable
 
         Dim dbPath As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
+        If Not oConn Is Nothing Then oConn.Close()
         oConn = New OleDbConnection(dbPath)
         oConn.Open()
 
@@ -303,7 +304,7 @@ Partial Public Class ComponentData : Implements IDisposable
             If IsPropertyLinkedToModelCode(ModelCodeTable, modelCodeID) Then
 
                 If IsYesNoProperty(InternalName) Then
-                    If oResManager.GetString("Yes") = oValue.Trim Then
+                    If oResManager.GetString("Yes").ToUpperInvariant = oValue.Trim.ToUpperInvariant Then
                         oValue = "Yes"
                     Else
                         oValue = "No"
