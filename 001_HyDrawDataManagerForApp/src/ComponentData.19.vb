@@ -20,7 +20,7 @@ Partial Public Class ComponentData
             ' BeginTransaction needs an open connection.
             oTrans = oConn.BeginTransaction()
         Catch e As Exception
-
+            Return New DataTable
         Finally
 
         End Try
@@ -133,6 +133,7 @@ Partial Public Class ComponentData
             Next
             sSql += ")"
         End If
+        If sSql.EndsWith("where") Then sSql += " 1=0"
         Return FillUsingAdapterAndReturnDataTable(sSql, "Properties")
     End Function
     Public Function GetPropertiesInsertSymbolByID(ByVal ComponentID As Integer, ByVal ApplicationID As Integer, ByVal unitType As Utilities.EnumUnitType, Optional ByVal modelcode As String = "") As HyDrawSystem.Properties
@@ -262,16 +263,16 @@ Partial Public Class ComponentData
         If CompType.Length = 1 Then
             If Not CompType(0).Trim = String.Empty Then
                 If UseSQLLibrary Then
-                    sSql += " InternalName = N '" & Replace(CompType(0), "'", "''") & "'"
+                    sSql += "N'" & Replace(CompType(0), "'", "''") & "')"
                 Else
-                    sSql += " InternalName='" & Replace(CompType(0), "'", "''") & "'"
+                    sSql += "'" & Replace(CompType(0), "'", "''") & "')"
                 End If
             End If
         ElseIf CompType.Length > 1 Then
             If UseSQLLibrary Then
-                sSql = sSql & " InternalName IN (N'" & Replace(CompType(0), "'", "''") & "'"
+                sSql = sSql & "N'" & Replace(CompType(0), "'", "''") & "'"
             Else
-                sSql = sSql & " InternalName IN ('" & Replace(CompType(0), "'", "''") & "'"
+                sSql = sSql & "'" & Replace(CompType(0), "'", "''") & "'"
             End If
             For Count As Integer = 1 To CompType.Length - 1
                 If UseSQLLibrary Then
@@ -298,6 +299,7 @@ Partial Public Class ComponentData
                 sIDList &= "," & DisplayPropIDs.Rows(Count).Item(0).ToString
             Next
         End If
+        If sIDList = String.Empty Then sIDList = "NULL"
         ' A single row with a nonzero isDesignProperty is enough to choose the looser join below.
         Dim sTableCheckSql As String = "Select * from DisplayPropertyInfo where DisplayPropID In (" & sIDList & ") and isDesignProperty <> 0"
 
