@@ -53,7 +53,7 @@ Partial Public Class ComponentData : Implements IDisposable
                 Dim strSelect As String = "Select Components.ModelCodeID "
                 Dim strFrom As String = " FROM "
                 Dim strWhere As String = "where  ComponentTypeID = " & compTypeId
-                Dim strMainTable As String = ""
+                Dim strMainTable As String = "Components "
                 Dim bCheckFirstTime As Boolean = True
 
                 ' Shared by every batch, so whatever CheckInMasterTableName records about a table
@@ -392,7 +392,7 @@ Partial Public Class ComponentData : Implements IDisposable
                 Dim strSelect As String = "Select Components.ModelCodeID "
                 Dim strFrom As String = " FROM "
                 Dim strWhere As String = "where  ComponentTypeID = " & compTypeId
-                Dim strMainTable As String = ""
+                Dim strMainTable As String = "Components "
                 Dim bCheckFirstTime As Boolean = True
 
                 Dim dictTableCheck As New Dictionary(Of String, Integer)
