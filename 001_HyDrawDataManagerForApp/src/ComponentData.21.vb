@@ -144,6 +144,7 @@ Partial Public Class ComponentData
         Dim columnUnit As DataColumn = dtUnitCategories.Columns("Unit")
         dtProperties.Columns.Add(columnUnit.ColumnName, columnUnit.DataType)
         For Each dr As DataRow In dtProperties.Rows
+            If dr.IsNull("UnitCategoryID") Then Continue For
             Dim nUnitCategoryID As Integer = dr.Field(Of Integer)("UnitCategoryID")
             If dictHyUnitCategories.ContainsKey(nUnitCategoryID) Then
                 dr("UnitCategory") = dictHyUnitCategories(nUnitCategoryID)
@@ -174,6 +175,7 @@ Partial Public Class ComponentData
         Dim columnUnitPrecision As DataColumn = dtUnitCategories.Columns("UnitPrecision")
         dtProperties.Columns.Add(columnUnitPrecision.ColumnName, columnUnitPrecision.DataType)
         For Each dr As DataRow In dtProperties.Rows
+            If dr.IsNull("UnitCategory") Then Continue For
             Dim nUnitCategory As Integer = dr.Field(Of Integer)("UnitCategory")
             If dictHyUnitPrecision.ContainsKey(nUnitCategory) Then  'If we have the UnitCategoryID in the dictionary, then add the default Unit Precision
                 dr("UnitPrecision") = dictHyUnitPrecision(nUnitCategory)
@@ -194,6 +196,7 @@ Partial Public Class ComponentData
         Dim columnUnit As DataColumn = dtUnitCategories.Columns("Unit")
         dtProperties.Columns.Add(columnUnit.ColumnName, columnUnit.DataType)
         For Each dr As DataRow In dtProperties.Rows
+            If dr.IsNull("UnitCategory") Then Continue For
             Dim nUnitCategoryID As Integer = dr.Field(Of Integer)("UnitCategory")
             If dictHyUnits.ContainsKey(nUnitCategoryID) Then
                 dr("Unit") = dictHyUnits(nUnitCategoryID)
