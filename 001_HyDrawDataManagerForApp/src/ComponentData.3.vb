@@ -348,6 +348,7 @@ Partial Public Class ComponentData : Implements IDisposable
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(selectString, "ComponentData")
 
         If Not String.IsNullOrWhiteSpace(modelCode) AndAlso modelCode.Any(Function(ch) Not Char.IsLetterOrDigit(ch)) OrElse Not String.IsNullOrWhiteSpace(ModelFamily) AndAlso ModelFamily.Any(Function(ch) Not Char.IsLetterOrDigit(ch)) OrElse dt Is Nothing OrElse dt.Rows.Count = 0 Then
+            selectString = selectStringold
             If modelCode <> String.Empty Then
                 selectString = AddSearchByInQuery(modelCode, "ModelCode", selectStringold, False, False)
             End If
