@@ -300,7 +300,7 @@ Partial Public Class ComponentData
     Public Function GetDisplayableModelProperties(ByVal ComponentTypeID As Integer) As DataTable
         Dim strSQL As String
         Dim IsDisplayProp As Boolean = True
-        strSQL = "Select * From Properties,ComponentProperties where Properties.DisplayProperty = " & GetBooleanValue(IsDisplayProp) & " And ComponentProperties.ComponentTypeId  =" & ComponentTypeID & " order by DisplayName"
+        strSQL = "Select * From Properties,ComponentProperties where Properties.PropertyID = ComponentProperties.PropertyID And Properties.DisplayProperty = " & GetBooleanValue(IsDisplayProp) & " And ComponentProperties.ComponentTypeId  =" & ComponentTypeID & " order by DisplayName"
         Return FillUsingAdapterAndReturnDataTable(strSQL, "DisplayableProperties")
 
     End Function
@@ -324,12 +324,15 @@ Partial Public Class ComponentData
         strSQL = "Select ComponentTypeID From ComponentTypes where ApplicationID = " & AppID & " And HasSymbol = " & GetBooleanValue(True) & " order by ComponentTypeID "
         Dim oDTCmd As New OleDbCommand(strSQL, oConn)
         Dim oDTRead As OleDbDataReader = oDTCmd.ExecuteReader
+        Dim bFirstType As Boolean = True
+        Try
         While oDTRead.Read
             strSQL = "Select Properties.PropertyID , Properties.DisplayName ,Properties.InternalName From Properties INNER JOIN ComponentProperties On Properties.PropertyID=ComponentProperties.PropertyID where ComponentProperties.ComponentTypeID = " & oDTRead("ComponentTypeID") & ""
             ModelPropertyData = FillUsingAdapterAndReturnDataTable(strSQL, "ModelProperties")
 
-            If ModelProperties.Rows.Count = 0 Then
+            If bFirstType Then
                 ModelProperties = ModelPropertyData
+                bFirstType = False
             Else
                 ' A failure while filtering is swallowed, and the rows not yet checked stay in
                 ' the result.
@@ -351,6 +354,9 @@ Partial Public Class ComponentData
                 End Try
             End If
         End While
+        Finally
+            oDTRead.Close()
+        End Try
 
 
         Return ModelProperties
@@ -430,7 +436,7 @@ Partial Public Class ComponentData
     End Function
     Public Function GetDisplayableDesignProperties(ByVal ComponentTypeID As Integer) As DataTable
         Dim IsDisplayProp As Boolean = True
-        Dim strSQL As String = "Select * From DesignProperties,ComponentProperties where DesignProperties.DisplayProperty = " & GetBooleanValue(IsDisplayProp) & " And ComponentProperties.ComponentTypeId  =" & ComponentTypeID & "order by DisplayName"
+        Dim strSQL As String = "Select * From DesignProperties,ComponentDesignProperties where DesignProperties.PropertyId = ComponentDesignProperties.PropertyId And DesignProperties.DisplayProperty = " & GetBooleanValue(IsDisplayProp) & " And ComponentDesignProperties.ComponentTypeId  =" & ComponentTypeID & " order by DisplayName"
         Return FillUsingAdapterAndReturnDataTable(strSQL, "DisplayableDesignProperties")
 
     End Function
