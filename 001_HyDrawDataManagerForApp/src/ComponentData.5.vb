@@ -379,6 +379,7 @@ Partial Public Class ComponentData
                     Next
                 End If
             End If
+            If col Is Nothing OrElse col.Count = 0 Then sqlstr = sqlstr & "NULL"
             sqlstr = sqlstr & ")"
         End If
         dt = FillUsingAdapterAndReturnDataTable(sqlstr, "ComponentData")
@@ -444,6 +445,7 @@ Partial Public Class ComponentData
                     Next
                 End If
             End If
+            If col Is Nothing OrElse col.Count = 0 Then sqlstr = sqlstr & "NULL"
             sqlstr = sqlstr & ")"
         End If
 
@@ -462,11 +464,11 @@ Partial Public Class ComponentData
         End If
         dt = FillUsingAdapterAndReturnDataTable(sqlstr, "ComponentData")
 
-        If dt Is Nothing Then
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
             sqlstr = bckupSQLString
             If modelCode <> String.Empty Then
                 If UseSQLLibrary Then
-                    sqlstr = sqlstr & " and ModelCode Like N' %" & modelCode.Replace("'", "''") & "%'"
+                    sqlstr = sqlstr & " and ModelCode Like N'%" & modelCode.Replace("'", "''") & "%'"
                 Else
                     sqlstr = sqlstr & " and ModelCode Like '%" & modelCode.Replace("'", "''") & "%'"
                 End If
