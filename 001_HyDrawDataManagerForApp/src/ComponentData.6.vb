@@ -94,6 +94,7 @@ Partial Public Class ComponentData
         ' literal in the Select filter; O'Ring becomes ModelCode = 'O''Ring'. Only the first
         ' matching row supplies the component type.
         Dim Drw() As DataRow = CModelDatatbl.Select("ModelCode = '" & Replace(CompleteModelcode, "'", "''") & "'")
+        If Drw.Length = 0 Then Return props
         componentTypeID = CInt(Drw(0)("ComponentTypeID"))
 
         ' A component type ID of 0 returns the empty collection rather than an error.
@@ -132,7 +133,7 @@ Partial Public Class ComponentData
                 If CModelDatatbl.Columns.Contains(spec.InternalName) Then
                     ' Values always come from the first row of the model table. A property with no
                     ' matching column gets an empty string.
-                    Dim specvalue As String = CModelDatatbl.Rows(0)(spec.InternalName)
+                    Dim specvalue As String = If(IsDBNull(CModelDatatbl.Rows(0)(spec.InternalName)), String.Empty, CStr(CModelDatatbl.Rows(0)(spec.InternalName)))
                     ' The stored value is converted to the requested unit system only when
                     ' datatype is 2, propertyType is "Number" and UnitCategory is nonzero.
                     ' Category 0 keeps the value as stored.
@@ -187,7 +188,7 @@ Partial Public Class ComponentData
                 spec.Value = CompleteModelcode
             Else
                 If CustPropsTable.Columns.Contains(spec.InternalName) Then
-                    spec.Value = CustPropsTable.Rows(0)(spec.InternalName)
+                    spec.Value = If(IsDBNull(CustPropsTable.Rows(0)(spec.InternalName)), String.Empty, CStr(CustPropsTable.Rows(0)(spec.InternalName)))
                 Else
                     spec.Value = ""
                 End If
@@ -235,7 +236,7 @@ Partial Public Class ComponentData
                 spec.Value = CompleteModelcode
             Else
                 If CustPropsTable.Columns.Contains(spec.InternalName) Then
-                    spec.Value = CustPropsTable.Rows(0)(spec.InternalName)
+                    spec.Value = If(IsDBNull(CustPropsTable.Rows(0)(spec.InternalName)), String.Empty, CStr(CustPropsTable.Rows(0)(spec.InternalName)))
                 Else
                     spec.Value = ""
                 End If
