@@ -282,13 +282,17 @@ Partial Public Class ComponentData
                 End If
             Next
 
-            ' The update targets one model by ModelCodeID. Its return value is not checked before
-            ' True is returned.
+            ' The update targets one model by ModelCodeID. It is sent only when a mandatory field
+            ' was set, and a failed update returns False.
             Dim sSQLUpdateCompWhereClause As String = " Where ModelCodeID = " & IDModelCode
             Dim sSQLUpdate As String = sSQLUpdateComp & sSQLUpdateCompwhere & sSQLUpdateCompWhereClause
 
 
-            TransactedCommandExicuteNonQuery(sSQLUpdate)
+            If sSQLUpdateCompwhere <> "" Then
+                If TransactedCommandExicuteNonQuery(sSQLUpdate) = False Then
+                    Return False
+                End If
+            End If
 
             Return True
         Catch ex As Exception
@@ -408,7 +412,7 @@ Partial Public Class ComponentData
 
                 Dim sMasterListTable As String = odt.Rows(0)("TableName").ToString
 
-                If sLinkedTableName IsNot Nothing Then
+                If Not String.IsNullOrEmpty(sLinkedTableName) Then
                     Dim sSQLUpdate As String = "Delete From " & sLinkedTableName & " Where modelCodeID = " & modelCodeID
                     Return TransactedCommandExicuteNonQuery(sSQLUpdate)
                 Else
@@ -434,7 +438,7 @@ Partial Public Class ComponentData
 
                 Dim sMasterListTable As String = oRows(0)("TableName").ToString
 
-                If sLinkedTableName IsNot Nothing Then
+                If Not String.IsNullOrEmpty(sLinkedTableName) Then
                     Dim sSQLUpdate As String = "Delete From " & sLinkedTableName & " Where modelCodeID = " & modelCodeID
                     Return TransactedCommandExicuteNonQuery(sSQLUpdate)
                 Else
