@@ -18,7 +18,7 @@ Partial Public Class ComponentData
         oValue = oValue.Replace("'", "''")
 
 
-        If oValue.Length > maxValue AndAlso datatype <> 2 AndAlso datatype <> 4 Then
+        If oValue.Replace("''", "'").Length > maxValue AndAlso datatype <> 2 AndAlso datatype <> 4 Then
 
             MsgBox(oResManager.GetString("TextLengthOf") & displayName & oResManager.GetString("ExceedsTheCharacterLimitOf") & maxValue & oResManager.GetString("Characters"), MsgBoxStyle.OkOnly, oResManager.GetString("SaveToLibrary"))
             Return False
@@ -321,7 +321,7 @@ Partial Public Class ComponentData
         Else
             If IsPropertyLinkedToModelCode(oTable, modelCodeID) Then
                 If propertyType = "Yes/No" Then
-                    If oResManager.GetString("Yes") = oValue.Trim Then
+                    If oResManager.GetString("Yes").ToUpperInvariant = oValue.Trim.ToUpperInvariant Then
                         oValue = "Yes"
                     Else
                         oValue = "No"
@@ -395,7 +395,7 @@ Partial Public Class ComponentData
                 End If
             Else
                 If propertyType = "Yes/No" Then
-                    If oResManager.GetString("Yes") = oValue.Trim Then
+                    If oResManager.GetString("Yes").ToUpperInvariant = oValue.Trim.ToUpperInvariant Then
                         oValue = "Yes"
                     Else
                         oValue = "No"
