@@ -456,7 +456,7 @@ Partial Public Class ComponentData
             strSql = strSql & " ModelPropertyID = " & ModelPropertyID & " ,"
 
         End If
-        strSql = strSql & " SearchLimit = " & searchLimit & " ,"
+        strSql = strSql & " SearchLimit = " & searchLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) & " ,"
         strSql = strSql & " SearchOperator = '" & Replace(SearchOperator, "'", "''") & "' ,"
         strSql = strSql & " UnitCategory = " & unitCategoryID & " ,"
         strSql = strSql & " PropertyDataType = " & dataTypeID
