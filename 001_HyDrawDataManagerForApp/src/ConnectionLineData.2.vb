@@ -233,6 +233,10 @@ Partial Public Class ConnectionLineData
         Dim oledbtrans As OleDbTransaction = Nothing
         Try
             oledbtrans = oConn.BeginTransaction
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
             oleDbCmd = New OleDbCommand(sqlCommandText, oConn)
             oleDbCmd.Transaction = oledbtrans
             oleDbCmd.ExecuteNonQuery()
