@@ -81,9 +81,9 @@ Partial Public Class ConnectionLineData
             If propType = 2 Then ShowUnit = True
 
             If AddDisplayProperty(DisplayName, propName) = True Then
-                ' The new PropertyID is read back by DisplayName, which is not a unique column.
-                ' Two properties with the same DisplayName can therefore resolve to the same ID.
-                Dim DisPorpID As Integer = GetDisplayPropertyID(DisplayName)
+                ' The new PropertyID is read back by InternalName, which is a unique column.
+                ' Two properties with the same DisplayName therefore still resolve to their own IDs.
+                Dim DisPorpID As Integer = GetDisplayPropertyIDByInternalName(propName)
                 ' isDesignProperty True marks the source as ConnectionDesignProperty. The
                 ' model-property path stores False. That flag is what tells the two PropertyID
                 ' ranges apart.
@@ -121,7 +121,7 @@ Partial Public Class ConnectionLineData
             If propType = 2 Then ShowUnit = True
 
             If AddDisplayProperty(DisplayName, propName) = True Then
-                Dim DisPorpID As Integer = GetDisplayPropertyID(DisplayName)
+                Dim DisPorpID As Integer = GetDisplayPropertyIDByInternalName(propName)
                 If (AddDisplayPropertyInfo(DisPorpID, propID, False, String.Empty, String.Empty, ShowUnit, 1) = True) Then
 
                     Dim CompTypes As DataTable = GetConnecTypesWithProperty(propID)
@@ -242,17 +242,17 @@ Partial Public Class ConnectionLineData
         If (PropID > 0) Then
             Call DeleteDisplayPropertyInfo(PropID)
             Dim sql As String = "Delete From ConnectionDisplayProperties where PropertyID = " & PropID
-            Call TransactedCommandExicuteNonQuery(sql)
+            Return TransactedCommandExicuteNonQuery(sql)
         End If
     End Function
 
     Public Function DeleteDisplayPropertyInfo(DisplayPropID As Integer, PropertyIndex As Integer) As Boolean
         Dim sql As String = "Delete From ConnectionDisplayPropertyInfo where DisplayPropID = " & DisplayPropID & " and PropIndex =" & PropertyIndex
-        Call TransactedCommandExicuteNonQuery(sql)
+        Return TransactedCommandExicuteNonQuery(sql)
     End Function
     Public Function DeleteDisplayPropertyInfo(DisplayPropID As Integer) As Boolean
         Dim sql As String = "Delete From ConnectionDisplayPropertyInfo where DisplayPropID = " & DisplayPropID
-        Call TransactedCommandExicuteNonQuery(sql)
+        Return TransactedCommandExicuteNonQuery(sql)
     End Function
 
     Public Function DisplayPropertyInfoExist(DisplayPropID As Integer, PropertyIndex As Integer) As Boolean
@@ -347,7 +347,7 @@ Partial Public Class ConnectionLineData
                 CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, LUnitCode, "ID", UnitType)
                 ID = Math.Round(ID * CurrentInchFactor, LUnitCode)
             End If
-            sql = sql & " and  PipesNTubes.ID >= " & ID
+            sql = sql & " and  PipesNTubes.ID >= " & ID.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         End If
         If (pressure > 0) Then
@@ -355,7 +355,7 @@ Partial Public Class ConnectionLineData
                 CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, LUnitCode, "RatedPressure", UnitType)
                 pressure = Math.Round(pressure * CurrentInchFactor, LUnitCode)
             End If
-            sql = sql & " and  PipesNTubes.RatedPressure >= " & pressure
+            sql = sql & " and  PipesNTubes.RatedPressure >= " & pressure.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         sql = sql & " order by ID,RatedPressure"
@@ -383,8 +383,8 @@ Partial Public Class ConnectionLineData
             Dim MatID As String = GetPTMaterialID(Material)
             sql = sql & " and  PipesNTubes.MaterialID = " & MatID
         End If
-        If (ID > 0) Then sql = sql & " and  PipesNTubes.ID >= " & ID
-        If (pressure > 0) Then sql = sql & " and  PipesNTubes.RatedPressure >= " & pressure
+        If (ID > 0) Then sql = sql & " and  PipesNTubes.ID >= " & ID.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        If (pressure > 0) Then sql = sql & " and  PipesNTubes.RatedPressure >= " & pressure.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         sql = sql & " order by ID,RatedPressure"
         Dim oDt As DataTable
