@@ -15,10 +15,10 @@ Partial Public Class ConnectionLineData
         ' There are four cases. A comma culture with the SQL library gets a period decimal. A
         ' comma culture without it gets a comma decimal, with empty input stored as Null. A period
         ' culture with a comma in the value gets the text as it is. Everything else gets a plain
-        ' number.
+        ' number, or quoted text when it does not parse.
         If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," And UseSQLLibrary Then
             RatedPressure = RatedPressure.Replace(",", ".")
-            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & "," & CDbl(RatedPressure) & "," & AddQuotes(NominalSize) & ")"
+            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & "," & NumericSqlLiteral(RatedPressure) & "," & AddQuotes(NominalSize) & ")"
         ElseIf System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," Then
             RatedPressure = RatedPressure.Replace(".", ",")
             ' An empty value cannot go through CDbl, which throws on "". It is stored as Null
@@ -31,9 +31,9 @@ Partial Public Class ConnectionLineData
                 stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & ",Null," & AddQuotes(NominalSize) & ")"
             End If
         ElseIf System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "." And RatedPressure.Contains(",") Then
-            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & "," & CDbl(RatedPressure) & "," & AddQuotes(NominalSize) & ")"
+            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & ",'" & RatedPressure.Replace("'", "''") & "'," & AddQuotes(NominalSize) & ")"
         Else
-            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & "," & CDbl(RatedPressure) & "," & AddQuotes(NominalSize) & ")"
+            stSQL = "Insert into PipesNTubes(LineTypeID,MaterialID,RatedPressure,NominalSize) values (" & LineTypeID & "," & MaterialID & "," & NumericSqlLiteral(RatedPressure) & "," & AddQuotes(NominalSize) & ")"
         End If
         Return TransactedCommandExicuteNonQuery(stSQL)
     End Function
