@@ -29,8 +29,10 @@ Partial Public Class ConnectionLineData
 
                     ElseIf System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "." And PropValue.Contains(",") Then
                         sCommand = "Update TableName" & PropInternalName & " set " & PropInternalName & " = '" & PropValue & "' where LineID=" & LineID & ""
-                    Else
+                    ElseIf PropValue <> "" Then
                         sCommand = "Update TableName" & PropInternalName & " set " & PropInternalName & " = " & NumericSqlLiteral(PropValue) & " where LineID=" & LineID & ""
+                    Else
+                        sCommand = "Update TableName" & PropInternalName & " set " & PropInternalName & " = Null where LineID=" & LineID & ""
                     End If
                 ElseIf IsYesNoProperty(PropInternalName) Then
                     If oResManager.GetString("Yes").ToUpperInvariant = PropValue.Trim.ToUpperInvariant Then
