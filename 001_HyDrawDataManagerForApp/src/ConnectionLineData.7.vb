@@ -368,6 +368,7 @@ Partial Public Class ConnectionLineData
             Next
             strSQL = strSQL + ")"
         End If
+        If strSQL.EndsWith("where") Then strSQL += " 1=0"
         Return FillUsingAdapterAndReturnDataTable(strSQL, "Unitcategory")
     End Function
 
@@ -452,7 +453,7 @@ Partial Public Class ConnectionLineData
                 strSQL3 = strSQL3 & " left Join " & tableName1 & " On PipesNTubes.LineID = " & tableName1 & ".LineID)"
             End If
             For i As Integer = 1 To oProperties.Length - 1
-                If oProperties(i) <> "RatedPressure" Or oProperties(i) <> "NominalSize" Then
+                If oProperties(i) <> "RatedPressure" And oProperties(i) <> "NominalSize" Then
                     Dim tableName2 As String = "TableName" & oProperties(i)
                     If CheckIfTableExists(tableName2) Then
                         strSQL1 = strSQL1 + "," & tableName2 & "." & oProperties(i)
@@ -546,7 +547,7 @@ Partial Public Class ConnectionLineData
                         strFromSubQuery1 = strFromSubQuery1 & " left Join " & tableName2 & " On PipesNTubes.LineID = " & tableName2 & ".LineID)"
                     End If
                 Else
-                    If oProperties(i) <> "RatedPressure" Or oProperties(i) <> "NominalSize" Then
+                    If oProperties(i) <> "RatedPressure" And oProperties(i) <> "NominalSize" Then
                         Dim tableName2 As String = "TableName" & oProperties(i)
                         If CheckIfTableExists("TableName" & oProperties(i)) Then
                             strQueryHead = strQueryHead + ", " & strSubQuery & "." & tableName2 & "." & oProperties(i)
@@ -563,7 +564,7 @@ Partial Public Class ConnectionLineData
                     ' aliased with the current Table name.
                     strFromClause = strFromClause & oStrSQL & strFromSubQuery1 & " As " & strSubQuery & ")"
                     If oProperties.Length > 15 Then
-                        If ((Math.Floor(i) / 15) > 1) Or i = oProperties.Length - 1 Then
+                        If (((Math.Floor(i) / 15) > 1) Or i = oProperties.Length - 1) And PreviousTableName <> strSubQuery Then
                             strSQL = strSQL + "("
                             ' From the second block on, each derived table is joined back to the
                             ' one before it on PipesNTubes.LineID.
