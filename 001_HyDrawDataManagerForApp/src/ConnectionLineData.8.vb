@@ -44,7 +44,7 @@ Partial Public Class ConnectionLineData
 
                 Else
                     'Code modified for CR 146966:Pipe Line display does not work when selecing Specific Requirements property in settings file
-                    If oProperties(iCnt) <> "RatedPressure" Or oProperties(iCnt) <> "NominalSize" Then
+                    If oProperties(iCnt) <> "RatedPressure" And oProperties(iCnt) <> "NominalSize" Then
                         strPropName = "TableName" & oProperties(iCnt)
                         If CheckIfTableExists("TableName" & oProperties(iCnt)) Then
                             strSelect = strSelect & ", " & strTab1 & "." & strPropName & "." & oProperties(iCnt)
@@ -55,11 +55,11 @@ Partial Public Class ConnectionLineData
                 End If
 
                 If (iCnt > 0 And iCnt Mod 15 = 0) Or iCnt = oProperties.Length - 1 Then
-                    temp2 = temp2.Trim.Remove(temp2.Length - 2, 1)
+                    If temp2.EndsWith("(") Then temp2 = temp2.Trim.Remove(temp2.Length - 2, 1) Else strJoin = strJoin & ")"
                     strFrom = strFrom & temp2 & strJoin & " As " & strTab1 & ")"
                     'Code modified for TR 127319 / SPR 121543: Licensed Vendor Specific Hose Condition returning proper Value set in Size Criteria.
                     If oProperties.Length > 15 Then
-                        If Math.Floor(iCnt) / 15 > 1 Or iCnt = oProperties.Length - 1 Then
+                        If (Math.Floor(iCnt) / 15 > 1 Or iCnt = oProperties.Length - 1) And temp1 <> strTab1 Then
                             strWhere = strWhere & "("
                             strFrom = strFrom & " On " & temp1 & ".PipesNTubes.LineID = " & strTab1 & ".PipesNTubes.LineID) "
                         End If
@@ -124,7 +124,7 @@ Partial Public Class ConnectionLineData
                 strTab2 = strTab2 & " left Join " & strPropName & " On PipesNTubes.LineID = " & strPropName & ".LineID)"
             End If
             For iCnt = 1 To oProperties.Length - 1
-                If oProperties(iCnt) <> "RatedPressure" Or oProperties(iCnt) <> "NominalSize" Then
+                If oProperties(iCnt) <> "RatedPressure" And oProperties(iCnt) <> "NominalSize" Then
                     strPropName = "TableName" & oProperties(iCnt)
                     If CheckIfTableExists("TableName" & oProperties(iCnt)) Then
                         strSelect = strSelect & "," & strPropName & "." & oProperties(iCnt)
@@ -169,6 +169,7 @@ Partial Public Class ConnectionLineData
                 constr1 = constr1 & "," & DisplayPropIDs.Rows(Ctr).Item(0).ToString
             Next
         End If
+        If constr1 = String.Empty Then constr1 = "NULL"
 
 
         constr2 = "Select * from ConnectionDisplayPropertyInfo where DisplayPropID In (" & constr1 & ") and isDesignProperty <> 0"
