@@ -40,6 +40,7 @@ Public Class ERPInterface
                 Try
                     da.Fill(lDataTable)
                 Catch ex As Exception
+                    Throw
                 Finally
                     da.Dispose()
                     da = Nothing
@@ -47,6 +48,7 @@ Public Class ERPInterface
             End If
 
         Catch ex As Exception
+            Throw
         End Try
 
         Return lDataTable
@@ -64,6 +66,7 @@ Public Class ERPInterface
             ODbConnection = New OleDbConnection(connStr)
             ODbConnection.Open()
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
