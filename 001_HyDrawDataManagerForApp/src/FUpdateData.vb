@@ -6,6 +6,7 @@ Public Class FUpdateData
 
     Dim resManager As VestLocalization.ResManager = New VestLocalization.ResManager
     Dim oDataPath As String
+    Dim mvarBackupCancelled As Boolean
     Sub New(Optional ByVal DataPath As String = "")
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
@@ -59,27 +60,43 @@ Public Class FUpdateData
         If chkBackupFiles.Checked = True Then
             ' The backup runs before any update, so the copies hold the files as they were before
             ' migration.
-            BackupFiles(oDataPath)
+            mvarBackupCancelled = False
+            Try
+                BackupFiles(oDataPath)
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.OkOnly, Me.Text)
+                Exit Sub
+            End Try
+            If mvarBackupCancelled Then Exit Sub
         End If
-        UpdateforCAD2018()
+        Try
+            UpdateforCAD2018()
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.OkOnly, Me.Text)
+            Exit Sub
+        End Try
         Me.DialogResult = Windows.Forms.DialogResult.OK
         Me.Close()
     End Sub
     Private Sub UpdateforCAD2018()
-        ' Each stage has its own Try, so an exception ends only that stage and the later stages
-        ' still run.
+        ' Each stage has its own Try, so its data object is disposed and an exception ends the
+        ' update before the later stages.
+        Dim oGenData As HyDrawGenData = Nothing
         Try
-            Dim oGenData As New HyDrawGenData(oDataPath, Nothing, 0)
+            oGenData = New HyDrawGenData(oDataPath, Nothing, 0)
             oGenData.UpdateConnectionLineAsperISO(oDataPath)
             oGenData.UpdateTablesToHyDrawDataForHyDrawCAD2018(oDataPath)
             oGenData.UpdateLibraryDetailsForHyDrawCAD2018()
             oGenData.Dispose()
             oGenData = Nothing
         Catch ex As Exception
-
+            Throw
+        Finally
+            If oGenData IsNot Nothing Then oGenData.Dispose()
         End Try
+        Dim oComponentData As ComponentData = Nothing
         Try
-            Dim oComponentData As New ComponentData(oDataPath, Nothing, 0)
+            oComponentData = New ComponentData(oDataPath, Nothing, 0)
             oComponentData.UpdateTablesToComponentDataForHyDrawCAD2018()
             oComponentData.UpdateTablesToComponentDataForHyDrawCAD2018ComponentTypeGroup()
             oComponentData.InsertComponentGroupIDInComponentTable()
@@ -89,29 +106,37 @@ Public Class FUpdateData
             oComponentData.Dispose()
             oComponentData = Nothing
         Catch ex As Exception
-
+            Throw
+        Finally
+            If oComponentData IsNot Nothing Then oComponentData.Dispose()
         End Try
+        Dim oSubSysData As SubSystemsData = Nothing
         Try
             ' The subsystem folder is a sibling of the data folder: "C:\App\Data" becomes
             ' "C:\App\Subsystems".
-            Dim oSDataPath As String = oDataPath.Replace("\Data", "\Subsystems")
-            Dim oSubSysData As SubSystemsData = New SubSystemsData(oSDataPath, oDataPath, Nothing, 0)
+            Dim oSDataPath As String = Path.Combine(Path.GetDirectoryName(oDataPath.TrimEnd("\"c)), "Subsystems")
+            oSubSysData = New SubSystemsData(oSDataPath, oDataPath, Nothing, 0)
             oSubSysData.UpdateTablesToHyDrawDataForHyDrawCAD2018SubSystem(oDataPath, oSDataPath)
             oSubSysData.Dispose()
             oSubSysData = Nothing
         Catch ex As Exception
-
+            Throw
+        Finally
+            If oSubSysData IsNot Nothing Then oSubSysData.Dispose()
         End Try
 
 
     End Sub
     Public Sub UpdateforCAD2019()
+        Dim oComponentData As ComponentData = Nothing
         Try
 
-            Dim oComponentData As New ComponentData(oDataPath, Nothing, 0)
+            oComponentData = New ComponentData(oDataPath, Nothing, 0)
             oComponentData.UpdateComponentTypeGroupTableForHyDrawCAD2019()
         Catch ex As Exception
-
+            Throw
+        Finally
+            If oComponentData IsNot Nothing Then oComponentData.Dispose()
         End Try
     End Sub
     Private Sub InsertdefaultSubsysComponentGroup(ByVal oCompData As ComponentData)
@@ -138,7 +163,7 @@ Public Class FUpdateData
     Private Sub BackupFiles(ByVal mvarDataPath As String)
 
         Dim sSourcePath As String = mvarDataPath
-        Dim sSourceSubSysPath As String = mvarDataPath.Replace("\Data", "\Subsystems")
+        Dim sSourceSubSysPath As String = Path.Combine(Path.GetDirectoryName(mvarDataPath.TrimEnd("\"c)), "Subsystems")
         sSourceSubSysPath = sSourceSubSysPath + "\MenuData"
         ' The backup location is the text box value as typed, trimmed, and not checked further.
         Dim sBackupPath As String = Me.txtbackupPath.Text.Trim
@@ -163,15 +188,19 @@ Public Class FUpdateData
                 mvarMessage = mvarMessage + System.Environment.NewLine + ex.Message
                 mvarMessage = mvarMessage + System.Environment.NewLine + System.Environment.NewLine
                 mvarMessage = mvarMessage + resManager.GetString("ClickOkToContinue")
-                ' Cancel leaves only BackupFiles; the caller still runs the migration afterwards.
-                If MsgBox(mvarMessage, MsgBoxStyle.OkCancel, Me.Text) = MsgBoxResult.Cancel Then Exit Sub
+                ' Cancel leaves BackupFiles and the caller then skips the migration.
+                If MsgBox(mvarMessage, MsgBoxStyle.OkCancel, Me.Text) = MsgBoxResult.Cancel Then
+                    mvarBackupCancelled = True
+                    Exit Sub
+                End If
             End Try
 
         Next
 
-        ' This throws if the MenuData folder does not exist, after the data files have already
+        ' A missing MenuData folder ends the backup, after the data files have already
         ' been copied.
         dir = New DirectoryInfo(sSourceSubSysPath)
+        If Not dir.Exists Then Exit Sub
         files = dir.GetFiles()
         For Each file In files
             Try
@@ -182,7 +211,10 @@ Public Class FUpdateData
                 mvarMessage = mvarMessage + System.Environment.NewLine + ex.Message
                 mvarMessage = mvarMessage + System.Environment.NewLine + System.Environment.NewLine
                 mvarMessage = mvarMessage + resManager.GetString("ClickOkToContinue")
-                If MsgBox(mvarMessage, MsgBoxStyle.OkCancel, Me.Text) = MsgBoxResult.Cancel Then Exit Sub
+                If MsgBox(mvarMessage, MsgBoxStyle.OkCancel, Me.Text) = MsgBoxResult.Cancel Then
+                    mvarBackupCancelled = True
+                    Exit Sub
+                End If
             End Try
         Next
 
