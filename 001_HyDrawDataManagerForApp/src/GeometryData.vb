@@ -369,7 +369,7 @@ Public Class GeometryData
         Return TransactedCommandExicuteNonQuery(sqlCommandText, FileName, CategoryID, oldFileName)
     End Function
     ''' <summary>
-    ''' If the pair already exists, UpdateLinkData repoints every link row of compID to this file.
+    ''' If the pair already exists, nothing is changed and True is returned.
     ''' </summary>
     Public Function InsertLinkData(ByVal FileName As String, ByVal compID As Integer) As Boolean
         Dim ID As Integer
@@ -379,7 +379,7 @@ Public Class GeometryData
             sqlCommandText = "Insert into ComponentCADFile (FileID,CompID) Values(" & ID & "," & compID & ")"
             Return TransactedCommandExicuteNonQuery(sqlCommandText)
         Else
-            Return UpdateLinkData(FileName, compID)
+            Return True
         End If
     End Function
     Public Function GetCADFileIDFromModelID(ByVal ModelCodeID As String) As DataTable
@@ -396,7 +396,7 @@ Public Class GeometryData
         Dim CompID As Integer
         CompID = CInt(ModelCodeID)
         sqlCommandText = "Delete from ComponentCADFile where CompID=" & CompID
-        TransactedCommandExicuteNonQuery(sqlCommandText)
+        Return TransactedCommandExicuteNonQuery(sqlCommandText)
 
     End Function
     Public Function UpdateLinkData(ByVal FileName As String, ByVal compID As Integer) As Boolean
@@ -441,7 +441,7 @@ Public Class GeometryData
             myTrans.Rollback()
             Return False
         Finally
-            myTrans.Dispose()
+            If myTrans IsNot Nothing Then myTrans.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -489,10 +489,9 @@ Public Class GeometryData
                 UpdateGeometry(OldSubFolderID, NewSubFolderID)
                 DeleteSubFolder(OldSubFolderID)
             Else
-                ' This statement moves every subfolder still under the old root, not only the
-                ' current one.
-                sqlCommandText = "Update SubFolders set FolderID=" & newFolderID & " Where FolderID=" & oldFolderID
-                TransactedCommandExicuteNonQuery(sqlCommandText)
+                ' This statement moves only the current subfolder to the new root.
+                sqlCommandText = "Update SubFolders set FolderID=" & newFolderID & " Where FolderID=" & oldFolderID & " and FolderName=?"
+                TransactedCommandExicuteNonQuery(sqlCommandText, SubFolderName)
             End If
         Next
         Return True
@@ -547,14 +546,17 @@ Public Class GeometryData
             If path.Contains(":/") Then
                 path = path.Replace(":/", "://")
             ElseIf path.Contains(":") Then
-                path = path.Replace(":", "://")
+                Dim scheme As String = path.Substring(0, path.IndexOf(":"c)).ToUpper(desCulture)
+                If scheme = "HTTP" Or scheme = "HTTPS" Then
+                    path = path.Insert(path.IndexOf(":"c) + 1, "//")
+                End If
             End If
         End If
         If path.Contains("://") Then
             Dim ss() As String
             ss = path.Split(":"c)
             If ss(0).ToUpper(desCulture) <> "http".ToUpper(desCulture) And ss(0).ToUpper(desCulture) <> "https".ToUpper(desCulture) Then
-                path = path.Replace(ss(0), "http://")
+                path = "http" & path.Substring(ss(0).Length)
             End If
         Else
             path = "http://" & path
@@ -607,7 +609,11 @@ Public Class GeometryData
         Dim sqlCommandText As String
         Dim Success As Boolean
         sqlCommandText = "Select FolderPath From FolderPath Where ID=" & PathID
-        Success = GetBooleanValueUsingCommandExecuteScalar(sqlCommandText)
+        Dim FoundPath As String = GetStringValueUsingCommandExecuteScalar(sqlCommandText)
+        Success = (FoundPath <> String.Empty)
+        If Success Then
+            FolderPath = FoundPath
+        End If
         Return Success
 
     End Function
@@ -837,10 +843,11 @@ Public Class GeometryData
         Dim oCommand As OleDbCommand = Nothing
         Try
             oCommand = New OleDbCommand(sqlCommandText, oConn)
-            Dim oReader As OleDbDataReader = oCommand.ExecuteReader()
-            If oReader.HasRows = False Then
-                Return False
-            End If
+            Using oReader As OleDbDataReader = oCommand.ExecuteReader()
+                If oReader.HasRows = False Then
+                    Return False
+                End If
+            End Using
             Return True
         Catch ex As Exception
             Return False

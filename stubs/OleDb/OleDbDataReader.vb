@@ -7,6 +7,7 @@ Imports Mono.Data.Sqlite
 Namespace Global.System.Data.OleDb
 
     Public NotInheritable Class OleDbDataReader
+        Implements IDisposable
 
         Private mvarNames As New List(Of String)
         Private mvarDeclared As New List(Of String)
@@ -100,6 +101,10 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             mvarClosed = True
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
 
         ''' <summary>Adds the rows to dt, and the columns that dt lacks; returns the number of rows.</summary>
