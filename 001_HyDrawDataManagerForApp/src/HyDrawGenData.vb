@@ -444,7 +444,9 @@ Public Class HyDrawGenData
         Catch ex As Exception
             Return Nothing
         Finally
-            dataReader.Close()
+            If dataReader IsNot Nothing Then
+                dataReader.Close()
+            End If
             com = Nothing
         End Try
     End Function
@@ -707,7 +709,7 @@ Public Class HyDrawGenData
         End If
     End Function
     Public Function UpdateUnit(ByVal oldUnitName As String, ByVal newUnitName As String, ByVal precisionValue As Integer) As Boolean
-        If isUnitExists(newUnitName) Then
+        If Not isUnitExists(newUnitName) Or newUnitName.Trim.ToUpper = oldUnitName.Trim.ToUpper Then
             Dim sqlstr As String = "Update Unit Set Unit ='" & EscapeSqlText(newUnitName) & "',UnitPrecision = " & precisionValue & " Where Unit ='" & EscapeSqlText(oldUnitName) & "'"
             Return TransactedCommandExicuteNonQuery(sqlstr)
         Else
@@ -731,10 +733,10 @@ Public Class HyDrawGenData
         Dim sqlstr As String
         ' Updates the factor when the pair exists, otherwise inserts a new row.
         If isUnitConversioFactorExists(FromUnitID, ToUnitID) Then
-            sqlstr = "Update UnitConversion set MultiplicationFactor = '" & ConversionFactor & "' Where FromUnitID = " & FromUnitID & " and ToUnitID = " & ToUnitID
+            sqlstr = "Update UnitConversion set MultiplicationFactor = " & ConversionFactor.ToString(Globalization.CultureInfo.InvariantCulture) & " Where FromUnitID = " & FromUnitID & " and ToUnitID = " & ToUnitID
             Return TransactedCommandExicuteNonQuery(sqlstr)
         Else
-            sqlstr = "Insert Into UnitConversion(FromUnitID,ToUnitID,MultiplicationFactor) Values(" & FromUnitID & "," & ToUnitID & ",'" & ConversionFactor & "')"
+            sqlstr = "Insert Into UnitConversion(FromUnitID,ToUnitID,MultiplicationFactor) Values(" & FromUnitID & "," & ToUnitID & "," & ConversionFactor.ToString(Globalization.CultureInfo.InvariantCulture) & ")"
             Return TransactedCommandExicuteNonQuery(sqlstr)
         End If
     End Function
@@ -863,14 +865,18 @@ Public Class HyDrawGenData
     End Function
     ''' <summary>
     ''' Each call begins and commits its own transaction, so a run of calls is not atomic. When a
-    ''' later statement fails, the earlier ones stay committed. Only OleDbException is turned into
-    ''' False; other exceptions reach the caller.
+    ''' later statement fails, the earlier ones stay committed. A failed BeginTransaction and an
+    ''' OleDbException are turned into False; other exceptions reach the caller.
     ''' </summary>
     Private Function TransactedCommandExicuteNonQuery(ByVal sqlCommandText As String) As Boolean
         Dim com As System.Data.OleDb.OleDbCommand
         Dim oledbtrans As OleDb.OleDbTransaction = Nothing
         Try
             oledbtrans = oConn.BeginTransaction
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
             com = New OleDbCommand(sqlCommandText, oConn)
             com.Transaction = oledbtrans
             com.ExecuteNonQuery()
@@ -1003,6 +1009,7 @@ Public Class HyDrawGenData
             Dim fld As DAO.Field = db.TableDefs("UnitCategory").Fields("IsUserData")
             Dim prp As DAO.Property = fld.CreateProperty("DisplayControl", DAO.DataTypeEnum.dbInteger, 106)
             fld.Properties.Append(prp)
+            db.Close()
 
         End If
         Dadp.Dispose()
@@ -1183,7 +1190,7 @@ Public Class HyDrawGenData
             ' The XML row is matched by unit name (column 3), and its Description and InternalName
             ' are copied onto the local unit.
             If dt1.Rows(j).Item(3) = EquivalentUnit Then
-                sqlstr = "Update Unit Set Description = '" & EscapeSqlText(dt1.Rows(j).Item(1).ToString) & "',  InternalName='" & EscapeSqlText(dt1.Rows(j).Item(2).ToString) & "' Where Unit = '" & EscapeSqlText(Unit) & " '"
+                sqlstr = "Update Unit Set Description = '" & EscapeSqlText(dt1.Rows(j).Item(1).ToString) & "',  InternalName='" & EscapeSqlText(dt1.Rows(j).Item(2).ToString) & "' Where Unit = '" & EscapeSqlText(Unit) & "'"
                 command = New OleDbCommand(sqlstr, oConn)
                 command.ExecuteNonQuery()
             End If
@@ -1217,7 +1224,7 @@ Public Class HyDrawGenData
             command = New OleDbCommand(sqlstr, oConn)
             CountUnit = command.ExecuteScalar
             If CountUnit = 0 Then
-                sqlstr = "Insert into Unit(Description,InternalName,Unit,UnitPrecision) Values('" & EscapeSqlText(dt1.Rows(j).Item(1).ToString) & "', '" & EscapeSqlText(dt1.Rows(j).Item(2).ToString) & "',  '" & EscapeSqlText(dt1.Rows(j).Item(3).ToString) & " ', '" & EscapeSqlText(dt1.Rows(j).Item(4).ToString) & "') "
+                sqlstr = "Insert into Unit(Description,InternalName,Unit,UnitPrecision) Values('" & EscapeSqlText(dt1.Rows(j).Item(1).ToString) & "', '" & EscapeSqlText(dt1.Rows(j).Item(2).ToString) & "',  '" & EscapeSqlText(dt1.Rows(j).Item(3).ToString) & "', '" & EscapeSqlText(dt1.Rows(j).Item(4).ToString) & "') "
                 command = New OleDbCommand(sqlstr, oConn)
                 command.ExecuteNonQuery()
             Else
@@ -1802,7 +1809,12 @@ Public Class HyDrawGenData
         ' The table is looked up through a separate ConnectionLineData connection on oDataPath,
         ' not through oConn. When no path is given, CUtility.DataPath is used.
         Dim ObjConnenctionLineType As New ConnectionLineData(oDataPath, Nothing, 0)
-        Dim dt As DataTable = ObjConnenctionLineType.oConn.GetSchema("Tables", rest)
+        Dim dt As DataTable
+        Try
+            dt = ObjConnenctionLineType.oConn.GetSchema("Tables", rest)
+        Finally
+            ObjConnenctionLineType.Dispose()
+        End Try
         If dt.Rows.Count = 0 Then
             Return False
         Else
@@ -1842,6 +1854,7 @@ Public Class HyDrawGenData
         sqlstr = "Insert Into LibraryDetails (LibraryName, DatabaseName, SymbolLibraryPath, IsSubSystem) Values ('SubSystems','SubsystemData.mdb','Symbols',Yes)"
         TransactedCommandExicuteNonQuery(sqlstr)
 
+        db.Close()
         db = Nothing
         fld = Nothing
         dbEngine = Nothing
@@ -1853,12 +1866,13 @@ Public Class HyDrawGenData
     Public Function GetDataBaseName()
         Dim qry As String
         Dim dt As DataTable
-        ' For SQL Server only. Returns the first name in sys.databases other than master. A failed
+        ' For SQL Server only. Returns the first name in sys.databases other than the system
+        ' databases master, tempdb, model and msdb. A failed
         ' query or no such name gives "".
         qry = "SELECT d.name DatabaseName FROM sys.databases d "
         Try
             dt = FillUsingAdapterAndReturnDataTable(qry, "Databases")
-            Dim dbName = dt.Select("DatabaseName <> 'master'")(0)(0).ToString()
+            Dim dbName = dt.Select("DatabaseName NOT IN ('master', 'tempdb', 'model', 'msdb')")(0)(0).ToString()
             Return dbName
         Catch ex As Exception
             Return String.Empty
@@ -2086,7 +2100,7 @@ Public Class HyDrawGenData
             Dim existsCount As Integer = GetIntegerValueUsingCommandExecuteScalar(strsql)
             Return If(existsCount < 1, False, True)
         Else
-            Return oConn.GetSchema().Rows.OfType(Of DataRow)().Any(Function(dRow) dRow(2).ToString().ToLowerInvariant().Equals(TblName.ToLowerInvariant()))
+            Return oConn.GetSchema("Tables").Rows.OfType(Of DataRow)().Any(Function(dRow) dRow(2).ToString().ToLowerInvariant().Equals(TblName.ToLowerInvariant()))
         End If
     End Function
 

@@ -119,6 +119,10 @@ Namespace Global.System.Data.OleDb
             Return GetSchema("MetaDataCollections", Nothing)
         End Function
 
+        Public Function GetSchema(ByVal collectionName As String) As DataTable
+            Return GetSchema(collectionName, Nothing)
+        End Function
+
         ''' <summary>
         ''' The collections MetaDataCollections, Tables and Columns; restrictions are catalog,
         ''' schema, table name and table type (Tables) or column name (Columns).
