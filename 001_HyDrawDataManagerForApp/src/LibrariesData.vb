@@ -9,8 +9,7 @@ Public Class LibrariesData
     ''' <summary>
     ''' Public and replaced by the Import methods. AddNewSymbolDataNewImport, AddMenuItemImport,
     ''' UpdatePageDataNewImport and FillUsingAdapterAndReturnDataTableForImportLibrary point it
-    ''' at the Access file passed in and close it. After that, helpers that reopen a closed
-    ''' connection work on that file, not on the library opened in the constructor.
+    ''' at the Access file passed in, close it, and then restore the previous connection.
     ''' </summary>
     Public oConn As System.Data.OleDb.OleDbConnection
     Private mvarHyDrawGenData As HyDrawGenData
@@ -605,10 +604,11 @@ Public Class LibrariesData
     End Function
     ''' <summary>
     ''' Switches oConn to the Access file at StrPath for this insert and closes it afterwards.
-    ''' The previous connection is no longer referenced by this instance.
+    ''' The previous connection is then restored to oConn.
     ''' </summary>
     Public Function AddNewSymbolDataNewImport(ByVal DrawingName As String, ByVal NodeID As Integer, ByVal path As String, ByVal ApplicationID As Integer, ByVal ComponentTypeId As Integer, ByVal IsStackable As Boolean, ByVal dateCreated As Date, ByVal dateModified As Date, ByVal SortOrder As Integer, ByVal VESTModified As Date, ByVal ModifiedBy As String, ByVal StrPath As String) As Boolean
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & StrPath
+        Dim LibConn As OleDbConnection = oConn
         oConn = New OleDbConnection(ConnectionString)
         oConn.Open()
 
@@ -617,6 +617,7 @@ Public Class LibrariesData
         sqlCommandText = sqlCommandText + AddQuotes(DrawingName) & "," & NodeID & "," & AddQuotes(path) & "," & ComponentTypeId & "," & ApplicationID & "," & GetBooleanValue(IsStackable) & ",'" & GetDate(dateCreated) & "','" & GetDate(dateModified) & "'," & SortOrder & " , '" & GetDate(VESTModified) & "' , " & AddQuotes(ModifiedBy) & ")"
         Dim b As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
         oConn.Close()
+        oConn = LibConn
         Return b
 
     End Function
@@ -645,6 +646,7 @@ Public Class LibrariesData
             End If
             oCommand = New OleDbCommand(sqlCommandText, oConn)
             oCommand.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             Try
                 ' The fallback creates the table and seeds all four rows, the Visio pair and
@@ -683,6 +685,7 @@ Public Class LibrariesData
                 End If
                 oCommand = New OleDbCommand(sqlCommandText, oConn)
                 oCommand.ExecuteNonQuery()
+                Return True
             Catch ex1 As Exception
             End Try
         End Try
@@ -711,6 +714,7 @@ Public Class LibrariesData
             End If
             oCommand = New OleDbCommand(sqlCommandText, oConn)
             oCommand.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             Try
                 sqlCommandText = "Create table Last_Import_Info(Item_Name char(25),Update_Date Date)"
@@ -746,6 +750,7 @@ Public Class LibrariesData
                 End If
                 oCommand = New OleDbCommand(sqlCommandText, oConn)
                 oCommand.ExecuteNonQuery()
+                Return True
             Catch ex1 As Exception
             End Try
         End Try
@@ -774,6 +779,7 @@ Public Class LibrariesData
                 End If
                 oCommand = New OleDbCommand(sqlCommandText, oConn)
                 oCommand.ExecuteNonQuery()
+                Return True
             Catch ex As Exception
                 Try
                     sqlCommandText = "Create table Last_Update_Info(Item_Name char(25),Update_Date Date)"
@@ -809,6 +815,7 @@ Public Class LibrariesData
                     End If
                     oCommand = New OleDbCommand(sqlCommandText, oConn)
                     oCommand.ExecuteNonQuery()
+                    Return True
                 Catch ex1 As Exception
                 End Try
             End Try
@@ -973,9 +980,9 @@ Public Class LibrariesData
         CheckDisplayOrder()
         Dim sqlCommandText As String
         If UserModified Then
-            ' Rows with a NULL ModifiedBy are not returned on this branch, unlike
+            ' Rows with a NULL ModifiedBy are returned on this branch, as in
             ' GetUserModifiedSymbols.
-            sqlCommandText = "SELECT * FROM GN_PAGEDATA where NodeID=" & NodeID & " and ModifiedBy <> 'VEST'  order by DisplayOrder"
+            sqlCommandText = "SELECT * FROM GN_PAGEDATA where NodeID=" & NodeID & " and (ModifiedBy <> 'VEST' or ModifiedBy IS NULL)  order by DisplayOrder"
         Else
             sqlCommandText = "SELECT * FROM GN_PAGEDATA where NodeID=" & NodeID & " order by DisplayOrder"
         End If
@@ -1311,6 +1318,7 @@ Public Class LibrariesData
             sqlCommandText = "Select Distinct DrawingName FROM GN_PAGEDATA "
             sqlCommandText = sqlCommandText & " WHERE NodeID IN (" & String.Join(",", Placeholders) & ")"
             oDataReader = GetDataReader(sqlCommandText, NodeIDs)
+            If oDataReader Is Nothing Then Return False
             DrawingIDStr = ""
             Do While oDataReader.Read()
                 If DrawingIDStr = "" Then
@@ -1470,6 +1478,7 @@ Public Class LibrariesData
         Try
             sqlCommandText = "Select Library FROM LibraryName"
             oDataReader = GetDataReader(sqlCommandText)
+            If oDataReader Is Nothing Then Return False
             If oDataReader.Read Then
                 Try
                     strDataLibrary = oDataReader.Item("Library")
@@ -1680,6 +1689,7 @@ Public Class LibrariesData
         If TransactedCommandExicuteNonQuery(sqlCommandText) = False Then
             MsgBox(oResManager.GetString("FailedToDeleteSymboltypeColumn"), MsgBoxStyle.OkOnly, sCaption)
         End If
+        Return True
     End Function
     Private Sub UpdateOldComTypeAndSymbolType(ByVal SymbolName As String, ByVal ComponentTypeID As Integer, ByVal ApplicationID As Integer)
         Dim sqlCommandText As String
@@ -1856,12 +1866,13 @@ Public Class LibrariesData
         Return TransactedCommandExicuteNonQuery(sqlCommandText)
     End Function
     ''' <summary>
-    ''' Replaces oConn with the Access file at StrPath, swallows any error, and closes the
-    ''' connection in Finally.
+    ''' Points oConn at the Access file at StrPath, swallows any error, and in Finally closes the
+    ''' connection and restores the previous one.
     ''' </summary>
     Public Sub UpdatePageDataNewImport(ByVal DrawingName As String, ByVal NodeID As Integer, ByVal Path As String, ByVal IsStackable As Boolean, ByVal ComponentTypeID As Integer, ByVal ApplicationID As Integer, ByVal DateCreated As Date, ByVal DateModified As Date, ByVal VESTModified As Date, ByVal ModifiedBy As String, ByVal StrPath As String)
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & StrPath
         Dim oCmd As OleDbCommand = Nothing
+        Dim LibConn As OleDbConnection = oConn
         Try
             oConn = New OleDbConnection(ConnectionString)
             oConn.Open()
@@ -1872,6 +1883,7 @@ Public Class LibrariesData
         Catch ex As Exception
         Finally
             oConn.Close()
+            oConn = LibConn
             If oCmd IsNot Nothing Then
                 oCmd.Dispose()
             End If
@@ -2114,6 +2126,7 @@ Public Class LibrariesData
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
         Dim LibConnection = New OleDbConnection(ConnectionString)
         LibConnection.Open()
+        Try
 
         Dim sqlCommandText As String
         sqlCommandText = "Select * FROM GN_PAGEDATA WHERE DrawingName IN ("
@@ -2129,8 +2142,10 @@ Public Class LibrariesData
         Using oDataAdapter As New OleDbDataAdapter(sqlCommandText, LibConnection)
             oDataAdapter.Fill(oTable)
         End Using
-        LibConnection.Close()
         Return oTable
+        Finally
+            LibConnection.Close()
+        End Try
     End Function
 
     Public Function GetDrawingData(ByVal dwgName As String) As DataTable
@@ -2143,24 +2158,23 @@ Public Class LibrariesData
 
 
     ''' <summary>
-    ''' Replaces oConn with the Access file at Path. ChangeFolderIDDataType therefore runs
-    ''' against that file too. The name gets no N prefix because this target is always Access.
+    ''' Points oConn at the Access file at Path, then closes it and restores the previous
+    ''' connection. ChangeFolderIDDataType therefore runs against that file too. The name gets
+    ''' no N prefix because this target is always Access.
     ''' </summary>
     Public Function AddMenuItemImport(ByVal ParentNodeID As Integer, ByVal NodeName As String, ByVal IsStackable As Boolean, ByVal SortOrder As Integer, ByVal FolderID As String, ByVal Path As String) As Boolean
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
+        Dim LibConn As OleDbConnection = oConn
         oConn = New OleDbConnection(ConnectionString)
         oConn.Open()
         ChangeFolderIDDataType()
 
         Dim sqlCommandText As String
         sqlCommandText = "Insert into MenuData (NodeName,ParentID, IsStackable,SortOrder,FolderID) values(" & AddQuotes(NodeName) & ", " & ParentNodeID & "," & GetBooleanValue(IsStackable) & "," & SortOrder & ", '" & EscapeSqlText(FolderID) & "')"
-        If TransactedCommandExicuteNonQuery(sqlCommandText) Then
-            oConn.Close()
-            Return True
-        Else
-            oConn.Close()
-            Return False
-        End If
+        Dim b As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
+        oConn.Close()
+        oConn = LibConn
+        Return b
     End Function
 
     Public Function GetNumberOfUpdatesForImportLibrary(ByVal Path As String) As DataTable
@@ -2176,22 +2190,26 @@ Public Class LibrariesData
 
     End Function
     ''' <summary>
-    ''' Replaces oConn with a connection to Path. It is closed only when the fill succeeds. On
-    ''' an OleDbException the connection stays open and an empty table is returned.
+    ''' Points oConn at a connection to Path. It is closed after the fill, whether or not it
+    ''' succeeds, and the previous connection is restored. On an OleDbException an empty table
+    ''' is returned.
     ''' </summary>
     Private Function FillUsingAdapterAndReturnDataTableForImportLibrary(ByVal sqlselectCommand As String, ByVal TableName As String, ByVal Path As String) As DataTable
         Dim oTable As New DataTable(TableName)
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
+        Dim LibConn As OleDbConnection = oConn
         oConn = New OleDbConnection(ConnectionString)
         oConn.Open()
         Try
             Using oDataAdapter As New OleDbDataAdapter(sqlselectCommand, oConn)
                 oDataAdapter.Fill(oTable)
             End Using
-            oConn.Close()
             Return oTable
         Catch ex As OleDbException
             Return New DataTable()
+        Finally
+            oConn.Close()
+            oConn = LibConn
         End Try
     End Function
     Public Function GetNumberOfUpdates() As DataTable
