@@ -20,7 +20,7 @@ Public Module Public_Module
             Dim bRet As Boolean = oCmd.ExecuteScalar
             Return bRet
         Catch ex As Exception
-            Return False
+            Throw
         Finally
             ' The connection is always closed and disposed here, so callers must not use it after
             ' this call.
@@ -46,7 +46,7 @@ Public Module Public_Module
             End If
             Return True
         Catch
-            ' Login or connection failures return False without showing the message.
+            ' Login, connection or query failures return False without showing the message.
             Return False
         End Try
     End Function
