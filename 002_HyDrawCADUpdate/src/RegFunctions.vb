@@ -279,9 +279,10 @@ Module RegFunctions
         Dim TempArgSA As SECURITY_ATTRIBUTES
 
 
-        RegCreateKeyEx(hKey, lpszSubKey, 0, "", REG_OPTION_NON_VOLATILE, KEY_ALL_ACCESS, TempArgSA, hNewKey, 1)
-        lRetVal = RegSetValueEx(hNewKey, sName, 0, REG_SZ, sValue, Len(sValue) + 1)
+        lRetVal = RegCreateKeyEx(hKey, lpszSubKey, 0, "", REG_OPTION_NON_VOLATILE, KEY_ALL_ACCESS, TempArgSA, hNewKey, 1)
+        If lRetVal = ERROR_SUCCESS Then lRetVal = RegSetValueEx(hNewKey, sName, 0, REG_SZ, sValue, Len(sValue) + 1)
         RegCloseKey(hNewKey)
+        If lRetVal <> ERROR_SUCCESS Then MsgBox("ERROR #" & Str(lRetVal) & " : The registry value could not be stored." & vbCrLf & "Please exit and try again.")
 
     End Sub
 
