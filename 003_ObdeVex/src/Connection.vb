@@ -421,10 +421,11 @@ Public Class Connection
     Private Function GetVertexIndexToAdd(acPline As Polyline, pt As Point2d) As Integer
         Dim acPOI As Point3d = New Point3d(CDbl(pt.X), CDbl(pt.Y), 0)
         For i As Integer = 0 To acPline.NumberOfVertices - 2
-            Dim segment As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
-            If segment.GetClosestPointTo(acPOI, False).DistanceTo(acPOI) < 0.01 Then
-                Return i + 1
-            End If
+            Using segment As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
+                If segment.GetClosestPointTo(acPOI, False).DistanceTo(acPOI) < 0.01 Then
+                    Return i + 1
+                End If
+            End Using
         Next
     End Function
     Public Sub SaveConnection(acTrans As OpenCloseTransaction, ConDotRadius As Double)
@@ -653,6 +654,7 @@ Public Class Connection
                     Exit For
                 End If
             Next
+            Segment.Dispose()
         Next
         If isStartPoint = True Then
             If vertex >= PivotPointVertex Then
