@@ -690,7 +690,7 @@ Partial Public Class ConnectionProperties
                     tmpDisplayProperties.Item(PN).Visible = DisplayState.Hidden
                 End If
             End If
-            PreviousPropTextHeight = PublicFunctions.ReadHeightXDataFromDisplayText(Text, conline, ObjSettingsutility, InternalName)
+            PreviousPropTextHeight = PublicFunctions.ReadHeightXDataFromDisplayText(Text, conline, ObjSettingsutility, tmpDisplayProperties.Item(PN).InternalName)
 
             PropValue = GetConnectionDisplayPropertyVal(conline.ObjectId, tmpDisplayProperties.Item(PN).InternalName, Nothing)
             ' The raw value is kept for the xdata, so stored values never carry the height
@@ -701,7 +701,7 @@ Partial Public Class ConnectionProperties
                     If PropValue <> "" Then
                         ' A stored height becomes an inline MText height factor relative to
                         ' DisplayTextSize. For example, 3.5 over 2.5 gives "{\H1.4x;DN50}".
-                        PropValue = "{\H" & CStr(PreviousPropTextHeight / TextHeight) & "x;" & PropValue & "}"
+                        PropValue = "{\H" & (PreviousPropTextHeight / TextHeight).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & PropValue & "}"
                     End If
                 End If
                 If Not PropValue = "" Then
