@@ -43,7 +43,7 @@ Partial Public Class ConnectionProperties
             ' MText inline format: \H<n>x; scales the height relative to the base size. For
             ' example, a stored height of 5 with DisplayTextSize 2.5 gives "{\H2x;P1}". The ItemID
             ' is wrapped even when the stored height is 0, unlike the property values below.
-            strItemID = "{\H" & dblXDataTextHt / dblTextSize & "x;" & strItemID & "}"
+            strItemID = "{\H" & (dblXDataTextHt / dblTextSize).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & strItemID & "}"
         End If
         Dim TextString As String = strItemID
         For i = 0 To OSymbolPropItems.Count - 1
@@ -63,7 +63,7 @@ Partial Public Class ConnectionProperties
                 UpdateValueXDataInDisplayText(Text, OSymbolPropItems(i).InternalName, PropvalStr, acTrans, True)
                 If dblXDataTextHt <> 0 Then
                     If PropvalStr <> "" Then
-                        PropvalStr = "{\H" & dblXDataTextHt / dblTextSize & "x;" & PropvalStr & "}"
+                        PropvalStr = "{\H" & (dblXDataTextHt / dblTextSize).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & PropvalStr & "}"
                     End If
                 End If
                 If PropvalStr <> "" Then
@@ -166,7 +166,7 @@ Partial Public Class ConnectionProperties
             strItemID = GetPropValue(acTrans, conline, "ItemID", "InternalProperties")
             dblXDataTextHt = ReadHeightXDataFromDisplayText(Text, conline, ObjSettingsutility, "ItemID")
             If strItemID <> "" Then
-                strItemID = "{\H" & dblXDataTextHt / dblTextSize & "x;" & strItemID & "}"
+                strItemID = "{\H" & (dblXDataTextHt / dblTextSize).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & strItemID & "}"
             End If
             TextString = strItemID
             For i = 0 To OSymbolPropItems.Count - 1
@@ -175,7 +175,7 @@ Partial Public Class ConnectionProperties
                 If bIsVisible Then
                     If dblXDataTextHt <> 0 Then
                         If PropvalStr <> "" Then
-                            PropvalStr = "{\H" & dblXDataTextHt / dblTextSize & "x;" & PropvalStr & "}"
+                            PropvalStr = "{\H" & (dblXDataTextHt / dblTextSize).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & PropvalStr & "}"
                         End If
                     End If
                     If PropvalStr <> "" Then
@@ -286,18 +286,16 @@ Partial Public Class ConnectionProperties
                                 If Xdat Is Nothing Then
                                     Dim TextHandle As String = GetOtherDisplayTextHandle(DispText)
                                     Dim ObId As ObjectId = PublicFunctions.GetObjectIDFromHandle(TextHandle)
-                                    If ObjId.IsNull = True Or ObjId.IsErased = True Then
+                                    If ObId.IsNull = True Or ObId.IsErased = True Then
                                         DispText.UpgradeOpen()
                                         DispText.Erase()
 
                                     Else
-                                        Dim OtherText As MText = acTrans.GetObject(ObjId, OpenMode.ForRead)
+                                        Dim OtherText As MText = acTrans.GetObject(ObId, OpenMode.ForRead)
                                         TextHandle = GetOtherDisplayTextHandle(DispText)
-                                        ' A partner text is kept only when the handle it stores is
-                                        ' exactly one below its own, as when it was copied right
-                                        ' after its master (for example, 1233 stored on text
-                                        ' 1234). Any other pairing is erased.
-                                        If CInt(TextHandle) = CInt(DispText.Handle.Value) - 1 Then
+                                        ' A partner text is kept only when its master stores this
+                                        ' text's handle as its partner. Any other pairing is erased.
+                                        If GetOtherDisplayTextHandle(OtherText) = DispText.Handle.Value.ToString Then
                                         Else
                                             DispText.UpgradeOpen()
                                             DispText.Erase()
@@ -439,13 +437,18 @@ Partial Public Class ConnectionProperties
 
         ' Defaults keep the callees below from receiving Nothing.
         If HyDrawData Is Nothing Then HyDrawData = New HyDrawGenData
-        If oHyDrwDataIntrfc Is Nothing Then oHyDrwDataIntrfc = New ConnectionLineData
+        Dim ownsDataIntrfc As Boolean = False
+        If oHyDrwDataIntrfc Is Nothing Then
+            oHyDrwDataIntrfc = New ConnectionLineData
+            ownsDataIntrfc = True
+        End If
+        Try
         If OldTextHandles.Count > 0 Then
             For Each kvp As KeyValuePair(Of String, String) In OldTextHandles
                 Dim OldTextID As ObjectId = PublicFunctions.GetObjectIDFromHandle(kvp.Value)
                 ' The old label is gone, so only the ItemID, if non-empty, and the requested
                 ' property are re-added.
-                If OldTextID.IsErased = False Then
+                If OldTextID.IsNull = False And OldTextID.IsErased = False Then
                     Dim TextEnt As Entity = acTrans.GetObject(OldTextID, OpenMode.ForRead)
                     If TypeOf TextEnt Is DBText Then
                         Dim Dbtext As DBText = TextEnt
@@ -489,6 +492,11 @@ Partial Public Class ConnectionProperties
             End If
 
         End If
+        Finally
+            If ownsDataIntrfc AndAlso oHyDrwDataIntrfc IsNot Nothing Then
+                oHyDrwDataIntrfc.Dispose()
+            End If
+        End Try
     End Sub
 #End Region
 End Class
