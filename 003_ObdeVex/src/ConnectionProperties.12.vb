@@ -507,6 +507,7 @@ Partial Public Class ConnectionProperties
                                 'This is fixing the follow problem:
                                 'Copy the Connection line with texts and paste to another file or when applying the RevInsert
                                 If oTxtLineHandle = CStr(oEntOriginalHandle(Conline)) Or oTxtLineHandle = Conline.Handle.Value.ToString Then
+                                    UpdateValueXDataInDisplayText(oText, InternalName, oValue, acTrans, False)
                                     RefreshDisplayTextValueInRefEdit(Conline, oText, OtherColl)
                                 End If
                             Else
