@@ -261,6 +261,8 @@ Partial Public Class ConnectionProperties
                                                 ' the search goes on to the next tag.
                                                 If CorrespondingConLine.ObjectId <> ConP.ObjectId Then
                                                     Exit For
+                                                Else
+                                                    CorrespondingConLine = New Polyline
                                                 End If
                                             End If
                                         End If
