@@ -48,17 +48,6 @@ Partial Public Class ConnectionProperties
             End If
             ConnectionInternalName = objProp.GetConnectionInternalName(ConnectionType)
 
-            ' Each existing label value is cleared before the new line type's properties are
-            ' written.
-            Dim DispProp As HyDrawSystem.DisplayProperties = ReadDisplayProperties(acPline)
-            If Not DispProp Is Nothing Then
-                If DispProp.Count > 0 Then
-                    For Each D As HyDrawSystem.DisplayPropertySpec In DispProp
-                        EraseDisplayText(acPline, D.InternalName, "")
-                    Next
-                End If
-            End If
-
             Dim modalHydrwCon As New HyDrawSystem.Connection
             ' The old model and design data are read here, before the new XRecord data is added,
             ' so the check below sees the values that would be dropped.
@@ -73,12 +62,21 @@ Partial Public Class ConnectionProperties
 
             If ValidateConnectionProperties(modalHydrwCon, ModelProperty, DesignProperty) = True Then
                 Dim Confirm As MsgBoxResult = MsgBox(oResManager.GetString("AllYourConnectionPropertiesWillBeLostDoYouWishToContinue"), MsgBoxStyle.YesNo)
-                ' Answering No leaves the line's record as it was. Label values already cleared
-                ' above are not restored here.
+                ' Answering No leaves the line's record and label values as they were.
                 If Confirm = vbNo Then
                     objProp.Dispose()
                     objProp = Nothing
                     Exit Sub
+                End If
+            End If
+            ' Each existing label value is cleared before the new line type's properties are
+            ' written.
+            Dim DispProp As HyDrawSystem.DisplayProperties = ReadDisplayProperties(acPline)
+            If Not DispProp Is Nothing Then
+                If DispProp.Count > 0 Then
+                    For Each D As HyDrawSystem.DisplayPropertySpec In DispProp
+                        EraseDisplayText(acPline, D.InternalName, "")
+                    Next
                 End If
             End If
             '===========================================================================================
@@ -123,6 +121,7 @@ Partial Public Class ConnectionProperties
             objProp.Dispose()
             objProp = Nothing
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 #Region "Reading/Writing Display Property"
@@ -273,6 +272,7 @@ Partial Public Class ConnectionProperties
             Dim rb As ResultBuffer = GetBufferFromString(obuff, "VESTHyDraw")
             AddXRecordData(acTrans, acPLine, rb)
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -302,8 +302,8 @@ Partial Public Class ConnectionProperties
             Dim rb As ResultBuffer = GetBufferFromString(obuff, "VESTHyDraw")
             AddXRecordData(acTrans, acPline, rb)
             Dim DisplayTextSize As Double = DrgSetting.DisplayTextSize
-            ' The line needs at least two vertices. With fewer, GetPoint3dAt throws and the empty
-            ' Catch ends the method before any display properties are added.
+            ' The line needs at least two vertices. With fewer, GetPoint3dAt throws and the method
+            ' ends before any display properties are added.
             Dim StartPoint As Point3d = acPline.GetPoint3dAt(0)
             Dim EndPoint As Point3d = acPline.GetPoint3dAt(1)
 
@@ -357,6 +357,7 @@ Partial Public Class ConnectionProperties
             objProp = Nothing
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
