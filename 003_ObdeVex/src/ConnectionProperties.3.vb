@@ -50,8 +50,9 @@ Partial Public Class ConnectionProperties
                     Dim oExtensionDictionary As DBDictionary
                     If oEntity.ExtensionDictionary.IsNull Then
                         oResultBuffer = Nothing
+                    Else
+                        oExtensionDictionary = actrans.GetObject(oEntity.ExtensionDictionary, OpenMode.ForRead)
                     End If
-                    oExtensionDictionary = actrans.GetObject(oEntity.ExtensionDictionary, OpenMode.ForRead)
                     Dim oXRecord As Xrecord
                     ' GetAt throws when the key is missing. A line with no DisplayProperty record
                     ' therefore gets an empty buffer and is handled as having none.
@@ -88,7 +89,7 @@ Partial Public Class ConnectionProperties
                                 Dim DisplayName As String = xDoc.ChildNodes.Item(0).ChildNodes.Item(j).Attributes("DisplayName").Value
                                 Dim DispPropStr As String = "<DisplayProperty"
                                 DispPropStr &= " InternalName = """ & InternalName & """"
-                                DispPropStr &= " DisplayName = """ & DisplayName & """"
+                                DispPropStr &= " DisplayName = """ & ReplaceSpecialCharatersInXmlString(DisplayName) & """"
                                 DispPropStr &= ">"
                                 oPropNode = xDoc.ChildNodes.Item(0).ChildNodes.Item(j)
                                 DispPropStr &= oPropNode.InnerXml
@@ -125,7 +126,7 @@ Partial Public Class ConnectionProperties
                         macro = GetDispPropValue(MultilineStrToUpdate, InternalName, DispPropsFromLibrary.Rows(i)(0), vUnit, ConnPropertiesStr)
                         Dim DispPropStr As String = "<DisplayProperty"
                         DispPropStr &= " InternalName = """ & InternalName & """"
-                        DispPropStr &= " DisplayName = """ & oDispPropName & """"
+                        DispPropStr &= " DisplayName = """ & ReplaceSpecialCharatersInXmlString(oDispPropName) & """"
                         DispPropStr &= ">"
                         DispPropStr &= MultilineStrToUpdate
                         DispPropStr &= "</DisplayProperty>"
@@ -163,7 +164,7 @@ Partial Public Class ConnectionProperties
                     If deleteUnused Then
                         'delete displaytext if the property is removed from libray
                         For j = 1 To currDispTextColl.Count
-                            DeleteDisplayPropertyText(currDispTextColl.Item(j), oEntity)
+                            DeleteDisplayPropertyText(XElement.Parse(CStr(currDispTextColl.Item(j))).Attribute("InternalName").Value, oEntity)
                         Next
                     Else
                         'put whatever left in currDispTextColl
@@ -176,9 +177,13 @@ Partial Public Class ConnectionProperties
                     Dim buffer As ResultBuffer = PublicFunctions.GetBufferFromString(MultilineStr, "DisplayProperty")
 
                     If oEntity.ExtensionDictionary.IsNull Then
-                        oEntity.UpgradeOpen()
-                        oEntity.CreateExtensionDictionary()
-                        oEntity.DowngradeOpen()
+                        If oEntity.IsWriteEnabled Then
+                            oEntity.CreateExtensionDictionary()
+                        Else
+                            oEntity.UpgradeOpen()
+                            oEntity.CreateExtensionDictionary()
+                            oEntity.DowngradeOpen()
+                        End If
                     End If
                     oExtensionDictionary = actrans.GetObject(oEntity.ExtensionDictionary, OpenMode.ForRead)
                     ' Updates the existing record in place, or creates it when GetAt throws
@@ -201,6 +206,7 @@ Partial Public Class ConnectionProperties
                     End Try
 
                     actrans.Commit()
+                    Return True
 
                 Catch ex As Exception
                     actrans.Abort()
@@ -220,9 +226,9 @@ Partial Public Class ConnectionProperties
             If oResultBuffer IsNot Nothing Then
                 Dim str As String = PublicFunctions.GetStrFromBuffer(oResultBuffer)
                 Dim xDoc As XDocument = XDocument.Parse(str)
-                ' Only the first DisplayText element is removed. When there is none,
-                ' ElementAtOrDefault gives Nothing, Remove throws, and the XData stays unchanged.
-                xDoc.Descendants("DisplayText").ElementAtOrDefault(0).Remove()
+                ' All DisplayText elements are removed. When there is none, the XData is written
+                ' back with the same content.
+                xDoc.Descendants("DisplayText").Remove()
                 str = xDoc.ToString
                 Dim Newbuffer As ResultBuffer = PublicFunctions.GetBufferFromString(str, "VESTHyDraw")
                 ' Restores the open mode the caller had, so a read-open line is handed back
@@ -336,6 +342,7 @@ Partial Public Class ConnectionProperties
 
 
         Dim oConnLineData As New HyDrawCAD_DataInterface.ConnectionLineData
+        Try
         Dim dtDispProps As System.Data.DataTable = oConnLineData.GetDisplayPropertyInfo(ConnTypeID)
 
         ' There is no handler around this loop. A failing lookup, or a null isDesignProperty,
@@ -432,8 +439,10 @@ Partial Public Class ConnectionProperties
                 End If
             End If
         Next
-        oConnLineData.Dispose()
-        oConnLineData = Nothing
+        Finally
+            oConnLineData.Dispose()
+            oConnLineData = Nothing
+        End Try
         Return resultStr
     End Function
 
@@ -442,6 +451,7 @@ Partial Public Class ConnectionProperties
     ''' succeed.
     ''' </summary>
     Public Sub SaveDisplayProperties(ByRef oEntity As Polyline, ByVal LineType As String, Optional oHyDrwDataIntrfc As HyDrawCAD_DataInterface.ConnectionLineData = Nothing)
+        Dim ownDataIntrfc As Boolean = oHyDrwDataIntrfc Is Nothing
         If oHyDrwDataIntrfc Is Nothing Then
             oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
         End If
@@ -450,6 +460,7 @@ Partial Public Class ConnectionProperties
         ' entries the line already had.
         Dim dtDispPropInfo As System.Data.DataTable = oHyDrwDataIntrfc.GetConnectionDisplayPropertiesPhysicalConnectionChanged(LineType)
         Dim DispPropInfoWithPropDetail As System.Data.DataTable = oHyDrwDataIntrfc.GetDisplayPropertyInfoWithPropDetails(dtDispPropInfo)
+        If ownDataIntrfc Then oHyDrwDataIntrfc.Dispose()
         'save to XData
         Dim oTrans As Transaction
         Dim pmUnitName As String
@@ -467,7 +478,7 @@ Partial Public Class ConnectionProperties
             Dim InternalName As String = dtDispPropInfo.Rows(i)(1)
             Dim oDispPropName As String = dtDispPropInfo.Rows(i)(2)
             multilineStr &= " InternalName = """ & InternalName & """"
-            multilineStr &= " DisplayName = """ & oDispPropName & """"
+            multilineStr &= " DisplayName = """ & ReplaceSpecialCharatersInXmlString(oDispPropName) & """"
             multilineStr &= ">"
 
             ' The ID is compared as a quoted literal in the DataTable filter expression.
@@ -494,7 +505,7 @@ Partial Public Class ConnectionProperties
                 End If
                 oPrimayUnitName = PublicFunctions.GetUnitForInsertSymbol(oUnitCatID, pmUnitName, True, ObjSettingsutility.DrawingUnit, ObjHyDrawUnits)
 
-                multilineStr &= " DisplayName = """ & DispPropertyName & """"
+                multilineStr &= " DisplayName = """ & ReplaceSpecialCharatersInXmlString(DispPropertyName) & """"
                 multilineStr &= " InternalName = """ & InternalPropName & """"
 
                 If Not IsDBNull(Prow("Prefix")) Then
