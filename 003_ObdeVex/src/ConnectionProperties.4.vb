@@ -65,11 +65,15 @@ Partial Public Class ConnectionProperties
         Dim PropSuffix As String = String.Empty
         Dim PropPrefix As String = String.Empty
         Dim PropertyName As String
+        Dim ownsDataIntrfc As Boolean = False
         Try
 
             ' The data interface is late bound, so any object whose members have these names can
             ' be passed in. ConnectionLineData is used by default.
-            If oHyDrwDataIntrfc Is Nothing Then oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
+            If oHyDrwDataIntrfc Is Nothing Then
+                oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
+                ownsDataIntrfc = True
+            End If
             ' Settings are read once and then cached on this instance, so later changes to the
             ' drawing settings are not seen here.
             If ObjSettingsutility Is Nothing Then ObjSettingsutility = HyDrawCAD2024_Utility.CUtility.ReadData(Me.acDocument)
@@ -182,6 +186,10 @@ Partial Public Class ConnectionProperties
                                                         oValue = oValue & Propstrvalue
                                                     End If
                                                 End If
+                                            ElseIf sShowUnit = True Then
+                                                oValue = oValue & Propstrvalue & " " & PropUnit
+                                            Else
+                                                oValue = oValue & Propstrvalue
                                             End If
                                         Else
                                             If sShowUnit = True Then
@@ -229,7 +237,9 @@ Partial Public Class ConnectionProperties
         Catch ex As Exception
 
         Finally
-
+            If ownsDataIntrfc AndAlso oHyDrwDataIntrfc IsNot Nothing Then
+                oHyDrwDataIntrfc.Dispose()
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -269,11 +279,15 @@ Partial Public Class ConnectionProperties
         ' This is declared without a type, so it is Object and its calls bind at run time. It is
         ' created on each call and disposed in the Finally.
         Dim Obj_HyDrawGenData = Nothing
+        Dim ownsDataIntrfc As Boolean = False
         Try
             Dim PropertyName As String = String.Empty
             Dim SourcePropValue As String = String.Empty
 
-            If oHyDrwDataIntrfc Is Nothing Then oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
+            If oHyDrwDataIntrfc Is Nothing Then
+                oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
+                ownsDataIntrfc = True
+            End If
             If ObjSettingsutility Is Nothing Then ObjSettingsutility = HyDrawCAD2024_Utility.CUtility.ReadData(Me.acDocument)
             Dim oTextSize As Double = ObjSettingsutility.DisplayTextSize
             Dim EnumUnit As HyDrawSystem.Utilities.EnumUnitType = ObjSettingsutility.DrawingUnit
@@ -369,6 +383,10 @@ Partial Public Class ConnectionProperties
                                                         ReturnValue = ReturnValue & Propstrvalue
                                                     End If
                                                 End If
+                                            ElseIf sShowUnit = True Then
+                                                ReturnValue = ReturnValue & Propstrvalue & " " & PropUnit
+                                            Else
+                                                ReturnValue = ReturnValue & Propstrvalue
                                             End If
                                         Else
                                             If sShowUnit = True Then
@@ -403,6 +421,9 @@ Partial Public Class ConnectionProperties
             End Try
         Catch ex As Exception
         Finally
+            If ownsDataIntrfc AndAlso oHyDrwDataIntrfc IsNot Nothing Then
+                oHyDrwDataIntrfc.Dispose()
+            End If
             ' The Finally runs on every exit path, including the early Return statements, so the
             ' data object is always disposed once it has been created.
             If Not Obj_HyDrawGenData Is Nothing Then
