@@ -137,6 +137,12 @@ Partial Public Class ConnectionProperties
                                             oValue = oValue & PropertyVal
                                         End If
                                     End If
+                                Else
+                                    If ShowUnit = True Then
+                                        oValue = oValue & PropertyVal & " " & InternalUnitval
+                                    Else
+                                        oValue = oValue & PropertyVal
+                                    End If
                                 End If
                             Else
                                 If ShowUnit = True Then
@@ -187,12 +193,14 @@ Partial Public Class ConnectionProperties
         Dim unitCatId As Integer
         Dim oPropDataType As PropertySpec.EnumDataType
         Dim objGenData As Object = Nothing
+        Dim ownsDataIntrfc As Boolean = False
 
         Try
             ' A data interface passed in is reused, so a caller labelling many lines can share one
             ' instance.
             If oHyDrwDataIntrfc Is Nothing Then
                 oHyDrwDataIntrfc = New HyDrawCAD_DataInterface.ConnectionLineData
+                ownsDataIntrfc = True
             End If
             If ObjSettingsutility Is Nothing Then
                 ObjSettingsutility = HyDrawCAD2024_Utility.CUtility.ReadData(acDocument)
@@ -298,6 +306,12 @@ Partial Public Class ConnectionProperties
                                                     oValue = oValue & PropValStr
                                                 End If
                                             End If
+                                        Else
+                                            If ShowUnit = True Then
+                                                oValue = oValue & PropValStr & " " & InternalUnitval
+                                            Else
+                                                oValue = oValue & PropValStr
+                                            End If
                                         End If
                                     Else
                                         If ShowUnit = True Then
@@ -332,6 +346,9 @@ Partial Public Class ConnectionProperties
             End Try
         Catch ex As System.Exception
         Finally
+            If ownsDataIntrfc AndAlso oHyDrwDataIntrfc IsNot Nothing Then
+                oHyDrwDataIntrfc.Dispose()
+            End If
             If objGenData IsNot Nothing Then
                 objGenData.Dispose()
                 objGenData = Nothing
