@@ -25,7 +25,7 @@ Partial Public Class ConnectionProperties
         ' The source must already be database resident, so this runs only after the entity has
         ' been appended. With deferred translation off, the mapping is complete when it is read
         ' below.
-        acDocument.Database.DeepCloneObjects(objCloneIds, acDocument.Database.CurrentSpaceId, oIDMapping, False)
+        acDocument.Database.DeepCloneObjects(objCloneIds, oEntity.OwnerId, oIDMapping, False)
         ' The mapping pairs the source id with its clone, and Value is the id of the clone.
         Return oIDMapping.Item(oEntity.ObjectId).Value
 
@@ -215,7 +215,7 @@ Partial Public Class ConnectionProperties
                         ' so only this value is scaled. Example: stored height 3.5 with size 2.5
                         ' gives "{\H1.4x;value}". A stored height of 0 skips the wrapper and keeps
                         ' the base height.
-                        oValue = "{" + "\H" & textHe / size & "x;" & oValue & "}"
+                        oValue = "{" + "\H" & (textHe / size).ToString(System.Globalization.CultureInfo.InvariantCulture) & "x;" & oValue & "}"
                     End If
                 End If
 
