@@ -474,7 +474,7 @@ Partial Public Class ConnectionProperties
 
                 str = str & " InternalName = " & Chr(34) & oModelproperty.InternalName & Chr(34)
 
-                str = str & " DisplayName = " & Chr(34) & oModelproperty.Name & Chr(34)
+                str = str & " DisplayName = " & Chr(34) & ReplaceSpecialCharatersInXmlString(oModelproperty.Name) & Chr(34)
 
                 str = str & " Value = " & Chr(34) & ReplaceSpecialCharatersInXmlString(oModelproperty.Value) & Chr(34)
 
