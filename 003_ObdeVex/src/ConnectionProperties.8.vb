@@ -191,7 +191,7 @@ Partial Public Class ConnectionProperties
 
                 sXml = sXml & "<Property"
                 sXml = sXml & " InternalName = """ & objProperty.InternalName & """"
-                sXml = sXml & " DisplayName = """ & objProperty.Name & """"
+                sXml = sXml & " DisplayName = """ & ReplaceSpecialCharatersInXmlString(objProperty.Name) & """"
                 ' Unlike model data, an existing design entry is read without a Nothing check, so
                 ' every listed design entry must hold an object.
                 If oHydrwCon.DesignData.PropertyExists(objProperty.InternalName) Then
@@ -381,7 +381,7 @@ Partial Public Class ConnectionProperties
 
                 sXml = sXml & "<Property"
                 sXml = sXml & " InternalName = """ & objProperty.InternalName & """"
-                sXml = sXml & " DisplayName = """ & objProperty.Name & """"
+                sXml = sXml & " DisplayName = """ & ReplaceSpecialCharatersInXmlString(objProperty.Name) & """"
                 ' An existing design entry is read without a Nothing check, so every listed entry
                 ' must hold an object.
                 If oHydrwCon.DesignData.PropertyExists(objProperty.InternalName) Then
