@@ -433,7 +433,7 @@ Partial Public Class ConnectionProperties
         ' it.
         acDocument = Application.DocumentManager.MdiActiveDocument
         Dim acTrans As Transaction = acDocument.TransactionManager.StartTransaction()
-        acDocument.LockDocument()
+        Dim docLock As DocumentLock = acDocument.LockDocument()
         ' Check open the object for write
         Try
             Dim EntPLine As Polyline = acTrans.GetObject(objId, OpenMode.ForWrite)
@@ -475,9 +475,9 @@ Partial Public Class ConnectionProperties
 
                     'Only Color
                     If ObjConnection.ConnectionTypes(i).ConnectionLineColor.ToUpperInvariant = "BYLAYER" Then
-                        ' A BYLAYER setting applies the drawing's current entity colour (Cecolor),
-                        ' not a fixed ByLayer colour.
-                        Dim MyColor As Autodesk.AutoCAD.Colors.Color = acDocument.Database.Cecolor
+                        ' A BYLAYER setting applies a ByLayer colour, so the line follows its
+                        ' layer.
+                        Dim MyColor As Autodesk.AutoCAD.Colors.Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
                         EntPLine.Color = MyColor
                     Else
                         Dim MyColor As Autodesk.AutoCAD.Colors.Color
@@ -497,9 +497,9 @@ Partial Public Class ConnectionProperties
                     End If
 
                     Dim scale As Double
-                    ' TryParse uses the current culture, so whether "0.5" parses depends on the
+                    ' TryParse uses the invariant culture, so "0.5" parses the same on every
                     ' locale. Any text that does not parse gives a scale of 1.
-                    If Double.TryParse(ObjConnection.ConnectionTypes(i).LineTypeScale, scale) = False Then scale = 1
+                    If Double.TryParse(ObjConnection.ConnectionTypes(i).LineTypeScale, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, scale) = False Then scale = 1
                     EntPLine.LinetypeScale = scale
                     Exit For
                 End If
@@ -546,6 +546,7 @@ Partial Public Class ConnectionProperties
             acTrans.Abort()
         Finally
             acTrans.Dispose()
+            docLock.Dispose()
         End Try
     End Sub
     ''' <summary>
