@@ -149,8 +149,8 @@ Partial Public Class ConnectionProperties
 
                         Dim dblLineTypeScale As Double
                         ' A scale that cannot be parsed falls back to 1, e.g. "abc" gives 1 and
-                        ' "0.5" gives 0.5. The parse uses the current culture's number format.
-                        If (Not Double.TryParse(ObjConnectionList.ConnectionTypes(l).LineTypeScale, dblLineTypeScale)) Then
+                        ' "0.5" gives 0.5. The parse uses the invariant culture's number format.
+                        If (Not Double.TryParse(ObjConnectionList.ConnectionTypes(l).LineTypeScale, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, dblLineTypeScale)) Then
                             dblLineTypeScale = 1
                         End If
                         resPline.LinetypeScale = dblLineTypeScale
@@ -496,10 +496,11 @@ Partial Public Class ConnectionProperties
     ''' before a failure stay unless the caller aborts.
     ''' </summary>
     Public Sub ChangePhysicalConnectionPropertiesForUpdateDrawing(ByVal acTrans As Transaction, ByVal acPline As Autodesk.AutoCAD.DatabaseServices.Polyline, ByVal DrgSetting As HyDrawCAD2024_Utility.Settings, ByVal ConnectionType As String, ByVal LineType As String, ByVal Application As String, Optional ByVal ConnectorType As String = "Pressure")
+        Dim ObjConData As HyDrawCAD_DataInterface.ConnectionLineData = Nothing
         Try
 
 
-            Dim ObjConData As New HyDrawCAD_DataInterface.ConnectionLineData
+            ObjConData = New HyDrawCAD_DataInterface.ConnectionLineData
             Dim DisplayUnit As HyDrawSystem.Utilities.EnumUnitType
             Dim Connectionname As String
 
@@ -576,10 +577,13 @@ Partial Public Class ConnectionProperties
                     For nR As Integer = 0 To TextNotinAttList.Rows.Count - 1
                         lblHandle = GetDisplayTextHandle(acPline)
                         Dim ObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId = GetObjectIDFromHandle(lblHandle)
-                        Dim tempMT As Autodesk.AutoCAD.DatabaseServices.MText = acTrans.GetObject(ObjID, OpenMode.ForRead)
+                        Dim bVisible As Boolean = False
+                        If Not ObjID.IsNull AndAlso Not ObjID.IsErased Then
+                            Dim tempMT As Autodesk.AutoCAD.DatabaseServices.MText = acTrans.GetObject(ObjID, OpenMode.ForRead)
 
-                        Dim bVisible As Boolean = ReadVisibilityXDataFromDisplayText(tempMT, CType(TextNotinAttList.Rows(nR).Item(1), String))
-                        If ObjID.IsNull And ObjID.IsErased Then
+                            bVisible = ReadVisibilityXDataFromDisplayText(tempMT, CType(TextNotinAttList.Rows(nR).Item(1), String))
+                        End If
+                        If ObjID.IsNull OrElse ObjID.IsErased Then
                             AddConnectionDisplayProperties(acPline.ObjectId, CType(TextNotinAttList.Rows(nR).Item(1), String), TextSize * (nR + 1), Nothing, bVisible, "", False, ObjConData)
                         Else
                             UpdateDisplayPropertyValue(cnconnection, acPline.ObjectId)
@@ -591,7 +595,7 @@ Partial Public Class ConnectionProperties
             ObjConData = Nothing
 
         Catch ex As System.Exception
-
+            If ObjConData IsNot Nothing Then ObjConData.Dispose()
         End Try
 
     End Sub
