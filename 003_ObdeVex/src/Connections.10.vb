@@ -59,17 +59,16 @@ Partial Public Class Connections
             Dim ptStart2 As Point3d
             Dim ptEnd1 As Point3d
             Dim ptEnd2 As Point3d
-            ' Both polylines get the same shift, so any intersection points come out offset by
-            ' (0.05, 0.05) and flattened to Z = 0.
-            Dim Offset As Double = 0.05
-            ' Only segments between consecutive vertices are tested; a closed polyline's closing
-            ' segment is not included.
-            For i As Integer = 0 To oPolyLine1.NumberOfVertices - 2
+            ' Any intersection points come out flattened to Z = 0.
+            Dim Offset As Double = 0.0
+            ' Segments between consecutive vertices are tested, plus a closed polyline's closing
+            ' segment.
+            For i As Integer = 0 To If(oPolyLine1.Closed, oPolyLine1.NumberOfVertices - 1, oPolyLine1.NumberOfVertices - 2)
                 ptStart1 = New Point3d(oPolyLine1.GetPoint3dAt(i).X + Offset, oPolyLine1.GetPoint3dAt(i).Y + Offset, 0.0)
-                ptEnd1 = New Point3d(oPolyLine1.GetPoint3dAt(i + 1).X + Offset, oPolyLine1.GetPoint3dAt(i + 1).Y + Offset, 0.0)
-                For k As Integer = 0 To oPolyLine2.NumberOfVertices - 2
+                ptEnd1 = New Point3d(oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).X + Offset, oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).Y + Offset, 0.0)
+                For k As Integer = 0 To If(oPolyLine2.Closed, oPolyLine2.NumberOfVertices - 1, oPolyLine2.NumberOfVertices - 2)
                     ptStart2 = New Point3d(oPolyLine2.GetPoint3dAt(k).X + Offset, oPolyLine2.GetPoint3dAt(k).Y + Offset, 0.0)
-                    ptEnd2 = New Point3d(oPolyLine2.GetPoint3dAt(k + 1).X + Offset, oPolyLine2.GetPoint3dAt(k + 1).Y + Offset, 0.0)
+                    ptEnd2 = New Point3d(oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).X + Offset, oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).Y + Offset, 0.0)
                     PublicFunctions.IntersectWith_seg(ptStart1, ptEnd1, ptStart2, ptEnd2, oPointColl)
                 Next
             Next
@@ -139,6 +138,7 @@ Partial Public Class Connections
         Dim oPointsCol As Point3dCollection = New Point3dCollection
         Dim Tran As IntPtr = IntPtr.Zero
         RectanglePline.IntersectWith(acPline, Intersect.OnBothOperands, oPointsCol, Tran, Tran)
+        RectanglePline.Dispose()
         If oPointsCol.Count > 0 Then
             ' Two or more crossings mean the line passes through the box. A single crossing counts
             ' only if it lies farther than Clearance from ContPoint, so a line that just ends at
