@@ -86,7 +86,7 @@ Partial Public Class Connections
 
                                                         'Check whether already another line is connected on it
                                                         'If is the connected and found line is close to working line then overwrite it
-                                                        If CurrentConLine.isStartContsToConnection Then
+                                                        If CurrentConLine.isStartContsToConnection AndAlso Not CurrentConLine.StartConnectedToConnectionID.IsErased Then
 
                                                             Dim acOtherLine As Polyline = CType(acTrans.GetObject(CurrentConLine.StartConnectedToConnectionID, OpenMode.ForRead), Polyline)
 
@@ -155,7 +155,7 @@ Partial Public Class Connections
 
                                                         'Check whether already another line is connected on it
                                                         'If is the connected and found line is close to working line then overwrite it
-                                                        If CurrentConLine.isEndContsToConnection Then
+                                                        If CurrentConLine.isEndContsToConnection AndAlso Not CurrentConLine.EndConnectedToConnectionID.IsErased Then
 
                                                             Dim acOtherLine As Polyline = CType(acTrans.GetObject(CurrentConLine.EndConnectedToConnectionID, OpenMode.ForRead), Polyline)
 
