@@ -113,8 +113,9 @@ Partial Public Class Connections
                     startPointBlockReference.Dispose()
                     acDocument.Editor.Regen()
                 End If
-                ' ConnDisk is not reset here. If the end symbol holds no Port, the value found for
-                ' the start symbol is used.
+                ' ConnDisk is reset here. If the end symbol holds no Port, it stays 0 and the
+                ' value found for the start symbol is not used.
+                ConnDisk = 0
                 If EndPointName = "ENDPOINT" Then
                     Dim endPointBlockReference As BlockReference = PublicFunctions.GetEntityFromHandle(tr, EndPointHandle.ToString)
                     Dim btr1 As BlockTableRecord = tr.GetObject(endPointBlockReference.BlockTableRecord, OpenMode.ForRead)
