@@ -462,7 +462,9 @@ Partial Public Class Connections
 
             BlkRefRotated.TransformBy(Matrix3d.Displacement(midptBlkRefRotated.GetVectorTo(midptblkRef)))
 
-            Return PortLoc1.TransformBy(BlkRefRotated.BlockTransform)
+            Dim SubPoint As Point3d = PortLoc1.TransformBy(BlkRefRotated.BlockTransform)
+            BlkRefRotated.Dispose()
+            Return SubPoint
 
         Else
 
@@ -521,8 +523,9 @@ Partial Public Class Connections
         ' With no rotate or flip command, MoveMatrix stays the identity, so the copy's position
         ' equals the port's.
         Dim PortRot As BlockReference = port.GetTransformedCopy(MoveMatrix)
-
-        Return PortRot.Position
+        Dim PortRotPos As Point3d = PortRot.Position
+        PortRot.Dispose()
+        Return PortRotPos
     End Function
 
     ''' <summary>
