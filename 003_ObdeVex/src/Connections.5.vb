@@ -96,7 +96,7 @@ Partial Public Class Connections
                     ' start joins another connection, this happens only when the moved point no
                     ' longer lies on that connection.
                     If Not StartP.Equals(_Line.GetPoint2dAt(0)) Then
-                        If Not Conn.isStartContsToConnection Then
+                        If Not Conn.isStartContsToConnection OrElse Conn.StartConnectedToConnectionID.IsErased Then
                             _Line.AddVertexAt(0, StartP, 0, 0, 0)
                         Else
                             Dim sP As Point3d = New Point3d(_Line.GetPoint2dAt(0).X, _Line.GetPoint2dAt(0).Y, 0)
@@ -106,12 +106,12 @@ Partial Public Class Connections
                             ' GetClosestPointTo with no extension returns the point itself only
                             ' when the point already lies on the polyline.
                             If Pl.GetClosestPointTo(sP, False).IsEqualTo(sP) = False Then
-                                _Line.AddVertexAt(_Line.NumberOfVertices, StartP, 0, 0, 0)
+                                _Line.AddVertexAt(0, StartP, 0, 0, 0)
                             End If
                         End If
                     End If
                     If Not EndP.Equals(_Line.GetPoint2dAt((_Line.NumberOfVertices - 1))) Then 'add vertex only if the end point has moved
-                        If Not Conn.isEndContsToConnection Then
+                        If Not Conn.isEndContsToConnection OrElse Conn.EndConnectedToConnectionID.IsErased Then
                             _Line.AddVertexAt(_Line.NumberOfVertices, EndP, 0, 0, 0)
                         Else
                             Dim eP As Point3d = New Point3d(_Line.GetPoint2dAt(_Line.NumberOfVertices - 1).X, _Line.GetPoint2dAt(_Line.NumberOfVertices - 1).Y, 0)
