@@ -24,8 +24,8 @@ Partial Public Class Connections
         acBlkTblRec = acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
         Dim acPline As Polyline
         Dim extends As Extents3d = blkref.GeometryExtentsBestFit
-        Dim maxPt As Point3d = extends.MaxPoint.TransformBy(blkref.BlockTransform)
-        Dim minPt As Point3d = extends.MinPoint.TransformBy(blkref.BlockTransform)
+        Dim maxPt As Point3d = extends.MaxPoint
+        Dim minPt As Point3d = extends.MinPoint
         acPline = New Polyline()
         acPline.AddVertexAt(0, New Point2d(minPt.X, minPt.Y), 0, 0, 0)
         acPline.AddVertexAt(1, New Point2d(maxPt.X, minPt.Y), 0, 0, 0)
@@ -61,6 +61,7 @@ Partial Public Class Connections
                     ' Each entity of the block definition gets a rectangle built from its own
                     ' bounds mapped by the block transform, and the line is tested against each of
                     ' these rectangles rather than the whole symbol.
+                    If pline IsNot Nothing Then pline.Dispose()
                     pline = New Polyline()
                     pline.AddVertexAt(0, New Point2d(minPt.X, minPt.Y), 0, 0, 0)
                     pline.AddVertexAt(1, New Point2d(maxPt.X, minPt.Y), 0, 0, 0)
@@ -104,6 +105,7 @@ Partial Public Class Connections
                 End If
 
             End While
+            If pline IsNot Nothing Then pline.Dispose()
             If foundIt Then
                 Return True
             Else
@@ -116,9 +118,9 @@ Partial Public Class Connections
             ' points duplicate a neighbour, so it reduces to a single segment from StartPoint to
             ' EndPoint.
             If polyObj.NumberOfVertices = 2 OrElse
-                   (polyObj.NumberOfVertices = 3 And polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1)) OrElse
-                   (polyObj.NumberOfVertices = 3 And polyObj.GetPoint2dAt(1) = polyObj.GetPoint2dAt(2)) OrElse
-                   (polyObj.NumberOfVertices = 4 And polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1) And polyObj.GetPoint2dAt(2) = polyObj.GetPoint2dAt(3)) Then
+                   (polyObj.NumberOfVertices = 3 AndAlso polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1)) OrElse
+                   (polyObj.NumberOfVertices = 3 AndAlso polyObj.GetPoint2dAt(1) = polyObj.GetPoint2dAt(2)) OrElse
+                   (polyObj.NumberOfVertices = 4 AndAlso polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1) AndAlso polyObj.GetPoint2dAt(2) = polyObj.GetPoint2dAt(3)) Then
                 Dim msPowerSupplyPoints As New Point3dCollection
                 ' ExtendBoth treats both the symbol and the line as unbounded, so a point is found
                 ' for any non-parallel pair and the distance checks below do the real test.
@@ -445,6 +447,7 @@ Partial Public Class Connections
             Else
                 SymbolsCollection(blkRef.ObjectId).UpdateBoundary(creferenceStation.GeometryExtentsBestFit)
             End If
+            creferenceStation.Dispose()
         Catch
         End Try
     End Sub
