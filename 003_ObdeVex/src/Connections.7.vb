@@ -49,7 +49,7 @@ Partial Public Class Connections
             ' runs parallel to it.
             EndSegment.IntersectWith(ToLine, Intersect.ExtendThis, oInterPoints, oResInt, oResInt)
             If oInterPoints.Count > 0 Then
-                Dim BestInters As Point3d
+                Dim BestInters As Point3d = oInterPoints(0)
                 If oInterPoints.Count = 1 Then
                     BestInters = oInterPoints(0)
                 Else
@@ -118,22 +118,22 @@ Partial Public Class Connections
                                 If projectedEndPoint.Equals(ToLine.GetClosestPointTo(projectedEndPoint, False)) Then
                                     projectedEndPoint = New Point3d(finalDestination.X, finalDestination.Y + SpaceBetweenLines, 0)
                                     ConLine.AddVertexAt(EndVertIndex, New Point2d(projectedEndPoint.X, projectedEndPoint.Y), 0, 0, 0)
-                                    ConLine.AddVertexAt(EndVertIndex + 1, New Point2d(BestInters.X, projectedEndPoint.Y), 0, 0, 0)
+                                    ConLine.AddVertexAt(If(isStartPoint, EndVertIndex, EndVertIndex + 1), New Point2d(BestInters.X, projectedEndPoint.Y), 0, 0, 0)
                                 Else
                                     projectedEndPoint = New Point3d(finalDestination.X, finalDestination.Y - SpaceBetweenLines, 0)
                                     ConLine.AddVertexAt(EndVertIndex, New Point2d(projectedEndPoint.X, projectedEndPoint.Y), 0, 0, 0)
-                                    ConLine.AddVertexAt(EndVertIndex + 1, New Point2d(BestInters.X, projectedEndPoint.Y), 0, 0, 0)
+                                    ConLine.AddVertexAt(If(isStartPoint, EndVertIndex, EndVertIndex + 1), New Point2d(BestInters.X, projectedEndPoint.Y), 0, 0, 0)
                                 End If
                             Else
                                 projectedEndPoint = New Point3d(finalDestination.X + SpaceBetweenLines, BestInters.Y, 0)
                                 If projectedEndPoint.Equals(ToLine.GetClosestPointTo(projectedEndPoint, False)) Then
                                     projectedEndPoint = New Point3d(finalDestination.X + SpaceBetweenLines, finalDestination.Y, 0)
                                     ConLine.AddVertexAt(EndVertIndex, New Point2d(projectedEndPoint.X, projectedEndPoint.Y), 0, 0, 0)
-                                    ConLine.AddVertexAt(EndVertIndex + 1, New Point2d(projectedEndPoint.X, BestInters.Y), 0, 0, 0)
+                                    ConLine.AddVertexAt(If(isStartPoint, EndVertIndex, EndVertIndex + 1), New Point2d(projectedEndPoint.X, BestInters.Y), 0, 0, 0)
                                 Else
                                     projectedEndPoint = New Point3d(finalDestination.X - SpaceBetweenLines, finalDestination.Y, 0)
                                     ConLine.AddVertexAt(EndVertIndex, New Point2d(projectedEndPoint.X, projectedEndPoint.Y), 0, 0, 0)
-                                    ConLine.AddVertexAt(EndVertIndex + 1, New Point2d(projectedEndPoint.X, BestInters.Y), 0, 0, 0)
+                                    ConLine.AddVertexAt(If(isStartPoint, EndVertIndex, EndVertIndex + 1), New Point2d(projectedEndPoint.X, BestInters.Y), 0, 0, 0)
                                 End If
                             End If
                         End If
@@ -145,10 +145,11 @@ Partial Public Class Connections
                 ConnectLineToPoint(ConLine, EndSegment, PointToMove, DestinationPoint, PointIndex, EndVertIndex, SecPointIndex, SecSegVertIndex)
             End If
         End If
+        EndSegment.Dispose()
     End Sub
 
     ''' <summary>
-    ''' Moves one end to DestinationPoint and places vertex 1 at PrevLength from it, on the axis the
+    ''' Moves one end to DestinationPoint and places the vertex next to it at PrevLength from it, on the axis the
     ''' first leg had. Vertex EndVertIndex keeps its other coordinate, so the leg after it stays
     ''' axis-aligned.
     ''' </summary>
@@ -177,16 +178,16 @@ Partial Public Class Connections
             DirectionVector = ConLine.GetPoint3dAt(ConLine.NumberOfVertices - 1).GetVectorTo(ConLine.GetPoint3dAt(ConLine.NumberOfVertices - 2)).GetNormal
             ConLine.EndPoint = DestinationPoint
             If DirectionVector.IsCodirectionalTo(Vector3d.YAxis.Negate) Then
-                ConLine.SetPointAt(1, New Point2d(DestinationPoint.X, DestinationPoint.Y + PrevLength))
+                ConLine.SetPointAt(ConLine.NumberOfVertices - 2, New Point2d(DestinationPoint.X, DestinationPoint.Y + PrevLength))
                 ConLine.SetPointAt(EndVertIndex, New Point2d(ConLinePoint.X, DestinationPoint.Y + PrevLength))
             ElseIf DirectionVector.IsCodirectionalTo(Vector3d.YAxis) Then
-                ConLine.SetPointAt(1, New Point2d(DestinationPoint.X, DestinationPoint.Y - PrevLength))
+                ConLine.SetPointAt(ConLine.NumberOfVertices - 2, New Point2d(DestinationPoint.X, DestinationPoint.Y - PrevLength))
                 ConLine.SetPointAt(EndVertIndex, New Point2d(ConLinePoint.X, DestinationPoint.Y - PrevLength))
             ElseIf DirectionVector.IsCodirectionalTo(Vector3d.XAxis.Negate) Then
-                ConLine.SetPointAt(1, New Point2d(DestinationPoint.X + PrevLength, DestinationPoint.Y))
+                ConLine.SetPointAt(ConLine.NumberOfVertices - 2, New Point2d(DestinationPoint.X + PrevLength, DestinationPoint.Y))
                 ConLine.SetPointAt(EndVertIndex, New Point2d(DestinationPoint.X + PrevLength, ConLinePoint.Y))
             ElseIf DirectionVector.IsCodirectionalTo(Vector3d.XAxis) Then
-                ConLine.SetPointAt(1, New Point2d(DestinationPoint.X - PrevLength, DestinationPoint.Y))
+                ConLine.SetPointAt(ConLine.NumberOfVertices - 2, New Point2d(DestinationPoint.X - PrevLength, DestinationPoint.Y))
                 ConLine.SetPointAt(EndVertIndex, New Point2d(DestinationPoint.X - PrevLength, ConLinePoint.Y))
             End If
         End If
@@ -251,6 +252,7 @@ Partial Public Class Connections
                         ConLine.AddVertexAt(NewVertIndex, New Point2d(DestinationPoint.X, DestinationPoint.Y), 0, 0, 0)
                     End If
                 End If
+                secSegment.Dispose()
             Else
                 ' The end segment cannot retract freely, so the end first tries to slide along its
                 ' own axis by at most prevLength, with DestinationPoint added after it.
@@ -372,12 +374,13 @@ Partial Public Class Connections
     Private Function GetSegInDirectionOfMovement(ByVal ConLine As Polyline, ByVal MovementDirection As Vector3d, ByVal oTol As Tolerance, ByVal isStartPoint As Boolean) As Integer
         Dim VertexBeginPoint, VertexEndPoint As Point3d
         Dim DirectionVector As Vector3d
-        Dim newline As New Line
+        Dim newline As Line
         If isStartPoint Then
             For i = 0 To ConLine.NumberOfVertices - 2
                 VertexBeginPoint = ConLine.GetPoint3dAt(i)
                 VertexEndPoint = ConLine.GetPoint3dAt(i + 1)
                 newline = New Line(VertexBeginPoint, VertexEndPoint)
+                newline.Dispose()
                 DirectionVector = VertexBeginPoint.GetVectorTo(VertexEndPoint).GetNormal
                 If DirectionVector.IsParallelTo(MovementDirection, oTol) Then
                     If DirectionVector.IsCodirectionalTo(MovementDirection, oTol) Then
@@ -400,6 +403,7 @@ Partial Public Class Connections
                 VertexBeginPoint = ConLine.GetPoint3dAt(i)
                 VertexEndPoint = ConLine.GetPoint3dAt(i - 1)
                 newline = New Line(VertexBeginPoint, VertexEndPoint)
+                newline.Dispose()
                 DirectionVector = VertexBeginPoint.GetVectorTo(VertexEndPoint).GetNormal
                 If DirectionVector.IsParallelTo(MovementDirection, oTol) Then
                     If DirectionVector.IsCodirectionalTo(MovementDirection, oTol) Then
@@ -436,7 +440,7 @@ Partial Public Class Connections
             PortEndPoint = ConLine.StartPoint
             TestPt = ConLine.GetPoint2dAt(3)
         End If
-        CompressPoint = Nothing
+        CompressPoint = If(IsStartPoint, ConLine.GetPoint2dAt(ConLine.NumberOfVertices - 3), ConLine.GetPoint2dAt(2))
         Dim NewMovementDirection As Vector3d = stPoint.GetVectorTo(endPoint).GetNormal
         If NewMovementDirection.IsCodirectionalTo(MovementDirection, oTol) Then 'compress
             If MovementDirection.IsCodirectionalTo(Vector3d.XAxis, oTol) Then
