@@ -199,6 +199,7 @@ Partial Public Class Connections
                     ElseIf NormalToLine.IsCodirectionalTo(Acg.Vector3d.XAxis, Tolerance) Or NormalToLine.IsCodirectionalTo(Acg.Vector3d.YAxis, Tolerance) Then
                         ClosestPt1 = segment.GetClosestPointTo(Extents.MaxPoint, True)
                     End If
+                    segment.Dispose()
                     ClosestPt1 = ClosestPt1.TransformBy(Acg.Matrix3d.Displacement(NormalToLine.MultiplyBy(Clearance)))
 
                     ' A default Vector3d is the zero vector, so when no direction is passed this
@@ -209,7 +210,7 @@ Partial Public Class Connections
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.XAxis.Negate, Tolerance) Then
                             If ClosestPt1.X > PivotPoint.X Then Return False
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.YAxis, Tolerance) Then
-                            If ClosestPt1.Y > PivotPoint.Y Then Return False
+                            If PivotPoint.Y > ClosestPt1.Y Then Return False
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.YAxis.Negate, Tolerance) Then
                             If ClosestPt1.Y > PivotPoint.Y Then Return False
                         End If
@@ -221,12 +222,13 @@ Partial Public Class Connections
                         Continue For
                     End If
 
-                    ' Inserting at Ctr shifts that vertex and all later ones up by one index.
-                    conLine.AddVertexAt(Ctr, New Acg.Point2d(ClosestPt1.X, ClosestPt1.Y), 0, 0, 0)
+                    ' Inserting at Ctr + 1 shifts the segment end and all later vertices up by one index.
+                    conLine.AddVertexAt(Ctr + 1, New Acg.Point2d(ClosestPt1.X, ClosestPt1.Y), 0, 0, 0)
                     PivotPoint = ClosestPt1
-                    PivotPointVertex = Ctr
+                    PivotPointVertex = Ctr + 1
                     Return True
                 End If
+                segment.Dispose()
             Next
         Else
             Startvertex = conLine.NumberOfVertices - 1
@@ -246,6 +248,7 @@ Partial Public Class Connections
                     ElseIf NormalToLine.IsCodirectionalTo(Acg.Vector3d.XAxis, Tolerance) Or NormalToLine.IsCodirectionalTo(Acg.Vector3d.YAxis, Tolerance) Then
                         ClosestPt1 = segment.GetClosestPointTo(Extents.MaxPoint, True)
                     End If
+                    segment.Dispose()
                     ClosestPt1 = ClosestPt1.TransformBy(Acg.Matrix3d.Displacement(NormalToLine.MultiplyBy(Clearance)))
 
                     If PivotPointDirection <> Nothing Then
@@ -254,7 +257,7 @@ Partial Public Class Connections
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.XAxis.Negate, Tolerance) Then
                             If ClosestPt1.X > PivotPoint.X Then Return False
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.YAxis, Tolerance) Then
-                            If ClosestPt1.Y > PivotPoint.Y Then Return False
+                            If PivotPoint.Y > ClosestPt1.Y Then Return False
                         ElseIf PivotPointDirection.IsCodirectionalTo(Acg.Vector3d.YAxis.Negate, Tolerance) Then
                             If ClosestPt1.Y > PivotPoint.Y Then Return False
                         End If
@@ -269,6 +272,7 @@ Partial Public Class Connections
                     PivotPointVertex = Ctr
                     Return True
                 End If
+                segment.Dispose()
 
             Next
         End If
