@@ -67,6 +67,7 @@ Partial Public Class Connections
                 ' Segments of 0.1 or less, such as those from repeated vertices, give no direction
                 ' to slide along.
                 If ConnectedToline.Length <= 0.1 Then
+                    ConnectedToline.Dispose()
                     Continue For
                 End If
 
@@ -81,6 +82,7 @@ Partial Public Class Connections
                     If Not ConnectedTo.NumberOfVertices - 1 < (i + 2) Then
                         bPointLiesOnVertexChecker = True
                         If Not PointLiesOnLineViscinity(ConnectedTo.GetPoint3dAt(i + 1), ConnectedTo.GetPoint3dAt(i + 2), NewLocation) Then
+                            ConnectedToline.Dispose()
                             Continue For
                         End If
 
@@ -222,10 +224,12 @@ Partial Public Class Connections
                     ' stop when the new pivot point lies on the connection, otherwise keep searching
                     If ConnectedTo.GetClosestPointTo(PivotPoint, False) = PivotPoint Then
                         bIsPointAtVertex = True
+                        ConnectedToline.Dispose()
                         Exit For
                     End If
                     bIsPointAtVertex = False
                 End If
+                ConnectedToline.Dispose()
             Next
 
             ' A pivot was accepted on ConnectedTo. It is applied only when ConLine is straight,
@@ -298,10 +302,10 @@ Partial Public Class Connections
                                                 Else
 
                                                     If NewPoint.Y > ConnectedTo.EndPoint.Y Then
-                                                        NewPoint = New Point3d(NewPoint.X, Line2.StartPoint.Y - Clearance, 0)
+                                                        NewPoint = New Point3d(NewPoint.X, Line2.StartPoint.Y - ConnectionClearance, 0)
                                                     Else
 
-                                                        NewPoint = New Point3d(NewPoint.X, Line2.StartPoint.Y + Clearance, 0)
+                                                        NewPoint = New Point3d(NewPoint.X, Line2.StartPoint.Y + ConnectionClearance, 0)
                                                     End If
                                                 End If
 
@@ -333,6 +337,7 @@ Partial Public Class Connections
                                                 End If
                                             End If
                                         End If
+                                        Line2.Dispose()
                                     Next
                                 End If
                             End If
@@ -367,6 +372,7 @@ Partial Public Class Connections
                                     For j As Integer = 1 To ConnectedTo.NumberOfVertices - 2
                                         Line2 = New Line(ConnectedTo.GetPoint3dAt(j), ConnectedTo.GetPoint3dAt(j + 1))
 
+                                        If Line2.GetClosestPointTo(NewPoint, False) = NewPoint Then
                                         If Math.Abs(Line2.StartPoint.X - Line2.EndPoint.X) < 0.1 Then
                                             If NewPoint.Y > Line2.EndPoint.Y Then
                                                 NewPoint = New Point3d(NewPoint.X, Line2.EndPoint.Y - ConnectionClearance, 0)
@@ -390,7 +396,7 @@ Partial Public Class Connections
                                         Else
                                             If NewPoint.X > Line2.EndPoint.X Then
                                                 NewPoint = New Point3d(Line2.EndPoint.X - ConnectionClearance, NewPoint.Y, 0)
-                                            ElseIf NewPoint.X < ConnectedTo.EndPoint.X Then
+                                            ElseIf NewPoint.X < Line2.EndPoint.X Then
                                                 NewPoint = New Point3d(Line2.EndPoint.X + ConnectionClearance, NewPoint.Y, 0)
                                             Else
 
@@ -409,7 +415,9 @@ Partial Public Class Connections
                                                 End If
                                             End If
                                         End If
+                                        End If
 
+                                        Line2.Dispose()
                                     Next
                                 End If
                             End If
