@@ -326,11 +326,11 @@ Partial Public Class Connections
                                 ' space holding that reference.
                                 Dim spt As Point3d = CurrentPline.StartPoint.TransformBy(Subsystemblkref.BlockTransform)
                                 Dim ept As Point3d = CurrentPline.EndPoint.TransformBy(Subsystemblkref.BlockTransform)
-                                Dim ConnectionItem As New Connection(acDocument, spt, ept)
                                 If (IsSecondlvlSubsystem = True) Then
                                     spt = spt.TransformBy(Secondlevlsubsystem.BlockTransform)
-                                    ept = spt.TransformBy(Secondlevlsubsystem.BlockTransform)
+                                    ept = ept.TransformBy(Secondlevlsubsystem.BlockTransform)
                                 End If
+                                Dim ConnectionItem As New Connection(acDocument, spt, ept)
                                 ConnectionItem.ObjectId = acEntity.ObjectId
                                 ConnectionItem.ConnectionType = ReadConnectionType(acTrans, CurrentPline)
                                 ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
@@ -473,12 +473,12 @@ Partial Public Class Connections
                                             ' The polyline is opened for write and moved by the
                                             ' reference transform before its end points are read.
                                             ' That way the Connection gets the transformed points,
-                                            ' and the entity itself keeps the change when the
-                                            ' transaction commits.
+                                            ' and the entity is then moved back to where it was.
                                             acPline.UpgradeOpen()
                                             acPline.TransformBy(OrginEntity.BlockTransform)
                                             'Adding connection dots
                                             Dim ConnectionItem As New Connection(acDocument, acPline.StartPoint, acPline.EndPoint)
+                                            acPline.TransformBy(OrginEntity.BlockTransform.Inverse())
                                             ConnectionItem.ObjectId = acPline.ObjectId
                                             ConnectionItem.ConnectionType = ReadConnectionType(acTrans, acPline)
                                             ConnectionsCollection.Add(acPline.ObjectId, ConnectionItem)
@@ -495,6 +495,7 @@ Partial Public Class Connections
                                             ' UpdateSymbolData reads them.
                                             clonedsymbole.TransformBy(OrginEntity.BlockTransform)
                                             UpdateSymbolData(clonedsymbole)
+                                            clonedsymbole.TransformBy(OrginEntity.BlockTransform.Inverse())
                                         End If
                                     End If
                                     acEntity.Dispose()
