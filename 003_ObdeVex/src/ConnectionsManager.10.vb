@@ -142,7 +142,7 @@ Partial Public Class ConnectionsManager
 
                         ' Detect AutoCAD Breaks and Joints
                         For i As Integer = 0 To mpline.NumberOfVertices - 2 Step 1
-                            Dim ln As New Line(mpline.GetPoint3dAt(i), mpline.GetPoint3dAt(i + 1))
+                            Using ln As New Line(mpline.GetPoint3dAt(i), mpline.GetPoint3dAt(i + 1))
                             Dim A As Point3d = ln.StartPoint
                             Dim B As Point3d = ln.EndPoint
                             Dim VecDirLine As Vector3d = A.GetVectorTo(B).GetNormal()
@@ -266,6 +266,7 @@ Partial Public Class ConnectionsManager
                                 Dim pt2 As Point3d = B.TransformBy(xform)
                                 wd.Geometry.WorldLine(pt1, pt2)
                             End If
+                            End Using
                         Next
                         Dim IsStartConnectToConnection As Boolean = CurCont.isStartContsToConnection
                         Dim IsEndConnectToConnection As Boolean = CurCont.isEndContsToConnection
