@@ -63,7 +63,10 @@ Partial Public Class ConnectionsManager
                     MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds)
                     Exit Sub
                 End If
-                If entity.Id.IsNull Then MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds)
+                If entity.Id.IsNull Then
+                    MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds)
+                    Exit Sub
+                End If
                 Dim ply As DatabaseServices.Polyline = CType(entity, DatabaseServices.Polyline)
                 ' With fewer than two vertices the loop never runs and no segment points are
                 ' added.
@@ -72,7 +75,11 @@ Partial Public Class ConnectionsManager
                     aLine.GetObjectSnapPoints(snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds)
                     aLine.Dispose()
                 Next
-                ply.Dispose()
+                If ply.Closed AndAlso ply.NumberOfVertices > 2 Then
+                    Dim closeLine As New Line(ply.GetPoint3dAt(ply.NumberOfVertices - 1), ply.GetPoint3dAt(0))
+                    closeLine.GetObjectSnapPoints(snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds)
+                    closeLine.Dispose()
+                End If
             Catch ex As System.Exception
             End Try
         End Sub
@@ -88,14 +95,21 @@ Partial Public Class ConnectionsManager
                     MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds, insertionMat)
                     Exit Sub
                 End If
-                If entity.Id.IsNull Then MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds, insertionMat)
+                If entity.Id.IsNull Then
+                    MyBase.GetObjectSnapPoints(entity, snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds, insertionMat)
+                    Exit Sub
+                End If
                 Dim ply As DatabaseServices.Polyline = CType(entity, DatabaseServices.Polyline)
                 For i As Integer = 0 To ply.NumberOfVertices - 2
                     Dim aLine As New Line(ply.GetPoint3dAt(i), ply.GetPoint3dAt(i + 1))
                     aLine.GetObjectSnapPoints(snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds, insertionMat)
                     aLine.Dispose()
                 Next
-                ply.Dispose()
+                If ply.Closed AndAlso ply.NumberOfVertices > 2 Then
+                    Dim closeLine As New Line(ply.GetPoint3dAt(ply.NumberOfVertices - 1), ply.GetPoint3dAt(0))
+                    closeLine.GetObjectSnapPoints(snapMode, gsSelectionMark, pickPoint, lastPoint, viewTransform, snapPoints, geometryIds, insertionMat)
+                    closeLine.Dispose()
+                End If
             Catch ex As System.Exception
             End Try
         End Sub
