@@ -22,6 +22,10 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
         erasedConnections = New ObjectIdCollection
         erasedEnvelopes = New ObjectIdCollection
         IsCommandActive = True
+        PreviousBlkRefPosition = Nothing
+        PreviousBlkRefGmaxP = Nothing
+        PreviousBlkRefGminP = Nothing
+        PreviousBlkRefBoundary = Nothing
         ' Only these commands attach the open-for-modify handler, which records a symbol's
         ' state before it changes. The flag lets CommandEndedHandler detach it only when it
         ' was attached.
@@ -53,9 +57,9 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
             ' only the active one.
             For Each doc As Document In Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager
                 If PerDocConnections.ContainsKey(doc) Then
-                    acDocument.PushDbmod()
+                    doc.PushDbmod()
                     PerDocConnections(doc).SaveConnections()
-                    acDocument.PopDbmod()
+                    doc.PopDbmod()
                 End If
             Next
             AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
@@ -257,11 +261,15 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                         ' are grouped under the command that ran.
                         Using locker As DocumentLock = acDocument.LockDocument(DocumentLockMode.ProtectedAutoWrite, e.GlobalCommandName, e.GlobalCommandName, False)
                             Try
+                                Dim erasedSymbolIds As New ObjectIdCollection
                                 For Each objid As ObjectId In ModifiedSymbols
                                     If objid.IsErased Then
                                         PerDocConnections(acDocument).RemoveSymbol(objid)
-                                        ModifiedSymbols.Remove(objid)
+                                        erasedSymbolIds.Add(objid)
                                     End If
+                                Next
+                                For Each objid As ObjectId In erasedSymbolIds
+                                    ModifiedSymbols.Remove(objid)
                                 Next
                                 ' Only symbols that still exist reach the envelope and line
                                 ' updates.
@@ -373,7 +381,7 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                                 Next
 
                             Catch ex As System.Exception
-
+                                Log("Connection command ended exception " & ex.Message)
                             End Try
                         End Using
                     End If
@@ -396,13 +404,6 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                 End If
 
 
-                If CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpperInvariant) Then
-                    If Not e.GlobalCommandName.Equals("U") Then
-                        AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
-                        AddHandler acDocument.Database.ObjectErased, AddressOf ObjectErasedHandler
-                    End If
-                End If
-
                 ' These collections are disposed here and recreated after the Try. The next
                 ' command therefore starts empty even when an exception occurs above.
                 ModifiedSymbols.Dispose()
@@ -419,6 +420,13 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
             Catch ex As System.Exception
                 Log("Connection command ended exception " & ex.Message)
             End Try
+
+            If CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpperInvariant) Then
+                If Not e.GlobalCommandName.Equals("U") Then
+                    AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
+                    AddHandler acDocument.Database.ObjectErased, AddressOf ObjectErasedHandler
+                End If
+            End If
 
             If DBObjectHandlerAdded Then
                 DBObjectHandlerAdded = False
