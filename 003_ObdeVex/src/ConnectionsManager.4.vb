@@ -68,7 +68,7 @@ Partial Public Class ConnectionsManager
             End If
 
         Catch ex As System.Exception
-
+            Throw
         End Try
 
     End Sub
@@ -163,6 +163,7 @@ Partial Public Class ConnectionsManager
                         ' and its new port, and the port back to the terminator.
                         Call UpdateTerminatorXData(BlockInsert, Blkref.Handle.Value.ToString, PortblkRef.Handle.Value.ToString)
                         UpdatePortTerminatorHandle(PortblkRef, BlockInsert.Handle.Value.ToString)
+                        If Not PortblkRef.IsWriteEnabled Then PortblkRef.UpgradeOpen()
 
                         'remove the prev handle to portblk
                         Dim Newresultbuffer As New ResultBuffer
@@ -225,7 +226,7 @@ Partial Public Class ConnectionsManager
             TerminBlkRef.XData = resultBuffer
             TerminBlkRef.DowngradeOpen()
         Catch ex As System.Exception
-
+            Throw
         End Try
     End Sub
     'end changes S1047GR-8366 2D2D04_存檔後文字顯示為「BS or BS」
@@ -429,7 +430,7 @@ Partial Public Class ConnectionsManager
     'start changes S1047GR-8631_2D2D02Envelope端子拉到外面無法自動移回內
     Public Function PortPositionOnEnvelope(ByVal LineID As ObjectId, ByVal PortSymbol As BlockReference) As Integer
         Dim PortPostn As Integer = 5
-        Dim acLine As Line
+        Dim acLine As Line = Nothing
         ' The port's extents box becomes a closed rectangle, so an edge that crosses or touches
         ' the port outline counts as a hit.
         Dim Portmaxpt As Point3d = PortSymbol.GeometryExtentsBestFit().MaxPoint
@@ -451,6 +452,7 @@ Partial Public Class ConnectionsManager
                 ' The last vertex wraps to the first, so the polyline is treated as closed even
                 ' when Closed is False. Bulged segments are tested as straight chords.
                 For ii As Integer = 0 To pline.NumberOfVertices - 1
+                    If acLine IsNot Nothing Then acLine.Dispose()
                     If pline.NumberOfVertices > ii + 1 Then
                         acLine = New Line(pline.GetPoint3dAt(ii), pline.GetPoint3dAt(ii + 1))
                     Else
@@ -491,6 +493,8 @@ Partial Public Class ConnectionsManager
             acTrans.Abort()
         Finally
             acTrans.Dispose()
+            If acLine IsNot Nothing Then acLine.Dispose()
+            acExtPort.Dispose()
         End Try
 
         ' 5 is returned when the id is not a Polyline, no axis-parallel edge touches the box, or
