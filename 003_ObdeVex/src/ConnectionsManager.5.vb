@@ -58,13 +58,14 @@ Partial Public Class ConnectionsManager
                         acAttRef = acTrans.GetObject(objID, OpenMode.ForWrite)
                         If Not acAttRef.TextString.Trim = String.Empty Then
                             Dim attExtents As Extents3d = acAttRef.GeometricExtents
+                            Dim attRotationAngle As Double = RotationAngle
                             If acAttRef.Rotation = Math.PI Then
-                                RotationAngle -= (Math.PI / 2)
+                                attRotationAngle -= (Math.PI / 2)
                             End If
                             ' TransformBy on the nested block turned its attributes as well.
                             ' Subtracting the angle restores their previous orientation, and the
                             ' extents step keeps their center in place.
-                            acAttRef.Rotation = acAttRef.Rotation - RotationAngle
+                            acAttRef.Rotation = acAttRef.Rotation - attRotationAngle
                             acAttRef.Position = GetLocationAfterReset(acAttRef.Position, attExtents, acAttRef.GeometricExtents)
                         End If
                     Next
