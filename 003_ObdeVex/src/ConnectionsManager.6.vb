@@ -197,6 +197,7 @@ Partial Public Class ConnectionsManager
                         openCloseTransaction.Commit()
                     Catch
                         openCloseTransaction.Abort()
+                        ReturnValue = False
                     End Try
                 End Using
             End If
@@ -289,9 +290,9 @@ Partial Public Class ConnectionsManager
                                                                 Innerblkref.UpgradeOpen()
                                                                 Innerblkref.Erase()
                                                                 Innerblkref.DowngradeOpen()
-                                                                Symbent.UpgradeOpen()
-                                                                Symbent.Erase()
-                                                                Symbent.DowngradeOpen()
+                                                                ent.UpgradeOpen()
+                                                                ent.Erase()
+                                                                ent.DowngradeOpen()
 
                                                             End If
                                                         Else
@@ -299,9 +300,9 @@ Partial Public Class ConnectionsManager
                                                                 Innerblkref.UpgradeOpen()
                                                                 Innerblkref.Erase()
                                                                 Innerblkref.DowngradeOpen()
-                                                                Symbent.UpgradeOpen()
-                                                                Symbent.Erase()
-                                                                Symbent.DowngradeOpen()
+                                                                ent.UpgradeOpen()
+                                                                ent.Erase()
+                                                                ent.DowngradeOpen()
 
                                                             End If
                                                         End If
@@ -313,6 +314,7 @@ Partial Public Class ConnectionsManager
                                     End If
                                 End While
                             End If
+                            blkRef.UpgradeOpen()
                             blkRef.RecordGraphicsModified(True)
                         End If
                     End If
@@ -453,7 +455,12 @@ Partial Public Class ConnectionsManager
             rbApp.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, appRegTable1))
 
             Dim encoding As New System.Text.UTF8Encoding()
-            rbApp.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, encoding.GetBytes(appXDoc.ToString())))
+            Dim xmlBytes As Byte() = encoding.GetBytes(appXDoc.ToString())
+            For offset As Integer = 0 To xmlBytes.Length - 1 Step 127
+                Dim chunk(Math.Min(127, xmlBytes.Length - offset) - 1) As Byte
+                Array.Copy(xmlBytes, offset, chunk, 0, chunk.Length)
+                rbApp.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, chunk))
+            Next
             ' Assigning XData replaces only the data of applications named in the buffer, so this
             ' overwrites any earlier JumpingReference data on the line.
             conn.XData = rbApp
