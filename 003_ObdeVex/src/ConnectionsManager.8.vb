@@ -352,8 +352,8 @@ Partial Public Class ConnectionsManager
 
         For Each item As KeyValuePair(Of String, Line) In LineDic
 
-            ' acIntersecColl(1) below needs at least two hit points. An edge that touches the
-            ' boundary at a single point throws to the caller. Every earlier side returned no
+            ' The last hit point is checked below, which is the second when there are two and
+            ' the only one when an edge touches the boundary once. Every earlier side returned no
             ' points, so the collection is still empty here.
             item.Value.IntersectWith(oBoundary, Intersect.OnBothOperands, acIntersecColl, pInt1, pInt2)
 
@@ -364,7 +364,7 @@ Partial Public Class ConnectionsManager
                     ' Example: port extents (0,0)-(8,4) give a middle of (4,2), a quarter height
                     ' of 1 and a quarter width of 2. So on TOP or BOTTOM the second hit point
                     ' counts as middle aligned when its Y is between 1 and 3.
-                    If PMiddle_W.Y + Side234Height > acIntersecColl(1).Y And acIntersecColl(1).Y > PMiddle_W.Y - Side234Height Then
+                    If PMiddle_W.Y + Side234Height > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - Side234Height Then
                         MiddleAlligned = True
 
                     Else
@@ -374,7 +374,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "BOTTOM" Then
                     oPosion = 1
-                    If PMiddle_W.Y + Side234Height > acIntersecColl(1).Y And acIntersecColl(1).Y > PMiddle_W.Y - Side234Height Then
+                    If PMiddle_W.Y + Side234Height > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - Side234Height Then
                         MiddleAlligned = True
 
                     Else
@@ -384,7 +384,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "LEFT" Then
                     oPosion = 2
-                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(1).X And acIntersecColl(1).X > PMiddle_W.X - TopBottomWidth Then
+                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - TopBottomWidth Then
                         MiddleAlligned = True
 
                     Else
@@ -394,7 +394,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "RIGHT" Then
                     oPosion = 4
-                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(1).X And acIntersecColl(1).X > PMiddle_W.X - TopBottomWidth Then
+                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - TopBottomWidth Then
                         MiddleAlligned = True
 
                     Else
@@ -494,8 +494,8 @@ Partial Public Class ConnectionsManager
     ' Update the Connection Data into Collection
     ' ******************************************
     Public Shared Sub UpdateConnectionInfo(oLine As Polyline, acDocument As Document)
+        AddConnection(acDocument, oLine.ObjectId, oLine.StartPoint, oLine.EndPoint)
         Dim coms As Connections = PerDocConnections(acDocument)
-        coms.AddConnection(oLine.ObjectId, oLine.StartPoint, oLine.EndPoint)
 
         Dim ptcol As New Point3dCollection
         coms.GetConnectionInfo(oLine, ptcol)
