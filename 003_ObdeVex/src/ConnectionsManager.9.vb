@@ -65,6 +65,8 @@ Partial Public Class ConnectionsManager
 
                 acTrans.Abort()
 
+                Throw
+
             End Try
 
         End Using
@@ -409,9 +411,9 @@ Partial Public Class ConnectionsManager
 
                     If Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.CommandInProgress <> "" Then
 
-                        ' This is a substring test on the joined text, so any command name found
-                        ' inside it also matches and skips the symbol data update.
-                        If "ADDNEWDISPPROPS|PURGEPROPS|SHOWHIDEPROPS".Contains(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.CommandInProgress.ToUpperInvariant) Then
+                        ' Only an exact match with one of the listed command names skips the
+                        ' symbol data update.
+                        If Array.IndexOf("ADDNEWDISPPROPS|PURGEPROPS|SHOWHIDEPROPS".Split("|"c), Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.CommandInProgress.ToUpperInvariant) >= 0 Then
 
                             Return MyBase.WorldDraw(drawable, wd)
 
