@@ -79,16 +79,17 @@ Partial Public Class ConnectionsManager
 
     '-----------------------RemoveConnection()--------------------------
     Public Shared Sub RemoveConnection(Doc As Autodesk.AutoCAD.ApplicationServices.Document, LineID As ObjectId)
-        PerDocConnections(Doc).RemoveConnection(LineID)
+        Dim DocConnections As Connections = Nothing
+        If PerDocConnections.TryGetValue(Doc, DocConnections) Then DocConnections.RemoveConnection(LineID)
     End Sub
 
     '-------------------------GetConnection()--------------------------------
     Public Shared Function GetConnection(Doc As Autodesk.AutoCAD.ApplicationServices.Document,
                                          LineId As ObjectId) As Connection
         Dim DocConnections As Connections
-        ' A document missing from PerDocConnections throws here before the Nothing check is
-        ' reached.
-        DocConnections = PerDocConnections(Doc)
+        ' A document missing from PerDocConnections leaves DocConnections as Nothing, which the
+        ' check below handles.
+        PerDocConnections.TryGetValue(Doc, DocConnections)
 
         If DocConnections Is Nothing Then Return Nothing
         If DocConnections.Contains(LineId) Then
@@ -99,7 +100,8 @@ Partial Public Class ConnectionsManager
     '-------------------------------SymbolScaleFactor()--------------------------------
     Public Shared Function SymbolScaleFactor(Doc As Autodesk.AutoCAD.ApplicationServices.Document,
                                              SymbolID As ObjectId) As Double
-        Dim DocConnections As Connections = PerDocConnections(Doc)
+        Dim DocConnections As Connections = Nothing
+        PerDocConnections.TryGetValue(Doc, DocConnections)
 
         If DocConnections IsNot Nothing Then
             Return DocConnections.GetSymbolScaleFactor(SymbolID)
@@ -114,8 +116,8 @@ Partial Public Class ConnectionsManager
     Public Shared Sub AddConnection(Doc As Autodesk.AutoCAD.ApplicationServices.Document, LineId As ObjectId, SartPoint As Point3d, EndPoint As Point3d)
 
         Dim DocConnections As Connections
-        ' The Nothing branch below runs only for a stored Nothing. A missing key throws here.
-        DocConnections = PerDocConnections(Doc)
+        ' A missing key leaves DocConnections as Nothing, so the branch below creates the entry.
+        PerDocConnections.TryGetValue(Doc, DocConnections)
 
         If DocConnections Is Nothing Then
             DocConnections = New Connections(Doc)
