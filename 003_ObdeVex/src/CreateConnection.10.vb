@@ -274,7 +274,7 @@ Partial Public Class CreateConnection
 
         For Each BlkId As ObjectId In acBlkTblRec
 
-            Dim acEnt As DBObject = acTrans.GetObject(BlkId, OpenMode.ForWrite)
+            Dim acEnt As DBObject = acTrans.GetObject(BlkId, OpenMode.ForRead)
 
             If TypeOf acEnt Is BlockReference Then
 
