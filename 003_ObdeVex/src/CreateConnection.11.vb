@@ -222,7 +222,7 @@ Partial Public Class CreateConnection
         Dim iBportCount As Integer = 0
         For Each id As ObjectId In oBlkTblRec
             Dim oEnt As DBObject
-            oEnt = acTrans.GetObject(id, OpenMode.ForWrite)
+            oEnt = acTrans.GetObject(id, OpenMode.ForRead)
             If TypeOf oEnt Is BlockReference Then
                 Dim acBlkRef As BlockReference = oEnt
 
@@ -412,8 +412,8 @@ Partial Public Class CreateConnection
             ' 29.9999999 with unit 10 leaves 9.9999999, which counts as on grid. A zero grid
             ' unit makes Mod return NaN, so the result is False. An exception also returns
             ' False.
-            If (dx = 0 OrElse Math.Abs(dx - dGridX) < 0.001) AndAlso
-                (dy = 0 OrElse Math.Abs(dy - dGridY) < 0.001) Then
+            If (dx < 0.001 OrElse Math.Abs(dx - dGridX) < 0.001) AndAlso
+                (dy < 0.001 OrElse Math.Abs(dy - dGridY) < 0.001) Then
                 Return True
             Else
                 Return False
@@ -487,6 +487,7 @@ Partial Public Class CreateConnection
 
                     Dim oPline As Polyline = acTrans.GetObject(conid, OpenMode.ForRead)
                     Dim oConnection As Connection = ConnectionsManager.GetConnection(acDocument, conid)
+                    ConPntList.Clear()
 
                     ' For a start-attached connection, its start vertex is displaced by the
                     ' same matrix and its far end stays where it is.
@@ -518,10 +519,11 @@ Partial Public Class CreateConnection
 
                         vt4 = oPline.GetPoint3dAt(oPline.NumberOfVertices - 1)
                         vt4 = vt4.TransformBy(matrix)
+                        ConPntList.Add(vt4)
 
                     End If
-                    ' ConPntList is not cleared between connections, so each check covers
-                    ' every point gathered so far. The loop stops once the new count reaches
+                    ' ConPntList is cleared for each connection, so each check covers only
+                    ' the points of that connection. The loop stops once the new count reaches
                     ' the old one, because the move is already rejected then.
                     If IsKinkExistBwTwoConnectionPoints(ConPntList) Then
                         KinkExistAftrConnMoving = KinkExistAftrConnMoving + 1
