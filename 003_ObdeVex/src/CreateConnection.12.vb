@@ -59,6 +59,8 @@ Partial Public Class CreateConnection
                                 ' the selected connection's line even past its segment ends;
                                 ' parallel lines give no point and nextPoint stays.
                                 tmpLine.IntersectWith(SelConLineSegment, Intersect.ExtendBoth, intersetCollection, ptrVoid1, ptrVoid2)
+                                tmpLine.Dispose()
+                                tmpLine1.Dispose()
 
                                 If intersetCollection.Count > 0 Then
                                     nextPoint = intersetCollection.Item(0)
