@@ -300,7 +300,7 @@ Partial Public Class CreateConnection
             '
             ' Check if there is any other block reference exists
             '
-            If acBlkTblRec.GetBlockReferenceIds(True, False).Count > 0 Then
+            If acBlkTblRec.GetBlockReferenceIds(True, False).Count > 1 Then
                 Dim blockDef As Database = acDocument.Database.Wblock(acBlkTblRec.ObjectId)
                 Dim createdBlockDefnId As ObjectId =
             acDocument.Database.Insert(String.Empty, blockDef, True)
@@ -659,7 +659,7 @@ Partial Public Class CreateConnection
                     ConLineColor = Color.FromColorIndex(ColorMethod.None, CType(ConLineProps.ConnectionTypes(i).LineColor, Short))
                 End If
                 ' A scale that cannot be parsed becomes 1.
-                If Not Double.TryParse(ConLineProps.ConnectionTypes(i).LineTypeScale, ConLineLTScale) Then
+                If Not Double.TryParse(ConLineProps.ConnectionTypes(i).LineTypeScale, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, ConLineLTScale) Then
                     ConLineLTScale = 1
                 End If
                 If ConLineProps.ConnectionTypes(i).LineWeight.ToUpperInvariant = "BYLAYER" Then
