@@ -105,6 +105,9 @@ Partial Public Class CreateConnection
         Using acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
             Try
 
+                'Get all the overlaped connection if first or second symbol is moved
+                Dim allMovedSymConlist As ObjectIdCollection = RouteSymbolToGrid(FirstSymObjId, SecondSymObjId, acTrans, isFirstPointOnSICV, FirstSymEndPointOfXtension, isSecondPointOnSICV, SecSymEndPointOfXtension)
+
                 IsFirstSymConPortOnBoundingBox = False
                 IsSecSymConPortOnBoundingBox = False
                 ' This fills FirstSymbolDict and SecondSymbolDict and the port vectors.
@@ -113,9 +116,6 @@ Partial Public Class CreateConnection
                 SecondSymbolDict = GetSymbolEntitesBounds(acTrans, SecondSymObjId, SecondPoint, FirstPoint, SecondSymbolPortLineVector, IsSecSymConPortOnBoundingBox)
 
                 Dim isPortBoxAligned = IsSymbolPortAligned(FirstSymbolPortLineVector, SecondSymbolPortLineVector)
-
-                'Get all the overlaped connection if first or second symbol is moved
-                Dim allMovedSymConlist As ObjectIdCollection = RouteSymbolToGrid(FirstSymObjId, SecondSymObjId, acTrans, isFirstPointOnSICV, FirstSymEndPointOfXtension, isSecondPointOnSICV, SecSymEndPointOfXtension)
 
                 Dim acBlkTbl As BlockTable
                 acBlkTbl = acTrans.GetObject(acDocument.Database.BlockTableId,
@@ -251,6 +251,9 @@ Partial Public Class CreateConnection
                 acTrans.Commit()
             Catch ex As Exception
                 acTrans.Abort()
+                If conLine.ObjectId.IsNull Then conLine.Dispose()
+                MsgBox(ex.ToString)
+                Exit Sub
             Finally
                 acLckDoc.Dispose()
             End Try
@@ -382,10 +385,12 @@ Partial Public Class CreateConnection
 
         If Not CheckIntersectionWithSymbolEntity(FirstSymbolDict, LineFromFirstPointToSecond, True) Then
             If Not CheckIntersectionWithSymbolEntity(SecondSymbolDict, LineFromFirstPointToSecond, True) Then
+                LineFromFirstPointToSecond.Dispose()
                 Return True
             End If
         End If
 
+        LineFromFirstPointToSecond.Dispose()
         Return False
     End Function
 
@@ -508,7 +513,7 @@ Partial Public Class CreateConnection
 
         ' A point whose remainder is within 0.01 of a grid multiple counts as on the grid. For
         ' example, with a grid of 0.125, X = 2.505 leaves 0.005 and is kept.
-        If (tempPoint.X Mod xValue < 0.01 Or tempPoint.X Mod xValue >= xValue - 0.01) And (tempPoint.Y Mod yValue < 0.01 Or tempPoint.Y Mod yValue >= yValue - 0.01) Then
+        If (((tempPoint.X Mod xValue) + xValue) Mod xValue < 0.01 Or ((tempPoint.X Mod xValue) + xValue) Mod xValue >= xValue - 0.01) And (((tempPoint.Y Mod yValue) + yValue) Mod yValue < 0.01 Or ((tempPoint.Y Mod yValue) + yValue) Mod yValue >= yValue - 0.01) Then
             Return tempPoint 'Return the same point if it already lies on the "Grid" (Ends with 0.0625)
         Else
             'Nearest grid point
