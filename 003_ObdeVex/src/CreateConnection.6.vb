@@ -494,6 +494,7 @@ Partial Public Class CreateConnection
                 SecReqVert = GetPointAwayFromSymbol(SecSymbolExtents, SecondDispDir, ASecondPoint)
                 ' Keeps the second-box side nearer FirstReqVert, shortening the detour.
                 If FirstReqVert.DistanceTo(SecReqVert) > FirstReqVert.DistanceTo(TSecondVert) Then
+                    SecReqVert = TSecondVert
 
                     ProJectionPt = GetProjectedPoint(ASecondPoint, FirstReqVert, SecondDispDir)
                     ' The elbow is accepted only if its leg clears both boxes; otherwise the plain
@@ -569,11 +570,15 @@ Partial Public Class CreateConnection
 
         If CheckIntersectionWithSymbolEntity(FirstSymbolDict, ConLine1, False) = False AndAlso CheckIntersectionWithSymbolEntity(SecondSymbolDict, ConLine1, False) = False Then
             If CheckIntersectionWithSymbolEntity(FirstSymbolDict, ConLine2, False) = False AndAlso CheckIntersectionWithSymbolEntity(SecondSymbolDict, ConLine2, False) = False Then
+                ConLine1.Dispose()
+                ConLine2.Dispose()
                 Return True
             End If
         End If
 
 
+        ConLine1.Dispose()
+        ConLine2.Dispose()
         Return False
     End Function
     ''' <summary>
