@@ -210,37 +210,38 @@ Partial Public Class CreateConnection
 
                     If ConLineSelected And Not isSymbolchecked Then
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 3) 'green
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
                     ElseIf ConChamferPointSelected And isItemSelected Then
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 1) 'red
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
                     ElseIf Not ConChamferPointSelected And isItemSelected Then
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 3) 'green
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
                     End If
                 Else
                     'If residual LineSegment exists(that is not part of a pipe/Wire) then check whether selection of Port is IsInternalPort or not
                     If (SelPoint.IsEqualTo(FirstPoint) = True) Then 'old first point is selected again
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 1) 'red
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
                     ElseIf FirstPointIsInternalPort = IsInternalPort Then 'e.g: A=A or A=B or B=B
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 3) 'green
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 3))
                     Else
                         SnapPointTempo.Color = Color.FromColorIndex(ColorMethod.None, 1) 'red
-                        e.Context.DrawContext.Geometry.Draw(getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
+                        DrawMarkerEntity(e, getPloyLine(SelPoint, 8.0 / PixelWidthTempo, 1))
                     End If
                 End If
 
                 ' The circle is drawn after the marker polylines.
                 e.Context.DrawContext.Geometry.Draw(SnapPointTempo)
+                SnapPointTempo.Dispose()
 
             Else 'If symbol is not selected then it can be a connection is selected(jig/endpoint/midpoint snap) hence checking 
                 'Called evertime as many things are done to repaint the jig properly on top of other entities.
@@ -264,6 +265,11 @@ Partial Public Class CreateConnection
             End If
         End If
     End Sub 'ConPointMonitor
+
+    Private Sub DrawMarkerEntity(ByVal e As PointMonitorEventArgs, ByVal ent As Entity)
+        e.Context.DrawContext.Geometry.Draw(ent)
+        ent.Dispose()
+    End Sub
 
     ''' <summary>
     ''' Non-insert stacked symbols get the stack's snap points. Inserts and unstacked symbols get
@@ -331,11 +337,11 @@ Partial Public Class CreateConnection
 
         'Finding the Distance of curr point from the JointPortOrigin point
         Dim pt2 As Point3d = e.Context.RawPoint
-        ' SecBportPosition keeps the value from the most recent insert processed. That may be this
-        ' block or an earlier one.
+        ' SecBportPosition keeps the value from the most recent insert processed, so it is used
+        ' only when SecBPortObjID names this block.
         Dim Distance1 As Double = pt2.DistanceTo(SecBportPosition)
         Dim Extent1 As Double = Math.Abs(blk.ScaleFactors.X)
-        If 2 * Consta - Distance1 >= 0 And Distance1 <= DistanceFromSelpt1 Then
+        If 2 * Consta - Distance1 >= 0 And Distance1 <= DistanceFromSelpt1 And SecBPortObjID = blk.ObjectId Then
             isSymbolSelected = True
             ConnectionToSecBPort = True
             SelPoint = SecBportPosition
@@ -408,7 +414,7 @@ Partial Public Class CreateConnection
             Dim NoOfPorts As Integer = 0
             'Loops through all the entities in the block to find the B port and the PortPoint of port A
             For Each id As ObjectId In BTR
-                Dim dbObj As DBObject = acTrans.GetObject(id, OpenMode.ForWrite)
+                Dim dbObj As DBObject = acTrans.GetObject(id, OpenMode.ForRead)
                 If TypeOf dbObj Is BlockReference Then
                     Dim bRef As BlockReference = TryCast(dbObj, BlockReference)
                     Dim attrCol As AttributeCollection = bRef.AttributeCollection
