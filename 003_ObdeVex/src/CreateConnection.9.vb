@@ -43,8 +43,8 @@ Partial Public Class CreateConnection
         Dim acBlkTblRecEnum As BlockTableRecordEnumerator = blkTblRec.GetEnumerator()
         Do While acBlkTblRecEnum.MoveNext
 
-            ' Open each entity in the block table record for write
-            Dim acEnt As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForWrite)
+            ' Open each entity in the block table record for read
+            Dim acEnt As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForRead)
             If TypeOf (acEnt) Is Line Then
                 Dim acLine1 As Line = TryCast(acEnt, Line)
                 Dim pt1 As Point3d = acLine1.StartPoint.TransformBy(blk.BlockTransform)
@@ -73,9 +73,12 @@ Partial Public Class CreateConnection
                 End If
             End If
         Loop
+        If acLine Is Nothing Then
+            Return Length
+        End If
         acBlkTblRecEnum = blkTblRec.GetEnumerator()
         Do While acBlkTblRecEnum.MoveNext
-            Dim pEnt1 As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForWrite)
+            Dim pEnt1 As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForRead)
             If TypeOf (pEnt1) Is Line Then
                 Dim acln As Line = TryCast(pEnt1, Line)
                 Dim acPoint3DColl As New Point3dCollection()
@@ -104,8 +107,8 @@ Partial Public Class CreateConnection
         Dim acBlkTblRecEnum As BlockTableRecordEnumerator = blkTblRec.GetEnumerator()
         Do While acBlkTblRecEnum.MoveNext
 
-            ' Open each entity in the block table record for write
-            Dim acEnt As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForWrite)
+            ' Open each entity in the block table record for read
+            Dim acEnt As DBObject = acTrans.GetObject(acBlkTblRecEnum.Current, OpenMode.ForRead)
 
             If TypeOf (acEnt) Is Line Then
                 Dim acLine1 As Line = TryCast(acEnt, Line)
@@ -399,17 +402,21 @@ Partial Public Class CreateConnection
         Dim drawCircle As New Circle(point3d, New Vector3d(0.0, 0.0, 1.0), 7 / NoPixels)
 
         drawCircle.Color = Autodesk.AutoCAD.Colors.Color.FromRgb(173, 221, 247)
-        e.Context.DrawContext.Geometry.Draw(drawCircle)
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
+        DrawTransient(e, drawCircle)
+        DrawTransient(e, getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
+        DrawTransient(e, getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
+        DrawTransient(e, getPloyLine1(point3d, 7 / NoPixels, 1, Coloor))
         ' The 5-pixel inner dots are drawn after the 7-pixel outer ones, so the pale fill covers
         ' the centre and the status colour shows only as a 2-pixel ring.
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
-        e.Context.DrawContext.Geometry.Draw(getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
+        DrawTransient(e, getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
+        DrawTransient(e, getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
+        DrawTransient(e, getPloyLine1(point3d, 5 / NoPixels, 0, Coloor))
 
 
+    End Sub
+    Private Sub DrawTransient(ByVal e As PointMonitorEventArgs, ByVal ent As Entity)
+        e.Context.DrawContext.Geometry.Draw(ent)
+        ent.Dispose()
     End Sub
     Private Function getPloyLine1(ByVal acPoint As Point3d, ByVal ConDotRadius As Double, ByVal IsOuter As Integer, col As Autodesk.AutoCAD.Colors.Color) As Polyline
 
@@ -461,11 +468,10 @@ Partial Public Class CreateConnection
                     ConPline.LayerId = PublicFunctions.GetLayerID(acDocument, acTrans, .ConnectionTypes(i).Layer)
                     ConPline.Linetype = .ConnectionTypes(i).LinePattern
                     ActualConnectionType = .ConnectionTypes(i).ConnectionType
-                    ' BYLAYER here takes the drawing's current colour (Cecolor), not a ByLayer
-                    ' colour. Any other value must parse as a Short colour index, or CShort
-                    ' throws.
+                    ' BYLAYER here gives a ByLayer colour, so the line follows its layer. Any
+                    ' other value must parse as a Short colour index, or CShort throws.
                     If .ConnectionTypes(i).ConnectionLineColor.ToUpperInvariant = "BYLAYER" Then
-                        ConLineColor = acDocument.Database.Cecolor
+                        ConLineColor = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByLayer, 256)
                     Else
                         ConLineColor = Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.None, CShort(.ConnectionTypes(i).LineColor))
                     End If
@@ -474,7 +480,9 @@ Partial Public Class CreateConnection
                     Else
                         ConLineWeight = SelectLineWeight(RemoveUnit(.ConnectionTypes(i).LineWeight))
                     End If
-                    ConPline.LinetypeScale = .ConnectionTypes(i).LineTypeScale
+                    Dim scale As Double
+                    If Double.TryParse(.ConnectionTypes(i).LineTypeScale, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, scale) = False Then scale = 1
+                    ConPline.LinetypeScale = scale
 
                     Exit For
                 End If
