@@ -194,7 +194,7 @@ Partial Public Class CreateConnection
                 ' Grid lines are multiples of the unit counted from the origin. With a Y unit of
                 ' 5, Y 12 leaves 2 and moves down to 10. Y 13.5 leaves 3.5, which is at least half
                 ' a unit, so it moves up 1.5 to 15.
-                Dim Displacement = ptSecondPoint.Y Mod iGridUnitY
+                Dim Displacement = ((ptSecondPoint.Y Mod iGridUnitY) + iGridUnitY) Mod iGridUnitY
 
                 If Displacement > 0.000001 Then
                     'move away the point to left/ower side
@@ -216,7 +216,7 @@ Partial Public Class CreateConnection
                 End If
 
             ElseIf Math.Abs(ptSecondPoint.Y - ptThirdPoint.Y) < 0.000001 Then
-                Dim Displacement = ptSecondPoint.X Mod iGridUnitX
+                Dim Displacement = ((ptSecondPoint.X Mod iGridUnitX) + iGridUnitX) Mod iGridUnitX
 
                 If Displacement > 0.000001 Then
                     'move away the point to left/ower side
@@ -499,6 +499,7 @@ Partial Public Class CreateConnection
             End If
             MidPointStartLineVect = conPline.GetPoint3dAt(0).GetVectorTo(conPline.GetPoint3dAt(1))
             For i = 0 To ConnectedToLine.NumberOfVertices - 2
+                conToLine.Dispose()
                 conToLine = New Line(ConnectedToLine.GetPoint3dAt(i), ConnectedToLine.GetPoint3dAt(i + 1))
                 If conToLine.GetClosestPointTo(ConnectionStartPt, False).IsEqualTo(ConnectionStartPt, ChkTol) Then
                     MidPointEndLineVect = conToLine.StartPoint.GetVectorTo(conToLine.EndPoint)
@@ -507,13 +508,17 @@ Partial Public Class CreateConnection
                     If MidPointStartLineVect.IsParallelTo(MidPointEndLineVect) Then
                         Dim MidPoint As New Point3d
                         MidPoint = Nothing
-                        For MidCnt = conPline.NumberOfVertices - 1 To 0 Step -1
+                        For MidCnt = conPline.NumberOfVertices - 2 To 0 Step -1
                             MidPoint = conPline.GetPoint3dAt(MidCnt)
                             If ConnectedToLine.GetClosestPointTo(MidPoint, False).IsEqualTo(MidPoint, ChkTol) Then
                                 NewVertexIndexFrom = MidCnt
+                                Exit For
                             End If
                         Next
                         conPline.AddVertexAt(0, New Point2d(MidPoint.X, MidPoint.Y), 0, 0, 0)
+                        For RemoveCnt = 0 To NewVertexIndexFrom
+                            conPline.RemoveVertexAt(1)
+                        Next
                         Exit For
                     End If
                 End If
@@ -530,6 +535,7 @@ Partial Public Class CreateConnection
             End If
 
             For i = 0 To ConnectedToLine.NumberOfVertices - 2
+                conToLine.Dispose()
                 conToLine = New Line(ConnectedToLine.GetPoint3dAt(i), ConnectedToLine.GetPoint3dAt(i + 1))
                 If conToLine.GetClosestPointTo(ConnectionEndPt, False).IsEqualTo(ConnectionEndPt, ChkTol) Then
                     MidPointEndLineVect = conToLine.StartPoint.GetVectorTo(conToLine.EndPoint)
@@ -543,14 +549,20 @@ Partial Public Class CreateConnection
                                 If MidPoint.IsEqualTo(conToLine.StartPoint, ChkTol) Or MidPoint.IsEqualTo(conToLine.EndPoint, ChkTol) Then
                                     IsMidPointOnCloserEnd = True
                                 End If
+                                Exit For
                             End If
                         Next
                         conPline.AddVertexAt(conPline.NumberOfVertices - 1, New Point2d(MidPoint.X, MidPoint.Y), 0, 0, 0)
+                        conPline.RemoveVertexAt(conPline.NumberOfVertices - 1)
+                        For RemoveCnt = NewVertexIndexFrom To conPline.NumberOfVertices - 2
+                            conPline.RemoveVertexAt(NewVertexIndexFrom)
+                        Next
                         Exit For
                     End If
                 End If
             Next
         End If
+        conToLine.Dispose()
     End Sub
     Partial Private Class PolyLineJig
 
@@ -582,6 +594,7 @@ Partial Public Class CreateConnection
                 Dim tempPolyline As New Polyline
                 tempPolyline.SetDatabaseDefaults()
                 tempPolyline.Color = ConLineColor
+                tempPolyline.Linetype = ConLineType
                 tempPolyline.LinetypeScale = ConLineLTScale
                 tempPolyline.AddVertexAt(0, acPolyline.GetPoint2dAt(0), 0, 0, 0)
                 tempPolyline.AddVertexAt(1, New Point2d(nextPoint.X, nextPoint.Y), 0, 0, 0)
