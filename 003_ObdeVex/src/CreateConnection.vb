@@ -204,7 +204,7 @@ Partial Public Class CreateConnection
         Try
 
             If isFirstPointOnSICV = True Then
-                Dim FirstBRefObj As BlockReference = ObjTransaction.GetObject(FirstSymObjId, OpenMode.ForWrite)
+                Dim FirstBRefObj As BlockReference = ObjTransaction.GetObject(FirstSymObjId, OpenMode.ForRead)
 
                 ' Only the first of RIGHT, LEFT, TOP and BOTTOM found in the position string is
                 ' used. If none is found, the end point is left as passed in and the extents are
@@ -244,7 +244,7 @@ Partial Public Class CreateConnection
 
             If isSecondPointOnSICV = True Then
 
-                Dim SecondBRefObj As BlockReference = ObjTransaction.GetObject(SecondSymObjId, OpenMode.ForWrite)
+                Dim SecondBRefObj As BlockReference = ObjTransaction.GetObject(SecondSymObjId, OpenMode.ForRead)
 
                 If SecSymSecBPortPositionStr.Contains("RIGHT") = True Then
                     SecSymEndPointOfXtension = New Point3d(SecSymSecBPortPosition.X + ExtensionLength / Consta, SecSymSecBPortPosition.Y, 0)
