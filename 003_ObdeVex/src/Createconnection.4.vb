@@ -21,7 +21,7 @@ Partial Public Class CreateConnection
             Dim DOCGridunitY As Double = GRIDUNIT.Y
             ' A point within 0.01 of a grid line on both axes counts as already on the grid and is
             ' kept as is.
-            If (tempPoint.X Mod DOCGridunitX < 0.01 Or tempPoint.X Mod DOCGridunitX >= DOCGridunitX - 0.01) And (tempPoint.Y Mod DOCGridunitY < 0.01 Or tempPoint.Y Mod DOCGridunitY >= DOCGridunitY - 0.01) Then
+            If (((tempPoint.X Mod DOCGridunitX) + DOCGridunitX) Mod DOCGridunitX < 0.01 Or ((tempPoint.X Mod DOCGridunitX) + DOCGridunitX) Mod DOCGridunitX >= DOCGridunitX - 0.01) And (((tempPoint.Y Mod DOCGridunitY) + DOCGridunitY) Mod DOCGridunitY < 0.01 Or ((tempPoint.Y Mod DOCGridunitY) + DOCGridunitY) Mod DOCGridunitY >= DOCGridunitY - 0.01) Then
                 Return tempPoint
             Else
                 Dim Point1, point2 As Point2d
@@ -267,7 +267,10 @@ Partial Public Class CreateConnection
                 If IsStartPoint Then
                     ' Vertex 2 is where the start-side rewrite lands, so a protected vertex 2
                     ' stops the start-side pass.
-                    If FirstModifiedVertex = 2 Then Exit Sub
+                    If FirstModifiedVertex = 2 Then
+                        RestoreDuplicatePortVertices(ConPline, isDuplicateStartRemoved, isDuplicateEndRemoved)
+                        Exit Sub
+                    End If
                     FirstPoint = ConPline.StartPoint
                     ' A start at (0,0), a unit port vector (1,0) and a clearance of 3 give
                     ' FirstPoint (3,0).
@@ -326,7 +329,7 @@ Partial Public Class CreateConnection
                                     ConPline.SetPointAt(NecessaryBendExiststoRemove, New Point2d(PntMoveRightLeft.X, PntMoveRightLeft.Y))
                                     ConPline.SetPointAt(NecessaryBendExiststoRemove - 1, New Point2d(PntFreeMoveRightLleft.X, PntFreeMoveRightLleft.Y))
                                 End If
-                            ElseIf Not NecessaryBendExiststoRemove + 1 = FirstModifiedVertex Then
+                            ElseIf Not IsDirectionChanged AndAlso Not NecessaryBendExiststoRemove + 1 = FirstModifiedVertex Then
                                 If isConnectionPathFreeUsingEntity(PntMoveRightLeft, PntFreeMoveRightLleft, ConPline.GetPoint3dAt(NecessaryBendExiststoRemove + 1)) Then
                                     ConPline.SetPointAt(2, New Point2d(FirstPoint.X, FirstPoint.Y))
                                     ConPline.SetPointAt(NecessaryBendExiststoRemove, New Point2d(PntMoveRightLeft.X, PntMoveRightLeft.Y))
@@ -339,7 +342,10 @@ Partial Public Class CreateConnection
                 Else
                     ' On the end side, the stub vertex is count minus 3 once duplicates are
                     ' dropped. If that vertex is protected, the end pass stops.
-                    If FirstModifiedVertex.Equals(ConPline.NumberOfVertices - 3) Then Exit Sub
+                    If FirstModifiedVertex.Equals(ConPline.NumberOfVertices - 3) Then
+                        RestoreDuplicatePortVertices(ConPline, isDuplicateStartRemoved, isDuplicateEndRemoved)
+                        Exit Sub
+                    End If
                     FirstPoint = ConPline.EndPoint
                     FirstPoint = FirstPoint.TransformBy(Matrix3d.Displacement(PortLineVector.MultiplyBy(SymbolClearanceWOTol)))
                     Dim NecessaryBendExiststoRemove As Integer = 0
@@ -419,6 +425,11 @@ Partial Public Class CreateConnection
     End Sub
 
 
+    Private Sub RestoreDuplicatePortVertices(ConPline As Polyline, isDuplicateStartRemoved As Boolean, isDuplicateEndRemoved As Boolean)
+        If isDuplicateEndRemoved Then ConPline.AddVertexAt(ConPline.NumberOfVertices, ConPline.GetPoint2dAt(ConPline.NumberOfVertices - 1), 0.0, 0.0, 0.0)
+        If isDuplicateStartRemoved Then ConPline.AddVertexAt(0, ConPline.GetPoint2dAt(0), 0.0, 0.0, 0.0)
+    End Sub
+
     'To get symbol bubuilds symbol polylines dic<handles,polylines>
     Private Function GetSymbolEntitesBounds(acTrans As Transaction, SymbolObjId As ObjectId, FirstPoint As Point3d, SecondPoint As Point3d, ByRef PortLineVector As Vector3d, ByRef IsConnectionPortOnBoundingBox As Boolean) As Dictionary(Of String, Polyline)
         ' Builds a world-space box for each entity of the symbol's block, keyed by handle. Ports
@@ -492,7 +503,9 @@ Partial Public Class CreateConnection
                     ' Only the first line or polyline that gives a non-zero port vector has its
                     ' box replaced by the toleranced port box.
                     If Not IsPortLineVectorFound Then
-                        PortLineVector = GetPortLineVector(CType(acEnt, Entity).GetTransformedCopy(InsBlkRef.BlockTransform), ConnectorLine)
+                        Dim TransformedPortLine As Entity = CType(acEnt, Entity).GetTransformedCopy(InsBlkRef.BlockTransform)
+                        PortLineVector = GetPortLineVector(TransformedPortLine, ConnectorLine)
+                        TransformedPortLine.Dispose()
                         If Not PortLineVector.Equals(Vector3d.Zero) Then
                             IsPortLineVectorFound = True
                             BoundingPline = GiveToleranceToPortLine(PortLineVector, transformedMaxPoint, transformedMinPoint)
