@@ -387,7 +387,7 @@ Public Class ModifyConnection
                         ' end of the list, so the shifted segment is tested again against the
                         ' remaining lines.
                         ObjColl.RemoveAt(i)
-                        i = ObjColl.Count - 1
+                        i = ObjColl.Count
                         polyline.SetPointAt(0, startPoint)
                         polyline.SetPointAt(1, endPoint)
                     End If
@@ -688,7 +688,7 @@ Public Class ModifyConnection
                                                     End If
 
                                                     Dim MrgeNoTolerance_Updated As Boolean = MrgeNoTolerance
-                                                    Dim Con_TypeDotPresent As Boolean = IsConnectionDotPresent(conV, kvpX.Value)
+                                                    Dim Con_TypeDotPresent As Boolean = IsConnectionDotPresent(kvp.Value, kvpX.Value)
 
                                                     If JoinLine(sourcePline, targetPline, docConnectionsCol, Con_TypeDotPresent, MrgeNoTolerance_Updated) Then
                                                         Copyproperties(sourcePline, HydrwConctCol(sourceobjid), HydrwConctCol(targetObjID), acDocument)
@@ -1341,8 +1341,10 @@ Public Class ModifyConnection
                         GetStartVertexOfStretchLine = i
                         StartPoint = acPLine.GetPoint2dAt(i)
                         EndPoint = acPLine.GetPoint2dAt(i + 1)
+                        SegmentLine.Dispose()
                         Exit For
                     End If
+                    SegmentLine.Dispose()
                 Next
                 acPLine.Dispose()
                 acTrans.Commit()
@@ -1358,7 +1360,7 @@ Public Class ModifyConnection
     Private Sub ReConnectForStretch(ByVal acTrans As Transaction, ByVal ConLine As Polyline, Connect As Connection, ByVal isStartPoint As Boolean)
         Dim mTol As Tolerance = New Tolerance(0.01, 0.01)
         If isStartPoint = True Then
-            If Connect.isStartContsToConnection = True Then
+            If Connect.isStartContsToConnection = True AndAlso Not Connect.StartConnectedToConnectionID.IsErased Then
                 Dim refPline As Polyline = acTrans.GetObject(Connect.StartConnectedToConnectionID, OpenMode.ForRead)
 
                 Dim selPoint As Point3d = ConLine.StartPoint
@@ -1417,7 +1419,7 @@ Public Class ModifyConnection
                 End If
             End If
         Else
-            If Connect.isEndContsToConnection = True Then
+            If Connect.isEndContsToConnection = True AndAlso Not Connect.EndConnectedToConnectionID.IsErased Then
                 Dim selPoint As Point3d = ConLine.EndPoint
                 Dim refPline As Polyline = acTrans.GetObject(Connect.EndConnectedToConnectionID, OpenMode.ForRead)
 
@@ -1498,7 +1500,8 @@ Public Class ModifyConnection
                     VertexToChange = 1
                 End If
             End If
-        ElseIf VertexToChange = acPLine.NumberOfVertices - 2 Then
+        End If
+        If VertexToChange = acPLine.NumberOfVertices - 2 Then
             If ContData.isEndContsToConnection = True Then
                 If acPLine.GetPoint2dAt(acPLine.NumberOfVertices - 1).Equals(acPLine.GetPoint2dAt(acPLine.NumberOfVertices - 2)) = True Then acPLine.RemoveVertexAt(acPLine.NumberOfVertices - 1)
             End If
