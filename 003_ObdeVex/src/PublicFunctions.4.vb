@@ -15,12 +15,13 @@ Partial Public Module PublicFunctions
     ''' </summary>
     Function GetLineDirectionAt(acPline As Polyline, pt As Point3d) As Vector3d
         For i As Integer = 0 To acPline.NumberOfVertices - 2 Step 1
-            Dim ln As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
+            Using ln As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
             Dim closestPt As Point3d = ln.GetClosestPointTo(pt, False)
             If closestPt.IsEqualTo(pt) Then
                 ' The sign follows vertex order, so reversing the polyline flips the result.
                 Return ln.StartPoint.GetVectorTo(ln.EndPoint).GetNormal
             End If
+            End Using
         Next
         Return Nothing
     End Function
@@ -61,7 +62,7 @@ Partial Public Module PublicFunctions
     ''' </summary>
     Function isLineInclinedAt(acPline As Polyline, pt As Point3d) As Boolean
         For i As Integer = 0 To acPline.NumberOfVertices - 2 Step 1
-            Dim ln As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
+            Using ln As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
             Dim closestPt As Point3d = ln.GetClosestPointTo(pt, False)
             If closestPt.IsEqualTo(pt) Then
                 Dim vec As Vector3d = ln.StartPoint.GetVectorTo(ln.EndPoint).GetNormal
@@ -73,6 +74,7 @@ Partial Public Module PublicFunctions
 
                 End If
             End If
+            End Using
         Next
         ' Nothing for a Boolean is False, so a point that lies on no segment reads as not
         ' inclined.
@@ -124,23 +126,23 @@ Partial Public Module PublicFunctions
         ' mais  compte tenu des arrondis certaines coordonnées se décalent  
 
         ' check if intersection point is between 2 line
-        If a1.X + mDis <= IntPt.X AndAlso IntPt.X <= a2.X + mDis _
-                AndAlso b2.X + mDis <= IntPt.X AndAlso IntPt.X <= b1.X + mDis Then
+        If a1.X - mDis <= IntPt.X AndAlso IntPt.X <= a2.X + mDis _
+                AndAlso b2.X - mDis <= IntPt.X AndAlso IntPt.X <= b1.X + mDis Then
             Return True
         End If
 
-        If a1.X + mDis <= IntPt.X AndAlso IntPt.X <= a2.X + mDis _
-                AndAlso b1.X + mDis <= IntPt.X AndAlso IntPt.X <= b2.X + mDis Then
+        If a1.X - mDis <= IntPt.X AndAlso IntPt.X <= a2.X + mDis _
+                AndAlso b1.X - mDis <= IntPt.X AndAlso IntPt.X <= b2.X + mDis Then
             Return True
         End If
 
-        If a2.X + mDis <= IntPt.X AndAlso IntPt.X <= a1.X + mDis _
-               AndAlso b2.X + mDis <= IntPt.X AndAlso IntPt.X <= b1.X + mDis Then
+        If a2.X - mDis <= IntPt.X AndAlso IntPt.X <= a1.X + mDis _
+               AndAlso b2.X - mDis <= IntPt.X AndAlso IntPt.X <= b1.X + mDis Then
             Return True
         End If
 
-        If a2.X + mDis <= IntPt.X AndAlso IntPt.X <= a1.X + mDis _
-                AndAlso b1.X <= IntPt.X + mDis AndAlso IntPt.X <= b2.X Then
+        If a2.X - mDis <= IntPt.X AndAlso IntPt.X <= a1.X + mDis _
+                AndAlso b1.X - mDis <= IntPt.X AndAlso IntPt.X <= b2.X + mDis Then
             Return True
         End If
 
@@ -262,27 +264,27 @@ Partial Public Module PublicFunctions
             intY = intY / intI
             ' check if this point is on the 2 segments
             ' using bounding box for 4 points
-            If Math.Abs(Math.Abs(intX) - Math.Abs(A1.X)) <= 0.01 Then
-                If Math.Abs(Math.Abs(intY) - Math.Abs(A1.Y)) <= 0.01 Then
+            If Math.Abs(intX - A1.X) <= 0.01 Then
+                If Math.Abs(intY - A1.Y) <= 0.01 Then
                     ' if it is, it is an intersection point 
                     oPointColl.Add(New Point3d(intX, intY, 0))
                     Return True
                 End If
             End If
-            If Math.Abs(Math.Abs(intX) - Math.Abs(A2.X)) <= 0.01 Then
-                If Math.Abs(Math.Abs(intY) - Math.Abs(A2.Y)) <= 0.01 Then
+            If Math.Abs(intX - A2.X) <= 0.01 Then
+                If Math.Abs(intY - A2.Y) <= 0.01 Then
                     oPointColl.Add(New Point3d(intX, intY, 0))
                     Return True
                 End If
             End If
-            If Math.Abs(Math.Abs(intX) - Math.Abs(B1.X)) <= 0.01 Then
-                If Math.Abs(Math.Abs(intY) - Math.Abs(B1.Y)) <= 0.01 Then
+            If Math.Abs(intX - B1.X) <= 0.01 Then
+                If Math.Abs(intY - B1.Y) <= 0.01 Then
                     oPointColl.Add(New Point3d(intX, intY, 0))
                     Return True
                 End If
             End If
-            If Math.Abs(Math.Abs(intX) - Math.Abs(B2.X)) <= 0.01 Then
-                If Math.Abs(Math.Abs(intY) - Math.Abs(B2.Y)) <= 0.01 Then
+            If Math.Abs(intX - B2.X) <= 0.01 Then
+                If Math.Abs(intY - B2.Y) <= 0.01 Then
                     oPointColl.Add(New Point3d(intX, intY, 0))
                     Return True
                 End If
@@ -494,15 +496,15 @@ Partial Public Module PublicFunctions
             Dim x2 As Double = oPolyLine1EndPt.X
             Dim y2 As Double = oPolyLine1EndPt.Y
 
-            Dim Dx1 As Double = Math.Abs(x2 - x1)
-            Dim Dy1 As Double = Math.Abs(y2 - y1)
+            Dim Dx1 As Double = x2 - x1
+            Dim Dy1 As Double = y2 - y1
 
             Dim x3 As Double = oPolyLine2StPt.X
             Dim y3 As Double = oPolyLine2StPt.Y
             Dim x4 As Double = oPolyLine2EndPt.X
             Dim y4 As Double = oPolyLine2EndPt.Y
-            Dim Dx2 As Double = Math.Abs(x4 - x3)
-            Dim Dy2 As Double = Math.Abs(y4 - y3)
+            Dim Dx2 As Double = x4 - x3
+            Dim Dy2 As Double = y4 - y3
 
             If (Dx2 * Dy1 - Dy2 * Dx1) = 0 Then
                 ' If the segments are parallel, there is no intersection point
@@ -732,9 +734,10 @@ Partial Public Module PublicFunctions
                     If a2.X - intX <= errpix AndAlso intX - a1.X <= errpix AndAlso b2.X - intX <= errpix AndAlso intX - b1.X <= errpix Then
                         ' ptintersect trouvé, << PtInt
                         If Abs(b1.X - b2.X) <= errpix Then
-                            ' Exit For leaves the j loop, so the remaining segments of p2 are not
-                            ' tested against this segment of p1.
-                            Exit For
+                            ' A vertical segment of p2 is added once here and the remaining
+                            ' checks for it are skipped.
+                            intptcol.Add(New Point3d(intX, intY, 0))
+                            Continue For
                         End If
 
                         gnptbis = New Point3d(intX, intY, 0)
@@ -745,7 +748,8 @@ Partial Public Module PublicFunctions
                     If a2.X - intX <= errpix AndAlso intX - a1.X <= errpix AndAlso b1.X - intX <= errpix AndAlso intX - b2.X <= errpix Then
                         ' ptintersect trouvé, << PtInt
                         If Abs(b1.X - b2.X) <= errpix Then
-                            Exit For
+                            intptcol.Add(New Point3d(intX, intY, 0))
+                            Continue For
                         End If
 
                         gnptbis = New Point3d(intX, intY, 0)
