@@ -255,12 +255,10 @@ Partial Public Class ComponentData
     Private Function CheckPropertyValues(ByVal PropertyInternalName As String, ByVal oValue As String, Optional ByRef displayName As String = "", Optional ByVal datatype As Integer = 0, Optional ByVal maxLength As Integer = 0) As Boolean
 
 
-        ' The length is counted after apostrophes are doubled, so each one counts twice. For
-        ' example, "O'Neil" has 6 characters but counts as 7.
         Dim sPropValue As String = oValue.Replace("'", "''")
 
         ' Types 2 and 4 are never length-checked.
-        If sPropValue.Length > maxLength AndAlso datatype <> 2 AndAlso datatype <> 4 Then
+        If sPropValue.Replace("''", "'").Length > maxLength AndAlso datatype <> 2 AndAlso datatype <> 4 Then
             MsgBox(oResManager.GetString("TextLengthOf") & displayName & oResManager.GetString("ExceedsTheCharacterLimitOf") & maxLength & oResManager.GetString("Characters"), MsgBoxStyle.OkOnly, oResManager.GetString("SaveToLibrary"))
 
             Return False

@@ -24,6 +24,7 @@ Partial Public Class ComponentData
                 oDataReader.Close()
                 Return oCollection
             Catch ex As Exception
+                oDataReader.Close()
                 Return Nothing
             End Try
         Else
@@ -56,6 +57,7 @@ Partial Public Class ComponentData
             oDataReader.Close()
             Return pathName
         Catch ex As Exception
+            If oDataReader IsNot Nothing Then oDataReader.Close()
             Return Nothing
         End Try
     End Function
@@ -78,6 +80,7 @@ Partial Public Class ComponentData
             oDataReader.Close()
             Return tableName
         Catch ex As Exception
+            If oDataReader IsNot Nothing Then oDataReader.Close()
             Return String.Empty
         End Try
 

@@ -1341,9 +1341,9 @@ Public Class ExternalPortData
     End Function
     ''' <summary>
     ''' Runs one statement in its own transaction: commit on success, rollback and False on
-    ''' OleDbException. Other exception types reach the caller. True means the statement ran without
-    ''' error. The affected row count is not checked, so an UPDATE or DELETE that matches no row
-    ''' still returns True.
+    ''' OleDbException, False if BeginTransaction fails. Other exception types reach the caller.
+    ''' True means the statement ran without error. The affected row count is not checked, so an
+    ''' UPDATE or DELETE that matches no row still returns True.
     ''' </summary>
     Private Function TransactedCommandExicuteNonQuery(ByVal sqlCommandText As String) As Boolean
 
@@ -1352,9 +1352,12 @@ Public Class ExternalPortData
 
         Try
             ' OLE DB allows one local transaction per connection. Called while another is pending
-            ' on oConn, BeginTransaction throws InvalidOperationException, which is not caught
-            ' here.
+            ' on oConn, BeginTransaction throws InvalidOperationException, and False is returned.
             oledbtrans = oConn.BeginTransaction
+        Catch ex As Exception
+            Return False
+        End Try
+        Try
             oComm = New System.Data.OleDb.OleDbCommand(sqlCommandText, oConn)
             oComm.Transaction = oledbtrans
             oComm.ExecuteNonQuery()
@@ -2132,7 +2135,8 @@ Public Class ExternalPortData
         Return TransactedCommandExicuteNonQuery(sSqlStmt)
     End Function
     ''' <summary>
-    ''' Removes the info rows before the header row. The results of both deletes are ignored.
+    ''' Removes the info rows before the header row. The info delete result is ignored; the
+    ''' header delete result is returned.
     ''' </summary>
     Public Function DeleteDisplayProperty(ByVal PropName As String) As Boolean
         Dim PropID As Integer = GetDisplayPropertyID(PropName)
@@ -2141,7 +2145,7 @@ Public Class ExternalPortData
             Dim sSqlStmt As String
 
             sSqlStmt = "Delete From PortDisplayProperties where PropertyID = " & PropID
-            TransactedCommandExicuteNonQuery(sSqlStmt)
+            Return TransactedCommandExicuteNonQuery(sSqlStmt)
         End If
 
     End Function
@@ -2150,14 +2154,14 @@ Public Class ExternalPortData
         Dim sSqlStmt As String
 
         sSqlStmt = "Delete From PortDisplayPropertyInfo where DisplayPropID = " & DisplayPropID & " and PropIndex =" & PropertyIndex
-        TransactedCommandExicuteNonQuery(sSqlStmt)
+        Return TransactedCommandExicuteNonQuery(sSqlStmt)
 
     End Function
     Public Function DeleteDisplayPropertyInfo(ByVal DisplayPropID As Integer) As Boolean
         Dim sSqlStmt As String
 
         sSqlStmt = "Delete From DisplayPropertyInfo where DisplayPropID = " & DisplayPropID
-        TransactedCommandExicuteNonQuery(sSqlStmt)
+        Return TransactedCommandExicuteNonQuery(sSqlStmt)
     End Function
     ''' <summary>
     ''' ExecuteScalar returns the first column of the first row, DisplayPropID, which equals the
@@ -2255,7 +2259,7 @@ Public Class ExternalPortData
     End Sub
     ''' <summary>
     ''' Builds the IN list from the first column of each row: rows holding 3, 7 and 9 give "3,7,9".
-    ''' With no rows the list is empty, "IN ()" fails, and the method returns Nothing.
+    ''' With no rows the list is NULL, "IN (NULL)" matches nothing, and an empty table is returned.
     ''' </summary>
     Public Function GetDisplayPropertyInfoWithPropDetails(ByVal DisplayPropIDs As System.Data.DataTable) As DataTable
         Dim isDP As Boolean = False
@@ -2269,6 +2273,7 @@ Public Class ExternalPortData
                 DisplayPropIDList = DisplayPropIDList & "," & DisplayPropIDs.Rows.Item(index).Item(0).ToString()
             Next
         End If
+        If DisplayPropIDList = String.Empty Then DisplayPropIDList = "NULL"
         ' isDesignProperty <> 0 matches both the Access True value (-1) and a SQL Server bit of 1.
         strSqlStmt = "Select * from PortDisplayPropertyInfo where DisplayPropID In (" & DisplayPropIDList & ") and isDesignProperty <> 0"
 
@@ -2312,7 +2317,7 @@ Public Class ExternalPortData
     ''' On SQL Server names are compared with N'...' literals so Unicode names match; the Access
     ''' file gets plain literals. The first name is always added, and later Nothing or blank names
     ''' are skipped: {"A", "", "B"} gives IN ('A','B'). An empty array, or a single blank name,
-    ''' leaves nothing after "where", and the method returns Nothing.
+    ''' gives "where 1=0", and the method returns an empty table.
     ''' </summary>
     Public Function GetPropertyUnitCategoryIDFromInternalName(ByVal InternalName() As String) As DataTable
         Dim sSqlStmt As String
@@ -2346,6 +2351,7 @@ Public Class ExternalPortData
             Next
             sSqlStmt = sSqlStmt & ")"
         End If
+        If sSqlStmt.EndsWith("where") Then sSqlStmt &= " 1=0"
 
         Return FillUsingAdapterAndReturnDataTable(sSqlStmt, "PortProperty")
 
@@ -2445,8 +2451,8 @@ Public Class ExternalPortData
     End Function
     ''' <summary>
     ''' Builds a category-to-unit map and adds a Unit column of the same type as in dtCat. dic.Add
-    ''' throws if dtCat lists a UnitCategoryID twice, and Field(Of Integer) throws on a NULL
-    ''' UnitCategory. Rows whose category has no default unit keep DBNull in Unit.
+    ''' throws if dtCat lists a UnitCategoryID twice. Rows with a NULL UnitCategory, or whose
+    ''' category has no default unit, keep DBNull in Unit.
     ''' </summary>
     Private Sub AddUnitToDataTable(ByRef dtProperties As DataTable, ByVal UnitType As HyDrawSystem.Utilities.EnumUnitType)
         Dim dtCat As DataTable
@@ -2462,6 +2468,7 @@ Public Class ExternalPortData
         dtProperties.Columns.Add(col.ColumnName, col.DataType)
 
         For Each row As DataRow In dtProperties.Rows
+            If row.IsNull("UnitCategory") Then Continue For
             Dim unitCategoryID As Integer = row.Field(Of Integer)("UnitCategory")
             If dic.ContainsKey(unitCategoryID) Then
                 row("Unit") = dic(unitCategoryID)
