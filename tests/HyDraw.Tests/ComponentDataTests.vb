@@ -132,6 +132,12 @@ Public Class ComponentDataTests
             cd.InsertDocsLink(id, doc.Rows(0)("DocumentID"))
             Assert.Equal("valves.pdf", cd.GetLinkDocs(id).Rows(0)("FileName"))
             Assert.Equal("C:\Docs\Valves\valves.pdf", cd.GetDocPath(CInt(doc.Rows(0)("DocumentID")))(0))
+            ' A changed root moves each subfolder alone and merges one that the new root holds too.
+            Assert.True(cd.InsertDocuments("a.pdf", "Catalogue", "A", "C:\Old", False))
+            Assert.True(cd.InsertDocuments("b.pdf", "Catalogue", "B", "C:\Old", False))
+            Assert.True(cd.InsertDocuments("c.pdf", "Catalogue", "B", "C:\New", False))
+            Assert.True(cd.ChangeRootFolder("C:\Old", "C:\New"))
+            Assert.Equal(1L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM DocumentSubFolders WHERE FolderName = 'B'"))
         End Using
     End Sub
 

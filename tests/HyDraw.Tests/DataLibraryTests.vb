@@ -66,6 +66,11 @@ Public Class DataLibraryTests
             Assert.Equal("iso", dt.Rows(0)("FolderName"))
             Assert.True(geo.InsertLinkData("valve.dwg", 7))
             Assert.Equal("valve.dwg", geo.GetLinkedFileName(7))
+            ' Linking a file again leaves the component's other files linked.
+            Assert.True(geo.InsertGeometry("pump.dwg", "Valves", "/cad", "iso", False))
+            Assert.True(geo.InsertLinkData("pump.dwg", 7))
+            Assert.True(geo.InsertLinkData("valve.dwg", 7))
+            Assert.Equal(2, geo.GetCADFileIDFromModelID("7").Rows.Cast(Of DataRow)().Select(Function(r) r("FileID")).Distinct().Count())
             Assert.True(geo.DeleteModelCodeLink("valve.dwg", 7))
             Assert.True(geo.DeleteGeometry("valve.dwg"))
             Assert.False(geo.isGeometryExists("valve.dwg"))
@@ -93,6 +98,8 @@ Public Class DataLibraryTests
             Assert.True(ld.AddMenuItemImport(0, "Imported", False, 1, Guid.NewGuid().ToString(), target))
             Assert.True(ld.AddNewSymbolDataNewImport("Relief", 1, "Relief.dwg", 1, 3, False, Now, Now, 1, Now, "me", target))
             Assert.Equal("Relief", df.Scalar("Target.mdb", "select DrawingName from GN_PAGEDATA where NodeID = 1"))
+            ' The import methods hand the library's own connection back.
+            Assert.Equal(0, ld.GetMenuData().Rows.Count)
         End Using
     End Sub
 

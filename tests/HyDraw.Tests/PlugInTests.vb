@@ -293,6 +293,15 @@ Public Class PlugInTests
             dwg.Answers.Enqueue(id.Handle.ToString() & " 10,40") : dwg.Answers.Enqueue("16,40")
             dwg.Doc.RunCommand("STRETCHCON", AddressOf New ModifyConnection().StretchConnection)
             Assert.Equal("0,30 16,30 16,50 30,50", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+            ' A segment dragged off a line between two ports leaves both ends on their ports.
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                CType(tr.GetObject(dwg.SymbolB, OpenMode.ForWrite), Entity).TransformBy(Matrix3d.Displacement(New Vector3d(0, -20, 0)))
+                tr.Commit()
+            End Using
+            Dim line = HandLine(dwg, 10, 5, 40, 5)
+            dwg.Answers.Enqueue(line.Handle.ToString() & " 25,5") : dwg.Answers.Enqueue("25,20")
+            dwg.Doc.RunCommand("STRETCHCON", AddressOf New ModifyConnection().StretchConnection)
+            Assert.Equal("10,5 10,5 10,20 40,20 40,5 40,5", PlugInDrawing.Points(dwg.Open(Of Polyline)(line)))
         End Using
     End Sub
 
@@ -360,6 +369,14 @@ Public Class PlugInTests
             Dim pl = dwg.Open(Of Polyline)(line)
             Assert.True(pl.EndPoint = New Point3d(40, 35, 0), PlugInDrawing.Points(pl) & dwg.Output.ToString())
             Assert.Equal(New Point3d(10, 5, 0), pl.StartPoint)
+            ' A line end that meets the line it follows only at that line's own ends goes to the nearer one.
+            Dim c = HandLine(dwg, 0, 100, 10, 100)
+            Dim t = HandLine(dwg, 20, 100, 20, 110, 30, 110, 30, 100)
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                Run(ConnectionsManager.GetAllConnections(dwg.Doc), "UpdateConnectionEnd", tr.GetObject(c, OpenMode.ForWrite), tr.GetObject(t, OpenMode.ForRead), False)
+                tr.Commit()
+            End Using
+            Assert.Equal("0,100 20,100", PlugInDrawing.Points(dwg.Open(Of Polyline)(c)))
         End Using
     End Sub
 
