@@ -91,7 +91,7 @@ Namespace Global.HyDrawCAD2024_Utility
                 oLine.ConnectionLineColor = oLine.LineColor
                 If oRow("LinePattern").ToString <> String.Empty Then oLine.LinePattern = oRow("LinePattern").ToString
                 If oRow("LineWeight").ToString <> String.Empty AndAlso oRow("LineWeight").ToString <> "9999" Then oLine.LineWeight = oRow("LineWeight").ToString
-                If oTable.Columns.Contains("LineTypeScale") AndAlso oRow("LineTypeScale").ToString <> String.Empty Then oLine.LineTypeScale = oRow("LineTypeScale").ToString
+                If oTable.Columns.Contains("LineTypeScale") AndAlso oRow("LineTypeScale").ToString <> String.Empty Then oLine.LineTypeScale = Convert.ToString(oRow("LineTypeScale"), System.Globalization.CultureInfo.InvariantCulture)
                 oLines.Add(oLine)
             Next
             mvarConnectionLines.ConnectionTypes = oLines.ToArray
