@@ -81,10 +81,10 @@ Partial Public Module PublicFunctions
                     ptx = lrs1 / lrs3
                     pty = lrs2 / lrs3
 
-                    ' Compares coordinate magnitudes with a 0.01 tolerance, so a crossing at this
+                    ' Compares coordinates with a 0.01 tolerance, so a crossing at this
                     ' segment end is recorded before the range checks below.
-                    If Math.Abs(Math.Abs(ptx) - Math.Abs(l1p1.X)) <= 0.01 Then
-                        If Math.Abs(Math.Abs(pty) - Math.Abs(l1p1.Y)) <= 0.01 Then
+                    If Math.Abs(ptx - l1p1.X) <= 0.01 Then
+                        If Math.Abs(pty - l1p1.Y) <= 0.01 Then
                             p3d = New Point3d(ptx, pty, 0)
                             intptcol.Add(p3d)
                             ' Exit For leaves only the inner loop, so each segment of p1 records
@@ -93,24 +93,24 @@ Partial Public Module PublicFunctions
                         End If
                     End If
 
-                    If Math.Abs(Math.Abs(ptx) - Math.Abs(l1p2.X)) <= 0.01 Then
-                        If Math.Abs(Math.Abs(pty) - Math.Abs(l1p2.Y)) <= 0.01 Then
+                    If Math.Abs(ptx - l1p2.X) <= 0.01 Then
+                        If Math.Abs(pty - l1p2.Y) <= 0.01 Then
                             p3d = New Point3d(ptx, pty, 0)
                             intptcol.Add(p3d)
                             Exit For  'If intersection point one point then exit
                         End If
                     End If
 
-                    If Math.Abs(Math.Abs(ptx) - Math.Abs(l2p1.X)) <= 0.01 Then
-                        If Math.Abs(Math.Abs(pty) - Math.Abs(l2p1.Y)) <= 0.01 Then
+                    If Math.Abs(ptx - l2p1.X) <= 0.01 Then
+                        If Math.Abs(pty - l2p1.Y) <= 0.01 Then
                             p3d = New Point3d(ptx, pty, 0)
                             intptcol.Add(p3d)
                             Exit For 'If intersection point one point then exit
                         End If
                     End If
 
-                    If Math.Abs(Math.Abs(ptx) - Math.Abs(l2p2.X)) <= 0.01 Then
-                        If Math.Abs(Math.Abs(pty) - Math.Abs(l2p2.Y)) <= 0.01 Then
+                    If Math.Abs(ptx - l2p2.X) <= 0.01 Then
+                        If Math.Abs(pty - l2p2.Y) <= 0.01 Then
                             p3d = New Point3d(ptx, pty, 0)
                             intptcol.Add(p3d)
                             Exit For ' If intersection point one point then exit

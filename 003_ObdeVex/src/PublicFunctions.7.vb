@@ -140,7 +140,6 @@ Partial Public Module PublicFunctions
         Dim oVisblePortName As String = ""
         Dim oPortDispMod As Double
         Try
-            oattref.UpgradeOpen()
             Dim oresbuf As ResultBuffer = oattref.GetXDataForApplication("DualPortName")
             If Not oresbuf Is Nothing Then
                 'Testing
@@ -157,8 +156,8 @@ Partial Public Module PublicFunctions
         End Try
 
         ' Whatever was set above, both outputs end up as the visible and code names from the
-        ' xdata, or the attribute text when those are empty. If UpgradeOpen or the xdata read
-        ' throws, both take the attribute text and 0 is returned.
+        ' xdata, or the attribute text when those are empty. If the xdata read throws, both
+        ' take the attribute text and 0 is returned.
         oPortName = oVisblePortName
         othername = oCodePortName
         If oPortName = Nothing Then oPortName = oattref.TextString
@@ -220,7 +219,6 @@ Partial Public Module PublicFunctions
         Dim oVisblePortName As String
         Dim oPortDispMod As Double
         Try
-            oattref.UpgradeOpen()
             Dim oresbuf As ResultBuffer = oattref.GetXDataForApplication("DualPortName")
             If Not oresbuf Is Nothing Then
                 'Testing
