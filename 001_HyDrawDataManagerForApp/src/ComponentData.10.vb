@@ -255,10 +255,8 @@ Partial Public Class ComponentData
     Private Function CheckPropertyValues(ByVal PropertyInternalName As String, ByVal oValue As String, Optional ByRef displayName As String = "", Optional ByVal datatype As Integer = 0, Optional ByVal maxLength As Integer = 0) As Boolean
 
 
-        Dim sPropValue As String = oValue.Replace("'", "''")
-
         ' Types 2 and 4 are never length-checked.
-        If sPropValue.Replace("''", "'").Length > maxLength AndAlso datatype <> 2 AndAlso datatype <> 4 Then
+        If oValue.Length > maxLength AndAlso datatype <> 2 AndAlso datatype <> 4 Then
             MsgBox(oResManager.GetString("TextLengthOf") & displayName & oResManager.GetString("ExceedsTheCharacterLimitOf") & maxLength & oResManager.GetString("Characters"), MsgBoxStyle.OkOnly, oResManager.GetString("SaveToLibrary"))
 
             Return False

@@ -369,12 +369,7 @@ Partial Public Class ConnectionsManager
         If acDocument Is Nothing Then Return
         If (acDocument.IsActive) = False Then Return
         IsCommandActive = False
-        If CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpperInvariant) Then
-            If Not e.GlobalCommandName.Equals("U") Then
-                AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
-                AddHandler acDocument.Database.ObjectErased, AddressOf ObjectErasedHandler
-            End If
-        End If
+        ReattachObjectHandlers(e.GlobalCommandName)
         ' VAULTCHECKIN contains the letter U, so the substring test alone would treat the undo
         ' command U as a save; the second condition excludes it.
         If SaveConnectionCommands.Contains(e.GlobalCommandName.ToUpperInvariant) And e.GlobalCommandName.ToUpperInvariant() <> "U" Then

@@ -34,7 +34,7 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
             DBObjectHandlerAdded = True
         End If
         ' These commands run with ObjectModified and ObjectErased detached. U keeps them
-        ' attached. CommandEndedHandler reattaches them under the same test.
+        ' attached. ReattachObjectHandlers reattaches them under the same test.
         If CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpperInvariant) Then
             If Not e.GlobalCommandName.Equals("U") Then
                 RemoveHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
@@ -195,6 +195,18 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
             End Try
         End Using
 
+    End Sub
+    ''' <summary>
+    ''' Reattaches ObjectModified and ObjectErased after a command that CommandWillStartHandler
+    ''' ran with them detached, whether the command ended, failed or was cancelled.
+    ''' </summary>
+    Private Sub ReattachObjectHandlers(ByVal CommandName As String)
+        If CommandsToExcludeForSlowness.Contains(CommandName.ToUpperInvariant) Then
+            If Not CommandName.Equals("U") Then
+                AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
+                AddHandler acDocument.Database.ObjectErased, AddressOf ObjectErasedHandler
+            End If
+        End If
     End Sub
     ''' <summary>
     ''' Runs after every command. It applies the symbol, envelope and connection changes
@@ -421,12 +433,7 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                 Log("Connection command ended exception " & ex.Message)
             End Try
 
-            If CommandsToExcludeForSlowness.Contains(e.GlobalCommandName.ToUpperInvariant) Then
-                If Not e.GlobalCommandName.Equals("U") Then
-                    AddHandler acDocument.Database.ObjectModified, AddressOf ObjectModifiedHandler
-                    AddHandler acDocument.Database.ObjectErased, AddressOf ObjectErasedHandler
-                End If
-            End If
+            ReattachObjectHandlers(e.GlobalCommandName)
 
             If DBObjectHandlerAdded Then
                 DBObjectHandlerAdded = False
