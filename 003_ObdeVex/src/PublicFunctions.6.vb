@@ -108,7 +108,7 @@ Partial Public Module PublicFunctions
                     If objsymbolprop Is Nothing Then
                         ' A SymbolProperty passed in is reused, and one is built only when none is
                         ' given.
-                        objsymbolprop = New SymbolProperty(acDocument)
+                        objsymbolprop = New SymbolProperty(acDoc)
                     End If
                     selSet = PromtSelRes.Value
                     If Not selSet Is Nothing Then
@@ -291,7 +291,7 @@ Partial Public Module PublicFunctions
                         acPline.RemoveVertexAt(ctr + 2)
                         Dim boolcheck As Boolean = False
                         While (boolcheck = False)
-                            If ((acPline.GetBulgeAt(ctr + 2) <> 0)) And acPline.GetPoint2dAt(ctr).IsEqualTo(acPline.GetPoint2dAt(ctr + 2), tolerance) Then
+                            If ctr + 3 < acPline.NumberOfVertices AndAlso ((acPline.GetBulgeAt(ctr + 2) <> 0)) AndAlso acPline.GetPoint2dAt(ctr).IsEqualTo(acPline.GetPoint2dAt(ctr + 2), tolerance) Then
                                 acPline.RemoveVertexAt(ctr + 2)
                                 acPline.RemoveVertexAt(ctr + 2)
                             Else
@@ -312,7 +312,7 @@ Partial Public Module PublicFunctions
     End Function
     ''' <summary>
     ''' For every vertex that starts an arc, removes the first vertex found at that point together
-    ''' with the vertex after it. Points are collected before any removal because removing vertices
+    ''' with the vertex after it, unless that vertex is the line's start or end. Points are collected before any removal because removing vertices
     ''' shifts indices. Each point is therefore searched again, and the first error silently
     ''' abandons the rest.
     ''' </summary>
@@ -328,7 +328,7 @@ Partial Public Module PublicFunctions
             For Each pt As Geometry.Point2d In pts3dc
                 Dim intvertindex As Integer = GetVertexIndexToRemove(acPline, pt)
                 If intvertindex <> -1 Then
-                    If acPline.GetPoint3dAt(intvertindex) <> acPline.StartPoint Or acPline.GetPoint3dAt(intvertindex) <> acPline.EndPoint Then
+                    If acPline.GetPoint3dAt(intvertindex) <> acPline.StartPoint AndAlso acPline.GetPoint3dAt(intvertindex) <> acPline.EndPoint Then
                         acPline.RemoveVertexAt(intvertindex)
                         acPline.RemoveVertexAt(intvertindex)
                     End If
