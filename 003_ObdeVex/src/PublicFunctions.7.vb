@@ -276,11 +276,12 @@ Partial Public Module PublicFunctions
             Dim nosofvertices As Integer = acPLine.NumberOfVertices
 
             'we iterate the between vertex to determine the between the vertices
-            For i As Integer = 1 To nosofvertices - 2
+            For i As Integer = 0 To nosofvertices - 2
                 Dim oLine As New Autodesk.AutoCAD.DatabaseServices.Line(acPLine.GetPoint3dAt(i), acPLine.GetPoint3dAt(i + 1))
                 ' Only the first distinct crossing point is used, so one call takes out at most
                 ' one loop.
                 Dim bval As Boolean = IsPointOnLine(oLine, ointercolloriginal(0))
+                oLine.Dispose()
                 If bval = True Then
                     If FirstVertex = -1 Then
                         FirstVertex = i + 1
@@ -335,12 +336,13 @@ Partial Public Module PublicFunctions
                         IntersectWith_seg1(Pt1, Pt2, Pt3, Pt4, oPointColl)
                     End If
 
-                    For Each Pt As Point3d In oPointColl
+                    For k As Integer = oPointColl.Count - 1 To 0 Step -1
+                        Dim Pt As Point3d = oPointColl(k)
                         ' A hit that falls on an end of either segment is dropped, so the shared
                         ' vertex of two neighbouring segments is not counted as a crossing.
                         Dim newRound As Point3d = ReturnRoundPoint(Pt)
                         If newRound = ReturnRoundPoint(Pt1) Or newRound = ReturnRoundPoint(Pt2) Or newRound = ReturnRoundPoint(Pt3) Or newRound = ReturnRoundPoint(Pt4) Then
-                            oPointColl.Remove(Pt)
+                            oPointColl.RemoveAt(k)
                         End If
                     Next
 
@@ -350,12 +352,12 @@ Partial Public Module PublicFunctions
 
         Next
 
-        For Each pt As Point3d In oPointColl
-
+        For k As Integer = oPointColl.Count - 1 To 0 Step -1
+            Dim pt As Point3d = oPointColl(k)
             ' Both conditions must hold, so a point is dropped only where the polyline starts and
             ' ends at that point.
             If ReturnRoundPoint(pt) = ReturnRoundPoint(oPolyLine1.StartPoint) And ReturnRoundPoint(pt) = ReturnRoundPoint(oPolyLine1.EndPoint) Then
-                oPointColl.Remove(pt)
+                oPointColl.RemoveAt(k)
 
             End If
 
@@ -445,19 +447,19 @@ Partial Public Module PublicFunctions
                                         objidColl.Add(acPline.ObjectId)
                                         Return True
                                     End If
-                                    ' Any two horizontal segments within 0.2 of each other in Y
-                                    ' count as overlapping. Vertical segments are tested the same
-                                    ' way in X.
+                                    ' Two horizontal segments within 0.2 of each other in Y count
+                                    ' as overlapping when their X ranges overlap. Vertical segments
+                                    ' are tested the same way in X.
                                     If vecLine1.IsParallelTo(xAxis) = True And vecLine2.IsParallelTo(xAxis) = True Then
                                         If Math.Abs(Startpt2.Y - EndPt2.Y) <= 0.2 And Math.Abs(Startpt.Y - EndPt.Y) <= 0.2 Then
-                                            If Math.Abs(Startpt2.Y - Startpt.Y) <= 0.2 Then
+                                            If Math.Abs(Startpt2.Y - Startpt.Y) <= 0.2 And RangesOverlap(Startpt.X, EndPt.X, Startpt2.X, EndPt2.X) Then
                                                 Return True
                                             End If
                                         End If
                                     Else
                                         If vecLine1.IsParallelTo(yAxis) = True And vecLine2.IsParallelTo(yAxis) = True Then
                                             If Math.Abs(Startpt2.X - EndPt2.X) <= 0.2 And Math.Abs(Startpt.X - EndPt.X) <= 0.2 Then
-                                                If Math.Abs(Startpt2.X - Startpt.X) <= 0.2 Then
+                                                If Math.Abs(Startpt2.X - Startpt.X) <= 0.2 And RangesOverlap(Startpt.Y, EndPt.Y, Startpt2.Y, EndPt2.Y) Then
                                                     Return True
                                                 End If
                                             End If
@@ -493,6 +495,10 @@ Partial Public Module PublicFunctions
 
         ' Nothing converts to False.
         Return Nothing
+    End Function
+
+    Private Function RangesOverlap(ByVal a1 As Double, ByVal a2 As Double, ByVal b1 As Double, ByVal b2 As Double) As Boolean
+        Return Math.Max(Math.Min(a1, a2), Math.Min(b1, b2)) < Math.Min(Math.Max(a1, a2), Math.Max(b1, b2))
     End Function
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
