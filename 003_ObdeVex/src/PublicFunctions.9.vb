@@ -202,6 +202,7 @@ Partial Public Module PublicFunctions
             'Now with the tv array build and XRecord Value add the Xdata to the object
             TextEnt.XData = rbTypedValue
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Public Sub RemoveXdataForOtherDisplayText(ByVal TextEnt As MText)
@@ -218,6 +219,7 @@ Partial Public Module PublicFunctions
             'Now with the tv array build and XRecord Value add the Xdata to the object
             TextEnt.XData = rbTypedValue
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 #End Region
@@ -358,7 +360,7 @@ Partial Public Module PublicFunctions
             End If
             map.DowngradeOpen()
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 End Module
