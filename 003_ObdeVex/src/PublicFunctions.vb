@@ -201,6 +201,9 @@ Partial Public Module PublicFunctions
 
             With objHyDrawUnits
                 Dim oUnitCategory As HyDrawUnits.UnitCategory = .Categories.UnitCategory(CategoryID)
+                If oUnitCategory Is Nothing Then
+                    Return String.Empty
+                End If
                 Dim strPrimaryInternName As String, strAlterInternName As String
                 Dim strPrimaryDisplayName As String = String.Empty, strAlterDisplayName As String = String.Empty
                 If UnitType = HyDrawSystem.Utilities.EnumUnitType.Imperial Then
@@ -529,7 +532,7 @@ Partial Public Module PublicFunctions
                 Dim rootNode As XElement = xDoc.Descendants(strDisplayText)(0)
                 If rootNode Is Nothing Then
                     rootNode = New XElement(strDisplayText)
-
+                    xDoc.Root.Add(rootNode)
                 End If
                 Dim node As XAttribute
                 ' The two collections are paired by 1-based position, so InternalNames must hold
