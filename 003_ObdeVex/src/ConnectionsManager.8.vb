@@ -220,6 +220,7 @@ Partial Public Class ConnectionsManager
                         oBlkRef.XData = UnitOpID_dataBff
                     End If
                 End If
+                oBoundary.Dispose()
             Next ID
 
             ' Connection lines tied to the ports are updated only after every port has been moved.

@@ -117,7 +117,7 @@ Partial Public Module PublicFunctions
                         End If
                     End If
 
-
+                    If Math.Round(pty, 2) < Math.Round(Math.Min(l1p1.Y, l1p2.Y), 2) OrElse Math.Round(pty, 2) > Math.Round(Math.Max(l1p1.Y, l1p2.Y), 2) Then Continue For
                     'check all possibilities
                     If Math.Round(l1p1.X, 2) <= Math.Round(ptx, 2) Then
                         ' This block and the seven after it cover both X orderings of segment 1
@@ -293,8 +293,7 @@ Partial Public Module PublicFunctions
                     For Each id As ObjectId In ConnectionsCollection
                         If id.IsErased = False Then
                             ' Every id must be a Polyline. Any other type throws into the Catch,
-                            ' which aborts the transaction. The function still returns True with
-                            ' the flags set so far.
+                            ' which aborts the transaction and returns False.
                             Dim acPline1 As Polyline = acTrans.GetObject(id, OpenMode.ForRead)
                             ' Only polylines owned by the same block record, such as the same
                             ' space, are compared.
@@ -329,6 +328,7 @@ Partial Public Module PublicFunctions
                     acTrans.Commit()
                 Catch ex As System.Exception
                     acTrans.Abort()
+                    Return False
                 End Try
 
 
@@ -368,6 +368,7 @@ Partial Public Module PublicFunctions
                     End If
 
                 End If
+                acPlineBound.Dispose()
                 objBlkRef.Dispose()
             End If
             ' Once both ends are connected, the remaining symbols are skipped.
