@@ -87,13 +87,13 @@ Public Class ModifyConnection
                         Dim EndIndex As Integer = -1
                         Dim verticescount As Integer
                         verticescount = polyline.NumberOfVertices
-                        ' Segments from index 1 onward are tested, so the first segment never
-                        ' counts. StartIndex is the vertex after the first segment hit, and
-                        ' EndIndex is the start vertex of the last segment hit.
-                        For i = 1 To verticescount - 2
+                        ' Every segment is tested. StartIndex is the vertex after the first
+                        ' segment hit, and EndIndex is the start vertex of the last segment hit.
+                        For i = 0 To verticescount - 2
                             Dim polyLineSegment As New Autodesk.AutoCAD.DatabaseServices.Line(polyline.GetPoint3dAt(i), polyline.GetPoint3dAt(i + 1))
                             Dim blnPointOnSegment As Boolean
                             blnPointOnSegment = IsPointOnLine(polyLineSegment, CrossingPointsUpdated(0))
+                            polyLineSegment.Dispose()
                             If blnPointOnSegment Then
                                 If StartIndex = -1 Then
                                     StartIndex = i + 1
