@@ -273,6 +273,14 @@ Public Class PlugInTests
             Assert.Equal(1, dwg.Answers.Count)
             dwg.Doc.RunCommand("RESETCON", Sub() Call New ModifyConnection().ChangeToRightAngleConnection(id))
             Assert.Equal("0,20 20,20 20,27 30,27", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+            ' An arc at the start keeps the line's start point.
+            Dim arc = HandLine(dwg, 0, 80, 10, 80, 10, 90, 20, 90)
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                CType(tr.GetObject(arc, OpenMode.ForWrite), Polyline).SetBulgeAt(0, 1)
+                tr.Commit()
+            End Using
+            dwg.Doc.RunCommand("RESETCON", Sub() Call New ModifyConnection().ChangeToRightAngleConnection(arc))
+            Assert.Equal("0,80 10,80 10,90 20,90", PlugInDrawing.Points(dwg.Open(Of Polyline)(arc)))
         End Using
     End Sub
 
@@ -283,6 +291,11 @@ Public Class PlugInTests
             dwg.Answers.Enqueue(id.Handle.ToString())
             dwg.Doc.RunCommand("SMARTCON", AddressOf New ModifyConnection().SmartConBackUP)
             Assert.Equal("0,30 10,30 30,30 30,20 20,20", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+            ' A loop that crosses the first segment is cut there too.
+            Dim first = HandLine(dwg, 0, 60, 40, 60, 40, 70, 30, 70, 30, 50, 20, 50)
+            dwg.Answers.Enqueue(first.Handle.ToString())
+            dwg.Doc.RunCommand("SMARTCON", AddressOf New ModifyConnection().SmartConBackUP)
+            Assert.Equal("0,60 30,60 30,50 20,50", PlugInDrawing.Points(dwg.Open(Of Polyline)(first)))
         End Using
     End Sub
 
@@ -360,12 +373,13 @@ Public Class PlugInTests
         Using dwg As New PlugInDrawing()
             DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
             Dim line = dwg.Connections()(0).ObjectId
-            dwg.Doc.RunCommand("MOVE", Sub()
-                                           Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-                                               CType(tr.GetObject(dwg.SymbolB, OpenMode.ForWrite), Entity).TransformBy(Matrix3d.Displacement(New Vector3d(0, 10, 0)))
-                                               tr.Commit()
-                                           End Using
-                                       End Sub)
+            Dim moveB As Action = Sub()
+                                      Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                                          CType(tr.GetObject(dwg.SymbolB, OpenMode.ForWrite), Entity).TransformBy(Matrix3d.Displacement(New Vector3d(0, 10, 0)))
+                                          tr.Commit()
+                                      End Using
+                                  End Sub
+            dwg.Doc.RunCommand("MOVE", moveB)
             Dim pl = dwg.Open(Of Polyline)(line)
             Assert.True(pl.EndPoint = New Point3d(40, 35, 0), PlugInDrawing.Points(pl) & dwg.Output.ToString())
             Assert.Equal(New Point3d(10, 5, 0), pl.StartPoint)
@@ -377,6 +391,10 @@ Public Class PlugInTests
                 tr.Commit()
             End Using
             Assert.Equal("0,100 20,100", PlugInDrawing.Points(dwg.Open(Of Polyline)(c)))
+            ' A moved symbol's line that loops across its first segment loses the loop.
+            Dim looped = HandLine(dwg, 60, 5, 80, 5, 80, 15, 70, 15, 70, 0, 50, 0, 50, 35, 40, 35)
+            dwg.Doc.RunCommand("MOVE", moveB)
+            Assert.StartsWith("60,5 70,5 70,0 ", PlugInDrawing.Points(dwg.Open(Of Polyline)(looped)))
         End Using
     End Sub
 
