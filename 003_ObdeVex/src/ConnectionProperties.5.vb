@@ -118,24 +118,16 @@ Partial Public Class ConnectionProperties
                                 oValue = txtprefix & oValue
                             End If
 
-                            If ObjSettingsutility.DisplayDualUnit = True Then
-                                If oPropDataType = PropertySpec.EnumDataType.Double Then
-                                    ' With ShowUnit, value "12.5", internal unit A, display unit B
-                                    ' and converted text C give "12.5 A(C B)". Without ShowUnit
-                                    ' this is "12.5(C)".
-                                    If DisplayUnitval <> "" Then 'It means the property will show the dual unit
-                                        Dim currentPropText As String = objGenData.GetConvertedValue(PropertyVal, InternalUnitval, DisplayUnitval)
-                                        If ShowUnit Then
-                                            oValue = oValue & PropertyVal & " " & InternalUnitval & "(" & currentPropText & " " & DisplayUnitval & ")"
-                                        Else
-                                            oValue = oValue & PropertyVal & "(" & currentPropText & ")"
-                                        End If
+                            If ObjSettingsutility.DisplayDualUnit = True AndAlso oPropDataType = PropertySpec.EnumDataType.Double Then
+                                ' With ShowUnit, value "12.5", internal unit A, display unit B
+                                ' and converted text C give "12.5 A(C B)". Without ShowUnit
+                                ' this is "12.5(C)".
+                                If DisplayUnitval <> "" Then 'It means the property will show the dual unit
+                                    Dim currentPropText As String = objGenData.GetConvertedValue(PropertyVal, InternalUnitval, DisplayUnitval)
+                                    If ShowUnit Then
+                                        oValue = oValue & PropertyVal & " " & InternalUnitval & "(" & currentPropText & " " & DisplayUnitval & ")"
                                     Else
-                                        If ShowUnit = True Then
-                                            oValue = oValue & PropertyVal & " " & InternalUnitval
-                                        Else
-                                            oValue = oValue & PropertyVal
-                                        End If
+                                        oValue = oValue & PropertyVal & "(" & currentPropText & ")"
                                     End If
                                 Else
                                     If ShowUnit = True Then
@@ -290,21 +282,13 @@ Partial Public Class ConnectionProperties
                                         oValue = txtprefix & oValue
                                     End If
 
-                                    If ObjSettingsutility.DisplayDualUnit = True Then
-                                        If oPropDataType = PropertySpec.EnumDataType.Double Then
-                                            If DisplayUnitval <> "" Then 'It means the property will show the dual unit
-                                                Dim currentPropText As String = objGenData.GetConvertedValue(PropValStr, InternalUnitval, DisplayUnitval)
-                                                If ShowUnit = True Then
-                                                    oValue = oValue & PropValStr & " " & InternalUnitval & "(" & currentPropText & " " & DisplayUnitval & ")"
-                                                Else
-                                                    oValue = oValue & PropValStr & "(" & currentPropText & ")"
-                                                End If
+                                    If ObjSettingsutility.DisplayDualUnit = True AndAlso oPropDataType = PropertySpec.EnumDataType.Double Then
+                                        If DisplayUnitval <> "" Then 'It means the property will show the dual unit
+                                            Dim currentPropText As String = objGenData.GetConvertedValue(PropValStr, InternalUnitval, DisplayUnitval)
+                                            If ShowUnit = True Then
+                                                oValue = oValue & PropValStr & " " & InternalUnitval & "(" & currentPropText & " " & DisplayUnitval & ")"
                                             Else
-                                                If ShowUnit = True Then
-                                                    oValue = oValue & PropValStr & " " & InternalUnitval
-                                                Else
-                                                    oValue = oValue & PropValStr
-                                                End If
+                                                oValue = oValue & PropValStr & "(" & currentPropText & ")"
                                             End If
                                         Else
                                             If ShowUnit = True Then
