@@ -71,48 +71,8 @@ Public Class ModifyConnection
             Using acTrans As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
                 Try
                     Dim polyline As Polyline = DirectCast(acTrans.GetObject(LineID, OpenMode.ForWrite), Polyline)
-                    Dim CrossingPoints As New Point3dCollection
-                    ' The same polyline is passed twice so it is tested against itself.
-                    IsSelfCrossing(polyline, polyline, CrossingPoints)
-                    Dim CrossingPointsUpdated As New Point3dCollection
-                    If CrossingPoints.Count > 0 Then
-                        ' Repeated crossing points are dropped; only the first one is used below.
-                        For Each createPoint As Point3d In CrossingPoints
-                            If CrossingPointsUpdated.Contains(createPoint) = False Then
-                                CrossingPointsUpdated.Add(createPoint)
-                            End If
-                        Next
-
-                        Dim StartIndex As Integer = -1
-                        Dim EndIndex As Integer = -1
-                        Dim verticescount As Integer
-                        verticescount = polyline.NumberOfVertices
-                        ' Every segment is tested. StartIndex is the vertex after the first
-                        ' segment hit, and EndIndex is the start vertex of the last segment hit.
-                        For i = 0 To verticescount - 2
-                            Dim polyLineSegment As New Autodesk.AutoCAD.DatabaseServices.Line(polyline.GetPoint3dAt(i), polyline.GetPoint3dAt(i + 1))
-                            Dim blnPointOnSegment As Boolean
-                            blnPointOnSegment = IsPointOnLine(polyLineSegment, CrossingPointsUpdated(0))
-                            polyLineSegment.Dispose()
-                            If blnPointOnSegment Then
-                                If StartIndex = -1 Then
-                                    StartIndex = i + 1
-                                Else
-                                    EndIndex = i
-                                End If
-                            End If
-                        Next
-                        ' Worked example: vertices 0 to 6, with the crossing on segments 1–2 and
-                        ' 4–5, give StartIndex 2 and EndIndex 4. Vertices 4, 3 and 2 are removed
-                        ' from the top down so the lower indices stay valid, and the crossing
-                        ' point goes in at 2, leaving 0, 1, X, 5, 6. If only one segment holds the
-                        ' point, EndIndex stays -1, this loop does nothing and the point is simply
-                        ' inserted.
-                        For i = EndIndex To StartIndex Step -1
-                            polyline.RemoveVertexAt(i)
-                        Next
-                        polyline.AddVertexAt(StartIndex, New Point2d(CrossingPointsUpdated(0).X, CrossingPointsUpdated(0).Y), 0, 0, 0)
-                    End If
+                    ' The same loop cut that a line gets after its symbol moves.
+                    SmartCon(polyline)
                     acTrans.Commit()
                 Catch ex As System.Exception
                     acTrans.Abort()

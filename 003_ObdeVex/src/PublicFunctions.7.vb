@@ -292,6 +292,11 @@ Partial Public Module PublicFunctions
             Next
 
             'We remove the vertices from below and add the point for that vertex
+            ' Worked example: vertices 0 to 6, with the crossing on segments 1–2 and 4–5, give
+            ' FirstVertex 2 and SecondVertex 4. Vertices 4, 3 and 2 are removed from the top down so
+            ' the lower indices stay valid, and the crossing point goes in at 2, leaving 0, 1, X, 5,
+            ' 6. If only one segment holds the point, SecondVertex stays -1, this loop does nothing
+            ' and the point is simply inserted.
             For vrtxIdx As Integer = SecondVertex To FirstVertex Step -1
                 acPLine.RemoveVertexAt(vrtxIdx)
             Next
