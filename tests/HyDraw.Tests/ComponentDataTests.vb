@@ -4,7 +4,7 @@ Imports HyDrawSystem
 Imports HyDrawSystem.Utilities
 
 ''' <summary>
-''' ComponentData (jobs J1-J9 of gaps-001.md) as a caller uses it: on a data folder made from data/, through the OleDb stand-in.
+''' ComponentData's jobs as a caller uses them: on a data folder made from data/, through the OleDb stand-in.
 ''' </summary>
 Public Class ComponentDataTests
 
@@ -34,7 +34,7 @@ Public Class ComponentDataTests
     End Function
 
     <Fact>
-    Public Sub J1_ModelIsSavedFoundUpdatedAndDeleted()
+    Public Sub ModelIsSavedFoundUpdatedAndDeleted()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Dim typeID = NewPumpType(cd)
             Assert.True(cd.InsertCompData(Model("GP-10", "10.5", "NBR"), typeID, 1, EnumUnitType.Metric))
@@ -57,7 +57,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J2_ComponentTypesAndGroups()
+    Public Sub ComponentTypesAndGroups()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Assert.True(cd.InsertComponentGroup("Adapters", "MotorPumpAdapter", True, True, False, True))
             Dim groupID As Integer = CInt(df.Scalar("ComponentData.mdb", "SELECT ID FROM ComponentTypeGroup WHERE GroupInternalName='MotorPumpAdapter'"))
@@ -77,7 +77,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J3_PropertyDefinitionsMakeAndDropTheirTables()
+    Public Sub PropertyDefinitionsMakeAndDropTheirTables()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Dim typeID = NewPumpType(cd)
             Assert.Equal(0L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM Seal"))
@@ -95,7 +95,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J4_ManufacturersCavitiesAndEmptyCavities()
+    Public Sub ManufacturersCavitiesAndEmptyCavities()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Assert.True(cd.InsertManufacturer("Acme"))
             Assert.True(cd.UpdateManufacturer("Acme", "Acme Hydraulics"))
@@ -120,7 +120,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J5_DocumentsAreFiledAndLinked()
+    Public Sub DocumentsAreFiledAndLinked()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Dim typeID = NewPumpType(cd)
             cd.InsertCompData(Model("GP-10"), typeID, 1, EnumUnitType.Metric)
@@ -142,7 +142,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J6_SymbolLinksAndAccessories()
+    Public Sub SymbolLinksAndAccessories()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             Dim typeID = NewPumpType(cd)
             cd.InsertCompData(Model("GP-10"), typeID, 1, EnumUnitType.Metric)
@@ -163,7 +163,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J7_PumpMotorAdaptorIsSelectedByLengthFrameAndMount()
+    Public Sub PumpMotorAdaptorIsSelectedByLengthFrameAndMount()
         Using df As New DataFolder(), cd As New ComponentData(df.Path)
             cd.InsertComponentGroup("Adapters", "MotorPumpAdapter", True, True, False, True)
             Dim groupID As Integer = CInt(df.Scalar("ComponentData.mdb", "SELECT ID FROM ComponentTypeGroup WHERE GroupInternalName='MotorPumpAdapter'"))
@@ -194,7 +194,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J8_OldLibraryIsMigrated()
+    Public Sub OldLibraryIsMigrated()
         Using df As New DataFolder()
             df.Scalar("ComponentData.mdb", "DROP TABLE DisplayProperties; DROP TABLE DisplayPropertyInfo; DROP TABLE ComponentDisplayProperties; " &
                       "DROP TABLE ComponentAccessories; CREATE TABLE ComponentAccessories (ModelCodeID LONG, AccessoryModelCodeID LONG, Qty LONG); " &
@@ -221,7 +221,7 @@ Public Class ComponentDataTests
     End Sub
 
     <Fact>
-    Public Sub J9_ModelIsImportedFromAnotherLibrary()
+    Public Sub ModelIsImportedFromAnotherLibrary()
         Using other As New DataFolder()
             Dim srcType As Integer
             Using src As New ComponentData(other.Path)

@@ -3,7 +3,7 @@ Imports HyDrawDataManagerForApp
 Imports HyDrawSystem.Utilities
 
 ''' <summary>
-''' Jobs J10 to J17 of the data library (shared/gaps-001.md section 1) as a caller runs them on a data
+''' The other jobs of the data library as a caller runs them on a data
 ''' folder made from data/, then the rules, branches and error paths they rest on.
 ''' </summary>
 Public Class DataLibraryTests
@@ -14,7 +14,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J10_ConnectionTypesPipesAndMaterials()
+    Public Sub ConnectionTypesPipesAndMaterials()
         Using df As New DataFolder(), cld As New ConnectionLineData(df.Path)
             Dim id As Integer = cld.InsertConnectionType()
             Assert.True(id > 0)
@@ -43,7 +43,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J11_ExternalPorts()
+    Public Sub ExternalPorts()
         Using df As New DataFolder()
             Dim epd As New ExternalPortData(df.Path)
             Assert.True(epd.InsertPortType("SAE"))
@@ -58,7 +58,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J12_GeometryFilesAndLinks()
+    Public Sub GeometryFilesAndLinks()
         Using df As New DataFolder(), geo As New GeometryData(df.Path)
             Assert.True(geo.InsertCategory("Valves"))
             Assert.True(geo.InsertGeometry("valve.dwg", "Valves", "/cad", "iso", False))
@@ -78,7 +78,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J13_SymbolLibraryMenuSymbolsAndDates()
+    Public Sub SymbolLibraryMenuSymbolsAndDates()
         Using df As New DataFolder(), ld As New LibrariesData(Path.Combine(df.Path, "HydraulicGenericData.mdb"), df.Path)
             Assert.True(ld.AddMenuItem(0, "Valves", False, 1, Guid.NewGuid().ToString()))
             Dim node As Integer = ld.GetMenuItemID(0, "Valves")
@@ -104,7 +104,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J14_ApplicationsLibrariesAndUnits()
+    Public Sub ApplicationsLibrariesAndUnits()
         Using df As New DataFolder(), gen As New HyDrawGenData(df.Path)
             Assert.Equal(1, gen.GetApplicationID("Hydraulic"))
             Assert.Equal("HydraulicGenericData.mdb", gen.GetLibraryDetails().Rows(0)("DatabaseName"))
@@ -127,7 +127,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J15_ErpWorkbookRead()
+    Public Sub ErpWorkbookRead()
         Using df As New DataFolder()
             Dim parts As String = Path.Combine(df.Path, "xlsx")
             Dim sheet As String = "<worksheet xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main""><sheetData>" &
@@ -150,7 +150,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J16_UpdateDialogBacksUpAndMigrates()
+    Public Sub UpdateDialogBacksUpAndMigrates()
         If Environment.GetEnvironmentVariable("DISPLAY") Is Nothing Then Environment.SetEnvironmentVariable("DISPLAY", ":99")
         Using df As New DataFolder()
             For Each stmt As String In {"drop table LinkedPhysicalConnectionModelProperties", "drop table LinkedPhysicalConnectionDesignProperties",
@@ -179,7 +179,7 @@ Public Class DataLibraryTests
     End Sub
 
     <Fact>
-    Public Sub J17_SqlServerDatabases()
+    Public Sub SqlServerDatabases()
         Using df As New DataFolder()
             UseSqlServer(df)
             Using gen As New HyDrawGenData(df.Path)
