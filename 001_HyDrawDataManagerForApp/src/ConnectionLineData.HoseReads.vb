@@ -6,7 +6,7 @@ Imports HyDrawDataManagerForApp.MiscFunctions
 Partial Public Class ConnectionLineData
     Implements IDisposable
 
-    'Code modified for TR 99707/SPR 99830: Code modified for displaying properties of Hose in settings file for Tube/Pipe.
+    'Displays the properties of Hose in settings file for Tube/Pipe.
     Public Function GetHoses(ByVal LineType As String, ByVal oProperties() As String) As DataTable
         Dim strSQL As String, strTab1 As String, strSelect As String
         Dim i1 As String, temp1 As String, temp2 As String
@@ -31,7 +31,7 @@ Partial Public Class ConnectionLineData
             temp2 = " (( SELECT * From "
             temp1 = strTab1
             strJoin = strBaseTable
-            'Code modified for CR 146966:Pipe Line display does not work when selecing Specific Requirements property in settings file
+            'Lets Pipe Line display work when selecing Specific Requirements property in settings file
             For iCnt = 0 To oProperties.Length - 1
 
                 If iCnt = 0 Then
@@ -43,7 +43,7 @@ Partial Public Class ConnectionLineData
                     End If
 
                 Else
-                    'Code modified for CR 146966:Pipe Line display does not work when selecing Specific Requirements property in settings file
+                    'Lets Pipe Line display work when selecing Specific Requirements property in settings file
                     If oProperties(iCnt) <> "RatedPressure" And oProperties(iCnt) <> "NominalSize" Then
                         strPropName = "TableName" & oProperties(iCnt)
                         If CheckIfTableExists("TableName" & oProperties(iCnt)) Then
@@ -57,7 +57,7 @@ Partial Public Class ConnectionLineData
                 If (iCnt > 0 And iCnt Mod 15 = 0) Or iCnt = oProperties.Length - 1 Then
                     If temp2.EndsWith("(") Then temp2 = temp2.Trim.Remove(temp2.Length - 2, 1) Else strJoin = strJoin & ")"
                     strFrom = strFrom & temp2 & strJoin & " As " & strTab1 & ")"
-                    'Code modified for TR 127319 / SPR 121543: Licensed Vendor Specific Hose Condition returning proper Value set in Size Criteria.
+                    'Licensed Vendor Specific Hose Condition returns the Value set in Size Criteria.
                     If oProperties.Length > 15 Then
                         If (Math.Floor(iCnt) / 15 > 1 Or iCnt = oProperties.Length - 1) And temp1 <> strTab1 Then
                             strWhere = strWhere & "("
@@ -81,7 +81,6 @@ Partial Public Class ConnectionLineData
         Dim strTypensubtype As String, LineType1 As String
         LineType1 = AddQuotes(LineType)
         If UseSQLLibrary Then LineType1 = "N" & LineType1
-        'TR 148319/SPR 115642: the following where condition modified to get the result.
         strTypensubtype = " where " & strTab2 & "PipesNTubes.LineTypeID =(Select LineTypeID From ConnectionLineType where LineTypeInternalName =" & LineType1 & ")"
         strOrderBy = " order by " & strTab2 & "PipesNTubes.LineID"
 
@@ -99,7 +98,6 @@ Partial Public Class ConnectionLineData
 
     End Function
 
-    'Function name changed for TR 147475 / SPR 112930
     Public Function GetHosesForLessProps(ByVal LineType As String, ByVal oProperties() As String) As DataTable
         Dim strSQL As String, strSelect As String
         Dim strFrom As String, strOrderBy As String, iCnt As Integer
@@ -137,7 +135,6 @@ Partial Public Class ConnectionLineData
 
         LineType1 = AddQuotes(LineType)
         If UseSQLLibrary Then LineType1 = "N" & LineType1
-        'TR 148319/SPR 115642: the following where condition modified to get the result.
         strTypensubtype = " where PipesNTubes.LineTypeID =(Select LineTypeID From ConnectionLineType where LineTypeInternalName =" & LineType1 & ")"
         strOrderBy = " order by PipesNTubes.LineID"
 

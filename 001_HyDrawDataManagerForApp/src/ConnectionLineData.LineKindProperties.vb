@@ -52,8 +52,8 @@ Partial Public Class ConnectionLineData
                     If System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," And
                                 UseSQLLibrary = True Then
 
-                        '--bug #4227 : This condition is to cover the case when CurrentCulture = French-France and
-                        '              UseSQLLibrary = True
+                        'This condition is to cover the case when CurrentCulture = French-France and
+                        'UseSQLLibrary = True
                         'In this case, the decimal separator can be "," if CurrentCulture assigned correctly at ConnectionManager::ReadFromXML()
                         'but Access SQL driver still requires "." as decimal separator. MS Access solver(NOT SQL solver) can work well with ","
                         'So when value is going to be written to DB, "," should be replaced by "."
@@ -67,7 +67,7 @@ Partial Public Class ConnectionLineData
                             sCommand = "Insert into TableName" & PropInternalName & "(LineID," & PropInternalName & ") values(" & LineID & ",Null)"
                         End If
                     ElseIf System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "." And PropValue.Contains(",") Then
-                        'BUG 4226: Use NumberDecimalSeparator rather than Provider to avoid exception for China Simplified.
+                        'Use NumberDecimalSeparator rather than Provider to avoid exception for China Simplified.
                         sCommand = "Insert into TableName" & PropInternalName & "(LineID," & PropInternalName & ") values(" & LineID & ",'" & PropValue & "')"
                     Else
                         sCommand = "Insert into TableName" & PropInternalName & "(LineID," & PropInternalName & ") values(" & LineID & "," & NumericSqlLiteral(PropValue) & ")"
@@ -178,7 +178,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionProperty,LinkedPhysicalConnectionModelProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionProperty.PropertyId = LinkedPhysicalConnectionModelProperties.PropertyID and LinkedPhysicalConnectionModelProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & PipeTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionModelPropertiesExternal")
         Dim Props As Properties
@@ -190,7 +190,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty
@@ -206,7 +206,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionProperty,LinkedPhysicalConnectionModelProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionProperty.PropertyId = LinkedPhysicalConnectionModelProperties.PropertyID and LinkedPhysicalConnectionModelProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & DrillHoleTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionModelPropertiesInternal")
         Dim Props As Properties
@@ -218,7 +218,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty
@@ -234,7 +234,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionDesignProperty,LinkedPhysicalConnectionDesignProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionDesignProperty.PropertyId = LinkedPhysicalConnectionDesignProperties.PropertyID and LinkedPhysicalConnectionDesignProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & DrillHoleTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionDesignPropertiesInternal")
         Dim Props As Properties
@@ -246,7 +246,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty
@@ -261,7 +261,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionDesignProperty,LinkedPhysicalConnectionDesignProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionDesignProperty.PropertyId = LinkedPhysicalConnectionDesignProperties.PropertyID and LinkedPhysicalConnectionDesignProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & PipeTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionDesignPropertiesExternal")
         Dim Props As Properties
@@ -273,7 +273,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty
@@ -302,7 +302,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionProperty,LinkedPhysicalConnectionModelProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionProperty.PropertyId = LinkedPhysicalConnectionModelProperties.PropertyID and LinkedPhysicalConnectionModelProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & WireTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionModelPropertiesElectrical")
         Dim Props As Properties
@@ -314,7 +314,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty
@@ -329,7 +329,7 @@ Partial Public Class ConnectionLineData
         Dim CID As Integer
         CID = GetConnectionTypeID(ConnectionTypeIntName)
         Dim Command As String
-        'BUG <5225-53>Changing Select command to  select DISTINCT instead of only Select
+        'Select command selects DISTINCT instead of only Select
         Command = "SELECT distinct InternalName,DisplayName,PropertyDataType,DisplayProperty,UnitCategory FROM ConnectionDesignProperty,LinkedPhysicalConnectionDesignProperties,LinkedConnectionLineWithLineType" & " WHERE ConnectionDesignProperty.PropertyId = LinkedPhysicalConnectionDesignProperties.PropertyID and LinkedPhysicalConnectionDesignProperties.LineTypeID=LinkedConnectionLineWithLineType.LineTypeID and LinkedConnectionLineWithLineType.ConnectionTypeID=" & CID & " and LinkedConnectionLineWithLineType.LineTypeID=" & WireTypeID & ""
         Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(Command, "ConnectionDesignPropertiesElectrical")
         Dim Props As Properties
@@ -341,7 +341,7 @@ Partial Public Class ConnectionLineData
             PropSpec.Name = dt.Rows(i).Item("DisplayName")
             PropSpec.Displayable = dt.Rows(i).Item("DisplayProperty")
             PropSpec.Datatype = dt.Rows(i).Item("PropertyDataType")
-            '<5225-69> Return unit category value from the current command.
+            'Return unit category value from the current command.
             PropSpec.UnitCategory = dt.Rows(i).Item("UnitCategory")
             PropSpec.Visible = False
             PropSpec.Value = String.Empty

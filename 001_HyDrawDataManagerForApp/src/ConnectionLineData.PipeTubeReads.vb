@@ -125,14 +125,13 @@ Partial Public Class ConnectionLineData
     ''' delete one of those matches no row and leaves the link in place.
     ''' </summary>
     Public Function DeleteConnectionModelPropertylink(ByVal LineTypeID As Integer, ByVal propertyID As Integer) As Boolean
-        'Bug#4552(Git:1766) - Mostly likely regression bug from the changes made for Bug#4523. This is a regression bug and has been fixed as part of Bug#4552.
-        'Bug#4748-Material,NominalSize and RatedPressure mapped to LineAssembly must be non-editable and this has been fixed by forcing these properties(Material,NominalSize and Ratedpressure) to mapped to the LineAssembly.
-        'Note: However, I'm not sure whether linking of these properties to LineAssembly at this stage is the right fix. Resolve the bug for now.
+        'Material,NominalSize and RatedPressure mapped to LineAssembly must be non-editable, so these properties(Material,NominalSize and Ratedpressure) are kept mapped to the LineAssembly.
+        'Note: However, I'm not sure whether linking of these properties to LineAssembly at this stage is the right fix.
         Dim strSQL As String = "DELETE FROM LinkedPhysicalConnectionModelProperties WHERE LineTypeID =" & LineTypeID & " And PropertyID =" & propertyID & " And PropertyID Not In (Select ConnectionProperty.PropertyID from ConnectionProperty where ConnectionProperty.InternalName In ('Material','NominalSize','RatedPressure'))"
         Return TransactedCommandExicuteNonQuery(strSQL)
     End Function
 
-    'Bug #4787 - Need to transfer all the properties defined for the Line Type to LineAssembly for Hose plug-in. This is a fix for now. In V1.1 we need to have separate No-material hose properties.
+    'All the properties defined for the Line Type are transferred to LineAssembly for Hose plug-in.
     Public Function DeleteConnectionModelPropertylinkHose(ByVal LineTypeID As Integer, ByVal propertyID As Integer) As Boolean
         ' Same guard as DeleteConnectionModelPropertylink except for Material, which can be
         ' unlinked here. NominalSize and RatedPressure links always stay.

@@ -1011,7 +1011,7 @@ Public Class ExternalPortData
         ' Same three-way split as in InsertPortData. Unlike there, empty values are not turned
         ' into 0 first: in the last branch FormatSqlNumber sends an empty string as the text
         ' literal ''.
-        If CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," And UseSQLLibrary Then  'If condition added for CR-771.
+        If CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = "," And UseSQLLibrary Then
             ReplaceCommaWithDot(pressureRating, pressureLineFlow, NominalID, returnLineFlow)
 
             sSqlStmt = "Update PortSize Set PortSize =" & AddQuotes(portSize) & ",Description =" & AddQuotes(description) & ",Mounting =" & AddQuotes(Mounting) & ",NominalID =" & AddQuotes(NominalID) & ",WithOring =" & GetBooleanValue(withOring) & ",withThroughBoltHoles =" & GetBooleanValue(withThroughBoltHoles) & ", "

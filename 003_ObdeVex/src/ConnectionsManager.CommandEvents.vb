@@ -378,7 +378,6 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                                             ' pieces, so this order must hold.
                                             TrimCommandInProgress = False
 
-                                            'PR-471
                                             SaveTrimmedConnectionProperties(objid)
                                             AddPropertiesToTrimmedConnections(objid)
                                             BreakCommandInProgress = False
@@ -399,7 +398,7 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                     End If
                     ' Regeneration runs even when nothing was collected.
                     RegenerateModifiedConnections()
-                ElseIf HyDrawEraseCommands.Contains(e.GlobalCommandName.ToUpperInvariant) Then 'PR-882 & PR-883
+                ElseIf HyDrawEraseCommands.Contains(e.GlobalCommandName.ToUpperInvariant) Then
                     ' Erased symbols are taken out of the stack list, so only the remaining
                     ' stacked symbols have their lines updated.
                     If StackedObjectIDs.Count > 0 Then
