@@ -162,7 +162,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
         ''' <summary>The .lin pattern line ("A,.5,-.25").</summary>
-        Friend Property Comments As String
+        Friend Property Pattern As String
             Get
                 Return mvarPattern
             End Get
@@ -528,7 +528,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim rec As New LinetypeTableRecord()
                 rec.mvarName = name
                 rec.AsciiDescription = If(comma < 0, "", l.Substring(comma + 1))
-                If i + 1 < lines.Length Then rec.Comments = lines(i + 1).Trim()
+                If i + 1 < lines.Length Then rec.Pattern = lines(i + 1).Trim()
                 table.Add(rec)
             Next
             If Not found Then Throw New RtException(ErrorStatus.KeyNotFound, "eUndefinedLineType: " & ltypeName)

@@ -88,7 +88,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Shared Sub Read(ByVal db As Database, ByVal fileName As String)
             Dim r As New DrawingFileReader With {.mvarDb = db}
             Dim header As New List(Of KeyValuePair(Of String, String))
-            Dim blocks As New List(Of KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))))
+            Dim objectFields As New List(Of KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))))
             Dim owners As New Dictionary(Of DBObject, String)
             Dim current As List(Of KeyValuePair(Of String, String)) = header
             Dim asm As Reflection.Assembly = GetType(DBObject).Assembly
@@ -104,7 +104,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     db.AddObject(obj, ObjectId.Null)
                     If parts.Length > 3 Then owners(obj) = parts(3)
                     current = New List(Of KeyValuePair(Of String, String))
-                    blocks.Add(New KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String)))(obj, current))
+                    objectFields.Add(New KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String)))(obj, current))
                 ElseIf line = "END" Then
                     current = header
                 Else
@@ -130,7 +130,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If db.mvarBlockTable.IsNull Then db.BuildDefault()
             ' Pass 2: owners and fields.
             Dim listed As New HashSet(Of DBObject)
-            For Each b As KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))) In blocks
+            For Each b As KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))) In objectFields
                 If owners.ContainsKey(b.Key) Then b.Key.mvarOwnerId = r.IdOf(owners(b.Key))
                 For Each kv As KeyValuePair(Of String, String) In b.Value
                     b.Key.ReadField(kv.Key, kv.Value, r)
@@ -146,7 +146,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim ms As BlockTableRecord = CType(db.CurrentSpaceId.mvarObject, BlockTableRecord)
             Dim layers As LayerTable = CType(db.LayerTableId.mvarObject, LayerTable)
             Dim apps As RegAppTable = CType(db.RegAppTableId.mvarObject, RegAppTable)
-            For Each b As KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))) In blocks
+            For Each b As KeyValuePair(Of DBObject, List(Of KeyValuePair(Of String, String))) In objectFields
                 Dim ent As Entity = TryCast(b.Key, Entity)
                 If ent Is Nothing Then Continue For
                 If Not listed.Contains(ent) AndAlso ent.mvarOwnerId.IsNull Then ms.mvarEntities.Add(ent.ObjectId) : ent.mvarOwnerId = ms.ObjectId

@@ -220,13 +220,13 @@ Namespace Autodesk.AutoCAD.EditorInput
             For Each tv As TypedValue In mvarValues
                 Dim pattern As String = Convert.ToString(tv.Value, CultureInfo.InvariantCulture)
                 Select Case tv.TypeCode
-                    Case 0 : If Not Wild(RXObject.GetClass(ent.GetType()).DxfName, pattern) Then Return False
-                    Case 8 : If Not Wild(ent.Layer, pattern) Then Return False
-                    Case 1001 : If Not ent.HasXDataFor(pattern) Then Return False
-                    Case 1000
+                    Case DxfCode.Start : If Not Wild(RXObject.GetClass(ent.GetType()).DxfName, pattern) Then Return False
+                    Case DxfCode.LayerName : If Not Wild(ent.Layer, pattern) Then Return False
+                    Case DxfCode.ExtendedDataRegAppName : If Not ent.HasXDataFor(pattern) Then Return False
+                    Case DxfCode.ExtendedDataAsciiString
                         Dim xd As ResultBuffer = ent.XData
                         If xd Is Nothing Then Return False
-                        If Not Array.Exists(xd.AsArray(), Function(x) x.TypeCode = 1000 AndAlso Wild(CStr(x.Value), pattern)) Then Return False
+                        If Not Array.Exists(xd.AsArray(), Function(x) x.TypeCode = DxfCode.ExtendedDataAsciiString AndAlso Wild(CStr(x.Value), pattern)) Then Return False
                 End Select
             Next
             Return True

@@ -66,7 +66,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public IsArc As Boolean
         Public P1, P2 As Point3d
         Public Center As Point3d
-        Public Radius, A1, A2 As Double
+        Public Radius, StartAngle, EndAngle As Double
         Public ExtStart, ExtEnd As Boolean
 
         Public Shared Function Line(ByVal p1 As Point3d, ByVal p2 As Point3d) As Seg
@@ -74,9 +74,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         ''' <summary>Arc from a1 counter-clockwise to a2; P1/P2 are the points in traversal order.</summary>
         Public Shared Function Arc(ByVal c As Point3d, ByVal r As Double, ByVal a1 As Double, ByVal a2 As Double, ByVal reversed As Boolean) As Seg
-            Dim s As New Seg With {.IsArc = True, .Center = c, .Radius = r, .A1 = Norm(a1), .A2 = Norm(a2)}
-            If s.A2 <= s.A1 Then s.A2 += 2 * Math.PI
-            s.P1 = s.At(If(reversed, s.A2, s.A1)) : s.P2 = s.At(If(reversed, s.A1, s.A2))
+            Dim s As New Seg With {.IsArc = True, .Center = c, .Radius = r, .StartAngle = Norm(a1), .EndAngle = Norm(a2)}
+            If s.EndAngle <= s.StartAngle Then s.EndAngle += 2 * Math.PI
+            s.P1 = s.At(If(reversed, s.EndAngle, s.StartAngle)) : s.P2 = s.At(If(reversed, s.StartAngle, s.EndAngle))
             Return s
         End Function
         ''' <summary>The arc of a polyline segment p1-p2 with the given bulge.</summary>
@@ -104,14 +104,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return New Point3d(Center.X + Radius * Math.Cos(a), Center.Y + Radius * Math.Sin(a), Center.Z)
         End Function
         Public Function OnArc(ByVal a As Double) As Boolean
-            If A2 - A1 >= 2 * Math.PI - 0.000000001 Then Return True
+            If EndAngle - StartAngle >= 2 * Math.PI - 0.000000001 Then Return True
             a = Norm(a)
-            If a < A1 - 0.000000001 Then a += 2 * Math.PI
-            Return a <= A2 + 0.000000001
+            If a < StartAngle - 0.000000001 Then a += 2 * Math.PI
+            Return a <= EndAngle + 0.000000001
         End Function
         Public ReadOnly Property Length As Double
             Get
-                Return If(IsArc, Radius * (A2 - A1), P1.DistanceTo(P2))
+                Return If(IsArc, Radius * (EndAngle - StartAngle), P1.DistanceTo(P2))
             End Get
         End Property
         Public Function Closest(ByVal p As Point3d) As Point3d
@@ -143,9 +143,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim c As Point3d = Center.TransformBy(m)
             Dim r As Double = Radius * Vector3d.XAxis.TransformBy(m).Length
             Dim mirrored As Boolean = Vector3d.XAxis.TransformBy(m).CrossProduct(Vector3d.YAxis.TransformBy(m)).Z < 0
-            Dim s1 As Point3d = At(A1).TransformBy(m), s2 As Point3d = At(A2).TransformBy(m)
-            If A2 - A1 >= 2 * Math.PI - 0.000000001 Then Return Arc(c, r, 0, 2 * Math.PI, False)
-            Dim rev As Boolean = Not P1.IsEqualTo(At(A1))
+            Dim s1 As Point3d = At(StartAngle).TransformBy(m), s2 As Point3d = At(EndAngle).TransformBy(m)
+            If EndAngle - StartAngle >= 2 * Math.PI - 0.000000001 Then Return Arc(c, r, 0, 2 * Math.PI, False)
+            Dim rev As Boolean = Not P1.IsEqualTo(At(StartAngle))
             If mirrored Then Return Arc(c, r, Ang(c, s2), Ang(c, s1), Not rev)
             Return Arc(c, r, Ang(c, s1), Ang(c, s2), rev)
         End Function
@@ -366,7 +366,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overridable Function ExtendedSegs(ByVal extend As Boolean) As List(Of Seg)
             Dim l As List(Of Seg) = Segs()
             If extend AndAlso l.Count > 0 AndAlso TypeOf Me Is Curve AndAlso Not CType(Me, Curve).IsClosedCurve Then
-                If l(0).IsArc Then l(0).ExtStart = True Else l(0).ExtStart = True
+                l(0).ExtStart = True
                 If l(l.Count - 1).IsArc Then l(l.Count - 1).ExtStart = True Else l(l.Count - 1).ExtEnd = True
             End If
             Return l
@@ -395,7 +395,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overridable Sub SubExplode(ByVal entitySet As DBObjectCollection)
             For Each s As Seg In Segs()
                 Dim e As Entity
-                If s.IsArc Then e = New Arc(s.Center, s.Radius, s.A1, s.A2) Else e = New Line(s.P1, s.P2)
+                If s.IsArc Then e = New Arc(s.Center, s.Radius, s.StartAngle, s.EndAngle) Else e = New Line(s.P1, s.P2)
                 e.mvarLayer = mvarLayer : e.mvarColor = mvarColor : e.mvarLinetype = mvarLinetype : e.mvarLineWeight = mvarLineWeight
                 entitySet.Add(e)
             Next
@@ -425,7 +425,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     Case ObjectSnapModes.ModeEnd
                         snapPoints.Add(s.P1) : snapPoints.Add(s.P2)
                     Case ObjectSnapModes.ModeMid
-                        If s.IsArc Then snapPoints.Add(s.At((s.A1 + s.A2) / 2)) Else snapPoints.Add(New LineSegment3d(s.P1, s.P2).MidPoint)
+                        If s.IsArc Then snapPoints.Add(s.At((s.StartAngle + s.EndAngle) / 2)) Else snapPoints.Add(New LineSegment3d(s.P1, s.P2).MidPoint)
                     Case ObjectSnapModes.ModeCenter
                         If s.IsArc Then snapPoints.Add(s.Center)
                     Case ObjectSnapModes.ModeNear
@@ -484,14 +484,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>The entity's own drawing: its pieces as lines and arcs.</summary>
         Friend Overridable Function SubWorldDraw(ByVal wd As WorldDraw) As Boolean
             Dim prev As Short = wd.SubEntityTraits.Color
-            wd.SubEntityTraits.Color = CShort(mvarColor.ColorIndex)
+            wd.SubEntityTraits.Color = mvarColor.ColorIndex
             For Each s As Seg In Segs()
                 If Not s.IsArc Then
                     wd.Geometry.WorldLine(s.P1, s.P2)
-                ElseIf s.A2 - s.A1 >= 2 * Math.PI - 0.000000001 Then
+                ElseIf s.EndAngle - s.StartAngle >= 2 * Math.PI - 0.000000001 Then
                     wd.Geometry.Circle(s.Center, s.Radius, Vector3d.ZAxis)
                 Else
-                    wd.Geometry.CircularArc(s.Center, s.Radius, Vector3d.ZAxis, New Vector3d(Math.Cos(s.A1), Math.Sin(s.A1), 0), s.A2 - s.A1, ArcType.ArcSimple)
+                    wd.Geometry.CircularArc(s.Center, s.Radius, Vector3d.ZAxis, New Vector3d(Math.Cos(s.StartAngle), Math.Sin(s.StartAngle), 0), s.EndAngle - s.StartAngle, ArcType.ArcSimple)
                 End If
             Next
             wd.SubEntityTraits.Color = prev
@@ -683,7 +683,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
         Friend Overrides Sub SubTransformBy(ByVal m As Matrix3d)
             Dim s As Seg = Segs()(0).Transformed(m)
-            mvarCenter = s.Center : mvarRadius = s.Radius : mvarStartAngle = s.A1 : mvarEndAngle = Seg.Norm(s.A2)
+            mvarCenter = s.Center : mvarRadius = s.Radius : mvarStartAngle = s.StartAngle : mvarEndAngle = Seg.Norm(s.EndAngle)
         End Sub
         Friend Overrides Sub WriteFields(ByVal w As DrawingFileWriter)
             MyBase.WriteFields(w)
@@ -854,7 +854,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Else
                 For Each s As Seg In secondaryEntity.Segs()
                     If other.NumberOfVertices = 0 Then other.AddVertexAt(0, New Point2d(s.P1.X, s.P1.Y), 0, 0, 0)
-                    If s.IsArc Then other.mvarBulges(other.NumberOfVertices - 1) = If(s.P1.IsEqualTo(s.At(s.A1)), 1, -1) * Math.Tan((s.A2 - s.A1) / 4)
+                    If s.IsArc Then other.mvarBulges(other.NumberOfVertices - 1) = If(s.P1.IsEqualTo(s.At(s.StartAngle)), 1, -1) * Math.Tan((s.EndAngle - s.StartAngle) / 4)
                     other.AddVertexAt(other.NumberOfVertices, New Point2d(s.P2.X, s.P2.Y), 0, 0, 0)
                 Next
             End If

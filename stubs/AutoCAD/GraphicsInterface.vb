@@ -81,8 +81,8 @@ Namespace Autodesk.AutoCAD.GraphicsInterface
             Return False
         End Function
         Public Function CircularArc(ByVal center As Point3d, ByVal radius As Double, ByVal normal As Vector3d, ByVal startVector As Vector3d, ByVal sweepAngle As Double, ByVal arcType As ArcType) As Boolean
-            Dim a As Double = Math.Atan2(startVector.Y, startVector.X)
-            Record(String.Format(Globalization.CultureInfo.InvariantCulture, "ARC {0} r={1} start={2} sweep={3}", center, radius, a, sweepAngle))
+            Dim startAngle As Double = Math.Atan2(startVector.Y, startVector.X)
+            Record(String.Format(Globalization.CultureInfo.InvariantCulture, "ARC {0} r={1} start={2} sweep={3}", center, radius, startAngle, sweepAngle))
             Return False
         End Function
         Public ReadOnly Property ModelToWorldTransform As Matrix3d

@@ -129,8 +129,8 @@ Namespace Global.System.Data.OleDb
         ''' </summary>
         Public Function GetSchema(ByVal collectionName As String, ByVal restrictionValues() As String) As DataTable
             If mvarState <> ConnectionState.Open Then Throw New InvalidOperationException("Invalid operation. The connection is closed.")
-            Dim r(3) As String
-            If restrictionValues IsNot Nothing Then Array.Copy(restrictionValues, r, Math.Min(4, restrictionValues.Length))
+            Dim restrictions(3) As String
+            If restrictionValues IsNot Nothing Then Array.Copy(restrictionValues, restrictions, Math.Min(4, restrictionValues.Length))
             Dim dt As New DataTable(collectionName)
             Select Case collectionName.ToLowerInvariant()
                 Case "metadatacollections"
@@ -145,7 +145,7 @@ Namespace Global.System.Data.OleDb
                         dt.Columns.Add(c, GetType(String))
                     Next
                     For Each t As String() In Tables()
-                        If (r(2) Is Nothing OrElse String.Equals(r(2), t(0), StringComparison.OrdinalIgnoreCase)) AndAlso (r(3) Is Nothing OrElse String.Equals(r(3), t(1), StringComparison.OrdinalIgnoreCase)) Then dt.Rows.Add(Nothing, Nothing, t(0), t(1))
+                        If (restrictions(2) Is Nothing OrElse String.Equals(restrictions(2), t(0), StringComparison.OrdinalIgnoreCase)) AndAlso (restrictions(3) Is Nothing OrElse String.Equals(restrictions(3), t(1), StringComparison.OrdinalIgnoreCase)) Then dt.Rows.Add(Nothing, Nothing, t(0), t(1))
                     Next
                 Case "columns"
                     For Each c As String In {"TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME", "COLUMN_NAME"}
@@ -155,12 +155,12 @@ Namespace Global.System.Data.OleDb
                     dt.Columns.Add("IS_NULLABLE", GetType(Boolean))
                     dt.Columns.Add("CHARACTER_MAXIMUM_LENGTH", GetType(Long))
                     For Each t As String() In Tables()
-                        If r(2) IsNot Nothing AndAlso Not String.Equals(r(2), t(0), StringComparison.OrdinalIgnoreCase) Then Continue For
+                        If restrictions(2) IsNot Nothing AndAlso Not String.Equals(restrictions(2), t(0), StringComparison.OrdinalIgnoreCase) Then Continue For
                         Using oCmd As New SqliteCommand("PRAGMA table_info(" & OleDbSqlTranslator.QuoteName(t(0)) & ")", oSqlite)
                             Using oReader As SqliteDataReader = oCmd.ExecuteReader()
                                 While oReader.Read()
                                     Dim name As String = oReader.GetString(1)
-                                    If r(3) IsNot Nothing AndAlso Not String.Equals(r(3), name, StringComparison.OrdinalIgnoreCase) Then Continue While
+                                    If restrictions(3) IsNot Nothing AndAlso Not String.Equals(restrictions(3), name, StringComparison.OrdinalIgnoreCase) Then Continue While
                                     Dim declared As String = oReader.GetString(2)
                                     Dim size As Object = DBNull.Value
                                     If OleDbDataReader.AccessType(declared) Is GetType(String) Then size = OleDbDataReader.ColumnSize(declared)

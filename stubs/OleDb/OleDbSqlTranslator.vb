@@ -222,10 +222,10 @@ Namespace Global.System.Data.OleDb
                     If toks(k - 1).Text = "=" Then pairs.Add({toks(k - 2), toks(k)})
                 Next
             ElseIf toks(at + 1).Text = "(" Then
-                Dim values As Integer = IndexOfWord(toks, "VALUES", at)
-                If values < 0 Then Return
+                Dim valuesAt As Integer = IndexOfWord(toks, "VALUES", at)
+                If valuesAt < 0 Then Return
                 Dim names As List(Of List(Of Tok)) = SplitCommas(toks, at + 2, MatchParen(toks, at + 1))
-                Dim items As List(Of List(Of Tok)) = SplitCommas(toks, values + 2, MatchParen(toks, values + 1))
+                Dim items As List(Of List(Of Tok)) = SplitCommas(toks, valuesAt + 2, MatchParen(toks, valuesAt + 1))
                 For k As Integer = 0 To Math.Min(names.Count, items.Count) - 1
                     If items(k).Count = 1 Then pairs.Add({names(k)(0), items(k)(0)})
                 Next
@@ -245,8 +245,8 @@ Namespace Global.System.Data.OleDb
         ''' </summary>
         Private Shared Sub Rebuild(ByVal oSqlite As SqliteConnection, ByVal table As String, ByVal column As Tok, ByVal newDef As String, ByVal addDefault As String)
             Dim schema As String = "main", name As String = table.Trim()
-            Dim dot As List(Of Tok) = Tokenize(table)
-            If dot.Count = 3 Then schema = Unquote(dot(0)) : name = Unquote(dot(2)) Else name = Unquote(dot(0))
+            Dim nameToks As List(Of Tok) = Tokenize(table)
+            If nameToks.Count = 3 Then schema = Unquote(nameToks(0)) : name = Unquote(nameToks(2)) Else name = Unquote(nameToks(0))
             Dim createSql As String, oldColumns As New List(Of String)
             Using oCmd As New SqliteCommand("SELECT sql FROM " & QuoteName(schema) & ".sqlite_master WHERE type = 'table' AND name = ? COLLATE NOCASE", oSqlite)
                 oCmd.Parameters.Add(New SqliteParameter() With {.Value = name})
@@ -312,9 +312,9 @@ Namespace Global.System.Data.OleDb
                     createSql = TryCast(oCmd.ExecuteScalar(), String)
                 End Using
                 If createSql IsNot Nothing Then
-                    Dim ct As List(Of Tok) = Tokenize(createSql)
-                    Dim open As Integer = ct.FindIndex(Function(t) t.Text = "(")
-                    Using oCmd As New SqliteCommand("CREATE TABLE " & target & " " & Join(ct, open, ct.Count), oSqlite)
+                    Dim createToks As List(Of Tok) = Tokenize(createSql)
+                    Dim open As Integer = createToks.FindIndex(Function(t) t.Text = "(")
+                    Using oCmd As New SqliteCommand("CREATE TABLE " & target & " " & Join(createToks, open, createToks.Count), oSqlite)
                         oCmd.ExecuteNonQuery()
                     End Using
                     Return "INSERT INTO " & target & " SELECT *" & rest

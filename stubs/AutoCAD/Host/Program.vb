@@ -197,11 +197,11 @@ Module Program
                 Dim strXData As String = Nothing
                 Dim oBytes As New List(Of Byte)
                 For Each oValue As TypedValue In oEnt.XData.AsArray()
-                    If oValue.TypeCode = 1001 Then
+                    If oValue.TypeCode = DxfCode.ExtendedDataRegAppName Then
                         If strXData IsNot Nothing Then oEd.WriteMessage(strXData & " " & Text.Encoding.UTF8.GetString(oBytes.ToArray()) & vbLf)
                         strXData = "  xdata " & oValue.Value.ToString() & ":"
                         oBytes.Clear()
-                    ElseIf oValue.TypeCode = 1004 Then
+                    ElseIf oValue.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                         oBytes.AddRange(CType(oValue.Value, Byte()))
                     Else
                         strXData &= " " & oValue.TypeCode & "=" & Convert.ToString(oValue.Value, Inv)
