@@ -24,7 +24,7 @@ Public Class ComponentDataTests
         Dim names = {"ModelCode", "Manufacturer", "Description", "Displacement", "Seal"}
         Dim all = {code, "Acme", "Pump " & code}.Concat(values).ToArray()
         For i As Integer = 0 To all.Length - 1
-            p.AddProperty(New PropertySpec With {.InternalName = names(i), .Name = names(i), .Value = all(i), .Datatype = If(i = 3, 2, 1)})
+            p.AddProperty(New PropertySpec With {.InternalName = names(i), .Name = names(i), .Value = all(i), .Datatype = If(i = 3, PropertySpec.EnumDataType.Number, PropertySpec.EnumDataType.Text)})
         Next
         Return p
     End Function
@@ -182,7 +182,7 @@ Public Class ComponentDataTests
                     p.AddProperty(New PropertySpec With {.InternalName = n, .Value = If(n = "ModelCode", m(0), "x")})
                 Next
                 For i As Integer = 0 To 2
-                    p.AddProperty(New PropertySpec With {.InternalName = names(i), .Value = m(i + 1), .Datatype = If(i = 0, 2, 1)})
+                    p.AddProperty(New PropertySpec With {.InternalName = names(i), .Value = m(i + 1), .Datatype = If(i = 0, PropertySpec.EnumDataType.Number, PropertySpec.EnumDataType.Text)})
                 Next
                 Assert.True(cd.InsertCompData(p, typeID, 1, EnumUnitType.Metric))
             Next

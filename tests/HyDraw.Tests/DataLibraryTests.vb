@@ -32,8 +32,7 @@ Public Class DataLibraryTests
             Dim lineID As Integer = cld.GetPipeOrTubeLineIDMandatory("Pipe", "Steel", "1/2", "210")
             Assert.True(cld.AddPipeOrTubeOtherProperties(lineID, "12.5", "ID"))
             Assert.True(cld.AddHoseMandatory("Hose", "350", "DN10"))
-            Dim hoses As DataTable = cld.GetHoses("Hose", {"ID", "OD"})
-            Assert.Equal("DN10", hoses.Rows(0)("NominalSize"))
+            Assert.Equal("DN10", cld.GetHoses("Hose", {"ID", "OD"}).Rows(0)("NominalSize"))
             Assert.Equal(12.5, CDbl(cld.GetHoses("Pipe", {"ID", "OD"}).Rows(0)("ID")))
             Assert.Equal("Steel", cld.GetPipeOrTubeMaterials("Pipe").Rows(0)("Material"))
             Assert.True(cld.IsMaterialInuse("Steel"))
@@ -199,14 +198,14 @@ Public Class DataLibraryTests
     ''' <summary>The same calls give the same results on the Access files and on the SQL Server catalogs.</summary>
     <Fact>
     Public Sub AccessAndSqlModeAgree()
-        For Each sql As Boolean In {False, True}
+        For Each sqlServerMode As Boolean In {False, True}
             Using df As New DataFolder()
-                If sql Then UseSqlServer(df)
+                If sqlServerMode Then UseSqlServer(df)
                 Using cld As New ConnectionLineData(df.Path), gen As New HyDrawGenData(df.Path),
                       ld As New LibrariesData(Path.Combine(df.Path, "HydraulicGenericData.mdb"), df.Path)
                     Assert.True(ld.AddMenuItem(0, "Valves", True, 1, Guid.NewGuid().ToString()))
                     Assert.True(ld.IsMenuItemExist(0, "Valves"))
-                    Assert.Equal(sql, MiscFunctions.UseSQLLibrary)
+                    Assert.Equal(sqlServerMode, MiscFunctions.UseSQLLibrary)
                     Assert.True(cld.AddPTMaterial("Copper's"))
                     Assert.True(cld.PTMaterialExists("Copper's"))
                     Assert.Equal("l/min", gen.GetDefaultUnit("Flow", EnumUnitType.Metric))

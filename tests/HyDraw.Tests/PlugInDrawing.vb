@@ -67,7 +67,7 @@ Public Class PlugInDrawing
                     Dim rec As New RegAppTableRecord With {.Name = app}
                     apps.Add(rec) : tr.AddNewlyCreatedDBObject(rec, True)
                 End If
-                ent.XData = New ResultBuffer(New TypedValue(1001, app), New TypedValue(1004, Text.Encoding.UTF8.GetBytes(xml)))
+                ent.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, app), New TypedValue(DxfCode.ExtendedDataBinaryChunk, Text.Encoding.UTF8.GetBytes(xml)))
             End If
             tr.Commit()
         End Using
@@ -80,7 +80,7 @@ Public Class PlugInDrawing
             Dim nod As DBDictionary = tr.GetObject(Doc.Database.NamedObjectsDictionaryId, OpenMode.ForWrite)
             If nod.ExtensionDictionary.IsNull Then nod.CreateExtensionDictionary()
             Dim ext As DBDictionary = tr.GetObject(nod.ExtensionDictionary, OpenMode.ForWrite)
-            Dim xr As New Xrecord With {.Data = New ResultBuffer(New TypedValue(1070, value))}
+            Dim xr As New Xrecord With {.Data = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataInteger16, value))}
             ext.SetAt(name, xr) : tr.AddNewlyCreatedDBObject(xr, True)
             tr.Commit()
         End Using
@@ -116,7 +116,7 @@ Public Class PlugInDrawing
     ''' <summary>The connections (polylines carrying VESTHyDraw XData) of model space.</summary>
     Public Function Connections() As List(Of Polyline)
         Dim res As New List(Of Polyline)
-        Dim r As PromptSelectionResult = Doc.Editor.SelectAll(New SelectionFilter({New TypedValue(0, "LWPOLYLINE"), New TypedValue(1001, "VESTHyDraw")}))
+        Dim r As PromptSelectionResult = Doc.Editor.SelectAll(New SelectionFilter({New TypedValue(DxfCode.Start, "LWPOLYLINE"), New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw")}))
         If r.Value IsNot Nothing Then
             For Each id As ObjectId In r.Value.GetObjectIds() : res.Add(Open(Of Polyline)(id)) : Next
         End If
@@ -124,11 +124,11 @@ Public Class PlugInDrawing
     End Function
 
     Public Shared Function Points(pl As Polyline) As String
-        Dim l As New List(Of String)
+        Dim coords As New List(Of String)
         For i As Integer = 0 To pl.NumberOfVertices - 1
-            l.Add(pl.GetPoint2dAt(i).X.ToString("0.##", Globalization.CultureInfo.InvariantCulture) & "," & pl.GetPoint2dAt(i).Y.ToString("0.##", Globalization.CultureInfo.InvariantCulture))
+            coords.Add(pl.GetPoint2dAt(i).X.ToString("0.##", Globalization.CultureInfo.InvariantCulture) & "," & pl.GetPoint2dAt(i).Y.ToString("0.##", Globalization.CultureInfo.InvariantCulture))
         Next
-        Return String.Join(" ", l)
+        Return String.Join(" ", coords)
     End Function
 
     ''' <summary>The text of an entity's VESTHyDraw XData chunks.</summary>
@@ -137,7 +137,7 @@ Public Class PlugInDrawing
         Dim rb As ResultBuffer = ent.GetXDataForApplication("VESTHyDraw")
         If rb Is Nothing Then Return ""
         For Each tv As TypedValue In rb.AsArray()
-            If tv.TypeCode = 1004 Then bytes.AddRange(CType(tv.Value, Byte()))
+            If tv.TypeCode = DxfCode.ExtendedDataBinaryChunk Then bytes.AddRange(CType(tv.Value, Byte()))
         Next
         Return Text.Encoding.UTF8.GetString(bytes.ToArray())
     End Function
@@ -152,7 +152,7 @@ Public Class PlugInDrawing
             Dim xr As Xrecord = tr.GetObject(dict.GetAt("VESTHyDraw"), OpenMode.ForRead)
             Dim bytes As New List(Of Byte)
             For Each tv As TypedValue In xr.Data.AsArray()
-                If tv.TypeCode = 1004 Then bytes.AddRange(CType(tv.Value, Byte()))
+                If tv.TypeCode = DxfCode.ExtendedDataBinaryChunk Then bytes.AddRange(CType(tv.Value, Byte()))
             Next
             Return Text.Encoding.UTF8.GetString(bytes.ToArray())
         End Using

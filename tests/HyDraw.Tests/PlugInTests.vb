@@ -30,11 +30,11 @@ Public Class PlugInTests
         dwg.Doc.RunCommand("PRESLINE", Sub()
                                            Dim cc As New CreateConnection()
                                            Run(cc, "initializeVars") : Run(cc, "SetLineProperties", lineType) : Run(cc, "ReadAllConnections")
-                                           Dim a As Object() = {Point3d.Origin, "", ObjectId.Null, ObjectId.Null, False, False, Point3d.Origin, ""}
-                                           Assert.True(CBool(Run(cc, "GetConnectionPoints", a)))
-                                           Dim b As Object() = {a(4), a(5), a(0), a(6), a(1), a(2), Point3d.Origin, Nothing, a(7), a(3), Point3d.Origin, Nothing, Nothing}
-                                           Dim sicv As Boolean = CBool(Run(cc, "AdjustPointsAccToSlipInCartridgeValve", b))
-                                           Run(cc, "CreateConnectionBetweenPoints", b(10), b(11), a(6), a(7), b(12), b(0), b(1), sicv, a(0), a(1), a(2), b(9), b(6), b(7))
+                                           Dim pointArgs As Object() = {Point3d.Origin, "", ObjectId.Null, ObjectId.Null, False, False, Point3d.Origin, ""}
+                                           Assert.True(CBool(Run(cc, "GetConnectionPoints", pointArgs)))
+                                           Dim adjustArgs As Object() = {pointArgs(4), pointArgs(5), pointArgs(0), pointArgs(6), pointArgs(1), pointArgs(2), Point3d.Origin, Nothing, pointArgs(7), pointArgs(3), Point3d.Origin, Nothing, Nothing}
+                                           Dim isSlipInCartridge As Boolean = CBool(Run(cc, "AdjustPointsAccToSlipInCartridgeValve", adjustArgs))
+                                           Run(cc, "CreateConnectionBetweenPoints", adjustArgs(10), adjustArgs(11), pointArgs(6), pointArgs(7), adjustArgs(12), adjustArgs(0), adjustArgs(1), isSlipInCartridge, pointArgs(0), pointArgs(1), pointArgs(2), adjustArgs(9), adjustArgs(6), adjustArgs(7))
                                        End Sub)
     End Sub
 
@@ -106,13 +106,13 @@ Public Class PlugInTests
 
     ''' <summary>The lines and nested blocks (name, position, attribute text) of a symbol's definition.</summary>
     Private Shared Function Definition(dwg As PlugInDrawing, symbol As ObjectId) As String
-        Dim l As New List(Of String)
+        Dim parts As New List(Of String)
         For Each id As ObjectId In dwg.Open(Of BlockTableRecord)(dwg.Open(Of BlockReference)(symbol).BlockTableRecord)
             Dim e As Entity = dwg.Open(Of Entity)(id), ln = TryCast(e, Line), br = TryCast(e, BlockReference)
-            If ln IsNot Nothing Then l.Add("Line " & ln.StartPoint.ToString() & ln.EndPoint.ToString())
-            If br IsNot Nothing Then l.Add(br.Name & " " & br.Position.ToString() & String.Concat(From a As ObjectId In br.AttributeCollection Select dwg.Open(Of AttributeReference)(a).TextString))
+            If ln IsNot Nothing Then parts.Add("Line " & ln.StartPoint.ToString() & ln.EndPoint.ToString())
+            If br IsNot Nothing Then parts.Add(br.Name & " " & br.Position.ToString() & String.Concat(From a As ObjectId In br.AttributeCollection Select dwg.Open(Of AttributeReference)(a).TextString))
         Next
-        Return String.Join(vbLf, l)
+        Return String.Join(vbLf, parts)
     End Function
 
     ''' <summary>
@@ -157,7 +157,7 @@ Public Class PlugInTests
             dwg.SetSetting("AutoInsert", 1)
             DrawBehindCheck(dwg, "Pressure", "10.2,5", "30,-20")
             Dim pl = dwg.Connections().Single()
-            Dim refs = dwg.Doc.Editor.SelectAll(New Autodesk.AutoCAD.EditorInput.SelectionFilter({New TypedValue(1001, "JumpingReference")})).Value.GetObjectIds()
+            Dim refs = dwg.Doc.Editor.SelectAll(New Autodesk.AutoCAD.EditorInput.SelectionFilter({New TypedValue(DxfCode.ExtendedDataRegAppName, "JumpingReference")})).Value.GetObjectIds()
             Dim jr = dwg.Open(Of BlockReference)(refs.Single())
             Assert.Equal(pl.EndPoint, jr.Position)
             Dim xd = jr.GetXDataForApplication("JumpingReference").AsArray()
@@ -329,9 +329,9 @@ Public Class PlugInTests
             Assert.Equal(2, dwg.Answers.Count)
             Dim cp As New ConnectionProperties(dwg.Doc)
             Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-                Dim f As Polyline = tr.GetObject(src.ObjectId, OpenMode.ForRead), t As Polyline = tr.GetObject(dst.ObjectId, OpenMode.ForWrite)
-                t.ColorIndex = f.ColorIndex : t.Layer = f.Layer : t.Linetype = f.Linetype : t.LineWeight = f.LineWeight
-                cp.CopyProperties(tr, f, t)
+                Dim srcLine As Polyline = tr.GetObject(src.ObjectId, OpenMode.ForRead), dstLine As Polyline = tr.GetObject(dst.ObjectId, OpenMode.ForWrite)
+                dstLine.ColorIndex = srcLine.ColorIndex : dstLine.Layer = srcLine.Layer : dstLine.Linetype = srcLine.Linetype : dstLine.LineWeight = srcLine.LineWeight
+                cp.CopyProperties(tr, srcLine, dstLine)
                 tr.Commit()
             End Using
             Assert.Equal("HYD_PRESSURE", dwg.Open(Of Polyline)(dst.ObjectId).Layer)
@@ -416,8 +416,8 @@ Public Class PlugInTests
             Dim line = HandLine(dwg, 0, 60, 20, 60)
             Dim label = dwg.Add(New MText With {.Contents = "P1"}, "<HyDrawConnection><DisplayText LineHandle=""" & line.Handle.Value & """ /></HyDrawConnection>", "HyDrawConText")
             Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
-                tr.GetObject(line, OpenMode.ForWrite).XData = New ResultBuffer(New TypedValue(1001, "VESTHyDraw"),
-                    New TypedValue(1004, Text.Encoding.UTF8.GetBytes("<HyDrawConnection><AppVersion>R1</AppVersion><DisplayText T1=""" & label.Handle.Value & """ /></HyDrawConnection>")))
+                tr.GetObject(line, OpenMode.ForWrite).XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw"),
+                    New TypedValue(DxfCode.ExtendedDataBinaryChunk, Text.Encoding.UTF8.GetBytes("<HyDrawConnection><AppVersion>R1</AppVersion><DisplayText T1=""" & label.Handle.Value & """ /></HyDrawConnection>")))
                 tr.Commit()
             End Using
             Dim map As New IdMapping()
@@ -439,8 +439,7 @@ Public Class PlugInTests
         Using dwg As New PlugInDrawing()
             DrawBehindCheck(dwg, "Pressure", "10.2,5", "39.8,25")
             Dim line = dwg.Connections()(0)
-            Dim props As String = PlugInDrawing.Props(line.ObjectId)
-            Assert.True(props.Length > 127)
+            Assert.True(PlugInDrawing.Props(line.ObjectId).Length > 127)
             dwg.Doc.Database.SaveAs(file)
             Dim doc2 = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(file)
             Try
