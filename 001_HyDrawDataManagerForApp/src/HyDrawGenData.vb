@@ -1074,7 +1074,7 @@ Public Class HyDrawGenData
         Dim CountCat As Integer
         Dim command As New OleDbCommand
         Dim UnitID1, UnitID2 As Integer
-        Dim UID1, UID2 As String
+        Dim UnitInternalName1, UnitInternalName2 As String
         Dim CountCategory As Integer
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\UnitCategory.xml")
         dtUnit.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\Unit.xml")
@@ -1101,18 +1101,18 @@ Public Class HyDrawGenData
             For i As Integer = 0 To dt_Unit.Rows.Count - 1
 
                 If UnitID1 = dt_Unit.Rows(i).Item(0) Then
-                    UID1 = dt_Unit.Rows(i).Item(1)
+                    UnitInternalName1 = dt_Unit.Rows(i).Item(1)
                 End If
                 If UnitID2 = dt_Unit.Rows(i).Item(0) Then
-                    UID2 = dt_Unit.Rows(i).Item(1)
+                    UnitInternalName2 = dt_Unit.Rows(i).Item(1)
                 End If
 
             Next
 
-            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID1) & "'"
+            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName1) & "'"
             command = New OleDbCommand(sqlstr, oConn)
             UnitID1 = command.ExecuteScalar
-            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID2) & "'"
+            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName2) & "'"
             command = New OleDbCommand(sqlstr, oConn)
             UnitID2 = command.ExecuteScalar
 
@@ -1343,7 +1343,7 @@ Public Class HyDrawGenData
         Dim sqlstr As String
         Dim CountConversion As Integer
         Dim UnitID1, UnitID2 As Integer
-        Dim UID1, UID2 As String
+        Dim UnitInternalName1, UnitInternalName2 As String
         Dim command As New OleDbCommand
 
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\UnitConversion.xml")
@@ -1361,18 +1361,18 @@ Public Class HyDrawGenData
             For i As Integer = 0 To dt_Unit.Rows.Count - 1
 
                 If UnitID1 = dt_Unit.Rows(i).Item(0) Then
-                    UID1 = dt_Unit.Rows(i).Item(1)
+                    UnitInternalName1 = dt_Unit.Rows(i).Item(1)
                 End If
                 If UnitID2 = dt_Unit.Rows(i).Item(0) Then
-                    UID2 = dt_Unit.Rows(i).Item(1)
+                    UnitInternalName2 = dt_Unit.Rows(i).Item(1)
                 End If
 
             Next
 
-            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID1) & "'"
+            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName1) & "'"
             command = New OleDbCommand(sqlstr, oConn)
             UnitID1 = command.ExecuteScalar
-            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID2) & "'"
+            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName2) & "'"
 
             command = New OleDbCommand(sqlstr, oConn)
             UnitID2 = command.ExecuteScalar
@@ -1419,7 +1419,7 @@ Public Class HyDrawGenData
         Dim sqlstr As String
         Dim command As New OleDbCommand
         Dim UnitID1, UnitID2 As Integer
-        Dim UID1 As String
+        Dim UnitInternalName As String
         Dim countUnit As Integer
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\Units.xml")
         Dim dv_Units As New DataView(dt.Tables(1))
@@ -1435,9 +1435,9 @@ Public Class HyDrawGenData
         Dim dt_Category As DataTable = dv_Category.ToTable(False, "UnitCategoryID", "InternalName")
 
         Dim CategoryID As Integer
-        For CID As Integer = 0 To dt_Category.Rows.Count - 1
-            If dt_Category.Rows(CID).Item(1) = oEqUnitCat Then
-                CategoryID = dt_Category.Rows(CID).Item(0)
+        For i As Integer = 0 To dt_Category.Rows.Count - 1
+            If dt_Category.Rows(i).Item(1) = oEqUnitCat Then
+                CategoryID = dt_Category.Rows(i).Item(0)
             End If
         Next
 
@@ -1447,11 +1447,11 @@ Public Class HyDrawGenData
 
                 For i As Integer = 0 To dt_Unit.Rows.Count - 1
                     If UnitID1 = dt_Unit.Rows(i).Item(0) Then
-                        UID1 = dt_Unit.Rows(i).Item(1)
+                        UnitInternalName = dt_Unit.Rows(i).Item(1)
                     End If
 
                 Next
-                sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID1) & "'"
+                sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName) & "'"
                 command = New OleDbCommand(sqlstr, oConn)
                 UnitID1 = command.ExecuteScalar
                 sqlstr = "Select UnitCategoryID From UnitCategory Where InternalName= '" & EscapeSqlText(oCatInternalName) & "'"
@@ -1490,7 +1490,7 @@ Public Class HyDrawGenData
         Dim sqlstr As String
         Dim command As New OleDbCommand
         Dim UnitID1, UnitID2 As Integer
-        Dim UID1, UID2 As String
+        Dim UnitInternalName, CategoryInternalName As String
         Dim CountUnits As Integer
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\Units.xml")
         Dim dv_Units As New DataView(dt.Tables(1))
@@ -1511,21 +1511,21 @@ Public Class HyDrawGenData
 
             For i As Integer = 0 To dt_Unit.Rows.Count - 1
                 If UnitID1 = dt_Unit.Rows(i).Item(0) Then
-                    UID1 = dt_Unit.Rows(i).Item(1)
+                    UnitInternalName = dt_Unit.Rows(i).Item(1)
                 End If
 
             Next
             For k As Integer = 0 To dt_Category.Rows.Count - 1
 
                 If UnitID2 = dt_Category.Rows(k).Item(0) Then
-                    UID2 = dt_Category.Rows(k).Item(1)
+                    CategoryInternalName = dt_Category.Rows(k).Item(1)
                 End If
             Next
 
-            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UID1) & "'"
+            sqlstr = "Select UnitID From Unit Where InternalName= '" & EscapeSqlText(UnitInternalName) & "'"
             command = New OleDbCommand(sqlstr, oConn)
             UnitID1 = command.ExecuteScalar
-            sqlstr = "Select UnitCategoryID From UnitCategory Where InternalName= '" & EscapeSqlText(UID2) & "'"
+            sqlstr = "Select UnitCategoryID From UnitCategory Where InternalName= '" & EscapeSqlText(CategoryInternalName) & "'"
 
             command = New OleDbCommand(sqlstr, oConn)
             UnitID2 = command.ExecuteScalar
