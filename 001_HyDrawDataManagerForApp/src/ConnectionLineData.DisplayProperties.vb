@@ -335,25 +335,25 @@ Partial Public Class ConnectionLineData
             Dim MatID As String = GetPTMaterialID(Material)
             sql = sql & " and  PipesNTubes.MaterialID = " & MatID
         End If
-        ' LUnitCode is used as the number of decimal places for Math.Round. It is 0, which rounds
+        ' Precision is used as the number of decimal places for Math.Round. It is 0, which rounds
         ' to whole numbers, unless the conversion call sets it.
-        Dim LUnitCode As Integer
+        Dim Precision As Integer
         Dim CurrentInchFactor As Double
         Dim CurrentUnitType As HyDrawSystem.Utilities.EnumUnitType = mvarHyDrawGenData.GetCurrentDataUnitType
         If (ID > 0) Then
             ' Values are converted only when the caller's unit type differs from the current data
             ' unit type. Example: ID 4.3 with a factor of 2.5 and 2 decimals gives 10.75.
             If (CurrentUnitType <> UnitType) Then
-                CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, LUnitCode, "ID", UnitType)
-                ID = Math.Round(ID * CurrentInchFactor, LUnitCode)
+                CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, Precision, "ID", UnitType)
+                ID = Math.Round(ID * CurrentInchFactor, Precision)
             End If
             sql = sql & " and  PipesNTubes.ID >= " & ID.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
         End If
         If (pressure > 0) Then
             If (CurrentUnitType <> UnitType) Then
-                CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, LUnitCode, "RatedPressure", UnitType)
-                pressure = Math.Round(pressure * CurrentInchFactor, LUnitCode)
+                CurrentInchFactor = GetCurntUnitToDBUnitConFactor(mvarHyDrawGenData, Precision, "RatedPressure", UnitType)
+                pressure = Math.Round(pressure * CurrentInchFactor, Precision)
             End If
             sql = sql & " and  PipesNTubes.RatedPressure >= " & pressure.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End If

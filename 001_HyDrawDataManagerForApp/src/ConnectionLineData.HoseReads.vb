@@ -156,24 +156,24 @@ Partial Public Class ConnectionLineData
         Dim strSQL As String
         Dim bolDesignProp As Boolean = False
 
-        Dim constr1, constr2 As String
-        constr1 = String.Empty
+        Dim strPropIDList, strDesignSQL As String
+        strPropIDList = String.Empty
         If DisplayPropIDs.Rows.Count = 1 Then
-            constr1 = constr1 & DisplayPropIDs.Rows(0).Item(0).ToString
+            strPropIDList = strPropIDList & DisplayPropIDs.Rows(0).Item(0).ToString
         ElseIf DisplayPropIDs.Rows.Count > 1 Then
-            constr1 = constr1 & DisplayPropIDs.Rows(0).Item(0).ToString
+            strPropIDList = strPropIDList & DisplayPropIDs.Rows(0).Item(0).ToString
             For Ctr As Integer = 1 To DisplayPropIDs.Rows.Count - 1
-                constr1 = constr1 & "," & DisplayPropIDs.Rows(Ctr).Item(0).ToString
+                strPropIDList = strPropIDList & "," & DisplayPropIDs.Rows(Ctr).Item(0).ToString
             Next
         End If
-        If constr1 = String.Empty Then constr1 = "NULL"
+        If strPropIDList = String.Empty Then strPropIDList = "NULL"
 
 
-        constr2 = "Select * from ConnectionDisplayPropertyInfo where DisplayPropID In (" & constr1 & ") and isDesignProperty <> 0"
+        strDesignSQL = "Select * from ConnectionDisplayPropertyInfo where DisplayPropID In (" & strPropIDList & ") and isDesignProperty <> 0"
 
         Dim isDesignPropertyTable As DataTable
 
-        isDesignPropertyTable = FillUsingAdapterAndReturnDataTable(constr2, "isDesignProperty")
+        isDesignPropertyTable = FillUsingAdapterAndReturnDataTable(strDesignSQL, "isDesignProperty")
 
         If isDesignPropertyTable.Rows.Count > 0 Then
             bolDesignProp = True
@@ -192,7 +192,7 @@ Partial Public Class ConnectionLineData
             strSQL = strSQL & "((ConnectionDisplayPropertyInfo INNER JOIN ConnectionProperty ON ConnectionDisplayPropertyInfo.PropertyID = ConnectionProperty.PropertyID) "
         End If
         strSQL = strSQL & "LEFT JOIN ConnectionDesignProperty ON ConnectionDisplayPropertyInfo.PropertyID = ConnectionDesignProperty.PropertyID) "
-        strSQL = strSQL & "ON ConnectionDisplayProperties.PropertyID = ConnectionDisplayPropertyInfo.DisplayPropID WHERE DisplayPropID In (" & constr1
+        strSQL = strSQL & "ON ConnectionDisplayProperties.PropertyID = ConnectionDisplayPropertyInfo.DisplayPropID WHERE DisplayPropID In (" & strPropIDList
 
         strSQL = strSQL & ")" & " order by PropIndex"
         Return FillUsingAdapterAndReturnDataTable(strSQL, "DisplayPropertyInfo")
