@@ -275,15 +275,15 @@ Partial Public Class ComponentData : Implements IDisposable
         Dim osql As String
         If IsPRopertyHasMasterList(InternalName) Then
             'Get ID from Master property table and update
-            Dim hrId As Integer
-            hrId = GetMasterPropertyID(PropTableName, ColumnName, _
+            Dim masterValueID As Integer
+            masterValueID = GetMasterPropertyID(PropTableName, ColumnName, _
                                         oValue, String.Empty, 0, 0)
 
 
             Dim compId As Integer = 0
             If IsPropertyLinkedToModelCode(ModelCodeTable, modelCodeID) Then
                 osql = "Update " & ModelCodeTable & " Set " & InternalName & "ID" & " = " & _
-                    hrId & " Where ModelCodeID = " & modelCodeID
+                    masterValueID & " Where ModelCodeID = " & modelCodeID
 
                 If TransactedCommandExicuteNonQuery(osql) Then
                     Return True
@@ -292,7 +292,7 @@ Partial Public Class ComponentData : Implements IDisposable
                 End If
             Else
                 osql = "Insert into " & ModelCodeTable & "(ModelCodeID," & InternalName & "ID" & _
-                    ") Values(" & modelCodeID & "," & hrId & ")"
+                    ") Values(" & modelCodeID & "," & masterValueID & ")"
 
                 If TransactedCommandExicuteNonQuery(osql) Then
                     Return True

@@ -15,8 +15,8 @@ Partial Public Class ComponentData
         Dim strSQL As String
         strSQL = "Select TOP 1 * from ComponentAccessories"
         Dim dt As New DataTable
-        Dim dtp As New OleDbDataAdapter(strSQL, oConn)
-        dtp.Fill(dt)
+        Dim oDataAdapter As New OleDbDataAdapter(strSQL, oConn)
+        oDataAdapter.Fill(dt)
         Dim colIndexID As Integer = dt.Columns.IndexOf("ID")
         Dim cmd As New OleDbCommand
         If colIndexID = -1 Then
@@ -27,8 +27,8 @@ Partial Public Class ComponentData
             cmd.ExecuteNonQuery()
             cmd.Dispose()
             cmd = Nothing
-            dtp.Dispose()
-            dtp = Nothing
+            oDataAdapter.Dispose()
+            oDataAdapter = Nothing
             dt.Dispose()
             dt = Nothing
         End If
@@ -406,8 +406,8 @@ Partial Public Class ComponentData
         Dim strSQL As String
         strSQL = "Select TOP 1 * from " & TableName & ""
         Dim dt As New DataTable
-        Dim dtp As New OleDbDataAdapter(strSQL, oConn)
-        dtp.Fill(dt)
+        Dim oDataAdapter As New OleDbDataAdapter(strSQL, oConn)
+        oDataAdapter.Fill(dt)
         Dim colIndex As Integer = dt.Columns.IndexOf(ColumnName)
         If colIndex = -1 Then
             Return False
@@ -448,13 +448,13 @@ Partial Public Class ComponentData
             Return True
         End If
     End Function
-    Public Function UpdateComponentsForSubSystem(ByVal MID As String, ByVal MfgId As String, ByVal Desc As String, ByVal comtypId As Integer, ByVal BseMdl As String, ByVal appid As Integer) As Boolean
+    Public Function UpdateComponentsForSubSystem(ByVal ModelCode As String, ByVal MfgId As String, ByVal Desc As String, ByVal comtypId As Integer, ByVal BaseModel As String, ByVal appid As Integer) As Boolean
         Dim strsql As String
         If UseSQLLibrary Then
             ' MfgId is written without quotes, so it must be numeric text.
-            strsql = "Insert into Components (ModelCode,ManufacturerID,Description,ComponentTypeID,BaseModel,ApplicationID) Values(N'" & MID.Replace("'", "''") & "' ," & MfgId & ",N'" & Desc.Replace("'", "''") & "'," & comtypId & ",N'" & BseMdl.Replace("'", "''") & "'," & appid & ")"
+            strsql = "Insert into Components (ModelCode,ManufacturerID,Description,ComponentTypeID,BaseModel,ApplicationID) Values(N'" & ModelCode.Replace("'", "''") & "' ," & MfgId & ",N'" & Desc.Replace("'", "''") & "'," & comtypId & ",N'" & BaseModel.Replace("'", "''") & "'," & appid & ")"
         Else
-            strsql = "Insert into Components (ModelCode,ManufacturerID,Description,ComponentTypeID,BaseModel,ApplicationID) Values('" & MID.Replace("'", "''") & "' ," & MfgId & ",'" & Desc.Replace("'", "''") & "'," & comtypId & ",'" & BseMdl.Replace("'", "''") & "'," & appid & ")"
+            strsql = "Insert into Components (ModelCode,ManufacturerID,Description,ComponentTypeID,BaseModel,ApplicationID) Values('" & ModelCode.Replace("'", "''") & "' ," & MfgId & ",'" & Desc.Replace("'", "''") & "'," & comtypId & ",'" & BaseModel.Replace("'", "''") & "'," & appid & ")"
         End If
 
         Return TransactedCommandExicuteNonQuery(strsql, "", 0, 0)

@@ -262,11 +262,11 @@ Partial Public Class ComponentData
             Dim propid As Integer = _dt.Rows(currentIndex)("PropertyId")
             strSQL = "Select   Count(*) from ComponentDesignProperties Where PropertyId = " & propid
             strSQL &= " And ComponentTypeId In ( " & ComponentTypeIds & ")"
-            Dim dn As Integer = GetIntegerValueUsingCommandExecuteScalar(strSQL)
+            Dim linkedTypeCount As Integer = GetIntegerValueUsingCommandExecuteScalar(strSQL)
             ' A property is kept only when its count equals the number of other types; for
             ' example, 11 IDs need a count of 10. This holds only if the IDs are distinct and
             ' each type and property pair is stored once.
-            If (compTypeIds.Length - 1) <> dn Then
+            If (compTypeIds.Length - 1) <> linkedTypeCount Then
                 _dt.Rows.RemoveAt(currentIndex)
                 dtCount = _dt.Rows.Count
             Else
