@@ -615,10 +615,10 @@ Public Class LibrariesData
         Dim sqlCommandText As String
         sqlCommandText = "Insert Into GN_PAGEDATA (DrawingName, NodeID, Path, ComponentTypeID, ApplicationID, isStackable,DateCreated,DateModified, DisplayOrder,VESTModified,ModifiedBy) Values("
         sqlCommandText = sqlCommandText + AddQuotes(DrawingName) & "," & NodeID & "," & AddQuotes(path) & "," & ComponentTypeId & "," & ApplicationID & "," & GetBooleanValue(IsStackable) & ",'" & GetDate(dateCreated) & "','" & GetDate(dateModified) & "'," & SortOrder & " , '" & GetDate(VESTModified) & "' , " & AddQuotes(ModifiedBy) & ")"
-        Dim b As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
+        Dim isInserted As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
         oConn.Close()
         oConn = LibConn
-        Return b
+        Return isInserted
 
     End Function
 
@@ -1541,10 +1541,10 @@ Public Class LibrariesData
         Dim strTempPath As String
 
         If DeleteMenuItem(FolderID) Then
-            Dim oTempB As Boolean
+            Dim isChildLibrary As Boolean
             ' In a child library, only the database rows are removed and the files on disk are
             ' left in place.
-            oTempB = mvarHyDrawGenData.IsChildLibrary(SymbolLibrary)
+            isChildLibrary = mvarHyDrawGenData.IsChildLibrary(SymbolLibrary)
 
             Dim oTable As DataTable = GetSymbolListForNodeID(FolderID)
             If oTable IsNot Nothing Then
@@ -1554,7 +1554,7 @@ Public Class LibrariesData
                     DeleteSymbolDrawingName(DrawingName)
                     strTempPath = oTable.Rows(i)("Path").ToString
 
-                    If oTempB = False Then
+                    If isChildLibrary = False Then
                         Try
                             If System.IO.File.Exists(SymbolLibraryPath & "\" & strTempPath & "\" & strTempPath & "vss\" & DrawingName & ".vss") Then
                                 System.IO.File.Delete(SymbolLibraryPath & "\" & strTempPath & "\" & strTempPath & "vss\" & DrawingName & ".vss")
@@ -1567,7 +1567,7 @@ Public Class LibrariesData
                         End Try
                     End If
                 Next
-                If oTempB = False Then
+                If isChildLibrary = False Then
                     If strTempPath <> String.Empty Then
                         If System.IO.Directory.Exists(SymbolLibraryPath & "\" & strTempPath) Then
                             If System.IO.Directory.Exists(SymbolLibraryPath & "\" & strTempPath & "\" & strTempPath & "vss") Then
@@ -2171,10 +2171,10 @@ Public Class LibrariesData
 
         Dim sqlCommandText As String
         sqlCommandText = "Insert into MenuData (NodeName,ParentID, IsStackable,SortOrder,FolderID) values(" & AddQuotes(NodeName) & ", " & ParentNodeID & "," & GetBooleanValue(IsStackable) & "," & SortOrder & ", '" & EscapeSqlText(FolderID) & "')"
-        Dim b As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
+        Dim isInserted As Boolean = TransactedCommandExicuteNonQuery(sqlCommandText)
         oConn.Close()
         oConn = LibConn
-        Return b
+        Return isInserted
     End Function
 
     Public Function GetNumberOfUpdatesForImportLibrary(ByVal Path As String) As DataTable
