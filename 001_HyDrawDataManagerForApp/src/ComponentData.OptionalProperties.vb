@@ -316,7 +316,7 @@ Partial Public Class ComponentData : Implements IDisposable
                                         ' A null boolean leaves the cell empty. True and False
                                         ' become the localized "Yes" and "No".
                                         If drSelectedRow.ItemArray(k).ToString <> "" Then
-                                            If CBool(CStr(drSelectedRow.ItemArray(k).ToString)) Then
+                                            If CBool(drSelectedRow.ItemArray(k).ToString) Then
                                                 compDataTable.Rows(j)(sColumnName) = oResManager.GetString("Yes")
                                             Else
                                                 compDataTable.Rows(j)(sColumnName) = oResManager.GetString("No")
@@ -613,7 +613,7 @@ Partial Public Class ComponentData : Implements IDisposable
                                 Else
                                     If Not drSelectedRow.ItemArray(k) Is Nothing Then
                                         If drSelectedRow.ItemArray(k).ToString <> "" Then
-                                            If CBool(CStr(drSelectedRow.ItemArray(k).ToString)) Then
+                                            If CBool(drSelectedRow.ItemArray(k).ToString) Then
                                                 compDataTable.Rows(j)(sColumnName) = oResManager.GetString("Yes")
                                             Else
                                                 compDataTable.Rows(j)(sColumnName) = oResManager.GetString("No")

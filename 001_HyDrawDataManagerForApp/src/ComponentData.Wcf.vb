@@ -547,7 +547,7 @@ Partial Public Class ComponentData
     Public Function SaveAccessory_WCF(ByVal AccesryPropArray() As PropertySpec, ByVal ComponentType As String, ByVal Application As String, ByVal UnitType As HyDrawSystem.Utilities.EnumUnitType) As Boolean
         Dim aCessoryobj As New Accessory
         For i As Int16 = 0 To AccesryPropArray.Length - 1
-            DirectCast(aCessoryobj.ModelData, Properties).AddProperty(AccesryPropArray(i))
+            aCessoryobj.ModelData.AddProperty(AccesryPropArray(i))
         Next
         aCessoryobj.ComponentType = ComponentType
         Dim AppID As Integer
