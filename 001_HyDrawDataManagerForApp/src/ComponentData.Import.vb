@@ -280,7 +280,6 @@ Partial Public Class ComponentData : Implements IDisposable
                                         oValue, String.Empty, 0, 0)
 
 
-            Dim compId As Integer = 0
             If IsPropertyLinkedToModelCode(ModelCodeTable, modelCodeID) Then
                 osql = "Update " & ModelCodeTable & " Set " & InternalName & "ID" & " = " & _
                     masterValueID & " Where ModelCodeID = " & modelCodeID

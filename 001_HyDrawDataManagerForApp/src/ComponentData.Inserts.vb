@@ -386,7 +386,6 @@ Partial Public Class ComponentData
         ' This lookup uses the display type name, so it must run before DataType is replaced by a
         ' storage type below.
         Dim propDataTypeID As Integer = mvarHyDrawGenData.GetPropDataTypeID(DataType)
-        Dim unitID As Integer = UnitCategoryID
 
         If DataType = "Text" Then
             DataType = GetDataType("TEXT(100)")
@@ -404,10 +403,10 @@ Partial Public Class ComponentData
 
         Dim sSQL As String = "Insert Into Properties(InternalName,DisplayName,PropertyDataType,UnitCategory,AllowEdit,DisplayProperty,UserData,InternalFieldName,ExternalFieldName,TableName,LinkedTableName, UseMasterList)"
         If UseSQLLibrary = True Then
-            sSQL = sSQL & " Values(" & AddQuotes(internalName) & ",N" & AddQuotes(Name) & "," & propDataTypeID & "," & unitID & ", " _
+            sSQL = sSQL & " Values(" & AddQuotes(internalName) & ",N" & AddQuotes(Name) & "," & propDataTypeID & "," & UnitCategoryID & ", " _
                         & GetBooleanValue(True) & " , " & GetBooleanValue(False) & " , " & GetBooleanValue(False) & " ," & AddQuotes(internalName) & "," & AddQuotes(internalName) & "," & AddQuotes(internalDisplayname) & "," & AddQuotes(internalTableName) & "," & GetBooleanValue(CreateMasterValueTable) & ")"
         Else
-            sSQL = sSQL & " Values(" & AddQuotes(internalName) & "," & AddQuotes(Name) & "," & propDataTypeID & "," & unitID & ", " _
+            sSQL = sSQL & " Values(" & AddQuotes(internalName) & "," & AddQuotes(Name) & "," & propDataTypeID & "," & UnitCategoryID & ", " _
                         & GetBooleanValue(True) & " , " & GetBooleanValue(False) & " , " & GetBooleanValue(False) & " ," & AddQuotes(internalName) & "," & AddQuotes(internalName) & "," & AddQuotes(internalDisplayname) & "," & AddQuotes(internalTableName) & "," & GetBooleanValue(CreateMasterValueTable) & ")"
         End If
 

@@ -10,8 +10,7 @@ Partial Public Class HyDrawGenData
         Dim dblValue As Double
         If Not Double.TryParse(Value, dblValue) Then Return Value
         Dim iToUnitID As Integer = GetUnitID(AlternateUnit)
-        Dim dblFactor As Double = GetUnitConversionFactor(GetUnitID(Unit), iToUnitID)
-        Return Math.Round(dblValue * dblFactor, GetUnitPrecision(iToUnitID)).ToString
+        Return Math.Round(dblValue * GetUnitConversionFactor(GetUnitID(Unit), iToUnitID), GetUnitPrecision(iToUnitID)).ToString
     End Function
 
 End Class
