@@ -249,7 +249,6 @@ Public Class FHyDrawUpdate
 
     Private Sub CopyXMLFiles()
         Dim wndCompName As String = "VEST"
-        Dim hcCompName As String = "Units.xml"
         Dim ProductName As String = "HyDraw CAD 2024 SP 03"
         Dim subkeyNames = Registry.Users.GetSubKeyNames()
         Dim UserProfilePath As New List(Of String)
