@@ -32,7 +32,7 @@ Module Program
             Dim typeID As Integer = cd.GetCompTypeIDFromCompType("Gear Pump", 1)
             Dim model As New Properties
             For Each p As String() In {({"ModelCode", "GP-10"}), ({"Manufacturer", "Acme"}), ({"Description", "Gear pump 10 cm3"})}
-                model.AddProperty(New PropertySpec With {.InternalName = p(0), .Name = p(0), .Value = p(1), .Datatype = 1})
+                model.AddProperty(New PropertySpec With {.InternalName = p(0), .Name = p(0), .Value = p(1), .Datatype = PropertySpec.EnumDataType.Text})
             Next
             Console.WriteLine("InsertCompData GP-10: " & cd.InsertCompData(model, typeID, 1, EnumUnitType.Metric))
             Dim found As DataRow = cd.GetModelData(typeID, "GP-10", EnumUnitType.Metric).Rows(0)

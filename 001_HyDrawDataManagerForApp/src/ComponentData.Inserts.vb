@@ -159,10 +159,10 @@ Partial Public Class ComponentData
                 sPropVal = oCompData.Item(i).InternalName.ToUpper
                 If Not ((sPropVal = "MODELCODE" OrElse sPropVal = "MANUFACTURER" OrElse sPropVal = "DESCRIPTION") OrElse sPropVal = "BASEMODEL") Then
 
-                    ' Values of types 2 and 3 are rewritten in the caller's property object
+                    ' Number and Currency values are rewritten in the caller's property object
                     ' itself, not in a copy.
                     If HyDrawCall = True Then
-                        If oCompData.Item(i).Datatype = 2 Or oCompData.Item(i).Datatype = 3 Then
+                        If oCompData.Item(i).Datatype = PropertySpec.EnumDataType.Number Or oCompData.Item(i).Datatype = PropertySpec.EnumDataType.Currency Then
                             oCompData.Item(i).Value = ConvertCommaDecimalToDot(oCompData.Item(i).Value)
                         End If
                     End If
@@ -204,7 +204,7 @@ Partial Public Class ComponentData
     End Function
 
     ''' <summary>
-    ''' Gives the length limit for a non-mandatory value. Text (1) is read from the schema, type 3
+    ''' Gives the length limit for a non-mandatory value. Text is read from the schema, Currency
     ''' is fixed at 15, and every other type gets 0.
     ''' </summary>
     Private Function GetNonMandatoryFieldSize(r As DataRow(), ByVal dataType As Integer) As Integer
@@ -213,7 +213,7 @@ Partial Public Class ComponentData
             Dim nonMandatoryFieldName As String = r(0)("InternalFieldName").ToString()
             Dim tableName As String = r(0)("TableName").ToString()
             Dim useMasterList As Boolean = Convert.ToBoolean(r(0)("UseMasterList"))
-            If dataType = 1 Then
+            If dataType = EnumPropertyDataType.Text Then
                 Dim dtComponentTableLength As DataTable
 
                 ' Text fields
@@ -241,12 +241,12 @@ Partial Public Class ComponentData
                     ' If there is no schema row, the limit is 100.
                     Return 100
                 End If
-            ElseIf dataType = 3 Then
+            ElseIf dataType = EnumPropertyDataType.Currency Then
                 Return 15
             End If
         Catch ex As Exception
             ' A limit of 0 makes any non-empty value fail CheckPropertyValues, unless its type is
-            ' 2 or 4.
+            ' Number or YesNo.
             Return 0
         End Try
         Return 0
@@ -255,8 +255,8 @@ Partial Public Class ComponentData
     Private Function CheckPropertyValues(ByVal PropertyInternalName As String, ByVal oValue As String, Optional ByRef displayName As String = "", Optional ByVal datatype As Integer = 0, Optional ByVal maxLength As Integer = 0) As Boolean
 
 
-        ' Types 2 and 4 are never length-checked.
-        If oValue.Length > maxLength AndAlso datatype <> 2 AndAlso datatype <> 4 Then
+        ' Number and YesNo types are never length-checked.
+        If oValue.Length > maxLength AndAlso datatype <> EnumPropertyDataType.Number AndAlso datatype <> EnumPropertyDataType.YesNo Then
             MsgBox(oResManager.GetString("TextLengthOf") & displayName & oResManager.GetString("ExceedsTheCharacterLimitOf") & maxLength & oResManager.GetString("Characters"), MsgBoxStyle.OkOnly, oResManager.GetString("SaveToLibrary"))
 
             Return False

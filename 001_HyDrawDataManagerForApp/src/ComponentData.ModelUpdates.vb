@@ -18,7 +18,7 @@ Partial Public Class ComponentData
         oValue = oValue.Replace("'", "''")
 
 
-        If oValue.Replace("''", "'").Length > maxValue AndAlso datatype <> 2 AndAlso datatype <> 4 Then
+        If oValue.Replace("''", "'").Length > maxValue AndAlso datatype <> EnumPropertyDataType.Number AndAlso datatype <> EnumPropertyDataType.YesNo Then
 
             MsgBox(oResManager.GetString("TextLengthOf") & displayName & oResManager.GetString("ExceedsTheCharacterLimitOf") & maxValue & oResManager.GetString("Characters"), MsgBoxStyle.OkOnly, oResManager.GetString("SaveToLibrary"))
             Return False

@@ -209,7 +209,7 @@ Partial Public Class ComponentData
 
                 Dim numOfCharsPermit As Integer = 0
                 Try
-                    If DataType = 1 Then
+                    If DataType = EnumPropertyDataType.Text Then
                         Dim result2 As DataTable
                         If isMasterListUsed Then
                             result2 = GetComponentsLength(tableName, internalFIeld)

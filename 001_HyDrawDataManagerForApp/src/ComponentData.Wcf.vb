@@ -112,10 +112,10 @@ Partial Public Class ComponentData
             spec.Datatype = CInt(CompDetalsTables.Rows(j)("PropertyDataType"))
             spec.UnitCategory = CompDetalsTables.Rows(j)("UnitCategory")
 
-            ' For datatype 2 the stored unit, when present, is added to the display name in
+            ' For datatype Number the stored unit, when present, is added to the display name in
             ' braces; DisplayName "Size" with Unit "mm" gives "Size {mm}". A DBNull unit leaves
             ' the name unchanged.
-            If spec.Datatype = 2 Then
+            If spec.Datatype = PropertySpec.EnumDataType.Number Then
                 If IsDBNull(CompDetalsTables.Rows(j)("Unit")) Then
                     spec.Name = CompDetalsTables.Rows(j)("DisplayName")
                 Else
@@ -135,9 +135,9 @@ Partial Public Class ComponentData
                     ' matching column gets an empty string.
                     Dim specvalue As String = If(IsDBNull(CModelDatatbl.Rows(0)(spec.InternalName)), String.Empty, CStr(CModelDatatbl.Rows(0)(spec.InternalName)))
                     ' The stored value is converted to the requested unit system only when
-                    ' datatype is 2, propertyType is "Number" and UnitCategory is nonzero.
+                    ' datatype is Number, propertyType is "Number" and UnitCategory is nonzero.
                     ' Category 0 keeps the value as stored.
-                    If spec.Datatype = 2 And CompDetalsTables.Rows(j)("propertyType") = "Number" Then
+                    If spec.Datatype = PropertySpec.EnumDataType.Number And CompDetalsTables.Rows(j)("propertyType") = "Number" Then
 
                         If spec.UnitCategory <> 0 Then
                             specvalue = ConvertValueFromDBUnitToCurrentUnit(mvarHyDrawGenData, spec.InternalName, specvalue, unitType)
@@ -339,7 +339,7 @@ Partial Public Class ComponentData
             spec.SortKey = CompDetalsTables.Rows(j)("SortKey")
             spec.Datatype = CInt(CompDetalsTables.Rows(j)("PropertyDataType"))
 
-            If spec.Datatype = 2 Then
+            If spec.Datatype = PropertySpec.EnumDataType.Number Then
                 Dim unitCategory As Integer = CompDetalsTables.Rows(j)("UnitCategory")
                 Dim DefaultUnit As String = mvarHyDrawGenData.GetDefaultUnit(unitCategory, unitType)
 

@@ -77,8 +77,8 @@ Partial Public Class ConnectionLineData
             Dim DisplayName As String = CType(Prop("DisplayName"), String)
             Dim propType As Integer = CType(Prop("PropertyDataType"), Integer)
             Dim ShowUnit As Boolean = False
-            ' Only PropertyDataType 2 turns ShowUnit on. Every other type stores False.
-            If propType = 2 Then ShowUnit = True
+            ' Only the Number PropertyDataType turns ShowUnit on. Every other type stores False.
+            If propType = EnumPropertyDataType.Number Then ShowUnit = True
 
             If AddDisplayProperty(DisplayName, propName) = True Then
                 ' The new PropertyID is read back by InternalName, which is a unique column.
@@ -118,7 +118,7 @@ Partial Public Class ConnectionLineData
             Dim DisplayName As String = CType(Prop("DisplayName"), String)
             Dim propType As Integer = CType(Prop("PropertyDataType"), Integer)
             Dim ShowUnit As Boolean = False
-            If propType = 2 Then ShowUnit = True
+            If propType = EnumPropertyDataType.Number Then ShowUnit = True
 
             If AddDisplayProperty(DisplayName, propName) = True Then
                 Dim DisPorpID As Integer = GetDisplayPropertyIDByInternalName(propName)

@@ -660,7 +660,7 @@ Partial Public Class ConnectionLineData
     Public Function UpdateDataBaseForConnectionLineProps() As Boolean
         Dim internalName As String = "NominalSize"
         Dim DisplayName As String = oResManager.GetString("NominalSize")
-        Dim propType As Integer = 2
+        Dim propType As Integer = EnumPropertyDataType.Number
         Dim unitCategoryID As Integer = 29
         ' Existence is checked before the transaction starts, so only properties missing at call
         ' time are inserted.
@@ -681,7 +681,7 @@ Partial Public Class ConnectionLineData
 
         '--------------------------Nominal Size------------------------------------------------
         If isNominal = False Then
-            propType = 1
+            propType = EnumPropertyDataType.Text
             unitCategoryID = 0
             internalName = "NominalSize"
             DisplayName = oResManager.GetString("NominalSize")
@@ -700,7 +700,7 @@ Partial Public Class ConnectionLineData
 
         '-------------------------End Nominal Size------------------------------------------------
         '--------------------------ID------------------------------------------------
-        propType = 2
+        propType = EnumPropertyDataType.Number
         unitCategoryID = 29
         If isID = False Then
             internalName = "ID"
@@ -742,7 +742,7 @@ Partial Public Class ConnectionLineData
         '-------------------------End WT------------------------------------------------
         '--------------------------Material------------------------------------------------
         If isMaterial = False Then
-            propType = 1
+            propType = EnumPropertyDataType.Text
             unitCategoryID = 0
             internalName = "Material"
             DisplayName = oResManager.GetString("Material")

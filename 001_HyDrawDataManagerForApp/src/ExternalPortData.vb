@@ -1821,7 +1821,7 @@ Public Class ExternalPortData
         DisplayName = oResManager.GetString("Mounting")
         Dim InternalName As String = "Mounting"
 
-        Dim DataType As Integer = 1
+        Dim DataType As Integer = EnumPropertyDataType.Text
         Dim UnitId As Integer = 0
         Dim strSQLCmdText As String
         Dim isDisplay As Boolean = False
@@ -1859,12 +1859,12 @@ Public Class ExternalPortData
             iCount = iCount + 1
         End If
 
-        ' NominalID is the only property here created with data type 2 and a nonzero unit
-        ' category. Data type 2 is also the one that display-property seeding marks with ShowUnit.
+        ' NominalID is the only property here created with data type Number and a nonzero unit
+        ' category. Data type Number is also the one that display-property seeding marks with ShowUnit.
         If Not existForNominalID Then
             DisplayName = oResManager.GetString("NominalID")
             InternalName = "NominalID"
-            DataType = 2
+            DataType = EnumPropertyDataType.Number
             UnitId = 29
             strSQLCmdText = "Insert Into PortProperty(InternalName,DisplayName,PropertydataType,UnitCategory,DisplayProperty,MandatoryItem, SortKey) Values(" & AddQuotes(InternalName) & "," & AddQuotes(DisplayName) & "," & DataType & "," & UnitId & "," & GetBooleanValue(isDisplay) & "," & GetBooleanValue(True) & "," & iCount & ")"
             If Not CommandExicuteNonQuery(strSQLCmdText, oledbtrans) Then
@@ -1878,7 +1878,7 @@ Public Class ExternalPortData
         If Not existForWithOring Then
             DisplayName = oResManager.GetString("WithORing")
             InternalName = "WithOring"
-            DataType = 4
+            DataType = EnumPropertyDataType.YesNo
             UnitId = 0
             strSQLCmdText = "Insert Into PortProperty(InternalName,DisplayName,PropertydataType,UnitCategory,DisplayProperty,MandatoryItem, SortKey) Values(" & AddQuotes(InternalName) & "," & AddQuotes(DisplayName) & "," & DataType & "," & UnitId & "," & GetBooleanValue(isDisplay) & "," & GetBooleanValue(True) & "," & iCount & ")"
             If Not CommandExicuteNonQuery(strSQLCmdText, oledbtrans) Then
@@ -1892,7 +1892,7 @@ Public Class ExternalPortData
         If Not existForWithThroughBoltHoles Then
             DisplayName = oResManager.GetString("WithThroughBoltHoles")
             InternalName = "WithThroughBoltHoles"
-            DataType = 4
+            DataType = EnumPropertyDataType.YesNo
             UnitId = 0
             strSQLCmdText = "Insert Into PortProperty(InternalName,DisplayName,PropertydataType,UnitCategory,DisplayProperty,MandatoryItem, SortKey) Values(" & AddQuotes(InternalName) & "," & AddQuotes(DisplayName) & "," & DataType & "," & UnitId & "," & GetBooleanValue(isDisplay) & "," & GetBooleanValue(True) & "," & iCount & ")"
             If Not CommandExicuteNonQuery(strSQLCmdText, oledbtrans) Then
@@ -2003,7 +2003,7 @@ Public Class ExternalPortData
 
 
             DataType = modelrow("PropertyDataType")
-            If DataType = 2 Then
+            If DataType = EnumPropertyDataType.Number Then
                 ShowUnit = True
             End If
             If AddDisplayProperty(DisplayName, PropName) = True Then
@@ -2020,7 +2020,7 @@ Public Class ExternalPortData
     End Function
     ''' <summary>
     ''' Adds one PortDisplayProperties row per displayable property, plus one info row at PropIndex
-    ''' 1 with no prefix or suffix. ShowUnit is set only for data type 2. Each insert commits on its
+    ''' 1 with no prefix or suffix. ShowUnit is set only for data type Number. Each insert commits on its
     ''' own, so stopping at a failure keeps the rows already written.
     ''' </summary>
     Private Function AddDisplayPropertiesForModelProperty() As Boolean
@@ -2042,7 +2042,7 @@ Public Class ExternalPortData
 
 
             DataType = modelrow("PropertyDataType")
-            If DataType = 2 Then
+            If DataType = EnumPropertyDataType.Number Then
                 ShowUnit = True
             End If
             If AddDisplayProperty(DisplayName, PropName) = True Then

@@ -519,7 +519,7 @@ Public Class HyDrawGenData
         ' UnitSetting row is read.
         Dim sqlstr As String = "Select CurrentUnitType From UnitSetting"
         Dim unitType As Integer = GetIntegerValueUsingCommandExecuteScalar(sqlstr)
-        If unitType = 1 Then
+        If unitType = EnumUnitType.Imperial Then
             Return EnumUnitType.Imperial
         Else
             Return EnumUnitType.Metric
