@@ -331,12 +331,12 @@ Partial Public Class ConnectionProperties
                     Dim oDictionary As DBDictionary = TryCast(acTrans.GetObject(acPolyline.ExtensionDictionary,
                                                                         OpenMode.ForRead), DBDictionary)
 
-                    Dim ItemidID As ObjectId
+                    Dim oRecordId As ObjectId
                     Try
                         ' GetAt throws when the entry is missing. A missing record becomes a null
                         ' buffer, which yields an empty string, so nothing is updated.
-                        ItemidID = oDictionary.GetAt("DisplayProperty")
-                        Dim oRecord As Xrecord = acTrans.GetObject(ItemidID, OpenMode.ForRead)
+                        oRecordId = oDictionary.GetAt("DisplayProperty")
+                        Dim oRecord As Xrecord = acTrans.GetObject(oRecordId, OpenMode.ForRead)
                         oResultBuffer = oRecord.Data
                     Catch
                         oResultBuffer = Nothing
@@ -484,10 +484,10 @@ Partial Public Class ConnectionProperties
                     Dim oDictionary As DBDictionary = TryCast(acTrans.GetObject(acPolyline.ExtensionDictionary,
                                                                         OpenMode.ForRead), DBDictionary)
 
-                    Dim ItemidID As ObjectId
+                    Dim oRecordId As ObjectId
                     Try
-                        ItemidID = oDictionary.GetAt("DisplayProperty")
-                        Dim oRecord As Xrecord = acTrans.GetObject(ItemidID, OpenMode.ForRead)
+                        oRecordId = oDictionary.GetAt("DisplayProperty")
+                        Dim oRecord As Xrecord = acTrans.GetObject(oRecordId, OpenMode.ForRead)
                         oResultBuffer = oRecord.Data
                     Catch ex As System.Exception
                         oResultBuffer = Nothing

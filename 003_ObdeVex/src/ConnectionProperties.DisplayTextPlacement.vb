@@ -33,8 +33,8 @@ Partial Public Class ConnectionProperties
         'Multiply to 4 if it is represented 
         'a picture more than once in same view
         '----------------------------------------------------------
-        Dim EztYOffset As Double = 4
-        Dim EztYOffsetIN As Double = 0.0
+        Dim OffsetAlongLine As Double = 4
+        Dim OffsetAcrossLine As Double = 0.0
 
         '----------------------------------------------------------
         'Multiply to 4 if it is represented 
@@ -46,7 +46,7 @@ Partial Public Class ConnectionProperties
         ' The imperial values equal 6 / 25.4 and 4 / 25.4.
         If ObjSettingsutility.DrawingUnit = HyDrawCAD2024_Utility.Settings.EnumUnitType._Imperial Then
             OffsetFromLine = 0.236
-            EztYOffset = 0.157
+            OffsetAlongLine = 0.157
         End If
 
         '-----------------------------------------------------
@@ -130,22 +130,22 @@ Partial Public Class ConnectionProperties
         Dim newPt As Point3d
         ' Only axis-parallel directions are matched, using the default tolerance. In every case
         ' the attachment is chosen so the text runs along the segment away from p1, starting
-        ' EztYOffset from it. EztYOffsetIN is 0, so the text is centred on the line itself.
+        ' OffsetAlongLine from it. OffsetAcrossLine is 0, so the text is centred on the line itself.
         If VecToStart.IsCodirectionalTo(Vector3d.XAxis) Then                'Line towards +ve  X
             OText.Attachment = AttachmentPoint.MiddleLeft
-            newPt = New Point3d(p1.X + EztYOffset, p1.Y + EztYOffsetIN, 0)
+            newPt = New Point3d(p1.X + OffsetAlongLine, p1.Y + OffsetAcrossLine, 0)
             OText.Rotation = 0
         ElseIf VecToStart.IsCodirectionalTo(Vector3d.XAxis.Negate) Then     'Line towards -ve X
-            newPt = New Point3d(p1.X - EztYOffset, p1.Y + EztYOffsetIN, 0)
+            newPt = New Point3d(p1.X - OffsetAlongLine, p1.Y + OffsetAcrossLine, 0)
             OText.Attachment = AttachmentPoint.MiddleRight
             OText.Rotation = 0
         ElseIf VecToStart.IsCodirectionalTo(Vector3d.YAxis) Then            'Line towards +ve  Y
-            newPt = New Point3d(p1.X - EztYOffsetIN, p1.Y + EztYOffset, 0)
+            newPt = New Point3d(p1.X - OffsetAcrossLine, p1.Y + OffsetAlongLine, 0)
             OText.Attachment = AttachmentPoint.MiddleLeft
             ' 1.57 radians is just under 90 degrees, so vertical labels read upward.
             OText.Rotation = 1.57
         ElseIf VecToStart.IsCodirectionalTo(Vector3d.YAxis.Negate) Then     'Line towards -ve Y
-            newPt = New Point3d(p1.X - EztYOffsetIN, p1.Y - EztYOffset, 0)
+            newPt = New Point3d(p1.X - OffsetAcrossLine, p1.Y - OffsetAlongLine, 0)
             OText.Attachment = AttachmentPoint.MiddleRight
             OText.Rotation = 1.57
         Else

@@ -190,9 +190,9 @@ Partial Public Class ConnectionProperties
                     ' partner tags must carry.
                     Dim ResBufAftjmprefReg As ResultBuffer = selBlkRef.GetXDataForApplication("JumpingReference")
                     If Not ResBufAftjmprefReg Is Nothing Then
-                        Dim jmpj As Integer = 0
+                        Dim itemNumber As Integer = 0
                         For Each TypValTemp As TypedValue In ResBufAftjmprefReg
-                            jmpj = jmpj + 1
+                            itemNumber = itemNumber + 1
                             If TypValTemp.TypeCode = 1000 Then
                                 csblkhandle = TypValTemp.Value.ToString
                                 Exit For
@@ -235,20 +235,20 @@ Partial Public Class ConnectionProperties
 
                                         ResBufAftjmprefReg = selBlkRef.GetXDataForApplication("JumpingReference")
                                         If Not ResBufAftjmprefReg Is Nothing Then
-                                            Dim jmpj As Integer = 0
+                                            Dim itemNumber As Integer = 0
                                             ' Counting starts at 1, and the application name is
                                             ' the first item of the buffer.
                                             For Each TypValTemp As TypedValue In ResBufAftjmprefReg
-                                                jmpj = jmpj + 1
+                                                itemNumber = itemNumber + 1
                                                 ' Item 2 of a candidate must equal this tag's key,
                                                 ' or the candidate is dropped.
-                                                If jmpj = 2 Then
+                                                If itemNumber = 2 Then
                                                     If csblkhandle = TypValTemp.Value.ToString Then
                                                     Else
                                                         matchingJumpingRefName = False
                                                         Exit For
                                                     End If
-                                                ElseIf jmpj = 7 Then
+                                                ElseIf itemNumber = 7 Then
                                                     ' Item 7 holds the handle of the connection line the
                                                     ' candidate tag belongs to.
                                                     conlinehandleFromJump = TypValTemp.Value
@@ -400,12 +400,12 @@ Partial Public Class ConnectionProperties
 
                         Dim ResBufAftjmprefReg As ResultBuffer = selBlkRef.GetXDataForApplication("JumpingReference")
                         If Not ResBufAftjmprefReg Is Nothing Then
-                            Dim jmpj As Integer = 0
+                            Dim itemNumber As Integer = 0
                             For Each TypValTemp As TypedValue In ResBufAftjmprefReg
-                                jmpj = jmpj + 1
+                                itemNumber = itemNumber + 1
                                 If TypValTemp.TypeCode = 1000 Then
                                     csblkhandle = TypValTemp.Value.ToString
-                                ElseIf jmpj = 7 Then
+                                ElseIf itemNumber = 7 Then
                                     conlinehandleFromJump = TypValTemp.Value
                                 End If
                             Next
