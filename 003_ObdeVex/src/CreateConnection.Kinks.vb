@@ -232,8 +232,8 @@ Partial Public Class CreateConnection
                     oAttref = acTrans.GetObject(oATRColl(I), OpenMode.ForRead)
                     If oAttref.Tag.ToUpperInvariant = "PORT_NAME" Then
                         Dim PortName As String = String.Empty
-                        Dim Gapopp As String = String.Empty
-                        Dim Dimeter As Double = PublicFunctions.GetPortNameOfShape(acTrans, oAttref, PortName, Gapopp)
+                        Dim OtherName As String = String.Empty
+                        Dim Dimeter As Double = PublicFunctions.GetPortNameOfShape(acTrans, oAttref, PortName, OtherName)
                         If PortName.Equals("B") Then
                             ' The nested Position is in block-definition space, and
                             ' BlockTransform maps it into drawing coordinates.
@@ -294,9 +294,9 @@ Partial Public Class CreateConnection
                 ' segment between vertex 2 and vertex 3.
                 If vertexCol.Count = 6 Then
 
-                    Dim pk3 = vertexCol(2)
-                    Dim pk4 = vertexCol(3)
-                    Dim dist As Double = pk3.DistanceTo(pk4)
+                    Dim kinkStart = vertexCol(2)
+                    Dim kinkEnd = vertexCol(3)
+                    Dim dist As Double = kinkStart.DistanceTo(kinkEnd)
                     ' Truncates to 4 decimals so tiny float noise does not push a length above
                     ' the threshold. Example: 0.50004 becomes 0.5. Above about 214748.3647
                     ' units CInt overflows. The inner Catch then aborts and True is returned,
@@ -306,7 +306,7 @@ Partial Public Class CreateConnection
                     If dist <= dKinkThreshold Then
                         bIsConnectionFree = False
                         ' Know where all symbol is attached so delete kink accordingly
-                        Dim vector As Vector3d = pk3.GetVectorTo(pk4)
+                        Dim vector As Vector3d = kinkStart.GetVectorTo(kinkEnd)
 
                         Dim isStartSymbolSnapGrid As Boolean
                         Dim isEndSymbolSnapGrid As Boolean
