@@ -357,10 +357,10 @@ Partial Public Module PublicFunctions
     Friend Sub ChangeDisplayTextHandleOfConnectionLines(ByVal acDocument As Document, ByVal acTrans As Transaction, _
                                                              ByVal ConLineIDMapping As IdMapping, ByVal PropTextIDMapping As IdMapping)
         Dim dictPropTextMapID As New System.Collections.Generic.Dictionary(Of String, ObjectId)
-        For Each mapPrImp As IdPair In PropTextIDMapping
+        For Each textMap As IdPair In PropTextIDMapping
             ' Keys are handle values in decimal, so handles stored on lines must use the same
             ' format to match. Add throws if a source handle repeats.
-            dictPropTextMapID.Add(mapPrImp.Key.Handle.Value.ToString, mapPrImp.Value)
+            dictPropTextMapID.Add(textMap.Key.Handle.Value.ToString, textMap.Value)
         Next
 
         Dim conMap As IdPair

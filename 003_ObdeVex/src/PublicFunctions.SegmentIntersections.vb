@@ -682,32 +682,32 @@ Partial Public Module PublicFunctions
                     intY = intY / intI
 
                     ' Vérifications si la petite erreur
-                    Dim errpix As Double = 0.1
+                    Dim tolerance As Double = 0.1
 
-                    ' errpix is in drawing units, so points within 0.1 of a vertex or of the X
+                    ' tolerance is in drawing units, so points within 0.1 of a vertex or of the X
                     ' ranges are accepted.
-                    If Abs(intX - b1.X) <= errpix AndAlso Abs(intY - b1.Y) <= errpix Then
+                    If Abs(intX - b1.X) <= tolerance AndAlso Abs(intY - b1.Y) <= tolerance Then
                         ' ptintersec trouvé
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
                         intptcol.Add(gnptbis)
                     End If
 
-                    If Abs(intX - b2.X) <= errpix AndAlso Abs(intY - b2.Y) <= errpix Then
+                    If Abs(intX - b2.X) <= tolerance AndAlso Abs(intY - b2.Y) <= tolerance Then
                         ' ptintersect trouvé
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
                         intptcol.Add(gnptbis)
                     End If
 
-                    If Abs(intX - a1.X) <= errpix AndAlso Abs(intY - a1.Y) <= errpix Then
+                    If Abs(intX - a1.X) <= tolerance AndAlso Abs(intY - a1.Y) <= tolerance Then
                         ' 4e ptintersec trouvé
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
                         intptcol.Add(gnptbis)
                     End If
 
-                    If Abs(intX - a2.X) <= errpix AndAlso Abs(intY - a2.Y) <= errpix Then
+                    If Abs(intX - a2.X) <= tolerance AndAlso Abs(intY - a2.Y) <= tolerance Then
                         ' 5e ptintersec trouvé
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
@@ -717,23 +717,23 @@ Partial Public Module PublicFunctions
 
 
                     ' Vérification si point intersection valable
-                    If a1.X - intX <= errpix AndAlso intX - a2.X <= errpix AndAlso b2.X - intX <= errpix AndAlso intX - b1.X <= errpix Then
+                    If a1.X - intX <= tolerance AndAlso intX - a2.X <= tolerance AndAlso b2.X - intX <= tolerance AndAlso intX - b1.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
                         intptcol.Add(gnptbis)
                     End If
 
-                    If a1.X - intX <= errpix AndAlso intX - a2.X <= errpix AndAlso b1.X - intX <= errpix AndAlso intX - b2.X <= errpix Then
+                    If a1.X - intX <= tolerance AndAlso intX - a2.X <= tolerance AndAlso b1.X - intX <= tolerance AndAlso intX - b2.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
                         gnptbis = New Point3d(intX, intY, 0)
                         gnptbis = New Point3d(intX, intY, 0)
                         intptcol.Add(gnptbis)
                     End If
 
-                    If a2.X - intX <= errpix AndAlso intX - a1.X <= errpix AndAlso b2.X - intX <= errpix AndAlso intX - b1.X <= errpix Then
+                    If a2.X - intX <= tolerance AndAlso intX - a1.X <= tolerance AndAlso b2.X - intX <= tolerance AndAlso intX - b1.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
-                        If Abs(b1.X - b2.X) <= errpix Then
+                        If Abs(b1.X - b2.X) <= tolerance Then
                             ' A vertical segment of p2 is added once here and the remaining
                             ' checks for it are skipped.
                             intptcol.Add(New Point3d(intX, intY, 0))
@@ -745,9 +745,9 @@ Partial Public Module PublicFunctions
                         intptcol.Add(gnptbis)
                     End If
 
-                    If a2.X - intX <= errpix AndAlso intX - a1.X <= errpix AndAlso b1.X - intX <= errpix AndAlso intX - b2.X <= errpix Then
+                    If a2.X - intX <= tolerance AndAlso intX - a1.X <= tolerance AndAlso b1.X - intX <= tolerance AndAlso intX - b2.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
-                        If Abs(b1.X - b2.X) <= errpix Then
+                        If Abs(b1.X - b2.X) <= tolerance Then
                             intptcol.Add(New Point3d(intX, intY, 0))
                             Continue For
                         End If
