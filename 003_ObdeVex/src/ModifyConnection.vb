@@ -129,15 +129,15 @@ Public Class ModifyConnection
                 ' nVertex is the index of the picked segment, and StartPoint and EndPoint are its
                 ' current ends.
                 Dim nVertex As Integer = GetStartVertexOfStretchLine(LineID, selPoint, StartPoint, EndPoint)
-                Dim om As New StretchPolyLineJig(StartPoint, EndPoint, selPoint)
-                Dim rom As PromptStatus = om.Run()
+                Dim stretchJig As New StretchPolyLineJig(StartPoint, EndPoint, selPoint)
+                Dim jigStatus As PromptStatus = stretchJig.Run()
 
-                If rom = PromptStatus.OK Then
+                If jigStatus = PromptStatus.OK Then
                     Dim oldstartpt = StartPoint
                     Dim oldendpt = EndPoint
 
-                    StartPoint = om.NewStartPoint
-                    EndPoint = om.NewEndPoint
+                    StartPoint = stretchJig.NewStartPoint
+                    EndPoint = stretchJig.NewEndPoint
                     'Code to change the conneciton for required vertex
                     Dim overlapping As Boolean = NotLetConnectionsOverlap(oldstartpt, oldendpt, StartPoint, EndPoint, LineID)
                     If overlapping = True Then
@@ -206,7 +206,7 @@ Public Class ModifyConnection
                         End Using
                     End Using
                 End If
-                om = Nothing
+                stretchJig = Nothing
             End If
         Catch ex As System.Exception
 
