@@ -414,7 +414,6 @@ Partial Public Class ConnectionProperties
                         For Each ObjID In VisiColl
                             Dim oTextObjid As ObjectId = ObjID
                             Dim oText As MText = acTrans.GetObject(oTextObjid, OpenMode.ForRead)
-                            Dim DBITemp As String = oText.Handle.Value
                             If Not oTextObjid.IsNull And Not oTextObjid.IsErased Then
                                 Dim oTxtLineHandle As String = GetLineHandleOfDisplayText(oText)
                                 'This is fixing the follow problem:
@@ -501,7 +500,6 @@ Partial Public Class ConnectionProperties
                         For Each ObjID In VisiColl
                             Dim oTextObjid As ObjectId = ObjID
                             Dim oText As MText = acTrans.GetObject(oTextObjid, OpenMode.ForRead)
-                            Dim DBITemp As String = oText.Handle.Value
                             If Not oTextObjid.IsNull And Not oTextObjid.IsErased Then
                                 Dim oTxtLineHandle As String = GetLineHandleOfDisplayText(oText)
                                 'This is fixing the follow problem:

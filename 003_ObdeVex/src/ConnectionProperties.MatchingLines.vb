@@ -190,9 +190,7 @@ Partial Public Class ConnectionProperties
                     ' partner tags must carry.
                     Dim ResBufAftjmprefReg As ResultBuffer = selBlkRef.GetXDataForApplication("JumpingReference")
                     If Not ResBufAftjmprefReg Is Nothing Then
-                        Dim itemNumber As Integer = 0
                         For Each TypValTemp As TypedValue In ResBufAftjmprefReg
-                            itemNumber = itemNumber + 1
                             If TypValTemp.TypeCode = 1000 Then
                                 csblkhandle = TypValTemp.Value.ToString
                                 Exit For

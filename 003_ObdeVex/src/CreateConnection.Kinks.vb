@@ -233,7 +233,7 @@ Partial Public Class CreateConnection
                     If oAttref.Tag.ToUpperInvariant = "PORT_NAME" Then
                         Dim PortName As String = String.Empty
                         Dim OtherName As String = String.Empty
-                        Dim Dimeter As Double = PublicFunctions.GetPortNameOfShape(acTrans, oAttref, PortName, OtherName)
+                        PublicFunctions.GetPortNameOfShape(acTrans, oAttref, PortName, OtherName)
                         If PortName.Equals("B") Then
                             ' The nested Position is in block-definition space, and
                             ' BlockTransform maps it into drawing coordinates.

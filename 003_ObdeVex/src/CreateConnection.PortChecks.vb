@@ -185,8 +185,6 @@ Partial Public Class CreateConnection
     ''' When no PORT block sits at acPoint, both keep their previous values.
     ''' </summary>
     Private Sub CheckPortType(acTrans As Transaction, ByVal blkRef As BlockReference, ByVal acPoint As Point3d)
-        Dim plntGlobal As Point3dCollection = New Point3dCollection()
-
         Dim Btr As BlockTableRecord = acTrans.GetObject(blkRef.BlockTableRecord, OpenMode.ForRead)
         Dim BtrEnm As BlockTableRecordEnumerator = Btr.GetEnumerator()
         Dim strBlockName As String = ""
@@ -306,8 +304,6 @@ Partial Public Class CreateConnection
     Private Function IsPortPointFree(ByVal acTrans As Transaction, ByVal PortPoint As Point3d, ByVal ParentBlk As BlockReference) As Boolean
 
 
-        Dim plntGlobal As Point3dCollection = New Point3dCollection()
-
         Dim Btr As BlockTableRecord = acTrans.GetObject(ParentBlk.BlockTableRecord, OpenMode.ForRead)
         Dim BtrEnm As BlockTableRecordEnumerator = Btr.GetEnumerator()
         While BtrEnm.MoveNext()
@@ -337,8 +333,6 @@ Partial Public Class CreateConnection
     ''' PORT_TYPE, the function ends without Return and yields False.
     ''' </summary>
     Private Function IsIntPort(ByVal acTrans As Transaction, ByVal blkRef As BlockReference, ByVal acPoint As Point3d) As Boolean
-
-        Dim plntGlobal As Point3dCollection = New Point3dCollection()
 
         Dim Btr As BlockTableRecord = acTrans.GetObject(blkRef.BlockTableRecord, OpenMode.ForRead)
         Dim BtrEnm As BlockTableRecordEnumerator = Btr.GetEnumerator()

@@ -240,7 +240,6 @@ Partial Public Module PublicFunctions
                 End Try
 
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     ' XDocument.ToString writes no XML declaration, so the first child node is the
                     ' DisplayText root and its children are the entries. Names are compared
                     ' case-sensitively.
@@ -284,7 +283,6 @@ Partial Public Module PublicFunctions
                 End Try
 
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     For j As Integer = 0 To XDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                         If InternalName.Equals(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Name) Then
                             strResult = XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Attributes(strValue).InnerText
@@ -325,7 +323,6 @@ Partial Public Module PublicFunctions
                 End Try
 
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     For j As Integer = 0 To XDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                         If InternalName.Equals(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Name) Then
                             dblHeight = CDbl(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Attributes("Height").InnerText)
@@ -394,7 +391,6 @@ Partial Public Module PublicFunctions
                 End Try
 
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     For j As Integer = 0 To XDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                         If XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Name.ToUpperInvariant <> "ITEMID" Then
                             dblHeight = CDbl(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Attributes("Height").InnerText)
@@ -435,7 +431,6 @@ Partial Public Module PublicFunctions
                 End Try
 
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     For j As Integer = 0 To XDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                         If InternalName.Equals(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Name) Then
                             Visibility = CBool(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Attributes("Visibility").InnerText)
@@ -474,7 +469,6 @@ Partial Public Module PublicFunctions
                     Return Nothing
                 End Try
                 If XDoc.ChildNodes.Count > 0 Then
-                    Dim xnodEquipment As Xml.XmlNode = Nothing
                     For j As Integer = 0 To XDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                         If InternalName.Equals(XDoc.ChildNodes.Item(0).ChildNodes.Item(j).Name) Then
                             ' Only the first entry with this name is changed.

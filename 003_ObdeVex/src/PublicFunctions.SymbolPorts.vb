@@ -151,8 +151,6 @@ Partial Public Module PublicFunctions
             End If
         Catch ex As Exception
 
-            Dim oex As Exception = ex
-
         End Try
 
         ' Whatever was set above, both outputs end up as the visible and code names from the
@@ -208,8 +206,6 @@ Partial Public Module PublicFunctions
             End If
 
         Catch ex As Exception
-            Dim oex As Exception = ex
-
         End Try
         Return oPortDispMod
     End Function
@@ -232,8 +228,6 @@ Partial Public Module PublicFunctions
 
             End If
         Catch ex As Exception
-
-            Dim oex As Exception = ex
 
         End Try
 
