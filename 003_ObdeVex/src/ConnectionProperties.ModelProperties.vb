@@ -477,8 +477,7 @@ Partial Public Class ConnectionProperties
                     If ObjConnection.ConnectionTypes(i).ConnectionLineColor.ToUpperInvariant = "BYLAYER" Then
                         ' A BYLAYER setting applies a ByLayer colour, so the line follows its
                         ' layer.
-                        Dim MyColor As Autodesk.AutoCAD.Colors.Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
-                        EntPLine.Color = MyColor
+                        EntPLine.Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
                     Else
                         Dim MyColor As Autodesk.AutoCAD.Colors.Color
 

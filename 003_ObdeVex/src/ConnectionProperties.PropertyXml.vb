@@ -535,8 +535,7 @@ Partial Public Class ConnectionProperties
                 ' failure gives an empty string.
                 Dim strNetInfo As String = GetStrFromBuffer(acNetInforesultBuffer)
                 Try
-                    Dim qXXml As XDocument = XDocument.Parse(strNetInfo)
-                    Return qXXml.ToString()
+                    Return XDocument.Parse(strNetInfo).ToString()
                 Catch
                 End Try
 

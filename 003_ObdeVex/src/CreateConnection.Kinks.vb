@@ -68,20 +68,16 @@ Partial Public Class CreateConnection
             ' which gives the even-row axis.
             If iRow > 0 Then
                 If (StackSide = 1 And iRow Mod 2 = 0) Or (StackSide = 2 And iRow Mod 2 = 0) Or (StackSide = 3 And iRow Mod 2 = 1) Or (StackSide = 4 And iRow Mod 2 = 1) Then
-                    Dim ksb = MaxPoint.Y
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.Y, pSymbolId)
                 ElseIf (StackSide = 1 And iRow Mod 2 = 1) Or (StackSide = 2 And iRow Mod 2 = 1) Or (StackSide = 3 And iRow Mod 2 = 0) Or (StackSide = 4 And iRow Mod 2 = 0) Then
-                    Dim ksb = MaxPoint.X
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.X, pSymbolId)
                 End If
 
             Else
                 If (StackSide = 1 Or StackSide = 2) Then
-                    Dim ksb = MaxPoint.Y
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.Y, pSymbolId)
                 ElseIf (StackSide = 3 Or StackSide = 4) Then
-                    Dim ksb = MaxPoint.X
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.X, pSymbolId)
                 End If
 
             End If
@@ -164,20 +160,16 @@ Partial Public Class CreateConnection
             MaxPoint = pBlkRef.GeometryExtentsBestFit.MaxPoint
             If iRow > 0 Then
                 If (StackSide = 1 And iRow Mod 2 = 0) Or (StackSide = 2 And iRow Mod 2 = 0) Or (StackSide = 3 And iRow Mod 2 = 1) Or (StackSide = 4 And iRow Mod 2 = 1) Then
-                    Dim ksb = MaxPoint.Y
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.Y, pSymbolId)
                 ElseIf (StackSide = 1 And iRow Mod 2 = 1) Or (StackSide = 2 And iRow Mod 2 = 1) Or (StackSide = 3 And iRow Mod 2 = 0) Or (StackSide = 4 And iRow Mod 2 = 0) Then
-                    Dim ksb = MaxPoint.X
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.X, pSymbolId)
                 End If
 
             Else
                 If (StackSide = 1 Or StackSide = 2) Then
-                    Dim ksb = MaxPoint.Y
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.Y, pSymbolId)
                 ElseIf (StackSide = 3 Or StackSide = 4) Then
-                    Dim ksb = MaxPoint.X
-                    oSymbolPosDic.Add(ksb, pSymbolId)
+                    oSymbolPosDic.Add(MaxPoint.X, pSymbolId)
                 End If
 
             End If
@@ -302,8 +294,7 @@ Partial Public Class CreateConnection
                     ' units CInt overflows. The inner Catch then aborts and True is returned,
                     ' because bIsConnectionFree is still True at that point.
                     dist = CInt(Fix(dist * 10000)) / 10000
-                    Dim dKinkThreshold As Double = KinkThreshold
-                    If dist <= dKinkThreshold Then
+                    If dist <= KinkThreshold Then
                         bIsConnectionFree = False
                         ' Know where all symbol is attached so delete kink accordingly
                         Dim vector As Vector3d = kinkStart.GetVectorTo(kinkEnd)

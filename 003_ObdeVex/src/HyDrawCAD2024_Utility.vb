@@ -135,8 +135,7 @@ Namespace Global.HyDrawCAD2024_Utility
                 Dim acLyrTblRec As LayerTableRecord = acTrans.GetObject(acLyrTbl.Item(LayerName), OpenMode.ForRead)
                 Return acLyrTblRec.Color.ColorIndex.ToString
             End If
-            Dim oConnections As ConnectionConfig.Connections = New ConnectionConfig().ConnectionLines
-            For Each oLine As ConnectionConfig.ConnectionLine In oConnections.ConnectionTypes
+            For Each oLine As ConnectionConfig.ConnectionLine In New ConnectionConfig().ConnectionLines.ConnectionTypes
                 If String.Equals(oLine.Layer, LayerName, StringComparison.OrdinalIgnoreCase) AndAlso IsNumeric(oLine.LineColor) Then Return oLine.LineColor
             Next
             Return "7"

@@ -546,9 +546,6 @@ Partial Public Module PublicFunctions
     ''' </summary>
     Public Sub MyIntersectionCopy(ByVal p1 As Polyline, ByVal p2 As Polyline, ByRef intptcol As Point3dCollection)
 
-        Dim gnptbis As Point3d
-        gnptbis = New Point3d
-
         Dim nbp1 As Integer = p1.NumberOfVertices   ' nb de sommets de p1
         Dim nbp2 As Integer = p2.NumberOfVertices   ' nb de sommets de p2
 
@@ -688,30 +685,22 @@ Partial Public Module PublicFunctions
                     ' ranges are accepted.
                     If Abs(intX - b1.X) <= tolerance AndAlso Abs(intY - b1.Y) <= tolerance Then
                         ' ptintersec trouvé
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If Abs(intX - b2.X) <= tolerance AndAlso Abs(intY - b2.Y) <= tolerance Then
                         ' ptintersect trouvé
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If Abs(intX - a1.X) <= tolerance AndAlso Abs(intY - a1.Y) <= tolerance Then
                         ' 4e ptintersec trouvé
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If Abs(intX - a2.X) <= tolerance AndAlso Abs(intY - a2.Y) <= tolerance Then
                         ' 5e ptintersec trouvé
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
                     '-----------------------------------------------------------------
 
@@ -719,16 +708,12 @@ Partial Public Module PublicFunctions
                     ' Vérification si point intersection valable
                     If a1.X - intX <= tolerance AndAlso intX - a2.X <= tolerance AndAlso b2.X - intX <= tolerance AndAlso intX - b1.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If a1.X - intX <= tolerance AndAlso intX - a2.X <= tolerance AndAlso b1.X - intX <= tolerance AndAlso intX - b2.X <= tolerance Then
                         ' ptintersect trouvé, << PtInt
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If a2.X - intX <= tolerance AndAlso intX - a1.X <= tolerance AndAlso b2.X - intX <= tolerance AndAlso intX - b1.X <= tolerance Then
@@ -740,9 +725,7 @@ Partial Public Module PublicFunctions
                             Continue For
                         End If
 
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
 
                     If a2.X - intX <= tolerance AndAlso intX - a1.X <= tolerance AndAlso b1.X - intX <= tolerance AndAlso intX - b2.X <= tolerance Then
@@ -752,9 +735,7 @@ Partial Public Module PublicFunctions
                             Continue For
                         End If
 
-                        gnptbis = New Point3d(intX, intY, 0)
-                        gnptbis = New Point3d(intX, intY, 0)
-                        intptcol.Add(gnptbis)
+                        intptcol.Add(New Point3d(intX, intY, 0))
                     End If
                     '-----------------------------------------------------------------
                 End If
