@@ -419,7 +419,7 @@ Public Class Connection
         Next
     End Function
     Private Function GetVertexIndexToAdd(acPline As Polyline, pt As Point2d) As Integer
-        Dim acPOI As Point3d = New Point3d(CDbl(pt.X), CDbl(pt.Y), 0)
+        Dim acPOI As Point3d = New Point3d(pt.X, pt.Y, 0)
         For i As Integer = 0 To acPline.NumberOfVertices - 2
             Using segment As Line = New Line(acPline.GetPoint3dAt(i), acPline.GetPoint3dAt(i + 1))
                 If segment.GetClosestPointTo(acPOI, False).DistanceTo(acPOI) < 0.01 Then

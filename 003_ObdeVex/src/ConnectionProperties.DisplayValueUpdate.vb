@@ -161,7 +161,7 @@ Partial Public Class ConnectionProperties
                             ' The first child node is taken as the root, so the stored XML must
                             ' begin with its root element and no declaration. Each child of the
                             ' root is one label group, and each child of a group is one field.
-                            For cls = 0 To CType(xmlDoc.ChildNodes.Item(0).ChildNodes.Count - 1, Integer)
+                            For cls = 0 To xmlDoc.ChildNodes.Item(0).ChildNodes.Count - 1
                                 InternalName = xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).Attributes("InternalName").Value
                                 Dim DisplayName As String = xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).Attributes("DisplayName").Value
                                 ' Only groups whose first attribute has child nodes get their
@@ -170,7 +170,7 @@ Partial Public Class ConnectionProperties
                                 If xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).Attributes.Item(0).HasChildNodes = True Then
                                     oDisplayPropertString = String.Empty
 
-                                    For Cnt = 0 To CType(xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).ChildNodes.Count - 1, Integer)
+                                    For Cnt = 0 To xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).ChildNodes.Count - 1
                                         Node = xmlDoc.ChildNodes.Item(0).ChildNodes.Item(cls).ChildNodes.Item(Cnt)
                                         Dim FieldInternalName As String = Node.Attributes("InternalName").Value
                                         Dim oCompField As String = String.Empty

@@ -136,7 +136,7 @@ Partial Public Class ConnectionProperties
         ' fully or not at all.
         Using acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction
             Try
-                Dim DisplayTextHandle As String = GetDisplayTextHandle(CType(Conline, Autodesk.AutoCAD.DatabaseServices.Polyline))
+                Dim DisplayTextHandle As String = GetDisplayTextHandle(Conline)
                 Dim DisplayTextObjID As ObjectId = GetObjectIDFromHandle(DisplayTextHandle)
                 'Check ObjectID it is null or erased, Now this checking is mandatory because 
                 'if drawing is converted from lower version to higher version then 
@@ -145,14 +145,14 @@ Partial Public Class ConnectionProperties
                     Dim AcEntity As DBObject = acTrans.GetObject(DisplayTextObjID, OpenMode.ForRead)
                     If TypeOf AcEntity Is MText Then
                         Dim mtext As MText = CType(AcEntity, MText)
-                        IsExplodedCon(mtext, CType(Conline, Autodesk.AutoCAD.DatabaseServices.Polyline), acTrans)
+                        IsExplodedCon(mtext, Conline, acTrans)
                         Dim lineHandle = GetLineHandleOfDisplayText(mtext)
                         ' The text is changed only when its stored line handle points back to this
                         ' polyline; otherwise it is left as it is.
                         If lineHandle = Conline.Handle.Value.ToString Then
                             UpdateValueXDataInDisplayText(mtext, InternalName, "", acTrans, mtext.Visible)
 
-                            Dim oItemId As String = GetPropValue(acTrans, CType(Conline, Autodesk.AutoCAD.DatabaseServices.Polyline), "ItemID",
+                            Dim oItemId As String = GetPropValue(acTrans, Conline, "ItemID",
                             "InternalProperties")
                             ' The text was opened ForRead, so it is upgraded for the write. It is
                             ' downgraded again before EraseOtherDisplayText reads it.
@@ -161,7 +161,7 @@ Partial Public Class ConnectionProperties
                             ' the line's ItemID.
                             mtext.Contents = oItemId
                             mtext.DowngradeOpen()
-                            EraseOtherDisplayText(mtext, CType(Conline, Autodesk.AutoCAD.DatabaseServices.Polyline))
+                            EraseOtherDisplayText(mtext, Conline)
                         End If
                     End If
                 End If

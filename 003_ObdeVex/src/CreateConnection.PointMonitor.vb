@@ -108,7 +108,7 @@ Partial Public Class CreateConnection
                                         End If
 
                                         For Each p As Point3d In pts
-                                            Dim pt1 As Point3d = CType(p, Point3d)
+                                            Dim pt1 As Point3d = p
                                             Dim pt2 As Point3d = e.Context.RawPoint
                                             Dim Distance As Double = pt2.DistanceTo(pt1)
                                             Dim Extent As Double = Math.Abs(CurBRef.ScaleFactors.X)
@@ -123,13 +123,13 @@ Partial Public Class CreateConnection
                                                 isSymbolSelected = True
 
                                                 SelectedObjectID = CurBRef.ObjectId
-                                                SelPoint = CType(p, Point3d)
+                                                SelPoint = p
 
                                                 ' An occupied port on a subsystem still updates
                                                 ' SelPoint and the selection fields, but no marker
                                                 ' is drawn for it unless a later port qualifies.
                                                 If oSymProp.IsValidSubSystem(CurBRef) Then
-                                                    If Not IsPortPointFree(acTrans, CType(p, Point3d), CurBRef) Then
+                                                    If Not IsPortPointFree(acTrans, p, CurBRef) Then
                                                         isItemSelected = False
                                                     End If
                                                 End If
@@ -303,7 +303,7 @@ Partial Public Class CreateConnection
         If IsInsertType = True Or IsStackedSymbols(blk.ObjectId, ObjeCol, NoOfsymPPortConnected) = False Then
             Dim pts As Point3dCollection = PublicFunctions.getSubEntitySymbolPortPoints(acTrans, blk)
             For Each p As Point3d In pts
-                Dim pt1 As Point3d = CType(p, Point3d)
+                Dim pt1 As Point3d = p
 
                 Dim IsConnected As Boolean = False
                 For Each c As Polyline In ConnList
@@ -369,7 +369,7 @@ Partial Public Class CreateConnection
     ''' </summary>
     Private Sub DrawSnapPointsForStackedSymbols(ByVal symbolPortPoints As Point3dCollection, ByVal min As Point3d, ByVal max As Point3d, ByVal e As PointMonitorEventArgs)
         For Each p As Point3d In symbolPortPoints
-            Dim pt2 As Point3d = CType(p, Point3d)
+            Dim pt2 As Point3d = p
             Dim skipPoint As Boolean = False
             If Math.Abs(pt2.X - min.X) > (0.3 / Consta) And Math.Abs(pt2.X - max.X) > (0.3 / Consta) Then
                 If Math.Abs(pt2.Y - min.Y) > (0.3 / Consta) And Math.Abs(pt2.Y - max.Y) > (0.3 / Consta) Then
