@@ -76,8 +76,7 @@ Partial Public Class ConnectionProperties
             While oRbeSub.MoveNext
                 Dim oXData As TypedValue = oRbeSub.Current
                 Try
-                    ' 1004 is DxfCode.ExtendedDataBinaryChunk.
-                    If oXData.TypeCode = 1004 Then
+                    If oXData.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                         Dim sString As String = ByteArrayToStr(CType(oXData.Value, Byte()))
                         Dim oSDoc As Xml.Linq.XDocument = Nothing
                         oSDoc = Xml.Linq.XDocument.Parse(sString)

@@ -191,7 +191,7 @@ Partial Public Class ConnectionProperties
                     Dim ResBufAftjmprefReg As ResultBuffer = selBlkRef.GetXDataForApplication("JumpingReference")
                     If Not ResBufAftjmprefReg Is Nothing Then
                         For Each TypValTemp As TypedValue In ResBufAftjmprefReg
-                            If TypValTemp.TypeCode = 1000 Then
+                            If TypValTemp.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                 csblkhandle = TypValTemp.Value.ToString
                                 Exit For
                             End If
@@ -401,7 +401,7 @@ Partial Public Class ConnectionProperties
                             Dim itemNumber As Integer = 0
                             For Each TypValTemp As TypedValue In ResBufAftjmprefReg
                                 itemNumber = itemNumber + 1
-                                If TypValTemp.TypeCode = 1000 Then
+                                If TypValTemp.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                     csblkhandle = TypValTemp.Value.ToString
                                 ElseIf itemNumber = 7 Then
                                     conlinehandleFromJump = TypValTemp.Value

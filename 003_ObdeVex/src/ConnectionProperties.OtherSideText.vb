@@ -267,7 +267,7 @@ Partial Public Class ConnectionProperties
         Dim oTb(0) As TypedValue
         ' 1001 is the DXF group code for a registered XData application name. This selects every
         ' entity carrying "OtherDisplayText" XData.
-        oTb.SetValue(New TypedValue(1001, "OtherDisplayText"), 0)
+        oTb.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "OtherDisplayText"), 0)
         Dim oSelFilter As SelectionFilter = New SelectionFilter(oTb)
         Dim oSelectResult As PromptSelectionResult = acDocument.Editor.SelectAll(oSelFilter)
         ' When nothing matches, SelectAll does not return OK and nothing is erased.

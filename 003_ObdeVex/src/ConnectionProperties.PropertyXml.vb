@@ -521,7 +521,7 @@ Partial Public Class ConnectionProperties
                         ' 1000 is the DXF group code for an extended-data string. A polyline's net
                         ' info is the first such string, and a value that fails the cast is
                         ' skipped.
-                        If qTypedVal.TypeCode = 1000 Then
+                        If qTypedVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
                             Return CType(qTypedVal.Value, String)
                         End If
                     Catch ex As Exception

@@ -168,7 +168,7 @@ Partial Public Class CreateConnection
         acTypValAr.SetValue(New TypedValue(DxfCode.Start, "LWPOLYLINE"), 0)
         ' Code 1001 filters on the extended-data application name, so only lightweight polylines
         ' carrying VESTHyDraw xdata are selected.
-        acTypValAr.SetValue(New TypedValue(1001, "VESTHyDraw"), 1)
+        acTypValAr.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDraw"), 1)
         Dim acSelFtr As SelectionFilter = New SelectionFilter(acTypValAr)
         Dim acSelRes As PromptSelectionResult
         acSelRes = acDocument.Editor.SelectCrossingWindow(pt2, pt4, acSelFtr)

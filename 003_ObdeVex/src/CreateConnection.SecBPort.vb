@@ -213,10 +213,10 @@ Partial Public Class CreateConnection
                                 ' Entries stay in this order: application name, port name, other
                                 ' name, then display mode as a real.
                                 Dim acResBuf As New ResultBuffer()
-                                acResBuf.Add(New TypedValue(1001, "DualPortName"))
-                                acResBuf.Add(New TypedValue(1000, FromPortName))
-                                acResBuf.Add(New TypedValue(1000, FromPorttrueOtherName))
-                                acResBuf.Add(New TypedValue(1040, portNameDisplay))
+                                acResBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DualPortName"))
+                                acResBuf.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, FromPortName))
+                                acResBuf.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, FromPorttrueOtherName))
+                                acResBuf.Add(New TypedValue(DxfCode.ExtendedDataReal, portNameDisplay))
 
                                 ' An XData application name must be registered in the RegAppTable
                                 ' before XData using it can be set on an object.

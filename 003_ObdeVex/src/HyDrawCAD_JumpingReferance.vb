@@ -79,14 +79,14 @@ Namespace Global.HyDrawCAD_JumpingReferance
             acBlkRef.Layer = acPLine.Layer
             acSpace.AppendEntity(acBlkRef)
             acTrans.AddNewlyCreatedDBObject(acBlkRef, True)
-            acBlkRef.XData = New ResultBuffer(New TypedValue(1001, JumpingRefAppName),
-                                              New TypedValue(1000, JRName),
-                                              New TypedValue(1000, If(AtStart, "StartPoint", "EndPoint")),
-                                              New TypedValue(1040, oPoint.X),
-                                              New TypedValue(1040, oPoint.Y),
-                                              New TypedValue(1000, JumpingRefAppName),
-                                              New TypedValue(1000, acPLine.Handle.Value.ToString),
-                                              New TypedValue(1000, strAlignment))
+            acBlkRef.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, JumpingRefAppName),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, JRName),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, If(AtStart, "StartPoint", "EndPoint")),
+                                              New TypedValue(DxfCode.ExtendedDataReal, oPoint.X),
+                                              New TypedValue(DxfCode.ExtendedDataReal, oPoint.Y),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, JumpingRefAppName),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, acPLine.Handle.Value.ToString),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, strAlignment))
         End Sub
 
         Private Function GetFreeName(ByVal acTrans As Transaction, ByVal acSpace As BlockTableRecord) As String
@@ -97,7 +97,7 @@ Namespace Global.HyDrawCAD_JumpingReferance
                 Dim oXData As ResultBuffer = oEntity.GetXDataForApplication(JumpingRefAppName)
                 If oXData Is Nothing Then Continue For
                 For Each oValue As TypedValue In oXData
-                    If oValue.TypeCode = 1000 Then
+                    If oValue.TypeCode = DxfCode.ExtendedDataAsciiString Then
                         oUsed.Add(oValue.Value.ToString)
                         Exit For
                     End If

@@ -249,8 +249,8 @@ Partial Public Module PublicFunctions
         ObjIdCollection = New ObjectIdCollection()
         Dim objResManager As New ResManager
         Dim objTVSpecCriteria(1) As TypedValue
-        objTVSpecCriteria.SetValue(New TypedValue(0, "INSERT"), 0)
-        objTVSpecCriteria.SetValue(New TypedValue(1001, ConXdataAppName), 1)
+        objTVSpecCriteria.SetValue(New TypedValue(DxfCode.Start, "INSERT"), 0)
+        objTVSpecCriteria.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, ConXdataAppName), 1)
         Dim psoConnection As New PromptSelectionOptions()
         psoConnection.MessageForAdding = "Select connections"
         psoConnection.AllowDuplicates = False
@@ -296,8 +296,8 @@ Partial Public Module PublicFunctions
         ObjIdCollection = New ObjectIdCollection()
         Dim objResManager As New ResManager
         Dim objTVSpecCriteria(1) As TypedValue
-        objTVSpecCriteria.SetValue(New TypedValue(0, "INSERT"), 0)
-        objTVSpecCriteria.SetValue(New TypedValue(1001, ConXdataAppName), 1)
+        objTVSpecCriteria.SetValue(New TypedValue(DxfCode.Start, "INSERT"), 0)
+        objTVSpecCriteria.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, ConXdataAppName), 1)
         Dim psoConnection As New PromptSelectionOptions()
         psoConnection.MessageForAdding = objResManager.GetString("SelectConnections")
         psoConnection.AllowDuplicates = False

@@ -193,8 +193,8 @@ Partial Public Module PublicFunctions
             'With the name of the app filter defined build and Xdata tv array
             'Build tv array
             Dim rbTypedValue As ResultBuffer = New ResultBuffer()
-            rbTypedValue.Add(New TypedValue(1001, strOtherDisplayText))
-            rbTypedValue.Add(New TypedValue(1000, DisplayTextHandleValue))
+            rbTypedValue.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, strOtherDisplayText))
+            rbTypedValue.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, DisplayTextHandleValue))
 
             If TextEnt.IsWriteEnabled = False Then
                 TextEnt.UpgradeOpen()
@@ -211,7 +211,7 @@ Partial Public Module PublicFunctions
             Dim rbTypedValue As ResultBuffer = New ResultBuffer()
             ' A buffer containing only the 1001 application name clears that application's xdata
             ' from the entity.
-            rbTypedValue.Add(New TypedValue(1001, strOtherDisplayText))
+            rbTypedValue.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, strOtherDisplayText))
 
             If TextEnt.IsWriteEnabled = False Then
                 TextEnt.UpgradeOpen()

@@ -136,7 +136,7 @@ Partial Public Module PublicFunctions
         Dim rbString As New ResultBuffer
         ' The 1001 entry naming the application must come first, and that name must already be
         ' registered in the drawing (see RegisterApplication).
-        rbString.Add(New TypedValue(1001, AppName))
+        rbString.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppName))
         Dim ByteArr() As Byte
         Dim utfcode As New System.Text.UTF8Encoding()
         Dim i As Integer
@@ -154,14 +154,14 @@ Partial Public Module PublicFunctions
         For i = 0 To (ByteArr.Length - 1) / (ArraySize)
             If lValue < ByteArr.Length - ArraySize Then
                 Array.Copy(ByteArr, lValue, bValue, 0, ArraySize)
-                rbString.Add(New TypedValue(1004, bValue))
+                rbString.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, bValue))
                 lValue += ArraySize
             Else
                 If lValue < ByteArr.Length Then
                     Dim lastbyte As Integer = ByteArr.Length - lValue
                     ReDim bValue(lastbyte - 1)
                     Array.Copy(ByteArr, lValue, bValue, 0, lastbyte)
-                    rbString.Add(New TypedValue(1004, bValue))
+                    rbString.Add(New TypedValue(DxfCode.ExtendedDataBinaryChunk, bValue))
                     lValue += ArraySize
                 End If
             End If
@@ -183,7 +183,7 @@ Partial Public Module PublicFunctions
             Try
                 ' Only 1004 entries carry the payload. The 1001 application name and any other
                 ' codes are skipped, and the order of the chunks is kept.
-                If tVal.TypeCode = 1004 Then
+                If tVal.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                     bytval = CType(tVal.Value, Byte())
                     If strVar = 1 Then
                         lstart = 0

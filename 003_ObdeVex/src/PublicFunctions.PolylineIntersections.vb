@@ -482,7 +482,7 @@ Partial Public Module PublicFunctions
         Dim aTyp(0) As TypedValue
         ' DXF group code 1001 is the extended data application name. This matches entities
         ' carrying xdata registered under that name.
-        aTyp.SetValue(New TypedValue(1001, "VESTHyDrawEnv"), 0)
+        aTyp.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, "VESTHyDrawEnv"), 0)
         Dim filter As New SelectionFilter(aTyp)
 
 

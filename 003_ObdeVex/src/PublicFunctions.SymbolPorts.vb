@@ -179,7 +179,7 @@ Partial Public Module PublicFunctions
                 For Each item As TypedValue In oresbuf
                     ' The first 1000 string is the code name. Every later 1000 string replaces the
                     ' visible name, so the last one wins. The 1040 real is the display mode.
-                    If item.TypeCode = 1000 Then
+                    If item.TypeCode = DxfCode.ExtendedDataAsciiString Then
                         If i = 0 Then
                             oCodePortName = item.Value
                         Else
@@ -187,7 +187,7 @@ Partial Public Module PublicFunctions
                         End If
                         i += 1
                     End If
-                    If item.TypeCode = 1040 Then
+                    If item.TypeCode = DxfCode.ExtendedDataReal Then
                         oPortDispMod = item.Value
                     End If
                 Next
