@@ -166,7 +166,7 @@ Partial Public Class ConnectionProperties
         Dim acTrans As Transaction = acDocument.TransactionManager.StartTransaction()
         Dim CorrespondingConLine As New Polyline
 
-        '#31890 condition added for hose
+        'Condition added for hose
         Dim ConP As Polyline = DirectCast(acTrans.GetObject(ConlineID, OpenMode.ForRead), Polyline)
 
         ' A connection without a jump reference is matched through a hose symbol instead.

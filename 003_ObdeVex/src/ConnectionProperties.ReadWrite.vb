@@ -41,7 +41,7 @@ Partial Public Class ConnectionProperties
             ' The names "Pilot" and "Tank" are mapped to "Control" and "Reservoir" before the
             ' internal-name lookup, and the comparison ignores case. ConnectionType must not be
             ' Nothing.
-            If ConnectionType.ToUpperInvariant() = "PILOT" Then 'Changed to control if pilot is selected by user; Task-2707
+            If ConnectionType.ToUpperInvariant() = "PILOT" Then 'Changed to control if pilot is selected by user
                 ConnectionType = "Control"
             ElseIf ConnectionType.ToUpperInvariant() = "TANK" Then
                 ConnectionType = "Reservoir"
@@ -85,10 +85,8 @@ Partial Public Class ConnectionProperties
             Dim LnTypeID As Integer = objProp.GetLineTypeID(LineInternalName)
 
 
-            'For Task-1282
             Dim strItemIDPir As String = GetPropValue(acTrans, acPline, "ItemID", "InternalProperties")
             Dim strConnectorTypePir As String = GetPropValue(acTrans, acPline, "ConnectorType", "InternalProperties")
-            'For Task-1282
 
             Dim obuff As String = GetXmlString(ConnectionType, ConnectionInternalName, Application, ModelProperty, DesignProperty, DrgSetting.DrawingUnit, LineType, strItemIDPir, strConnectorTypePir)
 
