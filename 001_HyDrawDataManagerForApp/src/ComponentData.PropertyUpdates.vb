@@ -11,8 +11,6 @@ Partial Public Class ComponentData
                                     ByVal modelCodeID As String, ByVal oValue As String,
                                     ByVal DataType As Integer) As Boolean
 
-        Dim j As Integer
-        Dim strQry As String
 
         If oValue.Trim = String.Empty Then
             UpdatePropertyValue = DeletePropertyLink(InternalName, modelCodeID)
@@ -184,7 +182,6 @@ Partial Public Class ComponentData
     Public Function UpdatePropertyValueNew(r() As DataRow, ByVal InternalName As String,
                                     ByVal modelCodeID As String, ByVal oValue As String,
                                     ByVal DataType As Integer, Optional ByRef displayName As String = "") As Boolean
-        Dim strQry As String
 
         If oValue.Trim = String.Empty Then
             UpdatePropertyValueNew = DeletePropertyLinkNew(r, modelCodeID)

@@ -168,13 +168,10 @@ Partial Public Class ComponentData
     Private Function GetPropertyValuesWithModelCodeID(ByVal PropertyName As String, ByVal modelCodeIds As String) As DataTable
         Dim otable As DataTable
         Dim osql As String
-        Dim osqlWithoutModelCode As String
         Dim oTableName As String
         Dim olinkedTable As String
         Dim oInternalName As String
         Dim oInternalFieldName As String
-        Dim ID As Integer
-        Dim orow As DataRow
         ' GetPropertyAttributes must return at least one row, or Rows(0) throws.
         otable = GetPropertyAttributes(PropertyName)
         olinkedTable = otable.Rows(0)("LinkedTableName").ToString
@@ -360,7 +357,6 @@ Partial Public Class ComponentData
         Dim oProp As String
         Dim oMinvalue As String
         Dim oMaxValue As String
-        Dim otmpDatatable As DataTable
         oDataTable.PrimaryKey = Nothing
 
         Dim oExpression As String = String.Empty
@@ -682,7 +678,6 @@ Partial Public Class ComponentData
     Public Function GetLinkedModelCodeID(ByVal symbolName As String, ByVal libraryID As Integer) As Collection
         Dim ssql As String
         Dim oPartsdata As Data.OleDb.OleDbDataReader
-        Dim oModelCodeId As Integer
         Dim ocoll As Collection
         If UseSQLLibrary Then
             ' The N prefix keeps Unicode symbol names intact on SQL Server.

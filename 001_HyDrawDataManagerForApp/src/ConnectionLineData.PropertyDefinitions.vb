@@ -284,7 +284,6 @@ Partial Public Class ConnectionLineData
     ''' <remarks></remarks>
     Public Function GetConnectionProperties(ByVal ConnectionTypeIntName As String, ByVal unitType As EnumUnitType) As Properties
         Dim Connectiontypeid As Integer = GetConnectionTypeID(ConnectionTypeIntName)
-        Dim dsPro As DataSet
         Dim sqlstr As String
         Dim ConnectionProps As Properties
         Dim i As Integer
@@ -329,7 +328,6 @@ Partial Public Class ConnectionLineData
     ''' <returns>Properties.</returns>
     Public Function GetConnectionPropertiesForApps(ByVal ConnectionTypeIntName As String, ByVal unitType As EnumUnitType) As Properties
         Dim Connectiontypeid As Integer = GetConnectionTypeID(ConnectionTypeIntName)
-        Dim dsPro As DataSet
         Dim sqlstr As String
         Dim ConnectionProps As Properties
         Dim i As Integer
@@ -372,7 +370,6 @@ Partial Public Class ConnectionLineData
     ''' <returns>Properties.</returns>
     Public Function GetConnectionDesignPropertiesForApps(ByVal ConnectionTypeIntName As String, ByVal UnitType As EnumUnitType) As Properties
         Dim Connectiontypeid As Integer = GetConnectionTypeID(ConnectionTypeIntName)
-        Dim dsPro As DataSet
         Dim sqlstr As String
         Dim Props As Properties
         Dim i As Integer
@@ -413,7 +410,6 @@ Partial Public Class ConnectionLineData
     ''' <remarks></remarks>
     Public Function GetConnectionDesignProperties(ByVal ConnectionTypeIntName As String, ByVal UnitType As EnumUnitType) As Properties
         Dim Connectiontypeid As Integer = GetConnectionTypeID(ConnectionTypeIntName)
-        Dim dsPro As DataSet
         Dim sqlstr As String
         Dim Props As Properties
         Dim i As Integer

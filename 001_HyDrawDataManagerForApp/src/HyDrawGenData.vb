@@ -1075,7 +1075,6 @@ Public Class HyDrawGenData
         Dim command As New OleDbCommand
         Dim UnitID1, UnitID2 As Integer
         Dim UnitInternalName1, UnitInternalName2 As String
-        Dim CountCategory As Integer
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\UnitCategory.xml")
         dtUnit.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\Unit.xml")
 
@@ -1211,7 +1210,6 @@ Public Class HyDrawGenData
         Dim sqlstr As String
         Dim CountUnit As Integer
         Dim command As New OleDbCommand
-        Dim UnitID1, UnitID2 As Integer
 
         dt.ReadXml(GetFolderPath(SpecialFolder.CommonApplicationData) & LibPath & "\Migration\Unit.xml")
 
@@ -2012,7 +2010,7 @@ Public Class HyDrawGenData
 
 
     Public Function GetLinkedModelPropertiesToConnectionType(ByVal ConnectorType As String)
-        Dim sqlstr, sqlstr1 As String
+        Dim sqlstr As String
         Dim dt As New DataTable
         sqlstr = "  SELECT * FROM ConnectionProperty WHERE PropertyId IN "
         sqlstr = sqlstr & "(SELECT PropertyId FROM LinkedPhysicalConnectionModelProperties WHERE LinkedPhysicalConnectionModelProperties.LineTypeId IN (SELECT LineTypeId "
@@ -2030,7 +2028,7 @@ Public Class HyDrawGenData
     End Function
 
     Public Function GetLinkedDesignPropertiesToConnectionType(ByVal ConnectorType As String)
-        Dim sqlstr, sqlstr1 As String
+        Dim sqlstr As String
         Dim dt As New DataTable
         sqlstr = "  SELECT * FROM ConnectionDesignProperty WHERE PropertyId IN"
         sqlstr = sqlstr & "(SELECT PropertyId FROM LinkedPhysicalConnectionDesignProperties WHERE LinkedPhysicalConnectionDesignProperties.LineTypeId IN (SELECT LineTypeId "

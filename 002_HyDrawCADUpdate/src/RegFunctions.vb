@@ -233,7 +233,6 @@ Module RegFunctions
             Dim Adrs As String
             Dim CodeBase As String
             Dim sKeyName As String
-            Dim sValue As String
             Dim defPath As String = vbNullString
 
             ' The default value of the ProgID's CLSID subkey holds the class GUID that is used to

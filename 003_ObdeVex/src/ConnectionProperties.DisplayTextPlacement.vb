@@ -408,9 +408,6 @@ Partial Public Class ConnectionProperties
         Dim dt As DBObject
         Dim mText As MText
         Dim mText_O As MText
-        Dim p1 As Point3d
-        Dim p2 As Point3d
-        Dim VecP1_P2 As Vector3d
 
         Dim id As ObjectId
 
@@ -663,7 +660,6 @@ Partial Public Class ConnectionProperties
 
         Dim PropValue As String
         Dim PrevPropValue As String = ""
-        Dim PropText As String
         Dim PreviousPropTextHeight As Double = 0.0
 
         Dim TextHeight As Double = ObjSettingsutility.DisplayTextSize

@@ -56,7 +56,7 @@ Partial Public Class CreateConnection
         ' Keyed by one coordinate, so two symbols sharing that coordinate make Add throw. A
         ' StackSide outside 1 to 4 adds nothing, and the Item(0) read below then fails.
         oSymbolPosDic = New Dictionary(Of Double, ObjectId)
-        Dim pSymbolId, acES As ObjectId
+        Dim pSymbolId As ObjectId
         Dim pBlkRef As BlockReference
         Dim MaxPoint As Point3d
         For Each pSymbolId In SymbolIDs
@@ -151,7 +151,7 @@ Partial Public Class CreateConnection
 
         Dim oSymbolPosDic As Dictionary(Of Double, ObjectId)
         oSymbolPosDic = New Dictionary(Of Double, ObjectId)
-        Dim pSymbolId, acES As ObjectId
+        Dim pSymbolId As ObjectId
         Dim pBlkRef As BlockReference
         Dim MaxPoint As Point3d
         For Each pSymbolId In SymbolIDs

@@ -1217,7 +1217,6 @@ Public Class ModifyConnection
     ''' </summary>
     Private Function IsMyLinear(ByVal ls1 As LineSegment3d, ByVal ls2 As LineSegment3d) As Boolean
 
-        Dim Islinear As Boolean
         Dim ls1stp_x As Double = ls1.StartPoint.X
         Dim ls1endp_x As Double = ls1.EndPoint.X
         Dim ls1stp_y As Double = ls1.StartPoint.Y

@@ -41,8 +41,6 @@ Partial Public Module PublicFunctions
         ReadChildDataUsingParentOrigin = Nothing
         If strOrigin = String.Empty Then Return Nothing
         Dim acTrasManager As Transaction
-        Dim acBlkTable As BlockTable
-        Dim acLyrTblRcd As LayerTableRecord
 
         Dim acBlkTblRcd As BlockTableRecord
         Dim acTblRcdEnum As BlockTableRecordEnumerator
