@@ -555,9 +555,9 @@ Partial Public Class Connections
     Private Sub ReadConnectionXData(acTrans As Transaction, ConnID As ObjectId)
         Dim acpline As Polyline = CType(acTrans.GetObject(ConnID, OpenMode.ForRead), Polyline)
 
-        Dim DesignNoteXrec As ResultBuffer = acpline.GetXDataForApplication("JumpingReference")
-        If Not DesignNoteXrec Is Nothing Then
-            Dim XStr As String = GetStrFromBuffer(DesignNoteXrec)
+        Dim JumpRefXData As ResultBuffer = acpline.GetXDataForApplication("JumpingReference")
+        If Not JumpRefXData Is Nothing Then
+            Dim XStr As String = GetStrFromBuffer(JumpRefXData)
 
             Dim doc As System.Xml.Linq.XDocument = System.Xml.Linq.XDocument.Parse(XStr)
             ' Only the first JumpingReference element is read.

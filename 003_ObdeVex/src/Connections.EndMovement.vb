@@ -57,9 +57,9 @@ Partial Public Class Connections
                     Dim DirectionOfMov As Vector3d
                     Dim segCounter As Integer = 0
                     DirectionOfMov = ConLine.GetPoint3dAt(SecPointIndex).GetVectorTo(ConLine.GetPoint3dAt(PointIndex)).GetNormal
-                    Dim fatherPassCounter As Double = 1000000.0
-                    Dim allowedPassCounter As Double = 1000000.0
-                    Dim discardfatherPassCounter As Boolean = False
+                    Dim nearestBehindDistance As Double = 1000000.0
+                    Dim nearestAheadDistance As Double = 1000000.0
+                    Dim aheadHitFound As Boolean = False
                     ' Intersections at the target's own start or end point are skipped. A hit
                     ' ahead of the second vertex, in the end segment's direction, beats any hit
                     ' behind it. The first hit ahead replaces any earlier pick from behind, and
@@ -71,15 +71,15 @@ Partial Public Class Connections
                         If tempIntersectionPoint.IsEqualTo(ToLine.EndPoint) Then Continue For
                         NewMovementDirection = ConLine.GetPoint3dAt(SecPointIndex).GetVectorTo(tempIntersectionPoint).GetNormal
                         If DirectionOfMov.IsCodirectionalTo(NewMovementDirection) Then 'we pass behind the point (next)
-                            If EndSegment.EndPoint.DistanceTo(tempIntersectionPoint) < allowedPassCounter Then
-                                allowedPassCounter = EndSegment.EndPoint.DistanceTo(tempIntersectionPoint)
+                            If EndSegment.EndPoint.DistanceTo(tempIntersectionPoint) < nearestAheadDistance Then
+                                nearestAheadDistance = EndSegment.EndPoint.DistanceTo(tempIntersectionPoint)
                                 BestInters = tempIntersectionPoint
-                                discardfatherPassCounter = True
+                                aheadHitFound = True
                             End If
                         Else
-                            If Not discardfatherPassCounter Then
-                                If EndSegment.EndPoint.DistanceTo(tempIntersectionPoint) < fatherPassCounter Then
-                                    fatherPassCounter = EndSegment.EndPoint.DistanceTo(tempIntersectionPoint)
+                            If Not aheadHitFound Then
+                                If EndSegment.EndPoint.DistanceTo(tempIntersectionPoint) < nearestBehindDistance Then
+                                    nearestBehindDistance = EndSegment.EndPoint.DistanceTo(tempIntersectionPoint)
                                     BestInters = tempIntersectionPoint
                                 End If
                             End If

@@ -136,7 +136,7 @@ Partial Public Class Connections
 
                                 Dim SymStkParentSyminsertLoc As Object = GetSubPoint(BlkRefMother2, res1, CommandName)
                                 ' If GetSubPoint gives Nothing, the line end goes to the origin.
-                                Dim TBblkrecflipsymstkparent As Point3d = If(SymStkParentSyminsertLoc Is Nothing, New Point3d, DirectCast(SymStkParentSyminsertLoc, Point3d))
+                                Dim PortPointOnParent As Point3d = If(SymStkParentSyminsertLoc Is Nothing, New Point3d, DirectCast(SymStkParentSyminsertLoc, Point3d))
 
                                 Dim port3 As ObjectId
                                 port3 = Nothing
@@ -152,7 +152,7 @@ Partial Public Class Connections
                                     port3 = kvp.Value.EndConnectedToSymbolID
                                 End If
 
-                                If UpdateConnectionToSymbol(con1, TBblkrecflipsymstkparent, True, BlkRefMother2, port3, acTrans, objsymbolprop) Then
+                                If UpdateConnectionToSymbol(con1, PortPointOnParent, True, BlkRefMother2, port3, acTrans, objsymbolprop) Then
 
                                     Dim ModiFiedConnectionsIDsPair As New ObjectIdCollection
                                     ModiFiedConnectionsIDsPair.Add(kvp.Value.StartConnectedToSymbolID)
@@ -254,7 +254,7 @@ Partial Public Class Connections
                                 ''getting the insert pt of top level symbolblock table record.
 
                                 Dim SymStkParentSyminsertLoc As Object = GetSubPoint(BlkRefMother2, res1, CommandName)
-                                Dim TBblkrecflipsymstkparent As Point3d = If(SymStkParentSyminsertLoc Is Nothing, New Point3d, DirectCast(SymStkParentSyminsertLoc, Point3d))
+                                Dim PortPointOnParent As Point3d = If(SymStkParentSyminsertLoc Is Nothing, New Point3d, DirectCast(SymStkParentSyminsertLoc, Point3d))
 
                                 Dim port3 As ObjectId
                                 port3 = Nothing
@@ -267,7 +267,7 @@ Partial Public Class Connections
                                     port3 = kvp.Value.StartConnectedToSymbolID
                                 End If
 
-                                If UpdateConnectionToSymbol(con1, TBblkrecflipsymstkparent, False, BlkRefMother2, port3, acTrans, objsymbolprop) Then
+                                If UpdateConnectionToSymbol(con1, PortPointOnParent, False, BlkRefMother2, port3, acTrans, objsymbolprop) Then
 
                                     'populating dictionary which contains the list of ModifiedConnections along with symbol IDs they are attached to
                                     'this will be used by grip calulations and symbol stretching and moving
@@ -533,35 +533,35 @@ Partial Public Class Connections
     ''' X axis, to match the matrices GetSubPoint builds for FLIPHORIZONTAL and FLIPVERTICAL.
     ''' </summary>
     Private Function TranslatePortPosAfterMirror(ByVal FlipHorizontal As Boolean, ByVal insertpt As Point3d) As Point3d
-        Dim XXXY As Point3d
+        Dim AxisPoint As Point3d
 
         If FlipHorizontal Then
-            XXXY = New Point3d(0, 1, 0)
-            If insertpt.X < XXXY.X Then
+            AxisPoint = New Point3d(0, 1, 0)
+            If insertpt.X < AxisPoint.X Then
                 ' With the mirror line at X = 0, both branches give the negated X. A port at (-3,
-                ' 2, 5) gives ab = 3 and returns (3, 2, 0), and Z is always set to 0.
-                Dim ab As Double = Abs(Abs(XXXY.X) - Abs(insertpt.X))
-                Dim xxy2 As Point3d = New Point3d(XXXY.X + ab, insertpt.Y, 0)
-                Return xxy2
+                ' 2, 5) gives distToAxis = 3 and returns (3, 2, 0), and Z is always set to 0.
+                Dim distToAxis As Double = Abs(Abs(AxisPoint.X) - Abs(insertpt.X))
+                Dim mirroredPoint As Point3d = New Point3d(AxisPoint.X + distToAxis, insertpt.Y, 0)
+                Return mirroredPoint
             Else
 
-                Dim ab As Double = Abs(Abs(insertpt.X) - Abs(XXXY.X))
-                Dim xxy2 As Point3d = New Point3d(XXXY.X - ab, insertpt.Y, 0)
-                Return xxy2
+                Dim distToAxis As Double = Abs(Abs(insertpt.X) - Abs(AxisPoint.X))
+                Dim mirroredPoint As Point3d = New Point3d(AxisPoint.X - distToAxis, insertpt.Y, 0)
+                Return mirroredPoint
             End If
         Else
-            XXXY = New Point3d(1, 0, 0)
+            AxisPoint = New Point3d(1, 0, 0)
 
             ' The same rule applies on the Y axis: (4, 2) becomes (4, -2) and (4, -2) becomes (4,
             ' 2), again with Z set to 0.
-            If insertpt.Y > XXXY.Y Then
-                Dim ab As Double = Abs(Abs(insertpt.Y) - Abs(XXXY.Y))
-                Dim xxy2 As Point3d = New Point3d(insertpt.X, XXXY.Y - ab, 0)
-                Return xxy2
+            If insertpt.Y > AxisPoint.Y Then
+                Dim distToAxis As Double = Abs(Abs(insertpt.Y) - Abs(AxisPoint.Y))
+                Dim mirroredPoint As Point3d = New Point3d(insertpt.X, AxisPoint.Y - distToAxis, 0)
+                Return mirroredPoint
             Else
-                Dim ab As Double = Abs(Abs(XXXY.Y) - Abs(insertpt.Y))
-                Dim xxy2 As Point3d = New Point3d(insertpt.X, XXXY.Y + ab, 0)
-                Return xxy2
+                Dim distToAxis As Double = Abs(Abs(AxisPoint.Y) - Abs(insertpt.Y))
+                Dim mirroredPoint As Point3d = New Point3d(insertpt.X, AxisPoint.Y + distToAxis, 0)
+                Return mirroredPoint
             End If
 
         End If

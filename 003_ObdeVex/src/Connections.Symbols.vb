@@ -121,14 +121,14 @@ Partial Public Class Connections
                    (polyObj.NumberOfVertices = 3 AndAlso polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1)) OrElse
                    (polyObj.NumberOfVertices = 3 AndAlso polyObj.GetPoint2dAt(1) = polyObj.GetPoint2dAt(2)) OrElse
                    (polyObj.NumberOfVertices = 4 AndAlso polyObj.GetPoint2dAt(0) = polyObj.GetPoint2dAt(1) AndAlso polyObj.GetPoint2dAt(2) = polyObj.GetPoint2dAt(3)) Then
-                Dim msPowerSupplyPoints As New Point3dCollection
+                Dim InterPoints As New Point3dCollection
                 ' ExtendBoth treats both the symbol and the line as unbounded, so a point is found
                 ' for any non-parallel pair and the distance checks below do the real test.
-                polyObj.IntersectWith(pl, Intersect.ExtendBoth, msPowerSupplyPoints,
+                polyObj.IntersectWith(pl, Intersect.ExtendBoth, InterPoints,
                                       ext1Val, ext2Val)
                 Dim result = False
-                If msPowerSupplyPoints.Count > 0 Then
-                    Dim intersectPoint As Point3d = msPowerSupplyPoints(0)
+                If InterPoints.Count > 0 Then
+                    Dim intersectPoint As Point3d = InterPoints(0)
                     Dim symStart As Point3d = polyObj.StartPoint
                     Dim symEnd As Point3d = polyObj.EndPoint
 
@@ -220,20 +220,20 @@ Partial Public Class Connections
             If objsymbolprop Is Nothing Then
                 objsymbolprop = New SymbolProperty(acDocument, objutility, ObjSettingsutility, objhydrawunits)
             End If
-            Dim colorValue As String
+            Dim discHandle As String
             For Each rb As TypedValue In resbuf
                 If rb.TypeCode = 1000 Then
-                    colorValue = rb.Value.ToString()
+                    discHandle = rb.Value.ToString()
                     ' Each string entry in the OrificeDisk XData is read as a numeric handle of a
                     ' disc block reference.
-                    Dim objTblId As ObjectId = acDocument.Database.GetObjectId(False, New Handle(CLng(colorValue)), 0)
+                    Dim objTblId As ObjectId = acDocument.Database.GetObjectId(False, New Handle(CLng(discHandle)), 0)
                     Dim discBlkRef As BlockReference = acTrans.GetObject(objTblId, OpenMode.ForRead)
-                    Dim distance As Point3d = discBlkRef.Position
+                    Dim discPosition As Point3d = discBlkRef.Position
                     ' The disc is moved to the nearest point on acPline itself, not its extension,
                     ' and its balloons are moved by the same displacement.
-                    Dim closestPoint As Point3d = acPline.GetClosestPointTo(distance, False)
+                    Dim closestPoint As Point3d = acPline.GetClosestPointTo(discPosition, False)
                     discBlkRef.UpgradeOpen()
-                    Dim mattrans As Matrix3d = Matrix3d.Displacement(distance.GetVectorTo(closestPoint))
+                    Dim mattrans As Matrix3d = Matrix3d.Displacement(discPosition.GetVectorTo(closestPoint))
                     discBlkRef.TransformBy(mattrans)
                     discBlkRef.DowngradeOpen()
                     objsymbolprop.RelocateBalloons(discBlkRef, mattrans, acTrans, False)
@@ -439,15 +439,15 @@ Partial Public Class Connections
             ' Extents are measured on a copy transformed by the subsystem block, so the boundary
             ' is in the subsystem's outer coordinates, while the key and scale still come from the
             ' untransformed blkRef.
-            Dim creferenceStation As BlockReference = blkRef.GetTransformedCopy(SubsysBlk.BlockTransform)
+            Dim transformedBlkRef As BlockReference = blkRef.GetTransformedCopy(SubsysBlk.BlockTransform)
 
             If Not SymbolsCollection.ContainsKey(blkRef.ObjectId) Then
-                Dim tmp As SymbolData = New SymbolData(blkRef.ObjectId, creferenceStation.GeometryExtentsBestFit, blkRef.ScaleFactors.X)
+                Dim tmp As SymbolData = New SymbolData(blkRef.ObjectId, transformedBlkRef.GeometryExtentsBestFit, blkRef.ScaleFactors.X)
                 SymbolsCollection.Add(blkRef.ObjectId, tmp)
             Else
-                SymbolsCollection(blkRef.ObjectId).UpdateBoundary(creferenceStation.GeometryExtentsBestFit)
+                SymbolsCollection(blkRef.ObjectId).UpdateBoundary(transformedBlkRef.GeometryExtentsBestFit)
             End If
-            creferenceStation.Dispose()
+            transformedBlkRef.Dispose()
         Catch
         End Try
     End Sub

@@ -448,8 +448,8 @@ Partial Public Class Connections
                             objsymbolprop = New SymbolProperty(acDocument, objutility, ObjSettingsutility, objhydrawunits)
                         End If
                         Dim LTs As LongTransaction = LongTrans.GetObject(OpenMode.ForWrite, False)
-                        Dim TIDS As ObjectId = LTs.OriginBlock
-                        Dim Mdlblk As BlockTableRecord = TIDS.GetObject(OpenMode.ForRead, False)
+                        Dim OriginBlockId As ObjectId = LTs.OriginBlock
+                        Dim Mdlblk As BlockTableRecord = OriginBlockId.GetObject(OpenMode.ForRead, False)
                         Dim mdlblkitr As BlockTableRecordEnumerator = Mdlblk.GetEnumerator
                         ' Item(0) throws when the edited block has no reference. The outer Catch
                         ' then aborts the transaction.
