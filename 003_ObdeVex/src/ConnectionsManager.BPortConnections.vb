@@ -405,12 +405,12 @@ Partial Public Class ConnectionsManager
         conn.UpgradeOpen()
         acDocument = Core.Application.DocumentManager.MdiActiveDocument
 
-        Dim appRegTable1 As String = "JumpingReference"
-        Dim tableData1 As String = String.Empty
+        Dim appName As String = "JumpingReference"
+        Dim endName As String = String.Empty
         If Spoint = True Then
-            tableData1 = "StartPoint"
+            endName = "StartPoint"
         Else
-            tableData1 = "EndPoint"
+            endName = "EndPoint"
         End If
 
         Dim displayNameHandle As String = "DisplayNameHandle"
@@ -421,10 +421,10 @@ Partial Public Class ConnectionsManager
 
             ' XData can only be attached under a registered application name, so the name is
             ' registered once for each drawing.
-            If Not DirectCast(objRegTable, SymbolTable).Has(appRegTable1) Then
+            If Not DirectCast(objRegTable, SymbolTable).Has(appName) Then
                 Dim objRegAppTblRec As New RegAppTableRecord
 
-                objRegAppTblRec.Name = appRegTable1
+                objRegAppTblRec.Name = appName
                 objRegTable.Add(objRegAppTblRec)
                 acTrans.AddNewlyCreatedDBObject(objRegAppTblRec, True)
             End If
@@ -440,7 +440,7 @@ Partial Public Class ConnectionsManager
             If appXEle Is Nothing = True Then
 
                 Dim itemXEle As XElement = New XElement(displayNameHandle, JumpingReferenceHandleValue)
-                Dim addItemXEle As XElement = New XElement("DisplayNameName", tableData1)
+                Dim addItemXEle As XElement = New XElement("DisplayNameName", endName)
                 Dim addItemNameXEle As XElement = New XElement(displayNamelAignment, Alignment)
 
                 SymbolXElem.Add(addItemXEle)
@@ -452,7 +452,7 @@ Partial Public Class ConnectionsManager
 
             ' Create a ResultBuffer with our UTF-8 encoded data
             Dim rbApp As New ResultBuffer
-            rbApp.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, appRegTable1))
+            rbApp.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, appName))
 
             Dim encoding As New System.Text.UTF8Encoding()
             Dim xmlBytes As Byte() = encoding.GetBytes(appXDoc.ToString())

@@ -54,8 +54,8 @@ Partial Public Class ConnectionsManager
                 Else
                     ' An entity with a null Id is not in a database, so it cannot be looked up in
                     ' the connection list.
-                    Dim test As ObjectId = drawable.Id
-                    If test.IsNull Then
+                    Dim DrawableId As ObjectId = drawable.Id
+                    If DrawableId.IsNull Then
                         Return MyBase.WorldDraw(drawable, wd)
                     End If
 

@@ -474,9 +474,9 @@ Partial Public Class ConnectionsManager
 
             ' Only block references are expected; this cast sits outside the Try, so any other
             ' drawable throws out of WorldDraw.
-            Dim Oldmerbr = CType(drawable, BlockReference)
+            Dim ErrorDotRef = CType(drawable, BlockReference)
 
-            Dim doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.GetDocument(Oldmerbr.Database)
+            Dim doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.GetDocument(ErrorDotRef.Database)
 
 
             Dim scalefactor As Double
@@ -519,7 +519,7 @@ Partial Public Class ConnectionsManager
                 End With
 
 
-                Dim oPos As Point3d = Oldmerbr.Position
+                Dim oPos As Point3d = ErrorDotRef.Position
 
                 Dim unScaleFactor As Double
 
@@ -538,11 +538,11 @@ Partial Public Class ConnectionsManager
 
                 ' The block is opened for write only long enough to set its scale, then returned
                 ' to read so drawing continues on a read-open entity.
-                Oldmerbr.UpgradeOpen()
+                ErrorDotRef.UpgradeOpen()
 
-                Oldmerbr.ScaleFactors = New Scale3d(scalefactor * unScaleFactor)
+                ErrorDotRef.ScaleFactors = New Scale3d(scalefactor * unScaleFactor)
 
-                Oldmerbr.DowngradeOpen()
+                ErrorDotRef.DowngradeOpen()
 
                 Return MyBase.WorldDraw(drawable, wd)
 

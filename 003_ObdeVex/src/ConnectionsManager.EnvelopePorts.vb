@@ -19,7 +19,7 @@ Partial Public Class ConnectionsManager
     Sub UpdatePortOnEnvLine(EnvelopeID As ObjectId, ByVal oConProp As ConnectionProperties)
         Dim acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
 
-        Dim SystemRegAppTableRecord = "EnvelopeData"
+        Dim EnvelopeAppName = "EnvelopeData"
 
         Try
             Dim oBlkRef As BlockReference
@@ -38,18 +38,18 @@ Partial Public Class ConnectionsManager
             ' branches below, so CloseLine and CloseBorder then stay as new, empty lines.
             Dim PortPosition As Integer = 5
             Dim FoundPortPosition As Integer
-            Dim UnitOpID_data As ResultBuffer
+            Dim EnvelopeXData As ResultBuffer
 
             For Each ID As ObjectId In PortIds
 
                 oBlkRef = acTrans.GetObject(ID, OpenMode.ForRead)
-                UnitOpID_data = oBlkRef.GetXDataForApplication(SystemRegAppTableRecord)
+                EnvelopeXData = oBlkRef.GetXDataForApplication(EnvelopeAppName)
 
                 Dim oBoundary As Polyline = CreateBoundary(oBlkRef.GeometryExtentsBestFit())
 
-                If UnitOpID_data IsNot Nothing Then
+                If EnvelopeXData IsNot Nothing Then
 
-                    For Each typedVal As TypedValue In UnitOpID_data
+                    For Each typedVal As TypedValue In EnvelopeXData
                         ' 1000 holds the envelope handle, 1040 the side code (0 top, 1 bottom, 2
                         ' left, 4 right) and 1041 the direction flag. They are written in this
                         ' order at 182-184.
@@ -175,10 +175,10 @@ Partial Public Class ConnectionsManager
                         ' A linked port that cannot reach its side keeps only the application name
                         ' in its xdata. This drops its envelope handle, position and direction.
                         If MovedToAPosion = False Then
-                            If UnitOpID_data IsNot Nothing Then
+                            If EnvelopeXData IsNot Nothing Then
                                 oBlkRef.UpgradeOpen()
-                                oBlkRef.XData = New ResultBuffer(New TypedValue(1001, SystemRegAppTableRecord))
-                                UnitOpID_data.Dispose()
+                                oBlkRef.XData = New ResultBuffer(New TypedValue(1001, EnvelopeAppName))
+                                EnvelopeXData.Dispose()
                             End If
                         End If
 
@@ -191,11 +191,11 @@ Partial Public Class ConnectionsManager
                     ' ByRef.
                     Dim bMoved As Boolean = CheckPortEnvelopIntersection(ComponentPgLine, oBlkRef, FoundPortPosition, OpDirection)
                     If bMoved Then
-                        Dim UnitOpID_dataBff As New ResultBuffer
-                        UnitOpID_dataBff.Add(New TypedValue(1001, SystemRegAppTableRecord))
-                        UnitOpID_dataBff.Add(New TypedValue(1000, ComponentPgLine.ObjectId.Handle.Value))
-                        UnitOpID_dataBff.Add(New TypedValue(1040, FoundPortPosition))
-                        UnitOpID_dataBff.Add(New TypedValue(1041, OpDirection))
+                        Dim NewEnvelopeXData As New ResultBuffer
+                        NewEnvelopeXData.Add(New TypedValue(1001, EnvelopeAppName))
+                        NewEnvelopeXData.Add(New TypedValue(1000, ComponentPgLine.ObjectId.Handle.Value))
+                        NewEnvelopeXData.Add(New TypedValue(1040, FoundPortPosition))
+                        NewEnvelopeXData.Add(New TypedValue(1041, OpDirection))
 
                         Dim acRegAppTbl As RegAppTable
                         ' Get the identifier of the RegAppTable from the currenct working database.
@@ -206,10 +206,10 @@ Partial Public Class ConnectionsManager
 
                         ' The application name must be in the RegAppTable before xdata for it can
                         ' be attached to an entity.
-                        If acRegAppTbl.Has(UnitOpID_dataBff.AsArray()(0).Value) = False Then
+                        If acRegAppTbl.Has(NewEnvelopeXData.AsArray()(0).Value) = False Then
                             Dim acRegAppTblRcd As RegAppTableRecord
                             ' Create new RegAppTable record with the application name.
-                            acRegAppTblRcd = New RegAppTableRecord With {.Name = UnitOpID_dataBff.AsArray()(0).Value}
+                            acRegAppTblRcd = New RegAppTableRecord With {.Name = NewEnvelopeXData.AsArray()(0).Value}
 
                             ' Add the new RegAppTable record to the RegAppTable and to the transaction.
                             acRegAppTbl.Add(acRegAppTblRcd)
@@ -217,7 +217,7 @@ Partial Public Class ConnectionsManager
                         End If
                         oBlkRef.UpgradeOpen()
 
-                        oBlkRef.XData = UnitOpID_dataBff
+                        oBlkRef.XData = NewEnvelopeXData
                     End If
                 End If
                 oBoundary.Dispose()
@@ -250,9 +250,9 @@ Partial Public Class ConnectionsManager
     ' *******************************************************************************
     Private Function oEntOriginalHandle(oEnt As Entity)
 
-        Dim UnitOpID_data As ResultBuffer = oEnt.GetXDataForApplication("ComponentHandleStr")
-        If Not UnitOpID_data Is Nothing Then
-            For Each typedVal As TypedValue In UnitOpID_data
+        Dim HandleXData As ResultBuffer = oEnt.GetXDataForApplication("ComponentHandleStr")
+        If Not HandleXData Is Nothing Then
+            For Each typedVal As TypedValue In HandleXData
                 Try
 
                     ' The 1004 chunk holds XML text. A value that fails to parse or has no
@@ -306,8 +306,8 @@ Partial Public Class ConnectionsManager
 
         ' Positioning the Symbol with reference to the Start Point
         Dim PMiddle_W As New Point3d(Pbottom.X + ((PtopW.X - Pbottom.X) / 2), Pbottom.Y + ((PtopW.Y - Pbottom.Y) / 2), 0)
-        Dim Side234Height = (PtopW.Y - Pbottom.Y) / 4
-        Dim TopBottomWidth = (PtopW.X - Pbottom.X) / 4
+        Dim QuarterHeight = (PtopW.Y - Pbottom.Y) / 4
+        Dim QuarterWidth = (PtopW.X - Pbottom.X) / 4
 
         Dim TorB As New List(Of Line)
         Dim RorL As New List(Of Line)
@@ -365,7 +365,7 @@ Partial Public Class ConnectionsManager
                     ' Example: port extents (0,0)-(8,4) give a middle of (4,2), a quarter height
                     ' of 1 and a quarter width of 2. So on TOP or BOTTOM the second hit point
                     ' counts as middle aligned when its Y is between 1 and 3.
-                    If PMiddle_W.Y + Side234Height > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - Side234Height Then
+                    If PMiddle_W.Y + QuarterHeight > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - QuarterHeight Then
                         MiddleAlligned = True
 
                     Else
@@ -375,7 +375,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "BOTTOM" Then
                     oPosion = 1
-                    If PMiddle_W.Y + Side234Height > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - Side234Height Then
+                    If PMiddle_W.Y + QuarterHeight > acIntersecColl(acIntersecColl.Count - 1).Y And acIntersecColl(acIntersecColl.Count - 1).Y > PMiddle_W.Y - QuarterHeight Then
                         MiddleAlligned = True
 
                     Else
@@ -385,7 +385,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "LEFT" Then
                     oPosion = 2
-                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - TopBottomWidth Then
+                    If PMiddle_W.X + QuarterWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - QuarterWidth Then
                         MiddleAlligned = True
 
                     Else
@@ -395,7 +395,7 @@ Partial Public Class ConnectionsManager
                     Return True
                 ElseIf item.Key = "RIGHT" Then
                     oPosion = 4
-                    If PMiddle_W.X + TopBottomWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - TopBottomWidth Then
+                    If PMiddle_W.X + QuarterWidth > acIntersecColl(acIntersecColl.Count - 1).X And acIntersecColl(acIntersecColl.Count - 1).X > PMiddle_W.X - QuarterWidth Then
                         MiddleAlligned = True
 
                     Else
@@ -455,7 +455,7 @@ Partial Public Class ConnectionsManager
         Dim connectionColl As New Collection
         Dim connectionDIC As New Dictionary(Of ObjectId, Collection)
 
-        Dim perDocPID_List = PerDocConnections(acDocument)
+        Dim DocConnections = PerDocConnections(acDocument)
         Dim TmpSymProp As New SymbolProperty(acDocument)
         Using acTrans As Transaction = acDocument.TransactionManager.StartTransaction()
 
@@ -463,7 +463,7 @@ Partial Public Class ConnectionsManager
             ' the rows gathered so far are still returned.
             Using acLockDoc As DocumentLock = acDocument.LockDocument(DocumentLockMode.ProtectedAutoWrite, Nothing, Nothing, False)
                 Try
-                    For Each cc As Connection In perDocPID_List.GetConnectionsCollection.Values
+                    For Each cc As Connection In DocConnections.GetConnectionsCollection.Values
                         ' Read the symbolID string from the Connection
                         connectionColl = New Collection
                         ' "To" comes from the end not flagged as start, and "From" from the start
@@ -518,9 +518,9 @@ Partial Public Class ConnectionsManager
                 ' fail on them.
                 If Not sys.IsNull AndAlso Not sys.IsErased Then
                     Dim sysObj As BlockReference = acTrans.GetObject(sys, OpenMode.ForRead)
-                    Dim UnitOpID_data As ResultBuffer = sysObj.GetXDataForApplication("JumpingReference")
+                    Dim JumpRefXData As ResultBuffer = sysObj.GetXDataForApplication("JumpingReference")
 
-                    If UnitOpID_data IsNot Nothing Then
+                    If JumpRefXData IsNot Nothing Then
                         Return sys
                     End If
                 End If

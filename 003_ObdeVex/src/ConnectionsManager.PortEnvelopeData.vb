@@ -89,8 +89,8 @@ Partial Public Class ConnectionsManager
                 Dim Terminatorblk As BlockReference = CType(ent, BlockReference)
                 Dim Ternsname As String = ""
                 If Terminatorblk.IsDynamicBlock Then
-                    Dim Tername As BlockTableRecord = CType(acTrans.GetObject(Terminatorblk.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord)
-                    Ternsname = Tername.Name
+                    Dim DynBlkTblRec As BlockTableRecord = CType(acTrans.GetObject(Terminatorblk.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord)
+                    Ternsname = DynBlkTblRec.Name
                 Else
                     Ternsname = Terminatorblk.Name
                 End If
@@ -130,8 +130,8 @@ Partial Public Class ConnectionsManager
                 Dim Terminatorblk As BlockReference = CType(ent, BlockReference)
                 Dim Ternsname As String = ""
                 If Terminatorblk.IsDynamicBlock Then
-                    Dim Tername As BlockTableRecord = CType(acTrans.GetObject(Terminatorblk.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord)
-                    Ternsname = Tername.Name
+                    Dim DynBlkTblRec As BlockTableRecord = CType(acTrans.GetObject(Terminatorblk.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord)
+                    Ternsname = DynBlkTblRec.Name
                 Else
                     Ternsname = Terminatorblk.Name
                 End If
@@ -458,12 +458,12 @@ Partial Public Class ConnectionsManager
                     Else
                         acLine = New Line(pline.GetPoint3dAt(ii), pline.GetPoint3dAt(0))
                     End If
-                    Dim col320 As New Point3dCollection()
+                    Dim acIntersecColl As New Point3dCollection()
                     Dim ivoid As New IntPtr()
                     ' OnBothOperands counts only real contact, not contact with the extended
                     ' lines.
-                    acLine.IntersectWith(acExtPort, Intersect.OnBothOperands, col320, ivoid, ivoid)
-                    If col320.Count > 0 Then
+                    acLine.IntersectWith(acExtPort, Intersect.OnBothOperands, acIntersecColl, ivoid, ivoid)
+                    If acIntersecColl.Count > 0 Then
 
                         Dim vectorlineborder As Vector3d = acLine.StartPoint.GetVectorTo(acLine.EndPoint)
                         ' The side code comes from the edge's direction, not its place. A

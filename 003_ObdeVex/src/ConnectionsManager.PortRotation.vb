@@ -90,15 +90,15 @@ Partial Public Class ConnectionsManager
                     End If
                 End If
             Else
-                Dim adf As AttributeReference = CType(ent, AttributeReference)
+                Dim acAttRef As AttributeReference = CType(ent, AttributeReference)
                 Dim TagValue As String = "ITEM#"
                 ' Attributes tagged ITEM# (in any case) are neither rotated nor moved.
-                If Not adf.Tag.ToUpperInvariant = TagValue Then
-                    adf.TransformBy(curTransMat)
-                    If Not adf.TextString.Trim = String.Empty Then
-                        Dim attExtents As Extents3d = adf.GeometricExtents
-                        adf.Rotation = adf.Rotation - RotationAngle
-                        adf.Position = GetLocationAfterReset(adf.Position, attExtents, adf.GeometricExtents)
+                If Not acAttRef.Tag.ToUpperInvariant = TagValue Then
+                    acAttRef.TransformBy(curTransMat)
+                    If Not acAttRef.TextString.Trim = String.Empty Then
+                        Dim attExtents As Extents3d = acAttRef.GeometricExtents
+                        acAttRef.Rotation = acAttRef.Rotation - RotationAngle
+                        acAttRef.Position = GetLocationAfterReset(acAttRef.Position, attExtents, acAttRef.GeometricExtents)
                     End If
                 End If
             End If

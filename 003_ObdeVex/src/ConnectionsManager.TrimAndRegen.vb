@@ -246,7 +246,7 @@ Partial Public Class ConnectionsManager
             Dim ActiveDoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim acTrans As Transaction = ActiveDoc.Database.TransactionManager.StartTransaction()
             Try
-                Dim acTrimmedPolyID = CType(acTrans.GetObject(TrimmedConID, OpenMode.ForRead), Polyline)
+                Dim acTrimmedPoly = CType(acTrans.GetObject(TrimmedConID, OpenMode.ForRead), Polyline)
                 Dim obFunc As New ConnectionProperties(ActiveDoc)
                 If ObjSetting Is Nothing Then ObjSetting = New Settings()
                 Dim ObjSettings As Settings = Me.ObjSetting
@@ -314,7 +314,7 @@ Partial Public Class ConnectionsManager
                         End If
                     Next
                 Else
-                    obFunc.UpdateLocationOfOtherDisplayTextAfterTrim(acTrimmedPolyID, acTrans)
+                    obFunc.UpdateLocationOfOtherDisplayTextAfterTrim(acTrimmedPoly, acTrans)
                 End If
 
 
@@ -337,23 +337,23 @@ Partial Public Class ConnectionsManager
         ' Existing display-text handles on the piece are cleared before its own label is shown.
         oConnection.RemoveAllDisplayTextHandlesFromLine(acPLine)
 
-        Dim acTrimmedPolyID = CType(acTrans.GetObject(TrimmedConID, OpenMode.ForRead), Polyline)
+        Dim acTrimmedPoly = CType(acTrans.GetObject(TrimmedConID, OpenMode.ForRead), Polyline)
 
-        Dim labelValue As String = oConnection.GetPropValue(acTrans, acTrimmedPolyID, "ItemID", "InternalProperties")
+        Dim labelValue As String = oConnection.GetPropValue(acTrans, acTrimmedPoly, "ItemID", "InternalProperties")
         Dim labelProperty As PropertySpec = New PropertySpec("ItemID", "Label", labelValue)
         oConnection.UpadateInternalPropertyValue(acPLine, labelProperty)
         oConnection.ShowLabelValue(acPLine.ObjectId, labelValue)
 
         'copy dispaly properties
         Try
-            Dim oResbuffer As ResultBuffer = oConnection.ReadDisplayPropertiesAsResultBuffer(acTrimmedPolyID)
+            Dim oResbuffer As ResultBuffer = oConnection.ReadDisplayPropertiesAsResultBuffer(acTrimmedPoly)
             oConnection.SaveDisplayProperties(acPLine, oResbuffer)
             'copy displaytext visiblilty xdata
             Dim obDispTextHand As String = PublicFunctions.GetDisplayTextHandle(acPLine)
             ' This reads the display text of the piece, so it must come after ShowLabelValue
             ' above.
             Dim obDispText As MText = CType(acTrans.GetObject(PublicFunctions.GetObjectIDFromHandle(obDispTextHand), OpenMode.ForRead), MText)
-            obDispTextHand = PublicFunctions.GetDisplayTextHandle(acTrimmedPolyID)
+            obDispTextHand = PublicFunctions.GetDisplayTextHandle(acTrimmedPoly)
             Dim TrimmedobDispText As MText = CType(acTrans.GetObject(PublicFunctions.GetObjectIDFromHandle(obDispTextHand), OpenMode.ForRead), MText)
             obDispText.UpgradeOpen()
             obDispText.XData = TrimmedobDispText.GetXDataForApplication("HyDrawConTextVisible")
@@ -362,7 +362,7 @@ Partial Public Class ConnectionsManager
         End Try
 
         oConnection.ShowHideDisplayText(acPLine, "", True)
-        oConnection.UpdateLocationOfOtherDisplayTextAfterTrim(acTrimmedPolyID, acTrans)
+        oConnection.UpdateLocationOfOtherDisplayTextAfterTrim(acTrimmedPoly, acTrans)
     End Sub
     Private Sub CommandFailedOrCanceledHandler(sender As Object, e As CommandEventArgs)
         ' Only the document this manager was created for is handled, and only while it is active.

@@ -250,13 +250,13 @@ Partial Public Class ConnectionsManager
                     End If
 
                 Else
-                    Dim xdataTortRes As ResultBuffer
+                    Dim EntXData As ResultBuffer
 
                     ' An entity carrying "HyDrawDesignNotes" xdata is never checked for
                     ' "JumpingReference" xdata.
-                    xdataTortRes = acEnt.GetXDataForApplication("HyDrawDesignNotes")
-                    If Not xdataTortRes Is Nothing Then
-                        Dim Temprb As ResultBufferEnumerator = xdataTortRes.GetEnumerator()
+                    EntXData = acEnt.GetXDataForApplication("HyDrawDesignNotes")
+                    If Not EntXData Is Nothing Then
+                        Dim Temprb As ResultBufferEnumerator = EntXData.GetEnumerator()
                         While Temprb.MoveNext()
 
                             Dim rb As TypedValue = Temprb.Current
@@ -291,11 +291,11 @@ Partial Public Class ConnectionsManager
                         End While
                     Else
 
-                        xdataTortRes = acEnt.GetXDataForApplication("JumpingReference")
-                        If Not xdataTortRes Is Nothing Then
+                        EntXData = acEnt.GetXDataForApplication("JumpingReference")
+                        If Not EntXData Is Nothing Then
                             nestedCount = 0
                             Dim Lineintersectionhandle As String = String.Empty
-                            Dim Temprb As ResultBufferEnumerator = xdataTortRes.GetEnumerator()
+                            Dim Temprb As ResultBufferEnumerator = EntXData.GetEnumerator()
                             Dim rb As TypedValue
                             While Temprb.MoveNext()
 
@@ -415,10 +415,10 @@ Partial Public Class ConnectionsManager
     ''' </summary>
     Private Function GetConnectionHandleFromJumpingReference(ByVal acEntity As Autodesk.AutoCAD.DatabaseServices.Entity) As String
         Dim Lineintersectionhandle As String = String.Empty
-        Dim xdataTortRes = acEntity.GetXDataForApplication("JumpingReference")
-        If Not xdataTortRes Is Nothing Then
+        Dim JumpRefXData = acEntity.GetXDataForApplication("JumpingReference")
+        If Not JumpRefXData Is Nothing Then
             Dim nestedCount As Integer = 0
-            Dim Temprb As ResultBufferEnumerator = xdataTortRes.GetEnumerator()
+            Dim Temprb As ResultBufferEnumerator = JumpRefXData.GetEnumerator()
             While Temprb.MoveNext()
 
                 Dim rb As TypedValue = Temprb.Current
