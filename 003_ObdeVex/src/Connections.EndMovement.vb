@@ -55,7 +55,6 @@ Partial Public Class Connections
                 Else
                     Dim NewMovementDirection As Vector3d
                     Dim DirectionOfMov As Vector3d
-                    Dim segCounter As Integer = 0
                     DirectionOfMov = ConLine.GetPoint3dAt(SecPointIndex).GetVectorTo(ConLine.GetPoint3dAt(PointIndex)).GetNormal
                     Dim nearestBehindDistance As Double = 1000000.0
                     Dim nearestAheadDistance As Double = 1000000.0
@@ -374,13 +373,10 @@ Partial Public Class Connections
     Private Function GetSegInDirectionOfMovement(ByVal ConLine As Polyline, ByVal MovementDirection As Vector3d, ByVal oTol As Tolerance, ByVal isStartPoint As Boolean) As Integer
         Dim VertexBeginPoint, VertexEndPoint As Point3d
         Dim DirectionVector As Vector3d
-        Dim newline As Line
         If isStartPoint Then
             For i = 0 To ConLine.NumberOfVertices - 2
                 VertexBeginPoint = ConLine.GetPoint3dAt(i)
                 VertexEndPoint = ConLine.GetPoint3dAt(i + 1)
-                newline = New Line(VertexBeginPoint, VertexEndPoint)
-                newline.Dispose()
                 DirectionVector = VertexBeginPoint.GetVectorTo(VertexEndPoint).GetNormal
                 If DirectionVector.IsParallelTo(MovementDirection, oTol) Then
                     If DirectionVector.IsCodirectionalTo(MovementDirection, oTol) Then
@@ -402,8 +398,6 @@ Partial Public Class Connections
             For i = ConLine.NumberOfVertices - 1 To 1 Step -1
                 VertexBeginPoint = ConLine.GetPoint3dAt(i)
                 VertexEndPoint = ConLine.GetPoint3dAt(i - 1)
-                newline = New Line(VertexBeginPoint, VertexEndPoint)
-                newline.Dispose()
                 DirectionVector = VertexBeginPoint.GetVectorTo(VertexEndPoint).GetNormal
                 If DirectionVector.IsParallelTo(MovementDirection, oTol) Then
                     If DirectionVector.IsCodirectionalTo(MovementDirection, oTol) Then

@@ -161,9 +161,6 @@ Partial Public Class Connections
                         endPointBlockReference.UpgradeOpen()
 
                         endPointBlockReference.TransformBy(vec)
-                        Dim MaxPoint1 As Point3d = endPointBlockReference.GeometryExtentsBestFit.MaxPoint
-                        Dim MinPoint1 As Point3d = endPointBlockReference.GeometryExtentsBestFit.MinPoint
-                        Dim NewLocation1 As New Point3d(MinPoint1.X + ConnDisk, (MaxPoint1.Y + MinPoint1.Y) / 2, 0)
 
                     ElseIf EndPointAlignment.ToUpperInvariant = "TOP" Then
                         Dim MaxPoint As Point3d = endPointBlockReference.GeometryExtentsBestFit.MaxPoint
@@ -262,7 +259,6 @@ Partial Public Class Connections
 #Region "Jumping"
 
     Private Sub AddConnectionToRegenForJumper(dbObj As Polyline, ByRef ConnectionsToRegenerate As ObjectIdCollection)
-        Dim ConnectedLinesPoint = New Point3dCollection()
 
 
         Dim ConnectedConnectionswithJumpingreference As ObjectIdCollection

@@ -151,8 +151,6 @@ Partial Public Class Connections
                 End If
                 Dim _ed As Editor = acDocument.Editor
                 Dim ObjIDCol As New ObjectIdCollection
-                Dim pPt3d As New Point3d
-                Dim pPt3d1 As New Point3d
                 For Each _connLine As KeyValuePair(Of ObjectId, ObjectIdCollection) In OverlappDict
 
                     Dim _Line As Polyline = acTrans.GetObject(_connLine.Key, OpenMode.ForWrite)
@@ -164,7 +162,6 @@ Partial Public Class Connections
                         End If
                     Next
                     ConLineSET.Add(_Line.StartPoint)
-                    Dim cnt As Integer = 0
                     Dim _Pse As PromptSelectionResult = Nothing
                     ' The crossing selection picks up blocks inside or touching the polygon built
                     ' from the line's vertices.
@@ -234,8 +231,6 @@ Partial Public Class Connections
             Dim Conn As Connection = ConnectionsManager.GetConnection(acDocument, ConLine.ObjectId)
             Dim startPoint As New Point3d
             Dim endPoint As New Point3d
-            Dim startPoint1 As New Point3d
-            Dim endPoint1 As New Point3d
             Dim ln As New Line
             For i As Integer = 0 To ConLine.NumberOfVertices - 2
                 startPoint = ConLine.GetPoint3dAt(i)
@@ -265,9 +260,7 @@ Partial Public Class Connections
     ''' </summary>
     Private Function NotLetConnectionsToOverlap(acTrans As Transaction, FirstSymbolObjID As ObjectId, SecondSymbolObjID As ObjectId, ByRef startPoint As Point3d, ByRef endPoint As Point3d, OriginalConnecioObjID As ObjectId, ConnObjCol As ObjectIdCollection, ByRef SymbolClearance As Point2d, GridSpace As Point2d, drgSetting As Settings)
         Dim Direction As String = String.Empty
-        Dim OverLap As Boolean = False
         Try
-            Dim count As Integer = 0
             Dim ConnLn As New Polyline(2)
 
             ConnLn.AddVertexAt(0, New Point2d(startPoint.X, startPoint.Y), 0, 0, 0)
@@ -336,7 +329,6 @@ Partial Public Class Connections
 
     Private Function NotLetConnectionsToOverlap1(acTrans As Transaction, FirstSymbolObjID As ObjectId, SecondSymbolObjID As ObjectId, ByRef startPoint As Point3d, ByRef endPoint As Point3d, OriginalConnecioObjID As ObjectId, ConnObjCol As ObjectIdCollection, ByRef SymbolClearance As Point2d)
         Dim Direction As String = String.Empty
-        Dim OverLap As Boolean = False
         ' The step is twice Clearance, raised to the grid unit on each axis while snap is on. For
         ' example, Clearance 0.25 gives 0.5, or 1 with a grid of 1.
         Dim grdsp As Double = Clearance * 2
@@ -357,7 +349,6 @@ Partial Public Class Connections
         End If
 
         Try
-            Dim count As Integer = 0
             Dim ConnLn As New Polyline(2)
 
             ConnLn.AddVertexAt(0, New Point2d(startPoint.X, startPoint.Y), 0, 0, 0)

@@ -174,7 +174,6 @@ Partial Public Class Connections
         Dim ClosestPt1 As New Acg.Point3d
         Dim VertexPtPrev As New Acg.Point3d
         Dim VertexPtNext As New Acg.Point3d
-        Dim PtAtRetract As Acg.Point3d = PivotPoint
         Dim Tolerance As New Acg.Tolerance(0.01, 0.01)
         Dim Startvertex As Integer = 0
         If isStartPoint Then
@@ -287,15 +286,12 @@ Partial Public Class Connections
         Try
             If Not ConLine.NumberOfVertices > 1 Then Return False
             Dim EndConnectedTo As Acd.Entity = Nothing
-            Dim ConnectedToPortOfOtherSymbol As Boolean = False
             If Not EndConnectedToSymID.IsNull Then EndConnectedTo = acTrans.GetObject(EndConnectedToSymID, Acd.OpenMode.ForRead)
 
             Dim Tolerance As New Acg.Tolerance(0.001, 0.001)
             Dim PivotPoint As New Acg.Point3d
-            Dim CurrentPointAtVertex As Boolean = False
             Dim PointOnVertex As Boolean = False
             Dim PivotPointDirection As New Acg.Vector3d
-            Dim PointAtLine As Boolean = False
             Dim PivotPointVertex As Integer = 0
             ' The symbol's extents are taken before any vertex is edited and are used for every
             ' clearance test below.
@@ -314,7 +310,6 @@ Partial Public Class Connections
                 ' attached and the pivot is already the last vertex.
                 If Not PivotPointVertex.Equals(ConLine.NumberOfVertices - 1) And Not EndConnectedToSymID.IsNull Or EndConnectedToSymID.IsNull Then
                     If Not ConnectionsCollection(ConLine.ObjectId).IsPivotPointBeforeRetractPoint(ConLine, True, Clearance, PivotPointVertex, PivotPoint) Then
-                        ConnectedToPortOfOtherSymbol = True
                         PointOnVertex = True
                     End If
                 End If
@@ -325,7 +320,6 @@ Partial Public Class Connections
                 PivotPoint = ConLine.GetPoint3dAt(PivotPointVertex)
                 If Not PivotPointVertex.Equals(0) Then
                     If ConnectionsCollection(ConLine.ObjectId).IsPivotPointBeforeRetractPoint(ConLine, False, Clearance, PivotPointVertex, PivotPoint) Then
-                        ConnectedToPortOfOtherSymbol = True
                         PointOnVertex = True
                     End If
                 End If

@@ -573,7 +573,6 @@ Partial Public Class Connections
                     ' clearance tests.
                     dDirection = Conline.GetPoint2dAt(i).GetVectorTo(Conline.GetPoint2dAt(i - 1)).GetNormal
                     Pivotpoint = PointCollection(1)
-                    Dim CheckPoint As Point3d = Conline.GetPoint3dAt(i - 1)
 
                     ' A segment not parallel to X is handled as vertical. A crossing less than
                     ' Clearance from vertex i - 1 uses that vertex as the pivot, so no stub

@@ -229,7 +229,6 @@ Partial Public Class Connections
                         If BlockLocation.DistanceTo(PlineStartPoint) < PortDia Then
                             StartPointPortID = BlockReffer.ObjectId
                             blnConnected = True
-                            Dim SymbolAttibsL As New Microsoft.VisualBasic.Collection
 
                             If BlockReffer.AttributeCollection.Count > 0 Then
 
@@ -253,7 +252,6 @@ Partial Public Class Connections
                             EndPointPortID = BlockReffer.ObjectId
                             blnConnected = True
 
-                            Dim SymbolAttibsL As New Microsoft.VisualBasic.Collection
                             If BlockReffer.AttributeCollection.Count > 0 Then
                                 For Each ids As ObjectId In BlockReffer.AttributeCollection
                                     Dim acAttRef As AttributeReference = acTrans.GetObject(ids, OpenMode.ForRead)

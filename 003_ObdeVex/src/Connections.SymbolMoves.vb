@@ -40,17 +40,12 @@ Partial Public Class Connections
         End If
 
 
-        Dim StartPoint1 As Point3d
-        StartPoint1 = Nothing
-
-
         If ObjSettingsutility Is Nothing Then
             ObjSettingsutility = CUtility.ReadData(acDocument)
         End If
 
         Using acTrans As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
             Try
-                Dim PortIDCol As New ObjectIdCollection
 
 
                 'get all the child symbol in the stack
@@ -104,8 +99,6 @@ Partial Public Class Connections
                     Or SymbolsID.Contains(kvp.Value.StartConnectedToChildID) Or SymbolsID.Contains(kvp.Value.EndConnectedToChildID) Then
 
                         Dim con1 As Polyline = acTrans.GetObject(kvp.Value.ObjectId, OpenMode.ForWrite)
-
-                        StartPoint1 = con1.StartPoint
 
                         If SymbolsID.Contains(kvp.Value.StartConnectedToSymbolID) Or SymbolsID.Contains(kvp.Value.StartConnectedToChildID) Then
 

@@ -39,7 +39,6 @@ Partial Public Class Connections
         If SymbolObjId.IsNull Then
             Return False
         End If
-        Dim intersectFound As Boolean = False
         Dim foundIt As Boolean = False
         Dim isInsidePort As Boolean = False
         Dim ext1Val As IntPtr = Nothing
@@ -291,7 +290,6 @@ Partial Public Class Connections
         ReadConnections()
         Dim connetedConnections As New Dictionary(Of ObjectId, String)
         For Each connectobj As KeyValuePair(Of ObjectId, Connection) In ConnectionsCollection
-            Dim symbleIdPort As Boolean = False
             ' When both ends of a line meet the same symbol, only the end is reported because of
             ' the ElseIf. Values read like "EndPoint@P1" and have an empty port part when no name
             ' is found.
@@ -315,7 +313,6 @@ Partial Public Class Connections
 
         Dim connetedConnections As New Dictionary(Of ObjectId, String)
         For Each connectobj As KeyValuePair(Of ObjectId, Connection) In Conn
-            Dim symbleIdPort As Boolean = False
             If (connectobj.Value.EndConnectedToSymbolID.Equals(SymbolsID)) Then
                 Dim endportid As ObjectId = connectobj.Value.EndConnectedToPortID
                 Dim portName As String = GetPortTextFromPortID(endportid)
@@ -381,7 +378,6 @@ Partial Public Class Connections
         ' A line is erased once if either end meets any symbol in the set, and Exit For keeps it
         ' from being erased again. The caller owns acTrans and must commit it.
         For Each connectobj As KeyValuePair(Of ObjectId, Connection) In ConnectionsCollection
-            Dim bDeleteConn As Boolean = False
             For Each objID As ObjectId In SymbolsID
                 If (connectobj.Value.EndConnectedToSymbolID.Equals(objID) Or
                 connectobj.Value.StartConnectedToSymbolID.Equals(objID)) Then

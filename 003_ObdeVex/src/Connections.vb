@@ -520,8 +520,7 @@ Partial Public Class Connections
     ''' remain.
     ''' </summary>
     Public Sub ReadConnection(ByVal acPline As Polyline)
-        Dim CurrentPline As Polyline = acPline
         Dim BranchPoints As New Point3dCollection()
-        GetConnectionInfo(CurrentPline, BranchPoints)
+        GetConnectionInfo(acPline, BranchPoints)
     End Sub
 End Class
