@@ -478,7 +478,6 @@ Partial Public Class ConnectionsManager
         Dim copyValidConSpls As IdMapping = New IdMapping()
         Dim copyValidConnecText As IdMapping = New IdMapping()
 
-        Dim copyOriginalIds As New Dictionary(Of ObjectId, Handle)
         Dim copyCloneIds As New Dictionary(Of Handle, ObjectId)
 
         ' Source objects are read in the original database and relinked in the destination

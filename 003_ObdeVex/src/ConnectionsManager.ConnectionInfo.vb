@@ -519,8 +519,6 @@ Partial Public Class ConnectionsManager
                 End With
 
 
-                Dim oPos As Point3d = ErrorDotRef.Position
-
                 Dim unScaleFactor As Double
 
 

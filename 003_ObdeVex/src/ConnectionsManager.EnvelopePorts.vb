@@ -418,13 +418,9 @@ Partial Public Class ConnectionsManager
         ' Errors are swallowed. The caller owns the transaction and decides whether the erasures
         ' are committed.
         Try
-            Dim listDestroyedConnetionsInfo As New Collection
-            Dim oSymbolDictionary As New Dictionary(Of ObjectId, Collection)
 
             ' Getting Connection class object from PerDocumentConnection Dictionary based on Current Document
             Dim curComp As Connections = PerDocConnections(acDocument)
-            Dim soiLoopConnProped = (New ObjectIdCollection)
-            Dim FalseConnectionsOIC As New ObjectIdCollection
 
             ' Look through all connections and delete from the drawing the ones that are connected to one of the given symbols
             For Each ConnSym As Connection In curComp.GetConnectionsCollection.Values

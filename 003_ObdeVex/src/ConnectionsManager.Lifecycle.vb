@@ -234,8 +234,6 @@ Partial Public Class ConnectionsManager
         Overrule.AddOverrule(RXObject.GetClass(GetType(BlockReference)), mPortGripOverrule, False)
         '----------------------------------------------------------------------------
 
-        Dim bAddResult As Boolean
-
         ' Add the mBalloonGripOverrule as a Overrule of Circle, Ellipse, Polyline2d Object
         ' Overrule is for the objects (Circle, Ellipse, Polyline2d) which contains XDATA (HyDrawBalloon)
 
@@ -244,9 +242,9 @@ Partial Public Class ConnectionsManager
         ' XData.
         mBalloonGripOverrule.SetXDataFilter("HyDrawBalloon")
 
-        bAddResult = Overrule.AddOverrule(RXObject.GetClass(GetType(Circle)), mBalloonGripOverrule, False)
-        bAddResult = Overrule.AddOverrule(RXObject.GetClass(GetType(Ellipse)), mBalloonGripOverrule, False)
-        bAddResult = Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline2d)), mBalloonGripOverrule, False)
+        Overrule.AddOverrule(RXObject.GetClass(GetType(Circle)), mBalloonGripOverrule, False)
+        Overrule.AddOverrule(RXObject.GetClass(GetType(Ellipse)), mBalloonGripOverrule, False)
+        Overrule.AddOverrule(RXObject.GetClass(GetType(Polyline2d)), mBalloonGripOverrule, False)
 
         '----------------------------------------------------------------------------
         mConDotDrawOverrule = New HydConnectionDotDrawOverrule()

@@ -50,7 +50,6 @@ Partial Public Class ConnectionsManager
                 ent.TransformBy(curTransMat)
                 If TypeOf ent Is BlockReference Then
                     Dim BlockRef As BlockReference = CType(ent, BlockReference)
-                    Dim aPPortDesc As Microsoft.VisualBasic.Collection = New Microsoft.VisualBasic.Collection
                     Dim acAttColl As AttributeCollection
                     acAttColl = BlockRef.AttributeCollection
                     For Each objID As ObjectId In acAttColl
@@ -258,7 +257,6 @@ Partial Public Class ConnectionsManager
         Return LocationPoint.TransformBy(Matrix3d.Displacement(centerPtBAfterRotation.GetVectorTo(centerPtBeforeRotation)))
     End Function
     Public Shared Sub RemoveXdataFromPort(tr As Transaction, blkRef As BlockReference)
-        Dim acDoc As Document = Application.DocumentManager.MdiActiveDocument
         Dim xRb As New ResultBuffer
         xRb = blkRef.GetXDataForApplication("EnvelopeData")
         If xRb IsNot Nothing Then

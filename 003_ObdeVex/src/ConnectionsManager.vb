@@ -327,8 +327,6 @@ Partial Public Class ConnectionsManager
                                     End If
 
                                 Catch ex As Exception
-                                    Dim q As Exception
-                                    q = ex
                                 End Try
 
                             End While
@@ -353,8 +351,6 @@ Partial Public Class ConnectionsManager
             acTrans.Commit()
         Catch ex As Exception
             acTrans.Abort()
-            Dim ex1 As Exception
-            ex1 = ex
         Finally
             acCurDocLock.Dispose()
             ' Dispose of the transaction
