@@ -90,9 +90,8 @@ Partial Public Class ConnectionsManager
                 End If
             Else
                 Dim acAttRef As AttributeReference = CType(ent, AttributeReference)
-                Dim TagValue As String = "ITEM#"
                 ' Attributes tagged ITEM# (in any case) are neither rotated nor moved.
-                If Not acAttRef.Tag.ToUpperInvariant = TagValue Then
+                If Not acAttRef.Tag.ToUpperInvariant = strItemIDTag Then
                     acAttRef.TransformBy(curTransMat)
                     If Not acAttRef.TextString.Trim = String.Empty Then
                         Dim attExtents As Extents3d = acAttRef.GeometricExtents
