@@ -74,7 +74,7 @@ Partial Public Class Connections
                                                 ' T joint). Ends meeting ends fall to the jumper
                                                 ' branch below, where hits on the other line's
                                                 ' vertices are skipped.
-                                                Dim IntersectionPoint As Point3d = CType(item3, Point3d)
+                                                Dim IntersectionPoint As Point3d = item3
 
                                                 'If the start point of the line is intersect then it can be end of original line
                                                 If acPline.StartPoint.DistanceTo(IntersectionPoint) < 0.01 And acpline2.StartPoint.IsEqualTo(IntersectionPoint) = False And acpline2.EndPoint.IsEqualTo(IntersectionPoint) = False Then

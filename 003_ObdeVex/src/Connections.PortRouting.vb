@@ -302,7 +302,7 @@ Partial Public Class Connections
             Dim startVertexCoincides As Boolean = ConLine.GetPoint3dAt(0).Equals(ConLine.GetPoint3dAt(1))
 
             If isStartPoint Then
-                If CType(ConLine, Acd.Curve).StartPoint.IsEqualTo(NewLocation, Tolerance) Then Return False
+                If ConLine.StartPoint.IsEqualTo(NewLocation, Tolerance) Then Return False
                 If startVertexCoincides Then ConLine.RemoveVertexAt(0)
                 PivotPointVertex = GetSeg(ConLine, NewLocation, isStartPoint)
                 PivotPoint = ConLine.GetPoint3dAt(PivotPointVertex)
@@ -314,7 +314,7 @@ Partial Public Class Connections
                     End If
                 End If
             Else
-                If CType(ConLine, Acd.Curve).EndPoint.IsEqualTo(NewLocation, Tolerance) Then Return False
+                If ConLine.EndPoint.IsEqualTo(NewLocation, Tolerance) Then Return False
                 If endVertexCoincides Then ConLine.RemoveVertexAt(ConLine.NumberOfVertices - 1)
                 PivotPointVertex = GetSeg(ConLine, NewLocation, isStartPoint)
                 PivotPoint = ConLine.GetPoint3dAt(PivotPointVertex)

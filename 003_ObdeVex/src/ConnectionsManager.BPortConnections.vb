@@ -266,7 +266,7 @@ Partial Public Class ConnectionsManager
                                         Dim Name As String = ""
                                         If Innerblkref.IsDynamicBlock = True Then
                                             Dim dname As BlockTableRecord = DirectCast(ts.GetObject(Innerblkref.DynamicBlockTableRecord, OpenMode.ForRead), BlockTableRecord)
-                                            Name = DirectCast(dname, SymbolTableRecord).Name
+                                            Name = dname.Name
                                         Else
                                             Name = Innerblkref.Name
                                         End If
@@ -285,7 +285,7 @@ Partial Public Class ConnectionsManager
                                                         ' attribute alignment X is below the middle of the
                                                         ' symbol extents, e.g. extents 0 to 40 give a middle
                                                         ' of 20, and 10 + 5 = 15 is left.
-                                                        If (blkRef.Position.X + CType(attref, DBText).AlignmentPoint.X) < (iGeoExtents.MinPoint.X + iGeoExtents.MaxPoint.X) / 2 Then
+                                                        If (blkRef.Position.X + attref.AlignmentPoint.X) < (iGeoExtents.MinPoint.X + iGeoExtents.MaxPoint.X) / 2 Then
                                                             If extensionDirection.Equals("LEFT") Then
                                                                 Innerblkref.UpgradeOpen()
                                                                 Innerblkref.Erase()
@@ -421,7 +421,7 @@ Partial Public Class ConnectionsManager
 
             ' XData can only be attached under a registered application name, so the name is
             ' registered once for each drawing.
-            If Not DirectCast(objRegTable, SymbolTable).Has(appName) Then
+            If Not objRegTable.Has(appName) Then
                 Dim objRegAppTblRec As New RegAppTableRecord
 
                 objRegAppTblRec.Name = appName
@@ -547,7 +547,7 @@ Partial Public Class ConnectionsManager
 
                 If portBlkref.IsDynamicBlock = True Then
                     Dim dname As BlockTableRecord = acTrans.GetObject(portBlkref.DynamicBlockTableRecord, OpenMode.ForRead)
-                    Name = DirectCast(dname, SymbolTableRecord).Name
+                    Name = dname.Name
                 Else
                     Name = portBlkref.Name
                 End If
@@ -558,7 +558,7 @@ Partial Public Class ConnectionsManager
                     Dim newGuidString As String = System.Guid.NewGuid.ToString()
                     ' A GUID name cannot collide with an existing block name. Renaming the
                     ' definition affects every reference that uses it.
-                    DirectCast(tmptbtr, SymbolTableRecord).Name = newGuidString
+                    tmptbtr.Name = newGuidString
                 End If
             End If
         End While

@@ -188,7 +188,7 @@ Partial Public Class ConnectionsManager
                                     jumperSize = GetJumperforSubSystem(mpline, oDocument)
                                 End If
                                 For Each item In IntPoints
-                                    ChkPT = CType(item, Point3d)
+                                    ChkPT = item
 
                                     ' These Previous conditions will say that Vertical line of breake symbol cannot consider as the connection 
                                     'To other points.

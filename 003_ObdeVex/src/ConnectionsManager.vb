@@ -170,7 +170,7 @@ Partial Public Class ConnectionsManager
         Using acTrans As OpenCloseTransaction = acDocument.Database.TransactionManager.StartOpenCloseTransaction
             Try
                 For Each item In ConnectionsToRegenerate
-                    Dim ObjID As ObjectId = CType(item, ObjectId)
+                    Dim ObjID As ObjectId = item
                     ' Opening an erased object for write throws, so erased IDs are skipped.
                     If ObjID.IsErased Then Continue For
 
