@@ -61,7 +61,7 @@ Partial Public Class Connections
 
                                 While RBEnum.MoveNext
                                     Dim tv As TypedValue = RBEnum.Current
-                                    If tv.TypeCode = 1000 Then
+                                    If tv.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                         Dim childsid As ObjectId = PublicFunctions.GetObjectIDFromHandle(tv.Value)
                                         If Not childsid.IsErased Then
                                             If Not SymbolsID.Contains(childsid) Then

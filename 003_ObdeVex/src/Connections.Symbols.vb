@@ -221,7 +221,7 @@ Partial Public Class Connections
             End If
             Dim discHandle As String
             For Each rb As TypedValue In resbuf
-                If rb.TypeCode = 1000 Then
+                If rb.TypeCode = DxfCode.ExtendedDataAsciiString Then
                     discHandle = rb.Value.ToString()
                     ' Each string entry in the OrificeDisk XData is read as a numeric handle of a
                     ' disc block reference.

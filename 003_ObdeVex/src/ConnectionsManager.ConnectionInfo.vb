@@ -104,7 +104,7 @@ Partial Public Class ConnectionsManager
 
         For Each id As Autodesk.AutoCAD.DatabaseServices.ObjectId In objIdCol
 
-            Dim oEnt As Entity = acTrans.GetObject(id, 0)
+            Dim oEnt As Entity = acTrans.GetObject(id, OpenMode.ForRead)
 
 
             If TypeOf (oEnt) Is BlockReference Then
@@ -192,7 +192,7 @@ Partial Public Class ConnectionsManager
         End If
 
 
-        Dim Oent As Entity = acTrans.GetObject(ConnectedObjID, 0)
+        Dim Oent As Entity = acTrans.GetObject(ConnectedObjID, OpenMode.ForRead)
 
 
         Dim oItemCode As String = String.Empty
@@ -265,7 +265,7 @@ Partial Public Class ConnectionsManager
             ' then E2 give "E2-E1-port".
             For Each rb As TypedValue In xData
 
-                If rb.TypeCode = 1000 Then
+                If rb.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                     ' Get the ObjectId.
 
@@ -304,7 +304,7 @@ Partial Public Class ConnectionsManager
             ' Only the first string value is used as the name.
             For Each rb As TypedValue In xData
 
-                If rb.TypeCode = 1000 Then
+                If rb.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                     JumpingRefNam = rb.Value.ToString
 

@@ -53,19 +53,19 @@ Partial Public Class ConnectionsManager
                         ' 1000 holds the envelope handle, 1040 the side code (0 top, 1 bottom, 2
                         ' left, 4 right) and 1041 the direction flag. They are written in this
                         ' order at 182-184.
-                        If typedVal.TypeCode = 1000 Then
+                        If typedVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                             EnvelopID_String = typedVal.Value.ToString()
 
                         End If
 
-                        If typedVal.TypeCode = 1040 Then
+                        If typedVal.TypeCode = DxfCode.ExtendedDataReal Then
 
                             PortPosition = typedVal.Value
 
                         End If
 
-                        If typedVal.TypeCode = 1041 Then
+                        If typedVal.TypeCode = DxfCode.ExtendedDataDist Then
 
                             OpDirection = typedVal.Value
 
@@ -177,7 +177,7 @@ Partial Public Class ConnectionsManager
                         If MovedToAPosion = False Then
                             If EnvelopeXData IsNot Nothing Then
                                 oBlkRef.UpgradeOpen()
-                                oBlkRef.XData = New ResultBuffer(New TypedValue(1001, EnvelopeAppName))
+                                oBlkRef.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, EnvelopeAppName))
                                 EnvelopeXData.Dispose()
                             End If
                         End If
@@ -192,10 +192,10 @@ Partial Public Class ConnectionsManager
                     Dim bMoved As Boolean = CheckPortEnvelopIntersection(ComponentPgLine, oBlkRef, FoundPortPosition, OpDirection)
                     If bMoved Then
                         Dim NewEnvelopeXData As New ResultBuffer
-                        NewEnvelopeXData.Add(New TypedValue(1001, EnvelopeAppName))
-                        NewEnvelopeXData.Add(New TypedValue(1000, ComponentPgLine.ObjectId.Handle.Value))
-                        NewEnvelopeXData.Add(New TypedValue(1040, FoundPortPosition))
-                        NewEnvelopeXData.Add(New TypedValue(1041, OpDirection))
+                        NewEnvelopeXData.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, EnvelopeAppName))
+                        NewEnvelopeXData.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, ComponentPgLine.ObjectId.Handle.Value))
+                        NewEnvelopeXData.Add(New TypedValue(DxfCode.ExtendedDataReal, FoundPortPosition))
+                        NewEnvelopeXData.Add(New TypedValue(DxfCode.ExtendedDataDist, OpDirection))
 
                         Dim acRegAppTbl As RegAppTable
                         ' Get the identifier of the RegAppTable from the currenct working database.
@@ -258,7 +258,7 @@ Partial Public Class ConnectionsManager
                     ' The 1004 chunk holds XML text. A value that fails to parse or has no
                     ' SymbolID element is skipped, and an empty string is returned when none
                     ' succeeds.
-                    If typedVal.TypeCode = 1004 Then
+                    If typedVal.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                         Dim tmp As String = ByteArrayToStr(typedVal.Value)
                         Dim buffer As XDocument = XDocument.Parse(tmp)
                         Return buffer.Descendants("SymbolID").ElementAtOrDefault(0).Value

@@ -426,7 +426,7 @@ Partial Public Class ConnectionsManager
         ' XData layout is the app name "EnvelopeData", the envelope handle, then the position
         ' code, the AlignMiddle flag and the rotation angle. Whatever oResBuff the caller passed
         ' is replaced here.
-        oResBuff = New ResultBuffer(New TypedValue(1001, "EnvelopeData"), New TypedValue(1000, EnvelopeLine.ObjectId.Handle.Value), New TypedValue(1040, oPosition), New TypedValue(1041, AlignMiddle), New TypedValue(1042, RotationAngle))
+        oResBuff = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, "EnvelopeData"), New TypedValue(DxfCode.ExtendedDataAsciiString, EnvelopeLine.ObjectId.Handle.Value), New TypedValue(DxfCode.ExtendedDataReal, oPosition), New TypedValue(DxfCode.ExtendedDataDist, AlignMiddle), New TypedValue(DxfCode.ExtendedDataScale, RotationAngle))
 
         ' Get the registered application table record
         Dim acRegAppTbl As RegAppTable

@@ -254,13 +254,13 @@ Partial Public Class ConnectionsManager
                 ' code, 1000 for the handle of the envelope last used, and 1042 for the rotation.
                 ' A missing field keeps its default above.
                 For Each TV As TypedValue In EnvlpDataResBuff
-                    If TV.TypeCode = 1041 Then
+                    If TV.TypeCode = DxfCode.ExtendedDataDist Then
                         PortEnvRestrict = CBool(TV.Value)
-                    ElseIf TV.TypeCode = 1040 Then
+                    ElseIf TV.TypeCode = DxfCode.ExtendedDataReal Then
                         PortPosition = CInt(TV.Value)
-                    ElseIf TV.TypeCode = 1000 Then
+                    ElseIf TV.TypeCode = DxfCode.ExtendedDataAsciiString Then
                         EnvLineHandle = CStr(TV.Value)
-                    ElseIf TV.TypeCode = 1042 Then
+                    ElseIf TV.TypeCode = DxfCode.ExtendedDataScale Then
                         Rotationangle = CDbl(TV.Value)
                     End If
                 Next

@@ -150,7 +150,7 @@ Partial Public Class ConnectionsManager
                 ' Expected layout is the application name, then three 1040 flags (horizontal flip,
                 ' vertical flip, rotation), then one 1070 count. Any 1040 values past the third
                 ' are ignored.
-                If typedV.TypeCode = 1040 Then
+                If typedV.TypeCode = DxfCode.ExtendedDataReal Then
                     If rbIter = 0 Then
                         FValue = typedV.Value
                     ElseIf rbIter = 1 Then
@@ -161,7 +161,7 @@ Partial Public Class ConnectionsManager
                     rbIter += 1
 
                 End If
-                If typedV.TypeCode = 1070 Then
+                If typedV.TypeCode = DxfCode.ExtendedDataInteger16 Then
                     RvalueNo = typedV.Value
                 End If
             Next
@@ -170,63 +170,63 @@ Partial Public Class ConnectionsManager
             ' buffer holds just the application name, which removes this application's xdata from
             ' the reference.
             xRb = New ResultBuffer
-            xRb.Add(New TypedValue(1001, "FlipAndRotate"))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "FlipAndRotate"))
 
             If IsFHorizontal Then
                 If FValue Then
                     ' A False flag becomes True. A True flag stays True only while another flag is
                     ' set; otherwise it goes back to False.
                     If DValue = True Or RValue = True Then
-                        xRb.Add(New TypedValue(1040, True))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
                     Else
-                        xRb.Add(New TypedValue(1040, False))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, False))
                     End If
                 Else
-                    xRb.Add(New TypedValue(1040, True))
+                    xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
                 End If
-                xRb.Add(New TypedValue(1040, DValue))
-                xRb.Add(New TypedValue(1040, RValue))
-                xRb.Add(New TypedValue(1070, RvalueNo))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, DValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, RValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, RvalueNo))
             End If
             If IsFvertical Then
-                xRb.Add(New TypedValue(1040, FValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, FValue))
                 If DValue Then
                     If FValue = True Or RValue = True Then
-                        xRb.Add(New TypedValue(1040, True))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
                     Else
-                        xRb.Add(New TypedValue(1040, False))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, False))
                     End If
                 Else
-                    xRb.Add(New TypedValue(1040, True))
+                    xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
                 End If
-                xRb.Add(New TypedValue(1040, RValue))
-                xRb.Add(New TypedValue(1070, RvalueNo))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, RValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, RvalueNo))
             End If
             If IsRotation Then
-                xRb.Add(New TypedValue(1040, FValue))
-                xRb.Add(New TypedValue(1040, DValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, FValue))
+                xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, DValue))
                 If RValue Then
                     If FValue Or DValue Then
-                        xRb.Add(New TypedValue(1040, True))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
                         ' Each rotation raises the stored count by one; for example, 2 becomes 3.
-                        xRb.Add(New TypedValue(1070, RvalueNo + 1))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, RvalueNo + 1))
                     Else
-                        xRb.Add(New TypedValue(1040, False))
-                        xRb.Add(New TypedValue(1070, RvalueNo + 1))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, False))
+                        xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, RvalueNo + 1))
                     End If
                 Else
-                    xRb.Add(New TypedValue(1040, True))
-                    xRb.Add(New TypedValue(1070, RvalueNo + 1))
+                    xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, True))
+                    xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, RvalueNo + 1))
                 End If
             End If
         Else
             ' The first record stores the passed flags unchanged, with the rotation count at 0.
             xRb = New ResultBuffer
-            xRb.Add(New TypedValue(1001, "FlipAndRotate"))
-            xRb.Add(New TypedValue(1040, IsFHorizontal))
-            xRb.Add(New TypedValue(1040, IsFvertical))
-            xRb.Add(New TypedValue(1040, IsRotation))
-            xRb.Add(New TypedValue(1070, 0))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "FlipAndRotate"))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, IsFHorizontal))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, IsFvertical))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataReal, IsRotation))
+            xRb.Add(New TypedValue(DxfCode.ExtendedDataInteger16, 0))
         End If
 
         ' The application name must be in the RegAppTable before xdata under it can be attached.
@@ -261,7 +261,7 @@ Partial Public Class ConnectionsManager
         If xRb IsNot Nothing Then
             Dim Rvalue As Double
             For Each typedV As TypedValue In xRb
-                If typedV.TypeCode = 1042 Then
+                If typedV.TypeCode = DxfCode.ExtendedDataScale Then
                     Rvalue = typedV.Value
                     Exit For
                 End If
@@ -269,7 +269,7 @@ Partial Public Class ConnectionsManager
             blkRef.UpgradeOpen()
             ' A buffer holding only the application name strips the EnvelopeData xdata. Nothing
             ' changes when the reference has none.
-            blkRef.XData = New ResultBuffer(New TypedValue(1001, "EnvelopeData"))
+            blkRef.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, "EnvelopeData"))
         End If
     End Sub
     Private Shared Function RotatePortOneLineToAnother(acDoc As Document, oTrans As Transaction, oPortBlk As BlockReference, oPosition As Integer, oPositionInXdata As Integer) As Double

@@ -61,7 +61,7 @@ Partial Public Class ConnectionsManager
                             ' element (ElementAtOrDefault returns Nothing) skips only that value.
                             Try
                                 ' Group code 1004 is binary xdata; here it carries UTF-8 XML.
-                                If rb.TypeCode = 1004 Then
+                                If rb.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                                     Dim bData() As Byte = rb.Value
                                     Dim strData As String = ByteArrayToStr(bData)
 
@@ -87,7 +87,7 @@ Partial Public Class ConnectionsManager
                     If xdata Is Nothing = False Then
                         For Each rb As TypedValue In xdata
                             Try
-                                If rb.TypeCode = 1004 Then
+                                If rb.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
                                     Dim bData() As Byte = rb.Value
                                     Dim strData As String = ByteArrayToStr(bData)
 

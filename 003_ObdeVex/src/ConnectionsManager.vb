@@ -266,7 +266,7 @@ Partial Public Class ConnectionsManager
                                 ' DXF group code 1004 is binary xdata. Its bytes are turned into a
                                 ' string and parsed as XML. A parse failure or a missing SymbolID
                                 ' element throws, is caught below, and leaves the entity in place.
-                                If rb.TypeCode = 1004 Then
+                                If rb.TypeCode = DxfCode.ExtendedDataBinaryChunk Then
 
                                     TempBufferHandle = ByteArrayToStr(rb.Value)
 
