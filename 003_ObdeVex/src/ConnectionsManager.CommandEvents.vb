@@ -366,12 +366,12 @@ Partial Public Class ConnectionsManager : Implements IExtensionApplication
                                         AddConnectionToRegenForJumper(objid)
 
 
-                                        'PR.419 Topoint and frompoint is getting interchage when command is copy
+                                        'Topoint and frompoint is getting interchage when command is copy
                                         If Not CreateConnectionCommands.Contains(e.GlobalCommandName.ToUpper) Then
                                             PerDocConnections(acDocument).UpdatedModifiedConenction(objid)
                                         End If
 
-                                        'PR.397 Need to update trimmed connlines with properties after drag connline
+                                        'Need to update trimmed connlines with properties after drag connline
                                         If e.GlobalCommandName.ToUpperInvariant = "TRIM" Or e.GlobalCommandName.ToUpperInvariant = "BREAK" Or e.GlobalCommandName.ToUpperInvariant = "_TRIM" Or e.GlobalCommandName.ToUpperInvariant = "_BREAK" Or e.GlobalCommandName.ToUpperInvariant = "BREAKATPOINT" Or e.GlobalCommandName.ToUpperInvariant = "_BREAKATPOINT" Then
                                             ' Trim and break flags are cleared here. Line
                                             ' properties are saved before they are added to the

@@ -52,7 +52,8 @@ Partial Public Class ConnectionsManager
                     For Each typedVal As TypedValue In EnvelopeXData
                         ' 1000 holds the envelope handle, 1040 the side code (0 top, 1 bottom, 2
                         ' left, 4 right) and 1041 the direction flag. They are written in this
-                        ' order at 182-184.
+                        ' order further down in this method, where a port found by
+                        ' CheckPortEnvelopIntersection gets its envelope data.
                         If typedVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                             EnvelopID_String = typedVal.Value.ToString()
@@ -84,7 +85,8 @@ Partial Public Class ConnectionsManager
                         CompoStr = EnvelopeID.Handle.Value
                     End If
                     ' Only ports whose stored envelope handle equals this envelope's handle value,
-                    ' compared as decimal text, are snapped. That is the same form written at 182.
+                    ' compared as decimal text, are snapped. That is the same form the handle is
+                    ' written in further down, when a port is attached to this envelope.
                     If EnvelopID_String = CompoStr Then
 
                         Dim MovedToAPosion As Boolean = False

@@ -20,7 +20,7 @@ Partial Public Class ConnectionsManager
 #Region "SCSS"
 
 #End Region
-    'changes S1047GR-8366 2D2D04_存檔後文字顯示為「BS or BS」
+    'changes 存檔後文字顯示為「BS or BS」
     Private Sub ChangeBlockDefinitionForSICV(ByVal objID As ObjectId, ByVal acTrans As Transaction)
 
         If Objsymbolprop Is Nothing Then
@@ -72,7 +72,7 @@ Partial Public Class ConnectionsManager
         End Try
 
     End Sub
-    'end changes S1047GR-8366 2D2D04_存檔後文字顯示為「BS or BS」
+    'end changes 存檔後文字顯示為「BS or BS」
     Private Function InsertPreviousHandleBeforeChangingBlockDef(ByVal Blkref As BlockReference, ByVal acTrans As Transaction) As ObjectIdCollection
         Dim objblockTabRecOfGivenBlockRef As BlockTableRecord = CType(acTrans.GetObject(Blkref.BlockTableRecord, OpenMode.ForRead), BlockTableRecord)
 
@@ -177,7 +177,7 @@ Partial Public Class ConnectionsManager
             Next
         Next
     End Sub
-    'start changes S1047GR-8366 2D2D04_存檔後文字顯示為「BS or BS」
+    'start changes 存檔後文字顯示為「BS or BS」
     Private Function GetAllTerminatorInDrawing() As ObjectIdCollection
         Dim allterCol As New ObjectIdCollection()
         Dim sfilterType() As TypedValue
@@ -229,7 +229,7 @@ Partial Public Class ConnectionsManager
             Throw
         End Try
     End Sub
-    'end changes S1047GR-8366 2D2D04_存檔後文字顯示為「BS or BS」
+    'end changes 存檔後文字顯示為「BS or BS」
     Private Sub UpdatePortEnvelopeData(ByVal PortId As ObjectId, ByVal EnvelopeCollection As ObjectIdCollection)
         ' Nothing means every envelope in the drawing is checked against this port.
         If EnvelopeCollection Is Nothing Then
@@ -427,7 +427,7 @@ Partial Public Class ConnectionsManager
         RotateExternalPortSymbol(oTrans, oPortBlk, PortRotation)
         Return PortRotation
     End Function
-    'start changes S1047GR-8631_2D2D02Envelope端子拉到外面無法自動移回內
+    'start changes Envelope端子拉到外面無法自動移回內
     Public Function PortPositionOnEnvelope(ByVal LineID As ObjectId, ByVal PortSymbol As BlockReference) As Integer
         Dim PortPostn As Integer = 5
         Dim acLine As Line = Nothing
@@ -501,6 +501,6 @@ Partial Public Class ConnectionsManager
         ' an error occurs.
         Return PortPostn
     End Function
-    'end changes S1047GR-8631_2D2D02Envelope端子拉到外面無法自動移回內
+    'end changes Envelope端子拉到外面無法自動移回內
 
 End Class
