@@ -12,7 +12,8 @@ Imports ObdeVex
 Namespace Global.HyDrawCAD_JumpingReferance
 
     Public Class ClsJumpingReferance
-        Private Const JumpingRefAppName As String = "JumpingReference"
+        ''' <summary>The name of the jumping-reference block, of its XData application and of its type.</summary>
+        Private Const JumpingRefName As String = "JumpingReference"
 
         ''' <summary>
         ''' When set, an end joined to another connection also gets a reference (the line is to be
@@ -44,12 +45,12 @@ Namespace Global.HyDrawCAD_JumpingReferance
                 Using acTrans As Transaction = acDocument.Database.TransactionManager.StartTransaction()
                     Dim acBlkTbl As BlockTable = acTrans.GetObject(acDocument.Database.BlockTableId, OpenMode.ForRead)
                     Dim oBlockID As ObjectId
-                    If acBlkTbl.Has(JumpingRefAppName) Then
-                        oBlockID = acBlkTbl.Item(JumpingRefAppName)
+                    If acBlkTbl.Has(JumpingRefName) Then
+                        oBlockID = acBlkTbl.Item(JumpingRefName)
                     Else
                         Using acDb As New Database(False, True)
                             acDb.ReadDwgFile(strPath, FileShare.Read, True, "")
-                            oBlockID = acDocument.Database.Insert(JumpingRefAppName, acDb, True)
+                            oBlockID = acDocument.Database.Insert(JumpingRefName, acDb, True)
                         End Using
                     End If
                     RegisterApplication(acTrans, acDocument.Database)
@@ -79,12 +80,12 @@ Namespace Global.HyDrawCAD_JumpingReferance
             acBlkRef.Layer = acPLine.Layer
             acSpace.AppendEntity(acBlkRef)
             acTrans.AddNewlyCreatedDBObject(acBlkRef, True)
-            acBlkRef.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, JumpingRefAppName),
+            acBlkRef.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, JumpingRefName),
                                               New TypedValue(DxfCode.ExtendedDataAsciiString, JRName),
                                               New TypedValue(DxfCode.ExtendedDataAsciiString, If(AtStart, "StartPoint", "EndPoint")),
                                               New TypedValue(DxfCode.ExtendedDataReal, oPoint.X),
                                               New TypedValue(DxfCode.ExtendedDataReal, oPoint.Y),
-                                              New TypedValue(DxfCode.ExtendedDataAsciiString, JumpingRefAppName),
+                                              New TypedValue(DxfCode.ExtendedDataAsciiString, JumpingRefName),
                                               New TypedValue(DxfCode.ExtendedDataAsciiString, acPLine.Handle.Value.ToString),
                                               New TypedValue(DxfCode.ExtendedDataAsciiString, strAlignment))
         End Sub
@@ -94,7 +95,7 @@ Namespace Global.HyDrawCAD_JumpingReferance
             For Each oID As ObjectId In acSpace
                 Dim oEntity As Entity = TryCast(acTrans.GetObject(oID, OpenMode.ForRead), Entity)
                 If Not TypeOf oEntity Is BlockReference Then Continue For
-                Dim oXData As ResultBuffer = oEntity.GetXDataForApplication(JumpingRefAppName)
+                Dim oXData As ResultBuffer = oEntity.GetXDataForApplication(JumpingRefName)
                 If oXData Is Nothing Then Continue For
                 For Each oValue As TypedValue In oXData
                     If oValue.TypeCode = DxfCode.ExtendedDataAsciiString Then
@@ -118,10 +119,10 @@ Namespace Global.HyDrawCAD_JumpingReferance
 
         Private Sub RegisterApplication(ByVal acTrans As Transaction, ByVal acDatabase As Database)
             Dim acRegAppTbl As RegAppTable = acTrans.GetObject(acDatabase.RegAppTableId, OpenMode.ForRead)
-            If acRegAppTbl.Has(JumpingRefAppName) Then Exit Sub
+            If acRegAppTbl.Has(JumpingRefName) Then Exit Sub
             acRegAppTbl.UpgradeOpen()
             Dim acRegAppRec As New RegAppTableRecord
-            acRegAppRec.Name = JumpingRefAppName
+            acRegAppRec.Name = JumpingRefName
             acRegAppTbl.Add(acRegAppRec)
             acTrans.AddNewlyCreatedDBObject(acRegAppRec, True)
         End Sub
