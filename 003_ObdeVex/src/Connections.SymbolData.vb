@@ -60,15 +60,14 @@ Partial Public Class Connections
             Dim ptEnd1 As Point3d
             Dim ptEnd2 As Point3d
             ' Any intersection points come out flattened to Z = 0.
-            Dim Offset As Double = 0.0
             ' Segments between consecutive vertices are tested, plus a closed polyline's closing
             ' segment.
             For i As Integer = 0 To If(oPolyLine1.Closed, oPolyLine1.NumberOfVertices - 1, oPolyLine1.NumberOfVertices - 2)
-                ptStart1 = New Point3d(oPolyLine1.GetPoint3dAt(i).X + Offset, oPolyLine1.GetPoint3dAt(i).Y + Offset, 0.0)
-                ptEnd1 = New Point3d(oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).X + Offset, oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).Y + Offset, 0.0)
+                ptStart1 = New Point3d(oPolyLine1.GetPoint3dAt(i).X, oPolyLine1.GetPoint3dAt(i).Y, 0.0)
+                ptEnd1 = New Point3d(oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).X, oPolyLine1.GetPoint3dAt((i + 1) Mod oPolyLine1.NumberOfVertices).Y, 0.0)
                 For k As Integer = 0 To If(oPolyLine2.Closed, oPolyLine2.NumberOfVertices - 1, oPolyLine2.NumberOfVertices - 2)
-                    ptStart2 = New Point3d(oPolyLine2.GetPoint3dAt(k).X + Offset, oPolyLine2.GetPoint3dAt(k).Y + Offset, 0.0)
-                    ptEnd2 = New Point3d(oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).X + Offset, oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).Y + Offset, 0.0)
+                    ptStart2 = New Point3d(oPolyLine2.GetPoint3dAt(k).X, oPolyLine2.GetPoint3dAt(k).Y, 0.0)
+                    ptEnd2 = New Point3d(oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).X, oPolyLine2.GetPoint3dAt((k + 1) Mod oPolyLine2.NumberOfVertices).Y, 0.0)
                     PublicFunctions.IntersectWith_seg(ptStart1, ptEnd1, ptStart2, ptEnd2, oPointColl)
                 Next
             Next
