@@ -147,7 +147,7 @@ Partial Public Class ComponentData
             Next
 
             'Insert Components
-            TransactedCommandExicuteNonQuery(sSQL, "", 0, 0)
+            If Not TransactedCommandExicuteNonQuery(sSQL, "", 0, 0) Then Return False
 
             ' The Components row is inserted before this point. A False return later does not undo
             ' it.
@@ -568,18 +568,19 @@ Partial Public Class ComponentData
         ' If the accessory is already linked, its quantity is replaced and no second link row is
         ' added.
         If IsAcceessoryLinkedToModel(AccessoryID, modelCodeID) Then
-            UpdateAccessoryQty(modelCodeID, AccessoryID, Qty)
+            Return UpdateAccessoryQty(modelCodeID, AccessoryID, Qty)
         Else
             Dim sSQL As String = "Insert Into ComponentAccessories(ModelCodeID,AccessoryModelCodeID, Qty) Values(" & modelCodeID & "," & AccessoryID & "," & Qty & ")"
             Return TransactedCommandExicuteNonQuery(sSQL, "", 0, 0)
         End If
     End Function
     Public Function InsertDocsLink(ByVal modelCodeID As Object, ByVal DocsID As Object) As Boolean
-        ' If the document is already linked, nothing is inserted.
+        ' If the document is already linked, nothing is inserted, and that counts as success.
         If Not IsDocumentLinkedToModel(DocsID, modelCodeID) Then
             Dim sSQL As String = "Insert Into ComponentDocuments(ModelCodeID,DocumentID) Values(" & modelCodeID & "," & DocsID & ")"
             Return TransactedCommandExicuteNonQuery(sSQL, "", 0, 0)
         End If
+        Return True
     End Function
 
     ''' <summary>

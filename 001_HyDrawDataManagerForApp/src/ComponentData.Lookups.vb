@@ -46,7 +46,7 @@ Partial Public Class ComponentData
             Dim i As Integer = 1
             path = String.Empty
             Do While oDataReader.Read
-                ReDim Preserve pathName(i)
+                ReDim Preserve pathName(i - 1)
                 path = oDataReader("FolderPath").ToString()
                 path = path & "\" & oDataReader("FolderName").ToString()
                 path = path & "\" & oDataReader("FileName").ToString()

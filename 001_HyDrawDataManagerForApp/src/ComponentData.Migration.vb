@@ -563,7 +563,9 @@ Partial Public Class ComponentData
                 mediumList = Nothing
             Next
         Catch ex As Exception
-
+            ' The MediumCode column already marks the database as migrated, so the error goes to
+            ' the caller instead of leaving the codes unset unseen.
+            Throw
         End Try
     End Sub
 End Class

@@ -156,8 +156,10 @@ Partial Public Class ComponentData
                     End If
                 End If
             End If
-            trans.Rollback()
-            trans.Dispose()
+            If trans IsNot Nothing Then
+                trans.Rollback()
+                trans.Dispose()
+            End If
             isSavedSuccessfully = False
         End Try
         Return isSavedSuccessfully

@@ -977,7 +977,7 @@ Public Class ExternalPortData
         End If
 
         If PortIndex > 0 Then
-            Return UpdatePortData(PortIndex, PortSize, Description, PortType, RatedPressure, PressureLineMaxFlow, ReturnLineMaxFlow, Mounting, NominalID, WithOring, WithThroughBoltHoles, unitType)
+            Return UpdatePortData(PortIndex, PortSize, Description, PortType, RatedPressure, PressureLineMaxFlow, ReturnLineMaxFlow, Mounting, NominalID, WithOring, WithThroughBoltHoles, unitType, cavityName)
         Else
             Return False
         End If
@@ -1170,7 +1170,7 @@ Public Class ExternalPortData
 
     Public Function InsertPortDesignProperty(ByVal DisplayName As String, ByVal dataType As Integer, ByVal UnitId As Integer, ByVal isDisplay As Boolean) As Boolean
 
-        If isPortPropertyExists(DisplayName) Then Return False
+        If isPortDesignPropertyExists(DisplayName) Then Return False
 
         Dim sSqlStmt As String
 
@@ -1668,7 +1668,7 @@ Public Class ExternalPortData
     End Function
     ''' <summary>
     ''' Looks up the row by size and type only, with no fallback to size alone, so PortIndex is 0
-    ''' when nothing matches. No cavity is passed, so CavityFootprintName is never changed here.
+    ''' when nothing matches. A cavity name in the data is passed on, as in UpdatePortData.
     ''' </summary>
     Public Function UpdatePortDataWCF(ByVal PropsArray() As HyDrawSystem.PropertySpec, ByVal unitType As HyDrawSystem.Utilities.EnumUnitType) As Boolean
 
@@ -1712,7 +1712,7 @@ Public Class ExternalPortData
             NominalID = portData.Item("NominalID").Value
         End If
 
-        Return UpdatePortData(PortIndex, PortSize, Description, PortType, RatedPressure, PressureLineMaxFlow, ReturnLineMaxFlow, Mounting, NominalID, WithOring, WithThroughBoltHoles, unitType, "", "")
+        Return UpdatePortData(PortIndex, PortSize, Description, PortType, RatedPressure, PressureLineMaxFlow, ReturnLineMaxFlow, Mounting, NominalID, WithOring, WithThroughBoltHoles, unitType, cavityName, "")
     End Function
 
 

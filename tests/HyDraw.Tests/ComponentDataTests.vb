@@ -129,9 +129,12 @@ Public Class ComponentDataTests
             Assert.True(cd.InsertDocuments("valves.pdf", "Catalogue", "Valves", "C:\Docs", False))
             Dim doc = cd.GetDocuments("Catalogue", "valves")
             Assert.Equal("Valves", doc.Rows(0)("FolderName"))
-            cd.InsertDocsLink(id, doc.Rows(0)("DocumentID"))
-            Assert.Equal("valves.pdf", cd.GetLinkDocs(id).Rows(0)("FileName"))
-            Assert.Equal("C:\Docs\Valves\valves.pdf", cd.GetDocPath(CInt(doc.Rows(0)("DocumentID")))(0))
+            ' Linking a document again adds no row and is no failure.
+            For Each pass In {1, 2}
+                Assert.True(cd.InsertDocsLink(id, doc.Rows(0)("DocumentID")))
+            Next
+            Assert.Equal("valves.pdf", cd.GetLinkDocs(id).Rows.Cast(Of DataRow).Single()("FileName"))
+            Assert.Equal({"C:\Docs\Valves\valves.pdf"}, cd.GetDocPath(CInt(doc.Rows(0)("DocumentID"))))
             ' A changed root moves each subfolder alone and merges one that the new root holds too.
             Assert.True(cd.InsertDocuments("a.pdf", "Catalogue", "A", "C:\Old", False))
             Assert.True(cd.InsertDocuments("b.pdf", "Catalogue", "B", "C:\Old", False))
@@ -153,7 +156,7 @@ Public Class ComponentDataTests
             Assert.Equal("GP-10", cd.GetModelDataLinkedToSymbol("GearPump", 1).Rows(0)("ModelCode"))
             Assert.Equal("GearPump", cd.GetSymbolName(id).Rows(0)("SymbolName"))
             Assert.True(cd.InsertAccessoryLink(id, acc, 2))
-            cd.InsertAccessoryLink(id, acc, 3)
+            Assert.True(cd.InsertAccessoryLink(id, acc, 3))
             Dim links = cd.GetLinkAccessoryData(id)
             Assert.Equal(1, links.Rows.Count)
             Assert.Equal(3, CInt(links.Rows(0)("Qty")))

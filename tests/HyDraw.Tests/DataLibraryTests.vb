@@ -52,6 +52,17 @@ Public Class DataLibraryTests
             Assert.Equal("3/4", dt.Rows(0)("PortSize"))
             Assert.Equal("SAE-8", dt.Rows(0)("CavityName"))
             Assert.Equal("SAE-8", epd.GetCavityByID(epd.GetCavityID("SAE-8", "Port")))
+            ' An update that names another cavity stores it.
+            Dim port As New HyDrawSystem.ModelData
+            For Each item In {"PortSize=3/4", "Description=SAE 3/4", "PortType=SAE", "RatedPressure=350", "PressureLineMaxFlow=60", "ReturnLineMaxFlow=120", "CavityName=SAE-10"}
+                port.AddProperty(New HyDrawSystem.PropertySpec With {.InternalName = item.Split("="c)(0), .Value = item.Split("="c)(1)})
+            Next
+            Assert.True(epd.UpdatePortData(port, EnumUnitType.Metric))
+            Assert.Equal("SAE-10", epd.GetPortSizeData("SAE").Rows(0)("CavityName"))
+            ' A design property may share its name with a port property, not with another design property.
+            Assert.True(epd.InsertPortProperty("Weight", 1, 0, False))
+            Assert.True(epd.InsertPortDesignProperty("Weight", 1, 0, False))
+            Assert.False(epd.InsertPortDesignProperty("Weight", 1, 0, False))
             epd.CloseConnection()
         End Using
     End Sub
