@@ -143,14 +143,14 @@ Public Class FHyDrawUpdate
                             File.Copy(fonts(i), HydrawInstallPath & "Fonts\" & Dir(fonts(i)), True)
                         Next
                     End If
-                    strInsPath = strInsPath & Language & "\"
+                    Dim strLanguagePath As String = strInsPath & Language & "\"
                     strFiles = Directory.GetFiles(SourceFile)
-                    If Not Directory.Exists(strInsPath) Then
-                        Directory.CreateDirectory(strInsPath)
+                    If Not Directory.Exists(strLanguagePath) Then
+                        Directory.CreateDirectory(strLanguagePath)
                     End If
                     For i = 0 To strFiles.Length - 1
 
-                        File.Copy(strFiles(i), strInsPath & Dir(strFiles(i)), True)
+                        File.Copy(strFiles(i), strLanguagePath & Dir(strFiles(i)), True)
                         File.Copy(strFiles(i), RegFunctions.InstallationPath & Language & "\" & Dir(strFiles(i)), True)
 
                     Next

@@ -52,7 +52,7 @@ Module RegFunctions
     ' RETURNS   : If the function succeeds, it returns 0
     Public Declare Function RegSetValueEx Lib "advapi32" _
         Alias "RegSetValueExA" _
-        (ByVal hKey As Integer,
+        (ByVal hKey As IntPtr,
       ByVal lpValueName As String,
       ByVal Reserved As Integer,
       ByVal dwType As Integer,
@@ -86,7 +86,7 @@ Module RegFunctions
       ByVal dwOptions As Integer,
       ByVal samDesired As Integer,
       ByRef lpSecurityAttributes As SECURITY_ATTRIBUTES,
-      ByRef phkResult As Integer,
+      ByRef phkResult As IntPtr,
       ByRef lpdwDisposition As Integer) As Integer
 
     ' PURPOSE: This API call closes a currently open Registry Key
@@ -94,7 +94,7 @@ Module RegFunctions
     ' RETURNS  : If the function succeeds, it returns 0. Otherwise
     ' it returns a nonzero error code defined in WINERROR.H
     Public Declare Function RegCloseKey Lib "advapi32" _
-        (ByVal hKey As Integer) As Integer
+        (ByVal hKey As IntPtr) As Integer
 
     ' PURPOSE: This API call opens the requested Registry key and
     ' return the appropriate result
@@ -111,7 +111,7 @@ Module RegFunctions
       ByVal lpSubKey As String,
       ByVal ulOptions As Integer,
       ByVal samDesired As Integer,
-      ByRef phkResult As Integer) As Integer
+      ByRef phkResult As IntPtr) As Integer
 
     ' PURPOSE: This API retrieves the type and data for the specified
     ' value name associated with an open registry key.
@@ -125,7 +125,7 @@ Module RegFunctions
     ' Otherwise it is one of the nonzero error codes defined in WinError.h
     Public Declare Function RegQueryValueEx Lib "advapi32" _
         Alias "RegQueryValueExA" _
-        (ByVal hKey As Integer,
+        (ByVal hKey As IntPtr,
       ByVal lpValueName As String,
       ByVal lpReserved As Integer,
       ByRef lpType As Integer,
@@ -273,7 +273,7 @@ Module RegFunctions
     ''' </summary>
     Public Sub SetRegValue(ByRef hKey As Integer, ByRef lpszSubKey As String, sName As String, sValue As String)
 
-        Dim hNewKey As Integer
+        Dim hNewKey As IntPtr
         Dim lRetVal As Integer
         Dim TempArgSA As SECURITY_ATTRIBUTES
 
@@ -293,7 +293,7 @@ Module RegFunctions
         On Error GoTo GetRegError_Err
         Dim ln As Integer
 
-        Dim hKeyValue As Integer
+        Dim hKeyValue As IntPtr
 
         Dim szBuffer As String
 

@@ -106,6 +106,23 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub NextAgainAfterAFailedCopy_InstallsIntoTheSameLanguageFolder()
+        WritePackageConfig("HyDraw CAD 2024 SP 03", True, True)
+        MakeInstall(EnKey, "HyDraw CAD 2024 SP 03", HotfixKeyEn)
+        Directory.Delete(Install & "en-US")
+        Dim p = StartMono(Exe)
+        Assert.True(WaitFor("Ready to install HyDraw CAD 2024 update."))
+        ' The first Next stops at the product's missing language folder; the user makes it and presses Next again.
+        Assert.True(ClickUntil("Next", "OK"))
+        Click("OK")
+        Directory.CreateDirectory(Install & "en-US")
+        Assert.True(ClickUntil("Next", "Finish"))
+        Assert.Equal("en", File.ReadAllText(Install & "HyDraw Bin/en-US/Strings.xml"))
+        Assert.False(Directory.Exists(Install & "HyDraw Bin/en-US/en-US"))
+        RunToEnd(p, "Finish", "Finish", 20)
+    End Sub
+
+    <Fact>
     Public Sub Cancel_ClosesTheWindowAndInstallsNothing()
         WritePackageConfig("HyDraw CAD 2024 SP 03", True, True)
         MakeInstall(EnKey, "HyDraw CAD 2024 SP 03", HotfixKeyEn)
