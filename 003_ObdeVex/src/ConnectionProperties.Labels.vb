@@ -385,11 +385,16 @@ Partial Public Class ConnectionProperties
             If Not txtObjId.IsNull And Not txtObjId.IsErased Then
                 textObj = CType(acTrans.GetObject(txtObjId, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.MText)
                 If oValue <> "" Then
+                    ' The item number that the label already shows, kept in its XData, is taken
+                    ' off first, so an update replaces it.
+                    Dim shownValue As String = PublicFunctions.ReadValueXDataFromDisplayText(textObj, "ItemID")
+                    If shownValue <> "" AndAlso (textObj.Contents = shownValue OrElse textObj.Contents.StartsWith(shownValue & "-")) Then textObj.Contents = textObj.Contents.Substring(Math.Min(shownValue.Length + 1, textObj.Contents.Length))
                     If textObj.Contents = "" Then
                         textObj.Contents = oValue
                     Else
                         ' The item number goes in front with a dash. For example, contents "DN100"
-                        ' and value "L12" become "L12-DN100". Each call prepends again.
+                        ' and value "L12" become "L12-DN100", and "L12-DN100" with "L13" becomes
+                        ' "L13-DN100".
                         textObj.Contents = textObj.Contents.Insert(0, oValue & "-")
                     End If
                 End If

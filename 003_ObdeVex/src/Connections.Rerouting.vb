@@ -432,10 +432,8 @@ Partial Public Class Connections
             End If
 
         Catch
-
+            Return False
         End Try
-        ' The empty Catch swallows any exception, so True is also returned after a failure, and
-        ' ConLine may already have lost vertices.
         Return True
     End Function
 

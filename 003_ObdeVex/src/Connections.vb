@@ -333,7 +333,9 @@ Partial Public Class Connections
                                 Dim ConnectionItem As New Connection(acDocument, spt, ept)
                                 ConnectionItem.ObjectId = acEntity.ObjectId
                                 ConnectionItem.ConnectionType = ReadConnectionType(acTrans, CurrentPline)
-                                ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
+                                ' A second reference to the same subsystem block holds the same
+                                ' polylines, which are already listed.
+                                If Not ConnectionsCollection.ContainsKey(acEntity.ObjectId) Then ConnectionsCollection.Add(acEntity.ObjectId, ConnectionItem)
                                 acEntity.UpgradeOpen()
                                 RemoveArcsFromPolyLine(CurrentPline)
                                 CurrentPline.RecordGraphicsModified(True)

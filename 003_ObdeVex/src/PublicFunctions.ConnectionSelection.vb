@@ -347,6 +347,8 @@ Partial Public Module PublicFunctions
         Else
             Dim psrConnection As PromptSelectionResult
             Dim objTVSpecCriteria(1) As TypedValue
+            objTVSpecCriteria.SetValue(New TypedValue(DxfCode.Start, "LWPOLYLINE"), 0)
+            objTVSpecCriteria.SetValue(New TypedValue(DxfCode.ExtendedDataRegAppName, ConXdataAppName), 1)
             Dim acSelFtr As New SelectionFilter(objTVSpecCriteria)
 
             psrConnection = acDoc.Editor.SelectAll(acSelFtr)
@@ -373,8 +375,6 @@ Partial Public Module PublicFunctions
                                 ' The chosen connection is skipped, so it does not match its own
                                 ' endpoints.
                                 If oConnection.ObjectId.Equals(ocnId) = False Then
-                                    ' Any selected object that is not a Polyline makes this cast
-                                    ' throw, which aborts the transaction and returns False.
                                     Dim oConn As Polyline = CType(objTrans.GetObject(ocnId, OpenMode.ForRead), Polyline)
                                     If (oConnection.StartPoint.DistanceTo(oConn.StartPoint) <= (2 * oJoinTolerance)) Or (oConnection.StartPoint.DistanceTo(oConn.EndPoint) <= (2 * oJoinTolerance)) Or (oConnection.EndPoint.DistanceTo(oConn.StartPoint) <= (2 * oJoinTolerance)) Or (oConnection.EndPoint.DistanceTo(oConn.EndPoint) <= (2 * oJoinTolerance)) Then
                                         ObjIdCollection.Add(ocnId)

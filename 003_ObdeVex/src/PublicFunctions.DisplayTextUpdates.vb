@@ -58,7 +58,7 @@ Partial Public Module PublicFunctions
 
                             ' The matched node must already carry a Value attribute, or the update
                             ' fails and returns False.
-                            xmlDocTag.ChildNodes.Item(0).ChildNodes.Item(j).Attributes.Item(strValue).InnerText = oValue
+                            xmlDocTag.ChildNodes.Item(0).ChildNodes.Item(j).Attributes(strValue).InnerText = oValue
                             fValFound = True
                             Exit For
                         End If

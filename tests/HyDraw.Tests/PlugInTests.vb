@@ -411,6 +411,18 @@ Public Class PlugInTests
     End Sub
 
     <Fact>
+    Public Sub ANewItemNumberReplacesTheOneTheLabelShows()
+        Using dwg As New PlugInDrawing()
+            Dim line = HandLine(dwg, 0, 60, 20, 60)
+            Dim cp As New ConnectionProperties(dwg.Doc)
+            For Each item In {"L12", "L13", "L14"}
+                cp.ShowLabelValue(line, item)
+            Next
+            Assert.Equal("L14", dwg.Open(Of MText)(cp.ConvertHandleToObjectID(cp.GetHandleOfDisplayText(dwg.Open(Of Polyline)(line)))).Contents)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACopiedLinePointsToItsCopiedLabel()
         Using dwg As New PlugInDrawing()
             Dim line = HandLine(dwg, 0, 60, 20, 60)
