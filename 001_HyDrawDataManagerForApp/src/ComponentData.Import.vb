@@ -277,7 +277,7 @@ Partial Public Class ComponentData : Implements IDisposable
             'Get ID from Master property table and update
             Dim masterValueID As Integer
             masterValueID = GetMasterPropertyID(PropTableName, ColumnName, _
-                                        oValue, String.Empty, 0, 0)
+                                        oValue.Replace("''", "'"), String.Empty, 0, 0)
 
 
             If IsPropertyLinkedToModelCode(ModelCodeTable, modelCodeID) Then

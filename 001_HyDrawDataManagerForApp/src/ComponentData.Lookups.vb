@@ -426,7 +426,7 @@ Partial Public Class ComponentData
     End Function
 
     Public Function GetApplicationIDFromComponentType(ComponentType As String) As Integer
-        Dim cmdText As String = "Select ApplicationID From ComponentTypes Where ComponentType =" & ComponentType
+        Dim cmdText As String = "Select ApplicationID From ComponentTypes Where ComponentType ='" & EscapeSqlText(ComponentType) & "'"
         Return GetIntegerValueUsingCommandExecuteScalar(cmdText)
     End Function
 

@@ -34,7 +34,7 @@ Partial Public Class ComponentData
             End If
 
         ElseIf PropertyInternalName.ToUpper = "MANUFACTURER" Then
-            oManufacturerlID = GetMasterPropertyID("Manufacturer", "Manufacturer", oValue, "", 0, 0)
+            oManufacturerlID = GetMasterPropertyID("Manufacturer", "Manufacturer", oValue.Replace("''", "'"), "", 0, 0)
             oPropertySQL = "ManufacturerID =" & oManufacturerlID
         Else
             If MiscFunctions.UseSQLLibrary = True Then
@@ -71,7 +71,7 @@ Partial Public Class ComponentData
             End If
 
         ElseIf PropertyInternalName.ToUpper = "MANUFACTURER" Then
-            oManufacturerlID = GetMasterPropertyID("Manufacturer", "Manufacturer", oValue, "", 0, 0)
+            oManufacturerlID = GetMasterPropertyID("Manufacturer", "Manufacturer", oValue.Replace("''", "'"), "", 0, 0)
             oPropertySQL = "Update Components Set ManufacturerID =" & oManufacturerlID & " Where ModelCodeID=" & modelCodeID
         Else
             If MiscFunctions.UseSQLLibrary = True Then
@@ -158,7 +158,7 @@ Partial Public Class ComponentData
 
 
         If useMasterList Then
-            oMasterFieldId = GetMasterPropertyID(oMasterField, oField, oValue, "", 0, 0)
+            oMasterFieldId = GetMasterPropertyID(oMasterField, oField, oValue.Replace("''", "'"), "", 0, 0)
             Dim intOldComponentMasterPropertyRef As Integer = 0
 
             If IsPropertyLinkedToModelCode(oTable, modelCodeID) Then
@@ -298,7 +298,7 @@ Partial Public Class ComponentData
         Dim oMasterFieldId As Integer
 
         If useMasterList Then
-            oMasterFieldId = GetMasterPropertyID(oMasterField, oField, oValue, "", 0, 0)
+            oMasterFieldId = GetMasterPropertyID(oMasterField, oField, oValue.Replace("''", "'"), "", 0, 0)
             Dim intOldComponentMasterPropertyRef As Integer = 0
 
             If IsPropertyLinkedToModelCode(oTable, modelCodeID) Then

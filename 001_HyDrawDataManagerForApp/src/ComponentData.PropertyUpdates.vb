@@ -34,7 +34,7 @@ Partial Public Class ComponentData
                 Dim strSQL As String
 
                 If isMasterListUsed Then
-                    Dim masterID As Integer = GetMasterPropertyID(tableName, internalFIeld, oValue, "", 0, 0)
+                    Dim masterID As Integer = GetMasterPropertyID(tableName, internalFIeld, oValue.Replace("''", "'"), "", 0, 0)
 
                     Dim previousMasterID As Integer = 0
                     If IsPropertyLinkedToModelCode(linkedTable, CInt(modelCodeID)) Then
@@ -233,7 +233,7 @@ Partial Public Class ComponentData
                 End Try
 
                 If isMasterListUsed Then
-                    Dim masterID As Integer = GetMasterPropertyID(tableName, internalFIeld, oValue, displayName, DataType, numOfCharsPermit)
+                    Dim masterID As Integer = GetMasterPropertyID(tableName, internalFIeld, oValue.Replace("''", "'"), displayName, DataType, numOfCharsPermit)
 
                     Dim previousMasterID As Integer = 0
                     If IsPropertyLinkedToModelCode(linkedTable, CInt(modelCodeID)) Then
@@ -530,9 +530,7 @@ Partial Public Class ComponentData
 
 #Region "Document Management"
     Public Function UpdateDocument(ByVal oldFileName As String, ByVal FileName As String, ByVal description As String, ByVal subFolder As String, ByVal mainFolder As String, ByVal isWebFolder As Boolean) As Boolean
-        subFolder = subFolder.Replace("'", "''")
         FileName = FileName.Replace("'", "''")
-        mainFolder = mainFolder.Replace("'", "''")
         Dim descID As Integer = InsertDocsDescription(description)
         Dim subFolderID As Integer
         Dim mainFolderID As Integer = InsertDocsMainFolder(mainFolder, isWebFolder)

@@ -14,9 +14,7 @@ Partial Public Class ComponentData
         Dim mainFolderID As Integer
         Dim DescriptionID As Integer
         Dim SubFolderId As Integer
-        subFolder = subFolder.Replace("'", "''")
         FileName = FileName.Replace("'", "''")
-        mainFolder = mainFolder.Replace("'", "''")
 
         DescriptionID = InsertDocsDescription(description)
         mainFolderID = InsertDocsMainFolder(mainFolder, isWebFolder)
@@ -83,7 +81,7 @@ Partial Public Class ComponentData
 
         mainFolderID = GetDocsMainFolderID(mainFolderPath)
         If mainFolderID = 0 Then
-            sql = "Insert into DocumentMainFolders(FolderPath,isWebFolder) Values('" & mainFolderPath & "'," & GetBooleanValue(isWebFolder) & ")"
+            sql = "Insert into DocumentMainFolders(FolderPath,isWebFolder) Values('" & EscapeSqlText(mainFolderPath) & "'," & GetBooleanValue(isWebFolder) & ")"
             TransactedCommandExicuteNonQuery(sql)
         End If
         mainFolderID = GetDocsMainFolderID(mainFolderPath)
@@ -107,7 +105,7 @@ Partial Public Class ComponentData
         Dim sql As String
         SubFolderID = GetDocSubFolderID(SubFolder, mainFolderID)
         If SubFolderID = 0 Then
-            sql = "Insert into DocumentSubFolders(FolderName,FolderID) Values('" & SubFolder & "'," & mainFolderID & ")"
+            sql = "Insert into DocumentSubFolders(FolderName,FolderID) Values('" & EscapeSqlText(SubFolder) & "'," & mainFolderID & ")"
             TransactedCommandExicuteNonQuery(sql)
         End If
         SubFolderID = GetDocSubFolderID(SubFolder, mainFolderID)

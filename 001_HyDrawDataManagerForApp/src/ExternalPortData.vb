@@ -2160,7 +2160,7 @@ Public Class ExternalPortData
     Public Function DeleteDisplayPropertyInfo(ByVal DisplayPropID As Integer) As Boolean
         Dim sSqlStmt As String
 
-        sSqlStmt = "Delete From DisplayPropertyInfo where DisplayPropID = " & DisplayPropID
+        sSqlStmt = "Delete From PortDisplayPropertyInfo where DisplayPropID = " & DisplayPropID
         Return TransactedCommandExicuteNonQuery(sSqlStmt)
     End Function
     ''' <summary>
@@ -2441,9 +2441,9 @@ Public Class ExternalPortData
         Else
             ' Here the unit column is filled afterwards by AddUnitToDataTable.
             Dim strSqlStmt As String
-            strSqlStmt = " SELECT DisplayPropID , DisplayPropertyInfo.PropertyID, isDesignProperty, Prefix , Suffix, Properties.UnitCategory  , ShowUnit , PropIndex ,DisplayName "
-            strSqlStmt = strSqlStmt & " FROM DisplayPropertyInfo , Properties "
-            strSqlStmt = strSqlStmt & " where DisplayPropertyInfo.PropertyID = Properties.PropertyID order by DisplayPropID "
+            strSqlStmt = " SELECT DisplayPropID , PortDisplayPropertyInfo.PropertyID, isDesignProperty, Prefix , Suffix, PortProperty.UnitCategory  , ShowUnit , PropIndex ,DisplayName "
+            strSqlStmt = strSqlStmt & " FROM PortDisplayPropertyInfo , PortProperty "
+            strSqlStmt = strSqlStmt & " where PortDisplayPropertyInfo.PropertyID = PortProperty.PropertyID order by DisplayPropID "
             Dim dt As DataTable = FillUsingAdapterAndReturnDataTable(strSqlStmt, "DisplayPropertyInfo")
             AddUnitToDataTable(dt, unittype)
             Return dt

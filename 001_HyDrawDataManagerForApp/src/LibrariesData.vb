@@ -609,8 +609,9 @@ Public Class LibrariesData
     Public Function AddNewSymbolDataNewImport(ByVal DrawingName As String, ByVal NodeID As Integer, ByVal path As String, ByVal ApplicationID As Integer, ByVal ComponentTypeId As Integer, ByVal IsStackable As Boolean, ByVal dateCreated As Date, ByVal dateModified As Date, ByVal SortOrder As Integer, ByVal VESTModified As Date, ByVal ModifiedBy As String, ByVal StrPath As String) As Boolean
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & StrPath
         Dim LibConn As OleDbConnection = oConn
-        oConn = New OleDbConnection(ConnectionString)
-        oConn.Open()
+        Dim ImportConn As New OleDbConnection(ConnectionString)
+        ImportConn.Open()
+        oConn = ImportConn
 
         Dim sqlCommandText As String
         sqlCommandText = "Insert Into GN_PAGEDATA (DrawingName, NodeID, Path, ComponentTypeID, ApplicationID, isStackable,DateCreated,DateModified, DisplayOrder,VESTModified,ModifiedBy) Values("
@@ -2165,8 +2166,9 @@ Public Class LibrariesData
     Public Function AddMenuItemImport(ByVal ParentNodeID As Integer, ByVal NodeName As String, ByVal IsStackable As Boolean, ByVal SortOrder As Integer, ByVal FolderID As String, ByVal Path As String) As Boolean
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
         Dim LibConn As OleDbConnection = oConn
-        oConn = New OleDbConnection(ConnectionString)
-        oConn.Open()
+        Dim ImportConn As New OleDbConnection(ConnectionString)
+        ImportConn.Open()
+        oConn = ImportConn
         ChangeFolderIDDataType()
 
         Dim sqlCommandText As String
@@ -2198,8 +2200,9 @@ Public Class LibrariesData
         Dim oTable As New DataTable(TableName)
         Dim ConnectionString As String = "Provider=Microsoft.ACE.OLEDB.16.0;OLE DB Services = -4;Data Source=" & Path
         Dim LibConn As OleDbConnection = oConn
-        oConn = New OleDbConnection(ConnectionString)
-        oConn.Open()
+        Dim ImportConn As New OleDbConnection(ConnectionString)
+        ImportConn.Open()
+        oConn = ImportConn
         Try
             Using oDataAdapter As New OleDbDataAdapter(sqlselectCommand, oConn)
                 oDataAdapter.Fill(oTable)

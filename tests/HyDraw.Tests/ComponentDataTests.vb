@@ -53,6 +53,9 @@ Public Class ComponentDataTests
             Assert.True(cd.DeleteCompData(id, msg))
             Assert.Equal(0, cd.getModelCodeIDbyModelCode("GP-10"))
             Assert.Equal(0L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM ComponentSeal"))
+            ' A master-list value with an apostrophe is stored as typed.
+            Assert.True(cd.InsertCompData(Model("GP-12", "12", "O'Ring"), typeID, 1, EnumUnitType.Metric))
+            Assert.Equal("O'Ring", cd.GetModelData(typeID, "GP-12", EnumUnitType.Metric).Rows(0)("Seal").ToString())
         End Using
     End Sub
 
@@ -66,6 +69,7 @@ Public Class ComponentDataTests
             Assert.Equal("Bell Housing", types.Rows(0)("ComponentType"))
             Assert.Contains("Adapters", Col(cd.GetComponentTypeGroup(1, True, False), "GroupDisplayName"))
             Assert.True(cd.GetComponentTypeGroup().Rows.Count > 0)
+            Assert.Equal(1, cd.GetApplicationIDFromComponentType("Bell Housing"))
             Assert.True(cd.UpdateComponentType("Pump Adapter", "Bell Housing", 1))
             Dim msg As String = ""
             Assert.True(cd.DeleteCompType(CInt(types.Rows(0)("ComponentTypeID")), msg))
@@ -135,6 +139,8 @@ Public Class ComponentDataTests
             Next
             Assert.Equal("valves.pdf", cd.GetLinkDocs(id).Rows.Cast(Of DataRow).Single()("FileName"))
             Assert.Equal({"C:\Docs\Valves\valves.pdf"}, cd.GetDocPath(CInt(doc.Rows(0)("DocumentID"))))
+            Assert.True(cd.InsertDocuments("a.pdf", "Manual", "O'Neil", "C:\Users\O'Neil", False))
+            Assert.Equal({"C:\Users\O'Neil\O'Neil\a.pdf"}, cd.GetDocPath(CInt(cd.GetDocuments("Manual", "a").Rows(0)("DocumentID"))))
             ' A changed root moves each subfolder alone and merges one that the new root holds too.
             Assert.True(cd.InsertDocuments("a.pdf", "Catalogue", "A", "C:\Old", False))
             Assert.True(cd.InsertDocuments("b.pdf", "Catalogue", "B", "C:\Old", False))

@@ -63,6 +63,15 @@ Public Class DataLibraryTests
             Assert.True(epd.InsertPortProperty("Weight", 1, 0, False))
             Assert.True(epd.InsertPortDesignProperty("Weight", 1, 0, False))
             Assert.False(epd.InsertPortDesignProperty("Weight", 1, 0, False))
+            ' A port label format reads and deletes its own rows; a component format with the same ID keeps its rows.
+            Assert.True(CBool(epd.AddDisplayProperty("Port label", "PortLabel")))
+            Dim labelID As Integer = epd.GetDisplayPropertyID("Port label")
+            df.Scalar("ComponentData.mdb", "INSERT INTO DisplayPropertyInfo (DisplayPropID, PropertyID) VALUES (" & labelID & ", 1)")
+            Assert.True(CBool(epd.AddDisplayPropertyInfo(labelID, CInt(df.Scalar("ComponentData.mdb", "SELECT PropertyID FROM PortProperty WHERE DisplayName = 'Weight'")), False, "", "", False, 0)))
+            Assert.Equal("Weight", epd.GetDisplayProperty("0").Rows.Cast(Of DataRow).Single()("DisplayName"))
+            Assert.True(epd.DeleteDisplayProperty("Port label"))
+            Assert.Equal(1L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM DisplayPropertyInfo WHERE DisplayPropID = " & labelID))
+            Assert.Equal(0L, df.Scalar("ComponentData.mdb", "SELECT COUNT(*) FROM PortDisplayPropertyInfo"))
             epd.CloseConnection()
         End Using
     End Sub
@@ -108,7 +117,8 @@ Public Class DataLibraryTests
             Assert.True(ld.AddMenuItemImport(0, "Imported", False, 1, Guid.NewGuid().ToString(), target))
             Assert.True(ld.AddNewSymbolDataNewImport("Relief", 1, "Relief.dwg", 1, 3, False, Now, Now, 1, Now, "me", target))
             Assert.Equal("Relief", df.Scalar("Target.mdb", "select DrawingName from GN_PAGEDATA where NodeID = 1"))
-            ' The import methods hand the library's own connection back.
+            ' The import methods hand the library's own connection back, also when the import file does not open.
+            Assert.Equal(0, ld.GetNumberOfUpdatesForImportLibrary(Path.Combine(df.Path, "missing", "Target.mdb")).Rows.Count)
             Assert.Equal(0, ld.GetMenuData().Rows.Count)
         End Using
     End Sub
