@@ -156,9 +156,8 @@ Partial Public Class ConnectionProperties
     End Function
 
     ''' <summary>
-    ''' Returns the partner connection line. When no partner is found it returns a new empty
-    ''' Polyline that is not in the database, so its ObjectId is null. The hose route can also
-    ''' return Nothing.
+    ''' Returns the partner connection line. When no partner is found, on the hose route too, it
+    ''' returns a new empty Polyline that is not in the database, so its ObjectId is null.
     ''' </summary>
     Public Shared Function FindMatchingHandle(ByVal ConlineID As ObjectId)
 
@@ -284,7 +283,7 @@ Partial Public Class ConnectionProperties
             acTrans.Dispose()
 
         End Try
-        Return CorrespondingConLine
+        Return If(CorrespondingConLine, New Polyline)
 
     End Function
 

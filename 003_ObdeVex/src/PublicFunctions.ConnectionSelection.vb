@@ -362,9 +362,9 @@ Partial Public Module PublicFunctions
                             If ObjSettingsutility Is Nothing Then
                                 ObjSettingsutility = HyDrawCAD2024_Utility.CUtility.ReadData(acDoc)
                             End If
-                            If ObjSettingsutility.DrawingUnit = Settings.EnumUnitType.Metric Then
+                            If ObjSettingsutility.DrawingUnit = Settings.EnumUnitType.Feet Then
                                 ' Endpoints count as joined when they are within twice this value,
-                                ' which is 0.2 for metric drawings and 5.08 otherwise. The value
+                                ' which is 0.2 for inch drawings and 5.08 mm otherwise. The value
                                 ' stays in the module field for later callers.
                                 oJoinTolerance = 0.1
                             Else
