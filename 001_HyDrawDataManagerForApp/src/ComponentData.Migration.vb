@@ -563,8 +563,8 @@ Partial Public Class ComponentData
                 mediumList = Nothing
             Next
         Catch ex As Exception
-            ' The MediumCode column already marks the database as migrated, so the error goes to
-            ' the caller instead of leaving the codes unset unseen.
+            ' The MediumCode column already marks the database as migrated, so the error is passed
+            ' to the caller rather than hidden.
             Throw
         End Try
     End Sub
