@@ -467,7 +467,10 @@ Partial Public Module PublicFunctions
         If Pt1.IsEqualTo(Pt2) = True Then
             NumOfVer = NumOfVer - 1
         End If
-        For i As Integer = 0 To acPLine.NumberOfVertices - 2 Step 1
+        ' AddVertexAt lengthens the polyline, so the bound is read again on every pass and
+        ' the segments pushed along by a new elbow are squared too.
+        Dim i As Integer = 0
+        Do While i <= acPLine.NumberOfVertices - 2
             Dim Pt As Point2d = acPLine.GetPoint2dAt(i)
             Dim Pt_1 As Point2d = acPLine.GetPoint2dAt(i + 1)
             If Pt.IsEqualTo(Pt_1) = False Then
@@ -501,12 +504,15 @@ Partial Public Module PublicFunctions
                     End If
                 End If
             End If
-        Next
+            i += 1
+        Loop
     End Sub
     Public Sub ChangeConnectionToRightAngleFoRerouting(ByVal acPLine As Polyline, ByVal oTol As Double)
         Dim NumOfVer As Integer = acPLine.NumberOfVertices
 
-        For i As Integer = 0 To acPLine.NumberOfVertices - 2 Step 1
+        ' As in ChangeConnectionToRightAngle, the bound is read again on every pass.
+        Dim i As Integer = 0
+        Do While i <= acPLine.NumberOfVertices - 2
             Dim Pt As Point2d = acPLine.GetPoint2dAt(i)
             Dim Pt1 As Point2d = acPLine.GetPoint2dAt(i + 1)
 
@@ -518,13 +524,12 @@ Partial Public Module PublicFunctions
 
                         If Math.Abs(Pt.X - Pt1.X) > Math.Abs(Pt.Y - Pt1.Y) Then
                             Dim Pt_Next As New Point2d(Pt1.X, Pt.Y)
-                            Dim Pt_N As Point2d = acPLine.GetPoint2dAt(i + 2)
+                            Dim Pt_N As Point2d = If(i + 2 < acPLine.NumberOfVertices, acPLine.GetPoint2dAt(i + 2), Pt_Next)
                             ' If the usual elbow would sit within oTol of the following vertex on
                             ' either axis, but more than 0.01 away, the other elbow is used, to
                             ' avoid a short jog. With oTol 1, Pt (0,0), Pt1 (10,3) and a following
-                            ' vertex at (10.5,5), the elbow becomes (0,3). This reads vertex i +
-                            ' 2, so a diagonal last segment reaching this branch makes
-                            ' GetPoint2dAt throw.
+                            ' vertex at (10.5,5), the elbow becomes (0,3). A diagonal last segment
+                            ' has no following vertex and gets the usual elbow.
                             If (Math.Abs(Pt_Next.X - Pt_N.X) < oTol And Math.Abs(Pt_Next.X - Pt_N.X) > 0.01) Or (Math.Abs(Pt_Next.Y - Pt_N.Y) < oTol And Math.Abs(Pt_Next.Y - Pt_N.Y) > 0.01) Then
                                 acPLine.AddVertexAt(i + 1, New Point2d(Pt.X, Pt1.Y), 0, 0, 0)
                             Else
@@ -532,7 +537,7 @@ Partial Public Module PublicFunctions
                             End If
                         Else
                             Dim Pt_Next As New Point2d(Pt.X, Pt1.Y)
-                            Dim Pt_N As Point2d = acPLine.GetPoint2dAt(i + 2)
+                            Dim Pt_N As Point2d = If(i + 2 < acPLine.NumberOfVertices, acPLine.GetPoint2dAt(i + 2), Pt_Next)
                             If (Math.Abs(Pt_Next.X - Pt_N.X) < oTol And Math.Abs(Pt_Next.X - Pt_N.X) > 0.01) Or (Math.Abs(Pt_Next.Y - Pt_N.Y) < oTol And Math.Abs(Pt_Next.Y - Pt_N.Y) > 0.01) Then
                                 acPLine.AddVertexAt(i + 1, New Point2d(Pt1.X, Pt.Y), 0, 0, 0)
                             Else
@@ -550,7 +555,8 @@ Partial Public Module PublicFunctions
                     End If
                 End If
             End If
-        Next
+            i += 1
+        Loop
 
     End Sub
     ''' <summary>

@@ -273,6 +273,10 @@ Public Class PlugInTests
             Assert.Equal(1, dwg.Answers.Count)
             dwg.Doc.RunCommand("RESETCON", Sub() Call New ModifyConnection().ChangeToRightAngleConnection(id))
             Assert.Equal("0,20 20,20 20,27 30,27", PlugInDrawing.Points(dwg.Open(Of Polyline)(id)))
+            ' A diagonal behind the elbow that squares the first one is squared too.
+            Dim two = HandLine(dwg, 0, 40, 10, 45, 20, 45, 30, 55)
+            dwg.Doc.RunCommand("RESETCON", Sub() Call New ModifyConnection().ChangeToRightAngleConnection(two))
+            Assert.Equal("0,40 10,40 10,45 30,45 30,55", PlugInDrawing.Points(dwg.Open(Of Polyline)(two)))
             ' An arc at the start keeps the line's start point.
             Dim arc = HandLine(dwg, 0, 80, 10, 80, 10, 90, 20, 90)
             Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
@@ -395,6 +399,15 @@ Public Class PlugInTests
             Dim looped = HandLine(dwg, 60, 5, 80, 5, 80, 15, 70, 15, 70, 0, 50, 0, 50, 35, 40, 35)
             dwg.Doc.RunCommand("MOVE", moveB)
             Assert.StartsWith("60,5 70,5 70,0 ", PlugInDrawing.Points(dwg.Open(Of Polyline)(looped)))
+            ' The reroute's squaring step squares a diagonal that ends the line, and one behind a new elbow.
+            Dim squared = Function(xy As Double()) As String
+                              Dim p As New Polyline()
+                              For i As Integer = 0 To xy.Length - 1 Step 2 : p.AddVertexAt(p.NumberOfVertices, New Point2d(xy(i), xy(i + 1)), 0, 0, 0) : Next
+                              PublicFunctions.ChangeConnectionToRightAngleFoRerouting(p, 1)
+                              Return PlugInDrawing.Points(p)
+                          End Function
+            Assert.Equal("0,0 10,0 10,3", squared({0, 0, 10, 3}))
+            Assert.Equal("0,0 10,0 10,3 30,3 30,13", squared({0, 0, 10, 3, 20, 3, 30, 13}))
         End Using
     End Sub
 
