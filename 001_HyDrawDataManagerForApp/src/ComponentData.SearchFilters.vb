@@ -299,11 +299,11 @@ Partial Public Class ComponentData
                             Else
                                 oExpression = oProp & "='YES'"
                             End If
-                        ElseIf IsNumericPropertyByDataType(DataTypeID) = 1 Then
+                        ElseIf IsNumericPropertyByDataType(DataTypeID) Then
                             ' For numeric-typed properties, "=" is a prefix match. For
                             ' example, "12" also keeps 120 and 12.5.
                             If PropCond(index / 3) = "=" Then
-                                oExpression = oProp & " LIKE '" & EscapeFilterValue(oMinValue.Trim) & "%'"
+                                oExpression = "Convert(" & oProp & ",System.String) LIKE '" & EscapeFilterValue(oMinValue.Trim) & "%'"
                             Else
                                 oExpression = oProp & PropCond(index / 3) & "'" & EscapeFilterValue(oMinValue.Trim) & "'"
                             End If
@@ -343,6 +343,7 @@ Partial Public Class ComponentData
             End If
 
         Catch ex As Exception
+            tempTable.Clear()
         End Try
 
     End Sub

@@ -56,6 +56,12 @@ Public Class ComponentDataTests
             ' A master-list value with an apostrophe is stored as typed.
             Assert.True(cd.InsertCompData(Model("GP-12", "12", "O'Ring"), typeID, 1, EnumUnitType.Metric))
             Assert.Equal("O'Ring", cd.GetModelData(typeID, "GP-12", EnumUnitType.Metric).Rows(0)("Seal").ToString())
+            ' A property search: "=" on a number matches its start, and a bound that is no number finds nothing.
+            Dim multi As Boolean
+            Dim found = Function(criteria As String()) Col(cd.GetSearchDataBaseModel(typeID, "", "GP", criteria, "Model Code", 1, EnumUnitType.Metric, {"="}, multi), "ModelCode")
+            Assert.Equal({"GP-12"}, found({"Displacement", "12", ""}))
+            Assert.Empty(found({"Displacement", "10", ""}))
+            Assert.Empty(found({"Displacement", "abc", "20"}))
         End Using
     End Sub
 
