@@ -491,9 +491,9 @@ Partial Public Class ConnectionProperties
 
 
     ''' <summary>
-    ''' Rebuilds a line's stored data and labels after its pipe, tube or hose type changes. All
-    ''' exceptions are swallowed and the caller's transaction is not aborted here, so writes made
-    ''' before a failure stay unless the caller aborts.
+    ''' Rebuilds a line's stored data and labels after its pipe, tube or hose type changes. A
+    ''' failure is passed on, as in ChangePhysicalConnectionPropertiesCopy; the caller's transaction
+    ''' is not aborted here, so writes made before it stay unless the caller aborts.
     ''' </summary>
     Public Sub ChangePhysicalConnectionPropertiesForUpdateDrawing(ByVal acTrans As Transaction, ByVal acPline As Autodesk.AutoCAD.DatabaseServices.Polyline, ByVal DrgSetting As HyDrawCAD2024_Utility.Settings, ByVal ConnectionType As String, ByVal LineType As String, ByVal Application As String, Optional ByVal ConnectorType As String = "Pressure")
         Dim ObjConData As HyDrawCAD_DataInterface.ConnectionLineData = Nothing
@@ -596,6 +596,7 @@ Partial Public Class ConnectionProperties
 
         Catch ex As System.Exception
             If ObjConData IsNot Nothing Then ObjConData.Dispose()
+            Throw
         End Try
 
     End Sub
