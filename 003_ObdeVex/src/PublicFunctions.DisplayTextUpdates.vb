@@ -145,7 +145,7 @@ Partial Public Module PublicFunctions
                         If InternalName.Equals(xmlDocTag.ChildNodes.Item(0).ChildNodes.Item(j).Name) Then
 
                             ' The Boolean is stored as its string form, "True" or "False".
-                            xmlDocTag.ChildNodes.Item(0).ChildNodes.Item(j).Attributes.Item("Visibility").InnerText = Visible
+                            xmlDocTag.ChildNodes.Item(0).ChildNodes.Item(j).Attributes("Visibility").InnerText = Visible
                             fValFound = True
                             Exit For
                         End If

@@ -431,7 +431,14 @@ Public Class PlugInTests
             For Each item In {"L12", "L13", "L14"}
                 cp.ShowLabelValue(line, item)
             Next
-            Assert.Equal("L14", dwg.Open(Of MText)(cp.ConvertHandleToObjectID(cp.GetHandleOfDisplayText(dwg.Open(Of Polyline)(line)))).Contents)
+            Dim label = cp.ConvertHandleToObjectID(cp.GetHandleOfDisplayText(dwg.Open(Of Polyline)(line)))
+            Assert.Equal("L14", dwg.Open(Of MText)(label).Contents)
+            ' Hiding the item number is kept in the label's XData.
+            Using tr As Transaction = dwg.Doc.TransactionManager.StartTransaction()
+                Assert.True(PublicFunctions.UpdateVisibilityXDataInDisplayText(tr.GetObject(label, OpenMode.ForWrite), "ItemID", False, tr))
+                tr.Commit()
+            End Using
+            Assert.False(PublicFunctions.ReadVisibilityXDataFromDisplayText(dwg.Open(Of MText)(label), "ItemID"))
         End Using
     End Sub
 
